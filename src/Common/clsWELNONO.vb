@@ -1,0 +1,55 @@
+Imports TTDataAccess.FRW.TTDataAccess
+
+Namespace DAL_WELNONO
+''' <summary>
+''' Data shared by all screens: the items of the drop-down lists, and the record status that a
+''' screen shows beside a record.
+''' </summary>
+Public Class clsWELNONO
+    Private ReadOnly objTxn As New DAComCon
+    Private ReadOnly objUnAuth As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
+    Private ReadOnly objGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
+    Private strConn As String
+
+    ''' <summary>
+    ''' Reads the connection string, for the calls made before a screen opens its connection.
+    ''' </summary>
+    Public Function FuncInitComp() As Boolean
+        strConn = New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The items of list strPurpose from TT_tListItem (ItemValue, ItemText), in their order. It runs
+    ''' on the connection open under strUnqID, or on one of its own.
+    ''' </summary>
+    Public Function FnRtnListItem(ByVal strUnqID As String, ByVal strPurpose As String, ByVal colParent As Collection, ByVal colParam As Collection) As DataSet
+        Dim blnOwn As Boolean = Not objTxn.FuncIsOpen(strUnqID)
+        Try
+            If blnOwn Then objTxn.FuncCreateConnection(strUnqID, strConn)
+            Dim dsList As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT ItemValue, ItemText FROM TT_tListItem WHERE Purpose = @Pur ORDER BY SlNo", "@Pur", strPurpose)
+            dsList.Tables(0).TableName = strPurpose
+            Return dsList
+        Finally
+            If blnOwn Then objTxn.FuncCloseConnection(strUnqID)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Sets the entity EVRECSTATUS: "U" while a change to the record strKey of the branch waits
+    ''' for approval, "A" when none does. The two flags are passed on by the screens and not read.
+    ''' </summary>
+    Public Function FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strKey As String, ByRef Coln() As Collection, ByVal strOprtn As String, ByVal strBrID As String, Optional ByVal strFlag1 As String = "", Optional ByVal strFlag2 As String = "") As Boolean
+        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM TT_tUnAuth WHERE KeyVal = @Key AND BrID = @Br", "@Key", strKey, "@Br", strBrID)
+        Return objGen.FnChngEntColValues(Coln, "EVRECSTATUS", If(CLng(objCnt) > 0, "U", "A"))
+    End Function
+
+    ''' <summary>
+    ''' The same for a transaction, named by the HeaderDetail row of its approval XML.
+    ''' </summary>
+    Public Function FnReturnRecStatusTxn(ByVal strUnqID As String, ByVal strLang As String, ByVal strXML As String, ByRef Coln() As Collection, ByVal strApprove As String, ByVal strReject As String) As Boolean
+        Dim drKey As DataRow = objUnAuth.FnTxnKey(strXML)
+        Return FnReturnRecStatusEnt(strUnqID, strLang, drKey("ScrID"), drKey("KeyVal"), Coln, "", drKey("BrID"))
+    End Function
+End Class
+End Namespace
