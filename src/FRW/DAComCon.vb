@@ -26,14 +26,21 @@ Public Class DAComCon
     Private Shared ReadOnly colTxn As New Dictionary(Of String, SqliteTransaction)
 
     ''' <summary>
+    ''' A screen that never set its unique id closes under Nothing, the same id as "".
+    ''' </summary>
+    Private Shared Function FnKey(ByVal strUnqID As String) As String
+        Return If(strUnqID, "")
+    End Function
+
+    ''' <summary>
     ''' Opens the connection for strUnqID, or keeps the one already open under it.
     ''' </summary>
     Public Function FuncCreateConnection(ByVal strUnqID As String, ByVal strConn As String) As Boolean
         SyncLock colConn
-            If colConn.ContainsKey(strUnqID) Then Return True
+            If colConn.ContainsKey(FnKey(strUnqID)) Then Return True
             Dim objCon As New SqliteConnection(strConn)
             objCon.Open()
-            colConn(strUnqID) = objCon
+            colConn(FnKey(strUnqID)) = objCon
         End SyncLock
         FuncExecNonQuery(strUnqID, "PRAGMA foreign_keys = ON")
         Return True
@@ -44,8 +51,8 @@ Public Class DAComCon
     ''' already open is kept.
     ''' </summary>
     Public Function FuncBeginTransaction(ByVal strUnqID As String, Optional ByVal Level As UdtTransactionLevel = UdtTransactionLevel.ReadCommitted) As Boolean
-        If colTxn.ContainsKey(strUnqID) Then Return True
-        colTxn(strUnqID) = FuncGetConnection(strUnqID).BeginTransaction()
+        If colTxn.ContainsKey(FnKey(strUnqID)) Then Return True
+        colTxn(FnKey(strUnqID)) = FuncGetConnection(strUnqID).BeginTransaction()
         Return True
     End Function
 
@@ -54,8 +61,8 @@ Public Class DAComCon
     ''' </summary>
     Public Function FuncCommitTransaction(ByVal strUnqID As String) As Boolean
         Dim objTxn As SqliteTransaction = Nothing
-        If Not colTxn.TryGetValue(strUnqID, objTxn) Then Return False
-        colTxn.Remove(strUnqID)
+        If Not colTxn.TryGetValue(FnKey(strUnqID), objTxn) Then Return False
+        colTxn.Remove(FnKey(strUnqID))
         objTxn.Commit()
         Return True
     End Function
@@ -65,8 +72,8 @@ Public Class DAComCon
     ''' </summary>
     Public Function FuncRollbackTransaction(ByVal strUnqID As String) As Boolean
         Dim objTxn As SqliteTransaction = Nothing
-        If Not colTxn.TryGetValue(strUnqID, objTxn) Then Return False
-        colTxn.Remove(strUnqID)
+        If Not colTxn.TryGetValue(FnKey(strUnqID), objTxn) Then Return False
+        colTxn.Remove(FnKey(strUnqID))
         objTxn.Rollback()
         Return True
     End Function
@@ -78,20 +85,20 @@ Public Class DAComCon
         FuncRollbackTransaction(strUnqID)
         SyncLock colConn
             Dim objCon As SqliteConnection = Nothing
-            If Not colConn.TryGetValue(strUnqID, objCon) Then Return False
-            colConn.Remove(strUnqID)
+            If Not colConn.TryGetValue(FnKey(strUnqID), objCon) Then Return False
+            colConn.Remove(FnKey(strUnqID))
             objCon.Dispose()
         End SyncLock
         Return True
     End Function
 
     Public Function FuncIsOpen(ByVal strUnqID As String) As Boolean
-        Return colConn.ContainsKey(strUnqID)
+        Return colConn.ContainsKey(FnKey(strUnqID))
     End Function
 
     Private Function FuncGetConnection(ByVal strUnqID As String) As SqliteConnection
         Dim objCon As SqliteConnection = Nothing
-        If Not colConn.TryGetValue(strUnqID, objCon) Then
+        If Not colConn.TryGetValue(FnKey(strUnqID), objCon) Then
             Throw New InvalidOperationException("No connection is open for " & strUnqID)
         End If
         Return objCon
@@ -104,7 +111,7 @@ Public Class DAComCon
     Private Function FuncCommand(ByVal strUnqID As String, ByVal strSQL As String, ByVal arrParam() As Object) As SqliteCommand
         Dim objCmd As SqliteCommand = FuncGetConnection(strUnqID).CreateCommand()
         Dim objTxn As SqliteTransaction = Nothing
-        If colTxn.TryGetValue(strUnqID, objTxn) Then objCmd.Transaction = objTxn
+        If colTxn.TryGetValue(FnKey(strUnqID), objTxn) Then objCmd.Transaction = objTxn
         objCmd.CommandText = strSQL
         For i As Integer = 0 To arrParam.Length - 2 Step 2
             objCmd.Parameters.AddWithValue(arrParam(i), If(arrParam(i + 1) Is Nothing, DBNull.Value, arrParam(i + 1)))
