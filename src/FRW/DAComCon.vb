@@ -60,21 +60,21 @@ Public Class DAComCon
     ''' Commits the open transaction; with none open it does nothing.
     ''' </summary>
     Public Function FuncCommitTransaction(ByVal strUnqID As String) As Boolean
-        Dim objTxn As SqliteTransaction = Nothing
-        If Not colTxn.TryGetValue(FnKey(strUnqID), objTxn) Then Return False
-        colTxn.Remove(FnKey(strUnqID))
-        objTxn.Commit()
-        Return True
+        Return FnEndTransaction(strUnqID, True)
     End Function
 
     ''' <summary>
     ''' Rolls back the open transaction; with none open it does nothing.
     ''' </summary>
     Public Function FuncRollbackTransaction(ByVal strUnqID As String) As Boolean
+        Return FnEndTransaction(strUnqID, False)
+    End Function
+
+    Private Function FnEndTransaction(ByVal strUnqID As String, ByVal blnCommit As Boolean) As Boolean
         Dim objTxn As SqliteTransaction = Nothing
         If Not colTxn.TryGetValue(FnKey(strUnqID), objTxn) Then Return False
         colTxn.Remove(FnKey(strUnqID))
-        objTxn.Rollback()
+        If blnCommit Then objTxn.Commit() Else objTxn.Rollback()
         Return True
     End Function
 
@@ -90,6 +90,16 @@ Public Class DAComCon
             objCon.Dispose()
         End SyncLock
         Return True
+    End Function
+
+    ''' <summary>
+    ''' The answer of a DAL or framework call: the status in (0), the value in (1).
+    ''' </summary>
+    Public Shared Function FuncResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
+        Dim arrRes(2) As String
+        arrRes(0) = strStatus
+        arrRes(1) = strValue
+        Return arrRes
     End Function
 
     Public Function FuncIsOpen(ByVal strUnqID As String) As Boolean

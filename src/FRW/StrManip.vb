@@ -31,26 +31,24 @@ Public Class StrManip
     ''' The DataSet as XML with each column an attribute of its row element, as grids read it.
     ''' </summary>
     Public Function FnXMLInAttrFrmt(ByVal dsIn As DataSet) As String
-        Dim dsAttr As DataSet = dsIn.Copy()
-        For Each dtTbl As DataTable In dsAttr.Tables
-            For Each dcCol As DataColumn In dtTbl.Columns
-                dcCol.ColumnMapping = MappingType.Attribute
-            Next
-        Next
-        Return dsAttr.GetXml()
+        Return FnXMLMapped(dsIn, MappingType.Attribute)
     End Function
 
     ''' <summary>
     ''' The DataSet as XML with each column a child element of its row element.
     ''' </summary>
     Public Function FnXMLInEltFrmt(ByVal dsIn As DataSet) As String
-        Dim dsElt As DataSet = dsIn.Copy()
-        For Each dtTbl As DataTable In dsElt.Tables
+        Return FnXMLMapped(dsIn, MappingType.Element)
+    End Function
+
+    Private Function FnXMLMapped(ByVal dsIn As DataSet, ByVal mtCol As MappingType) As String
+        Dim dsOut As DataSet = dsIn.Copy()
+        For Each dtTbl As DataTable In dsOut.Tables
             For Each dcCol As DataColumn In dtTbl.Columns
-                dcCol.ColumnMapping = MappingType.Element
+                dcCol.ColumnMapping = mtCol
             Next
         Next
-        Return dsElt.GetXml()
+        Return dsOut.GetXml()
     End Function
 
     ''' <summary>

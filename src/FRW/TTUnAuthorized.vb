@@ -15,20 +15,13 @@ Public Class TTUnAuthorized
         Return True
     End Function
 
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
-
     ''' <summary>
     ''' "0" when the menu is set in TT_tMenuApprv to need no approval (its records are written at
     ''' once), "-1" when its records wait in the queue.
     ''' </summary>
     Public Function FnChkApprv(ByVal strUnqID As String, ByVal strMnuID As String) As String()
         Dim objReq As Object = objTxn.FuncExecScalar(strUnqID, "SELECT ApprvReq FROM TT_tMenuApprv WHERE MnuID = @Mnu", "@Mnu", strMnuID)
-        Return FnResult(If(objReq IsNot Nothing AndAlso CStr(objReq) = "N", "0", "-1"))
+        Return DAComCon.FuncResult(If(objReq IsNot Nothing AndAlso CStr(objReq) = "N", "0", "-1"))
     End Function
 
     ''' <summary>
@@ -36,10 +29,10 @@ Public Class TTUnAuthorized
     ''' waiting.
     ''' </summary>
     Public Function FnInsertUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strBrID As String, ByVal strDispFld As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal strXML As String) As String()
-        If FnFetchFrmUnAuth(strUnqID, strMnuID, strKey, strBrID)(0) <> "0" Then Return FnResult("0")
+        If FnFetchFrmUnAuth(strUnqID, strMnuID, strKey, strBrID)(0) <> "0" Then Return DAComCon.FuncResult("0")
         objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, DispFld, CrtdBy, CrtdDt, XMLData) VALUES (@Mnu, @Key, @Br, @Disp, @Usr, @Dt, @XML)",
                                 "@Mnu", strMnuID, "@Key", strKey, "@Br", strBrID, "@Disp", strDispFld, "@Usr", strUsrID, "@Dt", strDtTime, "@XML", strXML)
-        Return FnResult("-1", CStr(objTxn.FuncExecScalar(strUnqID, "SELECT last_insert_rowid()")))
+        Return DAComCon.FuncResult("-1", CStr(objTxn.FuncExecScalar(strUnqID, "SELECT last_insert_rowid()")))
     End Function
 
     ''' <summary>
@@ -48,7 +41,7 @@ Public Class TTUnAuthorized
     Public Function FnUpdateUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strBrID As String, ByVal strDispFld As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String) As String()
         Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "UPDATE TT_tUnAuth SET DispFld = @Disp, XMLData = @XML, CrtdBy = @Usr, CrtdDt = @Dt" & KeyWhere,
                                                          "@Disp", strDispFld, "@XML", strXML, "@Usr", strUsrID, "@Dt", strDtTime, "@Mnu", strMnuID, "@Key", strKey, "@Br", strBrID)
-        Return FnResult(If(intRows > 0, "-1", "0"))
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 
     ''' <summary>
@@ -57,8 +50,8 @@ Public Class TTUnAuthorized
     ''' </summary>
     Public Function FnFetchFrmUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strBrID As String) As String()
         Dim dsUna As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT XMLData, HDU_PK_ID, CrtdBy, CrtdDt FROM TT_tUnAuth" & KeyWhere, "@Mnu", strMnuID, "@Key", strKey, "@Br", strBrID)
-        If dsUna.Tables(0).Rows.Count = 0 Then Return FnResult("0")
-        Return FnResult("-1", objTdll.FnDSToXML(dsUna))
+        If dsUna.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsUna))
     End Function
 
     ''' <summary>
@@ -67,8 +60,8 @@ Public Class TTUnAuthorized
     ''' </summary>
     Public Function FnGETUnAuth(ByVal strUnqID As String, ByVal strPKID As String) As String()
         Dim dsUna As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT XMLData, MnuID, KeyVal, BrID, CrtdBy, CrtdDt FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", strPKID)
-        If dsUna.Tables(0).Rows.Count = 0 Then Return FnResult("0")
-        Return FnResult("-1", objTdll.FnDSToXML(dsUna))
+        If dsUna.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsUna))
     End Function
 
     ''' <summary>
@@ -78,11 +71,11 @@ Public Class TTUnAuthorized
     ''' </summary>
     Public Function FnApprove(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strBrID As String, ByVal strUsrID As String, ByVal strDtTime As String) As String()
         Dim arrRes() As String = FnFetchFrmUnAuth(strUnqID, strMnuID, strKey, strBrID)
-        If arrRes(0) = "0" Then Return FnResult("2")
-        If objTdll.FnXMLToDS(arrRes(1)).Tables(0).Rows(0)("CrtdBy") = strUsrID Then Return FnResult("5")
+        If arrRes(0) = "0" Then Return DAComCon.FuncResult("2")
+        If objTdll.FnXMLToDS(arrRes(1)).Tables(0).Rows(0)("CrtdBy") = strUsrID Then Return DAComCon.FuncResult("5")
         objTxn.FuncExecNonQuery(strUnqID, "UPDATE TT_tUnAuth SET ApprvdBy = @Usr, ApprvdDt = @Dt" & KeyWhere,
                                 "@Usr", strUsrID, "@Dt", strDtTime, "@Mnu", strMnuID, "@Key", strKey, "@Br", strBrID)
-        Return FnResult("1", arrRes(1))
+        Return DAComCon.FuncResult("1", arrRes(1))
     End Function
 
     ''' <summary>
@@ -97,7 +90,7 @@ Public Class TTUnAuthorized
     ''' </summary>
     Public Function FnDeleteUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strBrID As String) As String()
         Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth" & KeyWhere, "@Mnu", strMnuID, "@Key", strKey, "@Br", strBrID)
-        Return FnResult(If(intRows > 0, "-1", "0"))
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 
     ''' <summary>
@@ -105,7 +98,7 @@ Public Class TTUnAuthorized
     ''' </summary>
     Public Function FnDelUnAuthRecs(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strLang As String) As String()
         objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE MnuID = @Mnu AND KeyVal = @Key", "@Mnu", strMnuID, "@Key", strKey)
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>

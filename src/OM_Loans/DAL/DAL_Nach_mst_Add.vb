@@ -12,13 +12,6 @@ Public Class DAL_Nach_mst_Add
     Private Const TableName As String = "Lon_tNachmandate"
     Private Const KeyWhere As String = " WHERE BrID = @BrID AND Acctid = @Acctid"
 
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
-
     ''' <summary>
     ''' The screen's mandate row out of the MAINTAG XML.
     ''' </summary>
@@ -33,21 +26,21 @@ Public Class DAL_Nach_mst_Add
         Dim dsMsg As New DataSet
         dsMsg.Tables.Add("Table").Columns.Add("Msg", GetType(String))
         dsMsg.Tables(0).Rows.Add(strMsg)
-        Return FnResult("0", objTdll.FnDSToXML(dsMsg))
+        Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsMsg))
     End Function
 
     ''' <summary>
     ''' The stored mandate Uniqueid = strKeyID.
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strKeyID As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & TableName & " WHERE Uniqueid = @ID", "@ID", strKeyID)))
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & TableName & " WHERE Uniqueid = @ID", "@ID", strKeyID)))
     End Function
 
     ''' <summary>
     ''' The grid of the screen: every mandate on the account of mandate strKeyID.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strKeyID As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
             "SELECT m.Uniqueid, m.Debitamt, m.Maxamt, m.Frequency, m.Cycle, m.Approve FROM " & TableName & " m JOIN " & TableName & " k ON k.BrID = m.BrID AND k.Acctid = m.Acctid WHERE k.Uniqueid = @ID ORDER BY m.Uniqueid", "@ID", strKeyID)))
     End Function
 
@@ -57,7 +50,7 @@ Public Class DAL_Nach_mst_Add
     Public Function FnSAM_sChkBrid(ByVal strUnqID As String, ByVal strXML As String) As String()
         Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tBrMst WHERE BrID = @BrID", "@BrID", FnMandate(strXML)("BrID"))
         If CLng(objCnt) = 0 Then Return FnMsg("Branch not found")
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -70,7 +63,7 @@ Public Class DAL_Nach_mst_Add
         drMandate.Table.Columns.Remove("Uniqueid")
         drMandate("Approve") = "N"
         objTxn.FuncInsertRow(strUnqID, TableName, drMandate)
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -79,7 +72,7 @@ Public Class DAL_Nach_mst_Add
     Public Function FnSAM_sSerTaxMstInsertModify(ByVal strUnqID As String, ByVal strXML As String) As String()
         Dim drMandate As DataRow = FnMandate(strXML)
         Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'M'" & KeyWhere & " AND Approve IN ('Y', 'M')", "@BrID", drMandate("BrID"), "@Acctid", drMandate("Acctid"))
-        Return FnResult(If(intRows > 0, "-1", "0"))
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 
     ''' <summary>
@@ -97,7 +90,7 @@ Public Class DAL_Nach_mst_Add
             intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve = 'N'", "@BrID", drMandate("BrID"), "@Acctid", drMandate("Acctid")) +
                       objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'Y'" & KeyWhere & " AND Approve = 'M'", "@BrID", drMandate("BrID"), "@Acctid", drMandate("Acctid"))
         End If
-        Return FnResult(If(intRows > 0, "-1", "0"))
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 End Class
 End Namespace
