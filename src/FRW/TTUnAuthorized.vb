@@ -25,14 +25,14 @@ Public Class TTUnAuthorized
     End Function
 
     ''' <summary>
-    ''' Queues strXML: "-1" with the entry's HDU_PK_ID, or "0" when an entry for the key is already
-    ''' waiting.
+    ''' Queues strXML: "-1" with the entry's HDU_PK_ID. A key already waiting keeps its entry, which
+    ''' then holds this save.
     ''' </summary>
     Public Function FnInsertUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strBrID As String, ByVal strDispFld As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal strXML As String) As String()
-        If FnFetchFrmUnAuth(strUnqID, strMnuID, strKey, strBrID)(0) <> "0" Then Return DAComCon.FuncResult("0")
-        objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, DispFld, CrtdBy, CrtdDt, XMLData) VALUES (@Mnu, @Key, @Br, @Disp, @Usr, @Dt, @XML)",
+        objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, DispFld, CrtdBy, CrtdDt, XMLData) VALUES (@Mnu, @Key, @Br, @Disp, @Usr, @Dt, @XML)" &
+                                " ON CONFLICT (MnuID, KeyVal, BrID) DO UPDATE SET DispFld = excluded.DispFld, CrtdBy = excluded.CrtdBy, CrtdDt = excluded.CrtdDt, XMLData = excluded.XMLData",
                                 "@Mnu", strMnuID, "@Key", strKey, "@Br", strBrID, "@Disp", strDispFld, "@Usr", strUsrID, "@Dt", strDtTime, "@XML", strXML)
-        Return DAComCon.FuncResult("-1", CStr(objTxn.FuncExecScalar(strUnqID, "SELECT last_insert_rowid()")))
+        Return DAComCon.FuncResult("-1", CStr(objTxn.FuncExecScalar(strUnqID, "SELECT HDU_PK_ID FROM TT_tUnAuth" & KeyWhere, "@Mnu", strMnuID, "@Key", strKey, "@Br", strBrID)))
     End Function
 
     ''' <summary>

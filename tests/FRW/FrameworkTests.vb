@@ -42,10 +42,11 @@ Public Class FrameworkTests
     End Sub
 
     <Fact>
-    Public Sub QueueKeepsOneEntryPerKeyAndMenuNeedingNoApprovalSaysZero()
+    Public Sub QueueHoldsTheLastSavePerKeyAndMenusMayNeedNoApproval()
         Dim objUna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
         Assert.Equal("-1", objUna.FnInsertUnAuth("T", "M1", "01|9", "01", "", "MAKER", "", "<a />")(0))
-        Assert.Equal("0", objUna.FnInsertUnAuth("T", "M1", "01|9", "01", "", "MAKER", "", "<b />")(0))
+        Assert.Equal("1", objUna.FnInsertUnAuth("T", "M1", "01|9", "01", "", "MAKER", "", "<b />")(1))
+        Assert.Equal("<b />", Value(objUna.FnGETUnAuth("T", "1")(1), "XMLData"))
         Assert.Equal("-1", objUna.FnUpdateUnAuth("T", "M1", "01|9", "01", "", "<c />", "MAKER", "")(0))
         Assert.Equal("<c />", Value(objUna.FnGETUnAuth("T", "1")(1), "XMLData"))
         Assert.Equal("0", objUna.FnUpdateUnAuth("T", "M1", "01|8", "01", "", "<c />", "MAKER", "")(0))
