@@ -29,3 +29,29 @@ CREATE TABLE IF NOT EXISTS Lon_tNachmandate (
     Frequency TEXT, Strday TEXT, Strmonth TEXT, Stryear TEXT, Endday TEXT, Endmonth TEXT, Endyear TEXT, Cusinfo TEXT,
     Telephone TEXT, Mobileno TEXT, Emailid TEXT, Approve TEXT, Imagename TEXT, Cycle TEXT, Nameofcus TEXT,
     UNIQUE (BrID, Acctid));
+
+-- Loans: mandates entered with whole start and end dates (OM_15GH_mst_Add) share the NACH
+-- mandate table; Status holds that screen's state as Approve does for the NACH screen.
+ALTER TABLE Lon_tNachmandate ADD COLUMN Startdate TEXT;
+ALTER TABLE Lon_tNachmandate ADD COLUMN endate TEXT;
+ALTER TABLE Lon_tNachmandate ADD COLUMN Status TEXT;
+
+-- Loans: service-tax and GST agents (OM_Servtax_mst_Add), numbered per branch by sequence STXTDS,
+-- and the GST rates of each branch. The screen's LIMIT is kept as LimitAmt, LIMIT being an SQL word.
+CREATE TABLE IF NOT EXISTS SAM_tSerTaxMst (
+    BrID TEXT NOT NULL, AgentID TEXT NOT NULL, AgentName TEXT, DOB TEXT, Addr1 TEXT, Addr2 TEXT, Addr3 TEXT,
+    City TEXT, State TEXT, Pincode TEXT, Mobile TEXT, Fax TEXT, Glheadid TEXT, Email TEXT, AgentStatus TEXT,
+    TDSLimit TEXT, TDSRate TEXT, ELIGIBLE TEXT, PAN TEXT, GSTNo TEXT, CGSTNo TEXT, SGSTNo TEXT, UTGSTNo TEXT,
+    IGSTNo TEXT, TDSSECTION TEXT, LimitAmt TEXT, STEligiblePercentagetoGov TEXT, STEligiblePercentage TEXT,
+    PERC TEXT, REGNO TEXT, Nature TEXT, Approve TEXT,
+    PRIMARY KEY (BrID, AgentID));
+CREATE TABLE IF NOT EXISTS SAM_tGSTRate (BrID TEXT PRIMARY KEY, CGST TEXT, SGST TEXT, UGST TEXT, IGST TEXT);
+
+-- Loans: life and property insurance of a loan file (OM_UL_InsuranceDet_Add).
+CREATE TABLE IF NOT EXISTS Lon_tULInsuranceDet (
+    BrID TEXT NOT NULL, FileNumber TEXT NOT NULL, CusName TEXT, SanctionAmt TEXT, DateofSanction TEXT,
+    Linsuredfor TEXT, Linsuredwith TEXT, Lpolicynumber TEXT, Lvaldt TEXT, Lpremamt TEXT, Llstpaiddt TEXT,
+    LplcMatDt TEXT, LPlcMatAmt TEXT, LOthDet TEXT, Pinsuredfor TEXT, Pinsuredwith TEXT, Ppolicynumber TEXT,
+    Pvaldt TEXT, Ppremamt TEXT, Plstpaiddt TEXT, PplcMatDt TEXT, PPlcMatAmt TEXT, POthDet TEXT, PropinDname TEXT,
+    Approve TEXT,
+    PRIMARY KEY (BrID, FileNumber));

@@ -269,7 +269,6 @@ Namespace OM_Loans
                         Dim dsApprove As New DataSet
                         Dim DsData As New DataSet
                         ReturnVal = objApprval.FnGETUnAuth(strUnqID, strPKID)
-                        ReturnVal(1) = "0"
                         dsApprove = objTdll.FnXMLToDS(ReturnVal(1), "")
                         DsData = objTdll.FnXMLToDS(dsApprove.Tables(0).Rows(0).Item(0), "")
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
@@ -551,7 +550,6 @@ Namespace OM_Loans
                                     ReturnVals = objApprval.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strDSXml, strUsrID, strLogDt)
                                     If ReturnVals(0) = "0" Then strTxnFlg = "Y"
                                 End If
-                                ReturnVals = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strDSXml)
                                 If ReturnVals(0) = "-1" Then
                                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                     ReturnVals(1) = StrErrMsg
