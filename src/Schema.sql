@@ -21,28 +21,24 @@ INSERT OR IGNORE INTO TT_tListItem VALUES ('CYCLE', 1, '5', '5'), ('CYCLE', 2, '
 CREATE TABLE IF NOT EXISTS SAM_tBrMst (BrID TEXT PRIMARY KEY, BrName TEXT);
 INSERT OR IGNORE INTO SAM_tBrMst VALUES ('01', 'Head Office');
 
--- Loans: NACH mandates.
+-- Loans: NACH mandates. Mandates entered with whole start and end dates (OM_15GH_mst_Add) share the
+-- table; Status holds that screen's state as Approve does for the NACH screen.
 CREATE TABLE IF NOT EXISTS Lon_tNachmandate (
     Uniqueid INTEGER PRIMARY KEY AUTOINCREMENT,
     BrID TEXT NOT NULL, Acctid TEXT NOT NULL, CusName TEXT, Mandatedate TEXT, Sponcode TEXT, Utilicode TEXT,
     Nameofutility TEXT, Action TEXT, Actype TEXT, Debitamt TEXT, Maxamt TEXT, Legalacct TEXT, Micr TEXT, Nbank TEXT,
     Frequency TEXT, Strday TEXT, Strmonth TEXT, Stryear TEXT, Endday TEXT, Endmonth TEXT, Endyear TEXT, Cusinfo TEXT,
     Telephone TEXT, Mobileno TEXT, Emailid TEXT, Approve TEXT, Imagename TEXT, Cycle TEXT, Nameofcus TEXT,
+    Startdate TEXT, endate TEXT, Status TEXT,
     UNIQUE (BrID, Acctid));
 
--- Loans: mandates entered with whole start and end dates (OM_15GH_mst_Add) share the NACH
--- mandate table; Status holds that screen's state as Approve does for the NACH screen.
-ALTER TABLE Lon_tNachmandate ADD COLUMN Startdate TEXT;
-ALTER TABLE Lon_tNachmandate ADD COLUMN endate TEXT;
-ALTER TABLE Lon_tNachmandate ADD COLUMN Status TEXT;
-
 -- Loans: service-tax and GST agents (OM_Servtax_mst_Add), numbered per branch by sequence STXTDS,
--- and the GST rates of each branch. The screen's LIMIT is kept as LimitAmt, LIMIT being an SQL word.
+-- and the GST rates of each branch.
 CREATE TABLE IF NOT EXISTS SAM_tSerTaxMst (
     BrID TEXT NOT NULL, AgentID TEXT NOT NULL, AgentName TEXT, DOB TEXT, Addr1 TEXT, Addr2 TEXT, Addr3 TEXT,
     City TEXT, State TEXT, Pincode TEXT, Mobile TEXT, Fax TEXT, Glheadid TEXT, Email TEXT, AgentStatus TEXT,
     TDSLimit TEXT, TDSRate TEXT, ELIGIBLE TEXT, PAN TEXT, GSTNo TEXT, CGSTNo TEXT, SGSTNo TEXT, UTGSTNo TEXT,
-    IGSTNo TEXT, TDSSECTION TEXT, LimitAmt TEXT, STEligiblePercentagetoGov TEXT, STEligiblePercentage TEXT,
+    IGSTNo TEXT, TDSSECTION TEXT, "LIMIT" TEXT, STEligiblePercentagetoGov TEXT, STEligiblePercentage TEXT,
     PERC TEXT, REGNO TEXT, Nature TEXT, Approve TEXT,
     PRIMARY KEY (BrID, AgentID));
 CREATE TABLE IF NOT EXISTS SAM_tGSTRate (BrID TEXT PRIMARY KEY, CGST TEXT, SGST TEXT, UGST TEXT, IGST TEXT);

@@ -177,7 +177,8 @@ Public Class DAComCon
     End Function
 
     ''' <summary>
-    ''' Inserts the values of drRow whose columns the table has (names without regard to case).
+    ''' Inserts the values of drRow whose columns the table has (names without regard to case, quoted,
+    ''' so that a column may bear an SQL word such as LIMIT).
     ''' </summary>
     Public Function FuncInsertRow(ByVal strUnqID As String, ByVal strTable As String, ByVal drRow As DataRow) As Integer
         Dim lstCol As List(Of String) = FuncTableColumns(strUnqID, strTable).FindAll(Function(c) drRow.Table.Columns.Contains(c))
@@ -186,7 +187,7 @@ Public Class DAComCon
             lstParam.Add("@" & strCol)
             lstParam.Add(drRow(strCol))
         Next
-        Return FuncExecNonQuery(strUnqID, "INSERT INTO " & strTable & " (" & String.Join(", ", lstCol) & ") VALUES (@" & String.Join(", @", lstCol) & ")", lstParam.ToArray())
+        Return FuncExecNonQuery(strUnqID, "INSERT INTO " & strTable & " (""" & String.Join(""", """, lstCol) & """) VALUES (@" & String.Join(", @", lstCol) & ")", lstParam.ToArray())
     End Function
 
     ''' <summary>
@@ -199,14 +200,14 @@ Public Class DAComCon
         Dim lstSet As New List(Of String), lstWhere As New List(Of String), lstParam As New List(Of Object)
         For Each strCol As String In lstCol
             If arrKey.Contains(strCol, StringComparer.OrdinalIgnoreCase) Then Continue For
-            lstSet.Add(strCol & " = @" & strCol)
+            lstSet.Add("""" & strCol & """ = @" & strCol)
         Next
         For Each strCol As String In lstCol.Concat(arrKey.Where(Function(k) Not lstCol.Contains(k, StringComparer.OrdinalIgnoreCase)))
             lstParam.Add("@" & strCol)
             lstParam.Add(drRow(strCol))
         Next
         For Each strKey As String In arrKey
-            lstWhere.Add(strKey & " = @" & strKey)
+            lstWhere.Add("""" & strKey & """ = @" & strKey)
         Next
         Return FuncExecNonQuery(strUnqID, "UPDATE " & strTable & " SET " & String.Join(", ", lstSet) & " WHERE " & String.Join(" AND ", lstWhere), lstParam.ToArray())
     End Function

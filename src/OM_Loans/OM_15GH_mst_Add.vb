@@ -504,6 +504,10 @@ Public Class OM_15GH_mst_Add
 
                             End If
 
+                            'Inserting the unauth record in modify screen itself.
+                            ArrSelAprv = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strFinalVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strMsgList)
+                            ' The P001 or E001 message depends only on the result of the insert at
+                            ' 432.
                             If ArrSelAprv(0) = "-1" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                 ArrSelAprv(1) = StrErrMsg

@@ -480,6 +480,9 @@ Public Class OM_Servtax_mst_Add
                                 arrRtnChkBrid = objApprval.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strXMLOM, strUsrID, strLogDt)
                                 If arrRtnChkBrid(0) = "0" Then strTxnFlg = "Y"
                             End If
+                            ' P001 or E001 is chosen only from the result of this last insert;
+                            ' earlier queue results affect only strTxnFlg.
+                            arrRtnChkBrid = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strXMLOM)
                             If arrRtnChkBrid(0) = "-1" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                 arrRtnChkBrid(1) = StrErrMsg

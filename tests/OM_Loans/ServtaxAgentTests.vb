@@ -23,7 +23,7 @@ Public Class ServtaxAgentTests
     Public Sub NewAgentSavedApprovedAndFetched()
         Assert.Equal("P006", MessageIDs(Save()(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
-        Assert.Equal("Y|15000|50", Query("SELECT Approve || '|' || LimitAmt || '|' || STEligiblePercentagetoGov FROM SAM_tSerTaxMst WHERE AgentID = '1'"))
+        Assert.Equal("Y|15000|50", Query("SELECT Approve || '|' || ""LIMIT"" || '|' || STEligiblePercentagetoGov FROM SAM_tSerTaxMst WHERE AgentID = '1'"))
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("servtax_new.xml", "evOprtnTag=M", "SAM_tDSAgentMst/AgentName=", "SAM_tDSAgentMst/LIMIT=", "SAM_tDSAgentMst/ELIGOV="))
         Assert.Equal("Kiran Traders|15000|50", Field(arrRes(1), "AgentName") & "|" & Field(arrRes(1), "LIMIT") & "|" & Field(arrRes(1), "ELIGOV"))
     End Sub

@@ -13,13 +13,6 @@ Public Class DAL_15GH_mst_Add
     Private Const TableName As String = "Lon_tNachmandate"
     Private Const KeyWhere As String = " WHERE BrID = @BrID AND Acctid = @Acctid"
 
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
-
     ''' <summary>
     ''' The screen's mandate row out of the MAINTAG XML, without the table's own number.
     ''' </summary>
@@ -37,21 +30,21 @@ Public Class DAL_15GH_mst_Add
         Dim dsMsg As New DataSet
         dsMsg.Tables.Add("Table").Columns.Add("Msg", GetType(String))
         dsMsg.Tables(0).Rows.Add(strMsg)
-        Return FnResult("0", objTdll.FnDSToXML(dsMsg))
+        Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsMsg))
     End Function
 
     ''' <summary>
     ''' The stored mandate of account strAcctID (the first branch's, where several branches have one).
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strAcctID As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & TableName & " WHERE Acctid = @ID ORDER BY BrID", "@ID", strAcctID)))
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & TableName & " WHERE Acctid = @ID ORDER BY BrID", "@ID", strAcctID)))
     End Function
 
     ''' <summary>
     ''' The grid of the screen: every mandate on account strAcctID.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strAcctID As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
             "SELECT Uniqueid, BrID, Debitamt, Maxamt, Frequency, Startdate, endate, Status FROM " & TableName & " WHERE Acctid = @ID ORDER BY BrID", "@ID", strAcctID)))
     End Function
 
@@ -61,7 +54,7 @@ Public Class DAL_15GH_mst_Add
     Public Function FnSAM_sChkBrid(ByVal strUnqID As String, ByVal strXML As String) As String()
         Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tBrMst WHERE BrID = @BrID", "@BrID", FnMandate(strXML)("BrID"))
         If CLng(objCnt) = 0 Then Return FnMsg("Branch not found")
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -73,7 +66,7 @@ Public Class DAL_15GH_mst_Add
         If CLng(objCnt) > 0 Then Return FnMsg("Account already has a mandate")
         drMandate("Status") = "N"
         objTxn.FuncInsertRow(strUnqID, TableName, drMandate)
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -90,7 +83,7 @@ Public Class DAL_15GH_mst_Add
             intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Status = 'N'", "@BrID", drMandate("BrID"), "@Acctid", drMandate("Acctid")) +
                       CInt(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere, "@BrID", drMandate("BrID"), "@Acctid", drMandate("Acctid")))
         End If
-        Return FnResult(If(intRows > 0, "-1", "0"))
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 End Class
 End Namespace

@@ -5,9 +5,8 @@ Namespace Loans_DAL
 ''' Service-tax and GST agents in SAM_tSerTaxMst, one per branch and agent number, and the GST rates
 ''' of each branch in SAM_tGSTRate. Approve holds the agent's state: "N" new and waiting for
 ''' approval, "Y" approved; a change waits in the approval queue alone. The screen's ELIGOV and
-''' ELIPERC are stored as STEligiblePercentagetoGov and STEligiblePercentage, and its LIMIT (a word
-''' SQLite keeps for itself) as LimitAmt. The save calls take the screen XML wrapped in MAINTAG and
-''' answer "-1" for done, "0" for not.
+''' ELIPERC are stored as STEligiblePercentagetoGov and STEligiblePercentage. The save calls take
+''' the screen XML wrapped in MAINTAG and answer "-1" for done, "0" for not.
 ''' </summary>
 Public Class DAL_Servtax_mst_Add
     Private ReadOnly objTxn As New DAComCon
@@ -16,26 +15,17 @@ Public Class DAL_Servtax_mst_Add
     Private Const ScreenTable As String = "SAM_tDSAgentMst"
     Private Const KeyWhere As String = " WHERE BrID = @BrID AND AgentID = @AgentID"
 
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
-
     ''' <summary>
     ''' The screen's agent row out of the MAINTAG XML, with the table's names for the two
-    ''' percentages and the limit, and a column for the state.
+    ''' percentages, and a column for the state.
     ''' </summary>
     Private Function FnAgent(ByVal strXML As String) As DataRow
         Dim drAgent As DataRow = objTdll.FnXMLTableToDS(strXML, ScreenTable).Tables(0).Rows(0)
         drAgent.Table.Columns.Add("STEligiblePercentagetoGov", GetType(String))
         drAgent.Table.Columns.Add("STEligiblePercentage", GetType(String))
-        drAgent.Table.Columns.Add("LimitAmt", GetType(String))
         If Not drAgent.Table.Columns.Contains("Approve") Then drAgent.Table.Columns.Add("Approve", GetType(String))
         drAgent("STEligiblePercentagetoGov") = drAgent("ELIGOV")
         drAgent("STEligiblePercentage") = drAgent("ELIPERC")
-        drAgent("LimitAmt") = drAgent("LIMIT")
         Return drAgent
     End Function
 
@@ -46,7 +36,7 @@ Public Class DAL_Servtax_mst_Add
         Dim dsMsg As New DataSet
         dsMsg.Tables.Add("Table").Columns.Add("Msg", GetType(String))
         dsMsg.Tables(0).Rows.Add(strMsg)
-        Return FnResult("0", objTdll.FnDSToXML(dsMsg))
+        Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsMsg))
     End Function
 
     ''' <summary>
@@ -61,21 +51,21 @@ Public Class DAL_Servtax_mst_Add
     ''' The GST rates (CGST, SGST, UGST, IGST) of branch strBrID; no rows when it has none.
     ''' </summary>
     Public Function FnGetGSTRate(ByVal strUnqID As String, ByVal strBrID As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT CGST, SGST, UGST, IGST FROM SAM_tGSTRate WHERE BrID = @BrID", "@BrID", strBrID)))
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT CGST, SGST, UGST, IGST FROM SAM_tGSTRate WHERE BrID = @BrID", "@BrID", strBrID)))
     End Function
 
     ''' <summary>
     ''' The stored agent numbered strAgentID (the first branch's, where several branches have one).
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strAgentID As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT *, LimitAmt AS ""LIMIT"" FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)))
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)))
     End Function
 
     ''' <summary>
     ''' The grid of the screen: the agents numbered strAgentID, one a branch.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strAgentID As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
             "SELECT BrID, AgentID, AgentName, GSTNo, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)))
     End Function
 
@@ -85,7 +75,7 @@ Public Class DAL_Servtax_mst_Add
     Public Function FnSAM_sChkBrid(ByVal strUnqID As String, ByVal strXML As String) As String()
         Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tBrMst WHERE BrID = @BrID", "@BrID", FnAgent(strXML)("BrID"))
         If CLng(objCnt) = 0 Then Return FnMsg("Branch not found")
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -97,7 +87,7 @@ Public Class DAL_Servtax_mst_Add
         If FnKeyCount(strUnqID, drAgent) > 0 Then Return FnMsg("Agent already exists in the branch")
         drAgent("Approve") = "N"
         objTxn.FuncInsertRow(strUnqID, TableName, drAgent)
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -113,7 +103,7 @@ Public Class DAL_Servtax_mst_Add
         Else
             intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve = 'N'", "@BrID", drAgent("BrID"), "@AgentID", drAgent("AgentID"))
         End If
-        Return FnResult(If(intRows > 0, "-1", "0"))
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 
     ''' <summary>
@@ -122,12 +112,12 @@ Public Class DAL_Servtax_mst_Add
     ''' </summary>
     Public Function FnSAM_sApprSerMstMOD(ByVal strUnqID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strMnuID As String) As String()
         Dim drAgent As DataRow = FnAgent(strXML)
-        If FnKeyCount(strUnqID, drAgent, "Y") = 0 Then Return FnResult("0")
+        If FnKeyCount(strUnqID, drAgent, "Y") = 0 Then Return DAComCon.FuncResult("0")
         If strOprtn = "A" Then
             drAgent("Approve") = "Y"
             objTxn.FuncUpdateRow(strUnqID, TableName, drAgent, "BrID,AgentID")
         End If
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 End Class
 End Namespace

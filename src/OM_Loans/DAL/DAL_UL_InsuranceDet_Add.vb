@@ -14,13 +14,6 @@ Public Class DAL_UL_InsuranceDet_Add
     Private Const ScreenTable As String = "SAM_tDSAgentMst"
     Private Const KeyWhere As String = " WHERE BrID = @BrID AND FileNumber = @FileNumber"
 
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
-
     ''' <summary>
     ''' The screen's insurance row out of the MAINTAG XML, with a column for the state.
     ''' </summary>
@@ -37,14 +30,14 @@ Public Class DAL_UL_InsuranceDet_Add
         Dim dsMsg As New DataSet
         dsMsg.Tables.Add("Table").Columns.Add("Msg", GetType(String))
         dsMsg.Tables(0).Rows.Add(strMsg)
-        Return FnResult("0", objTdll.FnDSToXML(dsMsg))
+        Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsMsg))
     End Function
 
     ''' <summary>
     ''' The grid of the screen: the insurance of file strFileNo, one row a branch.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strFileNo As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
             "SELECT BrID, FileNumber, Lpolicynumber, Lvaldt, Ppolicynumber, Pvaldt, Approve FROM " & TableName & " WHERE FileNumber = @ID ORDER BY BrID", "@ID", strFileNo)))
     End Function
 
@@ -54,7 +47,7 @@ Public Class DAL_UL_InsuranceDet_Add
     Public Function FnSAM_sChkBrid(ByVal strUnqID As String, ByVal strXML As String) As String()
         Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tBrMst WHERE BrID = @BrID", "@BrID", FnInsurance(strXML)("BrID"))
         If CLng(objCnt) = 0 Then Return FnMsg("Branch not found")
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -67,7 +60,7 @@ Public Class DAL_UL_InsuranceDet_Add
         If CLng(objCnt) > 0 Then Return FnMsg(drIns("BrID"))
         drIns("Approve") = "N"
         objTxn.FuncInsertRow(strUnqID, TableName, drIns)
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -84,7 +77,7 @@ Public Class DAL_UL_InsuranceDet_Add
             intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve = 'N'", "@BrID", drIns("BrID"), "@FileNumber", drIns("FileNumber")) +
                       CInt(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere, "@BrID", drIns("BrID"), "@FileNumber", drIns("FileNumber")))
         End If
-        Return FnResult(If(intRows > 0, "-1", "0"))
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 End Class
 End Namespace
