@@ -29,3 +29,25 @@ CREATE TABLE IF NOT EXISTS Lon_tNachmandate (
     Frequency TEXT, Strday TEXT, Strmonth TEXT, Stryear TEXT, Endday TEXT, Endmonth TEXT, Endyear TEXT, Cusinfo TEXT,
     Telephone TEXT, Mobileno TEXT, Emailid TEXT, Approve TEXT, Imagename TEXT, Cycle TEXT, Nameofcus TEXT,
     UNIQUE (BrID, Acctid));
+
+-- Loans: direct selling agents (OM_DSAgentCreation), valuers (OM_UL_ValuerCreation_Add) and the
+-- insurance of vehicle assets (OM_FAMVechinsur). Approve: N new and waiting, Y approved.
+CREATE TABLE IF NOT EXISTS SAM_tDSAgentMst (
+    BrID TEXT NOT NULL, AgentID TEXT NOT NULL, Category TEXT, LBRID TEXT, AgentName TEXT, DOB TEXT, PAN TEXT,
+    AgentStatus TEXT, Addr1 TEXT, Addr2 TEXT, Addr3 TEXT, Joindt TEXT, ExpiryDt TEXT, TDSLimit TEXT, TDSRate TEXT,
+    ConstiCode TEXT, FY1 TEXT, FY2 TEXT, FY3 TEXT, FY4 TEXT, FY5 TEXT, FY6 TEXT, LFName TEXT, State TEXT, Pincode TEXT,
+    Mobile TEXT, Fax TEXT, Email TEXT, Bank TEXT, Branch TEXT, Account TEXT, Residential TEXT, City TEXT, ProofID TEXT,
+    ResAdd1 TEXT, ResAdd2 TEXT, ResAdd3 TEXT, ADHARNo TEXT, ResCity TEXT, ResState TEXT, ResPincode TEXT,
+    AddresProof TEXT, AddresProofID TEXT, TDSAppicable TEXT, GSTApplicable TEXT, GSTNO TEXT, Tenure TEXT, EnrollNo TEXT,
+    Approve TEXT,
+    PRIMARY KEY (BrID, AgentID));
+CREATE TABLE IF NOT EXISTS Lon_tValuerMst (
+    BrID TEXT NOT NULL, AgentID TEXT NOT NULL, AgentName TEXT, DOB TEXT, PAN TEXT, AgentStatus TEXT,
+    Addr1 TEXT, Addr2 TEXT, Addr3 TEXT, Joindt TEXT, ExpiryDt TEXT, TDSLimit TEXT, TDSRate TEXT, ConstiCode TEXT,
+    FY1 TEXT, FY2 TEXT, FY3 TEXT, FY4 TEXT, FY5 TEXT, FY6 TEXT, LFName TEXT, State TEXT, Pincode TEXT, Mobile TEXT,
+    Fax TEXT, Email TEXT, Bank TEXT, Branch TEXT, Account TEXT, Residential TEXT, City TEXT, ProofID TEXT, Approve TEXT,
+    PRIMARY KEY (BrID, AgentID));
+CREATE TABLE IF NOT EXISTS FAM_tVechInsur (
+    BrID TEXT NOT NULL, AssetID TEXT NOT NULL, Assetname TEXT, Datofpur TEXT, OCP TEXT, Typeofvehicle TEXT, VGN TEXT,
+    Chasisno TEXT, Engineno TEXT, Insur TEXT, Insurfrom TEXT, Insurto TEXT, DOFREN TEXT, AgentID TEXT, Approve TEXT,
+    PRIMARY KEY (BrID, AssetID));

@@ -552,8 +552,7 @@ Public Class OM_DSAgentCreation
                                 End If
                             End If
 
-                            ' The P001 or E001 message follows the status of this insert.
-                            StrArFetch = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strKeyVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strAuditXmlStr)
+                            ' The P001 or E001 message follows the status of the queue insert or update above.
                             If StrArFetch(0) = "-1" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"))
                                 StrArFetch(1) = StrErrMsg

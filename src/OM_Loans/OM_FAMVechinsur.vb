@@ -609,10 +609,8 @@ Public Class OM_FAMVechinsur
                                 End If
                             End If
 
-                            ' The P001 or E001 outcome is decided by this last insert alone: "-1"
-                            ' gives P001, anything else gives E001.
-                            arrFormFields = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt _
-                                                                   , arrParam)
+                            ' The P001 or E001 outcome is decided by the queue insert or update
+                            ' above: "-1" gives P001, anything else gives E001.
                             If arrFormFields(0) = "-1" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang))
                                 arrFormFields(1) = StrErrMsg

@@ -437,8 +437,7 @@ Public Class OM_UL_ValuerCreation_Add
                             End If
 
                             ' The P001 or E001 message shown to the user depends on the result of
-                            ' this insert.
-                            arrRetVal = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, dsnTxnData)
+                            ' the queue insert or update above.
                             If (arrRetVal(0) = "-1") Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                 arrRetVal(1) = StrErrMsg

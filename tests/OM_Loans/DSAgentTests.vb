@@ -1,0 +1,61 @@
+Imports Xunit
+
+''' <summary>
+''' The direct selling agent screen, OM_DSAgentCreation, through the start.
+''' </summary>
+Public Class DSAgentTests
+    Private Const Scr As String = "OM_DSAgentCreation"
+
+    Public Sub New()
+        FreshDB()
+    End Sub
+
+    Private Function Save(ParamArray arrSet() As String) As String()
+        Return [Call](Scr, "FnSetToDB", Request("dsagent_new.xml", arrSet), "false")
+    End Function
+
+    Private Function NextNumber(ParamArray arrSet() As String) As String
+        Return Field([Call](Scr, "FnFetchFrmDB", Request("dsagent_new.xml", {"evOprtnTag=N"}.Concat(arrSet).ToArray()))(1), "SAM_tDSAgentMst/AgentID")
+    End Function
+
+    <Fact>
+    Public Sub NewAgentIsStoredOnApproval()
+        Assert.Equal("1", NextNumber())
+        Assert.Equal("P006", MessageIDs(Save()(1)))
+        Assert.Equal("N", Query("SELECT Approve FROM SAM_tDSAgentMst WHERE BrID = '01' AND AgentID = '1'"))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("dsagent_new.xml", "evOprtnTag=M", "SAM_tDSAgentMst/AgentName=", "SAM_tDSAgentMst/JoinDate="))(1)
+        Assert.Equal("Ravi Kumar|2026-12-15", Field(strReply, "SAM_tDSAgentMst/AgentName") & "|" & Field(strReply, "SAM_tDSAgentMst/JoinDate"))
+        Assert.Contains("ITEMDET BrID=""01""", Field(strReply, "SAM_tDSAgentMst/DSADet_GrdXml"))
+        Assert.Contains("Approve=""Y""", Field(strReply, "SAM_tDSAgentMst/DSADet_GrdXml"))
+    End Sub
+
+    <Fact>
+    Public Sub NewAgentTakesTheNextNumberOfItsCategory()
+        Save()
+        Assert.Equal("2", NextNumber())
+        Assert.Equal("1", NextNumber("SAM_tDSAgentMst/Category=BROKER"))
+    End Sub
+
+    <Fact>
+    Public Sub SaveRefusedForUnknownBranchAndExistingAgent()
+        Dim arrRes() As String = Save("SAM_tDSAgentMst/BrID=99")
+        Assert.Equal("0|V012", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Save()
+        arrRes = Save("evDateTime=20261215100000", "SAM_tDSAgentMst/AgentID=2")
+        Assert.Equal("V002", MessageIDs(arrRes(1)))
+        Assert.Contains("Already Exists in the Branch  01 ", arrRes(1))
+        Assert.Equal("1", Query("SELECT COUNT(*) FROM SAM_tDSAgentMst"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeIsStoredOnlyOnApproval()
+        Save()
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Dim arrRes() As String = Save("evOprtnTag=MC", "SAM_tDSAgentMst/Mobile=9899999999")
+        Assert.Equal("-1|P001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("9811111111", Query("SELECT Mobile FROM SAM_tDSAgentMst"))
+        Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/Mobile=9899999999")
+        Assert.Equal("9899999999|Y", Query("SELECT Mobile || '|' || Approve FROM SAM_tDSAgentMst"))
+    End Sub
+End Class

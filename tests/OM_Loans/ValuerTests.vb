@@ -1,0 +1,42 @@
+Imports Xunit
+
+''' <summary>
+''' The valuer screen, OM_UL_ValuerCreation_Add, through the start.
+''' </summary>
+Public Class ValuerTests
+    Private Const Scr As String = "OM_UL_ValuerCreation_Add"
+
+    Public Sub New()
+        FreshDB()
+    End Sub
+
+    Private Function Save(ParamArray arrSet() As String) As String()
+        Return [Call](Scr, "FnSetToDB", Request("valuer_new.xml", arrSet), "false")
+    End Function
+
+    <Fact>
+    Public Sub NewValuerIsStoredOnApproval()
+        Assert.Equal("P006", MessageIDs(Save()(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("valuer_new.xml", "evOprtnTag=M", "SAM_tDSAgentMst/AgentName=", "SAM_tDSAgentMst/ExpiryDate="))(1)
+        Assert.Equal("Meena Iyer|2029-12-14", Field(strReply, "SAM_tDSAgentMst/AgentName") & "|" & Field(strReply, "SAM_tDSAgentMst/ExpiryDate"))
+        Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "SAM_tDSAgentMst/City=Madurai")(1)))
+        Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/City=Madurai")
+        Assert.Equal("Madurai|Y", Query("SELECT City || '|' || Approve FROM Lon_tValuerMst"))
+    End Sub
+
+    <Fact>
+    Public Sub NewValuerTakesTheNextNumber()
+        Save()
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("valuer_new.xml", "evOprtnTag=N"))(1)
+        Assert.Equal("2", Field(strReply, "SAM_tDSAgentMst/AgentID"))
+    End Sub
+
+    <Fact>
+    Public Sub SaveRefusedForUnknownBranchAndExistingValuer()
+        Assert.Equal("V012", MessageIDs(Save("SAM_tDSAgentMst/BrID=99")(1)))
+        Save()
+        Assert.Equal("V002", MessageIDs(Save("evDateTime=20261215100000", "SAM_tDSAgentMst/AgentID=2")(1)))
+        Assert.Equal("1", Query("SELECT COUNT(*) FROM Lon_tValuerMst"))
+    End Sub
+End Class
