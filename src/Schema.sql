@@ -29,3 +29,17 @@ CREATE TABLE IF NOT EXISTS Lon_tNachmandate (
     Frequency TEXT, Strday TEXT, Strmonth TEXT, Stryear TEXT, Endday TEXT, Endmonth TEXT, Endyear TEXT, Cusinfo TEXT,
     Telephone TEXT, Mobileno TEXT, Emailid TEXT, Approve TEXT, Imagename TEXT, Cycle TEXT, Nameofcus TEXT,
     UNIQUE (BrID, Acctid));
+
+-- Customer setup: constitutions, identity types and image types. Approve: N new and waiting for
+-- approval, M a change waiting, Y approved. Each approved version is copied to the _H table.
+CREATE TABLE IF NOT EXISTS CUS_tConstitution (
+    CONSTCODE TEXT PRIMARY KEY, CONSTNAME TEXT, SeqOrder TEXT, ConstType TEXT, Approve TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tConstitution_H (
+    HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT,
+    CONSTCODE TEXT NOT NULL, CONSTNAME TEXT, SeqOrder TEXT, ConstType TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tIdentities (ShrtDescr TEXT PRIMARY KEY, Descr TEXT, Approve TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tIdentities_H (
+    HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, ShrtDescr TEXT NOT NULL, Descr TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tImg (ImgType TEXT PRIMARY KEY, ImgDescr TEXT, Approve TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tImg_H (
+    HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, ImgType TEXT NOT NULL, ImgDescr TEXT, LstModBy TEXT, LstModDt TEXT);

@@ -263,7 +263,7 @@ Namespace CUS.OM
                     strtxnflag = "Y"
                     ' A "0" means the change needs no approval and is written straight to the
                     ' table.
-                    StrLclRet = objuna.FnChkApprv(struniqueid, strScreen)
+                    StrLclRet = objuna.FnChkApprv(struniqueid, strmnuid)
                     tranmode2 = objtxn.FuncBeginTransaction(struniqueid, 4096)
                     If StrLclRet(0) = "0" Then
                         '--passing value to modified by and date and adding in the dataset
@@ -279,7 +279,7 @@ Namespace CUS.OM
                         ' A "0" means nothing is queued yet for this key. The record is updated
                         ' and a new pending entry is created. Otherwise the existing pending entry
                         ' is overwritten through FnUpdateUnAuth.
-                        StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strScreen, strScrMnVal, StrOprBrID)
+                        StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strmnuid, strScrMnVal, StrOprBrID)
                         If StrRet(0) = "0" Then
 
                             '--passing value to modified by and date and adding in the dataset
