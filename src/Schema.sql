@@ -29,3 +29,41 @@ CREATE TABLE IF NOT EXISTS Lon_tNachmandate (
     Frequency TEXT, Strday TEXT, Strmonth TEXT, Stryear TEXT, Endday TEXT, Endmonth TEXT, Endyear TEXT, Cusinfo TEXT,
     Telephone TEXT, Mobileno TEXT, Emailid TEXT, Approve TEXT, Imagename TEXT, Cycle TEXT, Nameofcus TEXT,
     UNIQUE (BrID, Acctid));
+
+-- Customer setup: preferred investments, constituents and the directors of a customer account.
+-- Approve: "N" new and waiting for approval, "M" approved with a change waiting, "Y" approved.
+-- The _H tables keep the approved versions that a change replaced, under HistID.
+CREATE TABLE IF NOT EXISTS CUS_tPrefInvestments (
+    InvShrtDescr TEXT PRIMARY KEY, InvDescr TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tPrefInvestments_H (
+    HistID INTEGER PRIMARY KEY AUTOINCREMENT, InvShrtDescr TEXT, InvDescr TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tConstituent (
+    ConsCode TEXT PRIMARY KEY, ConsName TEXT, SeqOrder TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tConstituent_H (
+    HistID INTEGER PRIMARY KEY AUTOINCREMENT, ConsCode TEXT, ConsName TEXT, SeqOrder TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- The customer master, with the columns the director screen reads (a customer's name).
+CREATE TABLE IF NOT EXISTS CUS_tCusMst (BrID TEXT NOT NULL, CusID TEXT NOT NULL, MemLName TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS SAM_tDirectorDetl (
+    DirectorID TEXT PRIMARY KEY, DirCustID TEXT, DirLName TEXT, Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tCustDirectorAcctLink (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, DirectorID TEXT NOT NULL,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, CusID, DirectorID));
+CREATE TABLE IF NOT EXISTS SAM_tCustDirectorAcctLink_H (
+    HistID INTEGER NOT NULL, BrID TEXT, CusID TEXT, DirectorID TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+
+-- Framework: the address store (DAL_Address) of every party, by PURPOSE ("CUS", ...) and ID.
+CREATE TABLE IF NOT EXISTS SAM_tAddDetl (
+    PURPOSE TEXT NOT NULL, ID TEXT NOT NULL, SUBID TEXT, ADDTYPE TEXT, ADD1 TEXT, ADD2 TEXT, ADD3 TEXT, CITY TEXT, STATE TEXT,
+    COUNTRY TEXT, PINCODE TEXT, PHONE TEXT, EMAIL TEXT, STATUS TEXT,
+    APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tAddDetl_H (
+    HistID INTEGER NOT NULL,
+    PURPOSE TEXT NOT NULL, ID TEXT NOT NULL, SUBID TEXT, ADDTYPE TEXT, ADD1 TEXT, ADD2 TEXT, ADD3 TEXT, CITY TEXT, STATE TEXT,
+    COUNTRY TEXT, PINCODE TEXT, PHONE TEXT, EMAIL TEXT, STATUS TEXT,
+    APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT);

@@ -1371,7 +1371,7 @@ Namespace CUS.OM
                                 FnAssignToDS(dsAdd, "SENDTOEDIT", "N")
                             Else
                                 FnAssignToDS(dsAdd, "LSTAPPRVDBY", "SSS")
-                                CreatDt = Format(CDate(AccessdDt), "MM-dd-yyyy")
+                                CreatDt = Format(Date.ParseExact(AccessdDt, "dd-MM-yyyy", Nothing), "MM-dd-yyyy")
                                 FnAssignToDS(dsAdd, "LSTAPPRVDDT", CreatDt)
                                 FnAssignToDS(dsAdd, "APPROVE", "Y")
                                 FnAssignToDS(dsAdd, "REJECT", "N")
