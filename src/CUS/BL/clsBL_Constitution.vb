@@ -5,58 +5,27 @@ Namespace CUS.BL
 ''' check's message added when it may not.
 ''' </summary>
 Public Class clsBL_Constitution
-    Private ReadOnly objDAL As New WELNONO.CUS.DAL.clsDAL_Constitution
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-    Private ReadOnly objGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
-    Private Const TableName As String = "CUS_tConstitution"
-    Private Const KeyCol As String = "CONSTCODE"
+    Inherits clsBL_ApprvMaster
 
     ''' <summary>
-    ''' The screen schema, used when the screen XML is read.
+    ''' The checks on the records of clsDAL_Constitution.
     ''' </summary>
-    Public Property ScrXmlSchema As String
-    ''' <summary>
-    ''' The screen captions; a message names the code by its caption.
-    ''' </summary>
-    Public Property ScrXmlCaption As String
+    Public Sub New()
+        MyBase.New(New WELNONO.CUS.DAL.clsDAL_Constitution)
+    End Sub
 
     ''' <summary>
-    ''' Runs the check: reads the code and the state of its record ("" when there is none), and
-    ''' answers "-1", or "0" with the message that fnRefuse gives for that state ("" to let it go).
-    ''' </summary>
-    Private Function FnCheck(ByVal strUnqID As String, ByVal strXML As String, ByVal fnRefuse As Func(Of String, String)) As String()
-        Dim Coln() As Collection = Nothing, dsScr As DataSet = Nothing, strErrMsg As String = ""
-        objXMLMsg.FuncGetXMLString(strXML, Coln, dsScr, strErrMsg, ScrXmlSchema)
-        Dim strCode As String = dsScr.Tables(TableName).Rows(0)(KeyCol)
-        Dim arrStat() As String = objDAL.FnFetchRecStatus(strUnqID, strCode)
-        Dim strState As String = If(arrStat(0) = "-1", CStr(objTdll.FnXMLToDS(arrStat(1)).Tables(0).Rows(0)("SendToEdit")), "")
-        Dim strMsgID As String = fnRefuse(strState)
-        Dim arrRes(2) As String
-        arrRes(0) = If(strMsgID = "", "-1", "0")
-        arrRes(1) = strErrMsg
-        If strMsgID <> "" Then
-            Dim strText As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, TableName, KeyCol),
-                                                                                             objTdll.FNReadResource(strMsgID, objGen.FnRtnEntColValue(Coln, "evUsrBrwLang"), "MSG"))
-            arrRes(1) = objXMLMsg.FuncAppendMessage(strErrMsg, strMsgID, "VALIDATION", strText, KeyCol)
-        End If
-        Return arrRes
-    End Function
-
-    ''' <summary>
-    ''' A new constitution: refused with V023 when the code exists, P009 when a new record of that
-    ''' code is still waiting for approval.
+    ''' A new constitution (FnChkInsKey).
     ''' </summary>
     Public Function FnChkInsConsCode(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Return FnCheck(strUnqID, strXML, Function(s) If(s = "", "", If(s = "N", "P009", "V023")))
+        Return FnChkInsKey(strUnqID, strXML)
     End Function
 
     ''' <summary>
-    ''' Opening a constitution to change or view it: refused with V025 when the code does not
-    ''' exist, V017 while it is a new record still waiting for approval.
+    ''' Opening a constitution to change or view it (FnChkModKey).
     ''' </summary>
     Public Function FnChkModConsCode(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Return FnCheck(strUnqID, strXML, Function(s) If(s = "", "V025", If(s = "N", "V017", "")))
+        Return FnChkModKey(strUnqID, strXML)
     End Function
 
     ''' <summary>
@@ -66,5 +35,6 @@ Public Class clsBL_Constitution
     Public Function FnChkDelConsCode(ByVal strUnqID As String, ByVal strXML As String) As String()
         Return FnCheck(strUnqID, strXML, Function(s) If(s = "", "V025", If(s = "Y", "", "V017")))
     End Function
+
 End Class
 End Namespace

@@ -5,59 +5,27 @@ Namespace CUS.BL
 ''' check's message added when it may not.
 ''' </summary>
 Public Class clsBL_Images
-    Private ReadOnly objDAL As New WELNONO.CUS.DAL.clsDAL_Images
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-    Private ReadOnly objGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
-    Private Const TableName As String = "CUS_tImg"
-    Private Const KeyCol As String = "ImgType"
+    Inherits clsBL_ApprvMaster
 
     ''' <summary>
-    ''' The screen schema, used when the screen XML is read.
+    ''' The checks on the records of clsDAL_Images.
     ''' </summary>
-    Public Property ScrXmlSchema As String
-    ''' <summary>
-    ''' The screen captions; a message names the image type by its caption.
-    ''' </summary>
-    Public Property ScrXmlCaption As String
+    Public Sub New()
+        MyBase.New(New WELNONO.CUS.DAL.clsDAL_Images)
+    End Sub
 
     ''' <summary>
-    ''' Runs the check: reads the image type and the state of its record ("" when there is
-    ''' none), and answers "-1", or "0" with the message that fnRefuse gives for that state ("" to
-    ''' let it go).
-    ''' </summary>
-    Private Function FnCheck(ByVal strUnqID As String, ByVal strXML As String, ByVal fnRefuse As Func(Of String, String)) As String()
-        Dim Coln() As Collection = Nothing, dsScr As DataSet = Nothing, strErrMsg As String = ""
-        objXMLMsg.FuncGetXMLString(strXML, Coln, dsScr, strErrMsg, ScrXmlSchema)
-        Dim strKey As String = dsScr.Tables(TableName).Rows(0)(KeyCol)
-        Dim arrStat() As String = objDAL.FnFetchRecStatus(strUnqID, strKey)
-        Dim strState As String = If(arrStat(0) = "-1", CStr(objTdll.FnXMLToDS(arrStat(1)).Tables(0).Rows(0)("SendToEdit")), "")
-        Dim strMsgID As String = fnRefuse(strState)
-        Dim arrRes(2) As String
-        arrRes(0) = If(strMsgID = "", "-1", "0")
-        arrRes(1) = strErrMsg
-        If strMsgID <> "" Then
-            Dim strText As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, TableName, KeyCol),
-                                                                                             objTdll.FNReadResource(strMsgID, objGen.FnRtnEntColValue(Coln, "evUsrBrwLang"), "MSG"))
-            arrRes(1) = objXMLMsg.FuncAppendMessage(strErrMsg, strMsgID, "VALIDATION", strText, KeyCol)
-        End If
-        Return arrRes
-    End Function
-
-    ''' <summary>
-    ''' A new image type: refused with V023 when the image type exists, P009 when a new
-    ''' record of it is still waiting for approval.
+    ''' A new image type (FnChkInsKey).
     ''' </summary>
     Public Function FnChkInsImgType(ByVal strXML As String, ByVal strUnqID As String) As String()
-        Return FnCheck(strUnqID, strXML, Function(s) If(s = "", "", If(s = "N", "P009", "V023")))
+        Return FnChkInsKey(strUnqID, strXML)
     End Function
 
     ''' <summary>
-    ''' Opening an image type to change or view it: refused with V025 when the image type
-    ''' does not exist, V017 while it is a new record still waiting for approval.
+    ''' Opening an image type to change or view it (FnChkModKey).
     ''' </summary>
     Public Function FnChkModImgType(ByVal strXML As String, ByVal strUnqID As String) As String()
-        Return FnCheck(strUnqID, strXML, Function(s) If(s = "", "V025", If(s = "N", "V017", "")))
+        Return FnChkModKey(strUnqID, strXML)
     End Function
 
 End Class

@@ -8,165 +8,55 @@ Namespace CUS.DAL
 ''' with the reply's ERRMSG in (1).
 ''' </summary>
 Public Class clsDAL_Constitution
-    Private ReadOnly objTxn As New DAComCon
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-    Private ReadOnly objUnAuth As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
-    Private Const TableName As String = "CUS_tConstitution"
-    Private Const KeyCol As String = "CONSTCODE"
-    Private Const FieldCols As String = "CONSTNAME, SeqOrder, ConstType"
+    Inherits clsDAL_ApprvMaster
 
     ''' <summary>
-    ''' The screen schema, used when the request's messages are read.
+    ''' The table CUS_tConstitution keyed by CONSTCODE.
     ''' </summary>
-    Public Property ScrXmlSchema As String
-
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
-
-    ''' <summary>
-    ''' DataSet XML of dsIn, or of a DataSet without tables when the query found no row, as the
-    ''' screen reads "no record".
-    ''' </summary>
-    Private Function FnRowsXML(ByVal dsIn As DataSet) As String
-        Return objTdll.FnDSToXML(If(dsIn.Tables(0).Rows.Count = 0, New DataSet, dsIn))
-    End Function
-
-    ''' <summary>
-    ''' The request's ERRMSG with message strMsgID (its text in strLang) added.
-    ''' </summary>
-    Private Function FnMessage(ByVal strXML As String, ByVal strMsgID As String, ByVal strLang As String, Optional ByVal strParam As String = "") As String
-        Dim Coln() As Collection = Nothing, dsScr As DataSet = Nothing, strErrMsg As String = ""
-        objXMLMsg.FuncGetXMLString(strXML, Coln, dsScr, strErrMsg, ScrXmlSchema)
-        Dim strText As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strParam, objTdll.FNReadResource(strMsgID, strLang, "MSG"))
-        Return objXMLMsg.FuncAppendMessage(strErrMsg, strMsgID, "PROCESS", strText, "")
-    End Function
-
-    ''' <summary>
-    ''' The record of the screen XML, stamped with state strApprove and the user and log date of
-    ''' its ENTITY.
-    ''' </summary>
-    Private Function FnRecord(ByVal strXML As String, ByVal strApprove As String) As DataRow
-        Dim drRec As DataRow = objTdll.FnXMLTableToDS(strXML, TableName).Tables(0).Rows(0)
-        For Each strCol As String In {"Approve", "LstModBy", "LstModDt"}
-            If Not drRec.Table.Columns.Contains(strCol) Then drRec.Table.Columns.Add(strCol, GetType(String))
-        Next
-        drRec("Approve") = strApprove
-        drRec("LstModBy") = FnEntity(strXML, "evUsrId")
-        drRec("LstModDt") = FnEntity(strXML, "evLogDt")
-        Return drRec
-    End Function
-
-    ''' <summary>
-    ''' A value of the ENTITY of the screen XML, "" when it has none.
-    ''' </summary>
-    Private Function FnEntity(ByVal strXML As String, ByVal strName As String) As String
-        Dim dtEnt As DataTable = objTdll.FnXMLTableToDS(strXML, "ENTITY").Tables(0)
-        Return If(dtEnt.Columns.Contains(strName), CStr(dtEnt.Rows(0)(strName)), "")
-    End Function
-
-    ''' <summary>
-    ''' True when the menu of the request keeps its records waiting for approval.
-    ''' </summary>
-    Private Function FnNeedsApproval(ByVal strUnqID As String, ByVal strXML As String) As Boolean
-        Return objUnAuth.FnChkApprv(strUnqID, FnEntity(strXML, "evMnuId"))(0) = "-1"
-    End Function
-
-    ''' <summary>
-    ''' Copies the approved record strCode to the history table.
-    ''' </summary>
-    Private Sub FnAddHistory(ByVal strUnqID As String, ByVal strCode As String)
-        objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & TableName & "_H (" & KeyCol & ", " & FieldCols & ", LstModBy, LstModDt) SELECT " & KeyCol & ", " & FieldCols & ", LstModBy, LstModDt FROM " & TableName & " WHERE " & KeyCol & " = @Code", "@Code", strCode)
+    Public Sub New()
+        MyBase.New("CUS_tConstitution", "CONSTCODE", "CONSTNAME, SeqOrder, ConstType")
     End Sub
 
     ''' <summary>
-    ''' Stores a new constitution: waiting for approval ("N", message P006) when the menu needs it,
-    ''' else approved at once (message P020).
+    ''' Stores a new constitution (FnInsRecord).
     ''' </summary>
     Public Function FuncCUS_sInsConstitution(ByVal strUnqID As String, ByVal strXML As String, ByVal strAllowOverride As String) As String()
-        Dim blnApprv As Boolean = FnNeedsApproval(strUnqID, strXML)
-        Dim drRec As DataRow = FnRecord(strXML, If(blnApprv, "N", "Y"))
-        objTxn.FuncInsertRow(strUnqID, TableName, drRec)
-        If blnApprv Then Return FnResult("-1", FnMessage(strXML, "P006", FnEntity(strXML, "evUsrBrwLang")))
-        FnAddHistory(strUnqID, drRec(KeyCol))
-        Return FnResult("-1", FnMessage(strXML, "P020", FnEntity(strXML, "evUsrBrwLang"), "Record created"))
+        Return FnInsRecord(strUnqID, strXML)
     End Function
 
     ''' <summary>
-    ''' By the request's evOprtnTag: "A" writes the screen's values and marks the record approved;
-    ''' "R" drops a new record and keeps an approved one as it was; "MC" marks the approved record as
-    ''' having a change waiting, or, when the menu needs no approval, writes the change at once.
-    ''' "0" when no record is in the state the operation needs.
+    ''' Approves, rejects or changes a constitution by the request's evOprtnTag (FnUpdRecord).
     ''' </summary>
     Public Function FuncCUS_sUpdConstitution(ByVal strUnqID As String, ByVal strXML As String, ByVal strAllowOverride As String) As String()
-        Dim drRec As DataRow = FnRecord(strXML, "Y")
-        Dim strCode As String = drRec(KeyCol)
-        Dim intRows As Integer
-        Select Case FnEntity(strXML, "evOprtnTag")
-            Case "A"
-                drRec.Table.Columns.Remove("LstModBy")
-                drRec.Table.Columns.Remove("LstModDt")
-                If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & " WHERE " & KeyCol & " = @Code AND Approve IN ('N', 'M')", "@Code", strCode)) > 0 Then
-                    intRows = objTxn.FuncUpdateRow(strUnqID, TableName, drRec, KeyCol)
-                    FnAddHistory(strUnqID, strCode)
-                End If
-            Case "R"
-                intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & " WHERE " & KeyCol & " = @Code AND Approve = 'N'", "@Code", strCode) +
-                          objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'Y' WHERE " & KeyCol & " = @Code AND Approve = 'M'", "@Code", strCode)
-            Case Else
-                If FnNeedsApproval(strUnqID, strXML) Then
-                    intRows = objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'M', LstModBy = @By, LstModDt = @Dt WHERE " & KeyCol & " = @Code AND Approve IN ('Y', 'M')",
-                                                      "@By", drRec("LstModBy"), "@Dt", drRec("LstModDt"), "@Code", strCode)
-                ElseIf CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & " WHERE " & KeyCol & " = @Code AND Approve = 'Y'", "@Code", strCode)) > 0 Then
-                    intRows = objTxn.FuncUpdateRow(strUnqID, TableName, drRec, KeyCol)
-                    FnAddHistory(strUnqID, strCode)
-                End If
-        End Select
-        Return FnResult(If(intRows > 0, "-1", "0"), "")
+        Return FnUpdRecord(strUnqID, strXML)
     End Function
 
     ''' <summary>
     ''' The stored fields of constitution strCode (without the code), for the modify screen.
     ''' </summary>
     Public Function FuncCUS_sSelConstitution(ByVal strUnqID As String, ByVal strCode As String) As String
-        Return FnRowsXML(objTxn.FuncGetDataSet(strUnqID, "SELECT " & FieldCols & " FROM " & TableName & " WHERE " & KeyCol & " = @Code", "@Code", strCode))
+        Return FnSelRecord(strUnqID, FieldCols, strCode)
     End Function
 
     ''' <summary>
     ''' The stored constitution strCode with its code, for the view screen.
     ''' </summary>
     Public Function FuncCUS_sSelConstitutionVW(ByVal strUnqID As String, ByVal strCode As String) As String
-        Return FnRowsXML(objTxn.FuncGetDataSet(strUnqID, "SELECT " & KeyCol & ", " & FieldCols & " FROM " & TableName & " WHERE " & KeyCol & " = @Code", "@Code", strCode))
+        Return FnSelRecord(strUnqID, KeyCol & ", " & FieldCols, strCode)
     End Function
 
     ''' <summary>
     ''' The approved version HDU_PK_ID = strPKID of the history (without the code).
     ''' </summary>
     Public Function FuncCUS_sSelConstitution_H(ByVal strUnqID As String, ByVal strPKID As String) As String
-        Return FnRowsXML(objTxn.FuncGetDataSet(strUnqID, "SELECT " & FieldCols & ", LstModBy, LstModDt FROM " & TableName & "_H WHERE HDU_PK_ID = @PK", "@PK", strPKID))
-    End Function
-
-    ''' <summary>
-    ''' "-1" with DataSet XML of the record's state (SendToEdit: "N", "M" or "Y" as Approve),
-    ''' LstModBy and LstModDt; "0" when there is no constitution strCode.
-    ''' </summary>
-    Public Function FnFetchRecStatus(ByVal strUnqID As String, ByVal strCode As String) As String()
-        Dim dsStat As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT Approve AS SendToEdit, LstModBy, LstModDt FROM " & TableName & " WHERE " & KeyCol & " = @Code", "@Code", strCode)
-        If dsStat.Tables(0).Rows.Count = 0 Then Return FnResult("0")
-        Return FnResult("-1", objTdll.FnDSToXML(dsStat))
+        Return FnSelHistory(strUnqID, strPKID)
     End Function
 
     ''' <summary>
     ''' "-1" with DataSet XML whose DCONSTCODE is the name of constitution strCode.
     ''' </summary>
     Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strCode As String) As String()
-        Dim dsDesc As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT CONSTNAME AS DCONSTCODE FROM " & TableName & " WHERE " & KeyCol & " = @Code", "@Code", strCode)
-        If dsDesc.Tables(0).Rows.Count = 0 Then Return FnResult("0")
-        Return FnResult("-1", objTdll.FnDSToXML(dsDesc))
+        Return FnFoundResult(objTxn.FuncGetDataSet(strUnqID, "SELECT CONSTNAME AS DCONSTCODE FROM " & TableName & " WHERE " & KeyCol & " = @Code", "@Code", strCode))
     End Function
 
     ''' <summary>
@@ -192,8 +82,8 @@ Public Class clsDAL_Constitution
     Public Function FuncCUS_sDelConstitution(ByVal strUnqID As String, ByVal strXML As String, ByVal strLang As String) As String()
         Dim strCode As String = objTdll.FnXMLToDS(strXML).Tables(TableName).Rows(0)(KeyCol)
         Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & " WHERE " & KeyCol & " = @Code", "@Code", strCode)
-        If intRows > 0 Then Return FnResult("-1")
-        Return FnResult("0", objXMLMsg.FuncAppendMessage("", "P019", "PROCESS", objTdll.FNReadResource("P019", strLang, "MSG"), ""))
+        If intRows > 0 Then Return DAComCon.FuncResult("-1")
+        Return DAComCon.FuncResult("0", objXMLMsg.FuncAppendMessage("", "P019", "PROCESS", objTdll.FNReadResource("P019", strLang, "MSG"), ""))
     End Function
 End Class
 End Namespace
