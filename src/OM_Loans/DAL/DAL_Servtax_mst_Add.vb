@@ -9,73 +9,44 @@ Namespace Loans_DAL
 ''' the screen XML wrapped in MAINTAG and answer "-1" for done, "0" for not.
 ''' </summary>
 Public Class DAL_Servtax_mst_Add
-    Private ReadOnly objTxn As New DAComCon
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private Const TableName As String = "SAM_tSerTaxMst"
-    Private Const ScreenTable As String = "SAM_tDSAgentMst"
-    Private Const KeyWhere As String = " WHERE BrID = @BrID AND AgentID = @AgentID"
+    Inherits DAL_LoanMstBase
+
+    Public Sub New()
+        MyBase.New("SAM_tSerTaxMst", "SAM_tDSAgentMst", "BrID,AgentID", "Approve")
+    End Sub
 
     ''' <summary>
-    ''' The screen's agent row out of the MAINTAG XML, with the table's names for the two
-    ''' percentages, and a column for the state.
+    ''' The screen's agent row, with the table's names for the two percentages.
     ''' </summary>
-    Private Function FnAgent(ByVal strXML As String) As DataRow
-        Dim drAgent As DataRow = objTdll.FnXMLTableToDS(strXML, ScreenTable).Tables(0).Rows(0)
+    Protected Overrides Function FnRow(ByVal strXML As String) As DataRow
+        Dim drAgent As DataRow = MyBase.FnRow(strXML)
         drAgent.Table.Columns.Add("STEligiblePercentagetoGov", GetType(String))
         drAgent.Table.Columns.Add("STEligiblePercentage", GetType(String))
-        If Not drAgent.Table.Columns.Contains("Approve") Then drAgent.Table.Columns.Add("Approve", GetType(String))
         drAgent("STEligiblePercentagetoGov") = drAgent("ELIGOV")
         drAgent("STEligiblePercentage") = drAgent("ELIPERC")
         Return drAgent
     End Function
 
     ''' <summary>
-    ''' A Msg table, as the screen reads a refusal.
-    ''' </summary>
-    Private Function FnMsg(ByVal strMsg As String) As String()
-        Dim dsMsg As New DataSet
-        dsMsg.Tables.Add("Table").Columns.Add("Msg", GetType(String))
-        dsMsg.Tables(0).Rows.Add(strMsg)
-        Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsMsg))
-    End Function
-
-    ''' <summary>
-    ''' The number of stored agents under the key of drAgent, in state strState when one is given.
-    ''' </summary>
-    Private Function FnKeyCount(ByVal strUnqID As String, ByVal drAgent As DataRow, Optional ByVal strState As String = "") As Long
-        Return CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere & " AND (@State = '' OR Approve = @State)",
-                                          "@BrID", drAgent("BrID"), "@AgentID", drAgent("AgentID"), "@State", strState))
-    End Function
-
-    ''' <summary>
     ''' The GST rates (CGST, SGST, UGST, IGST) of branch strBrID; no rows when it has none.
     ''' </summary>
     Public Function FnGetGSTRate(ByVal strUnqID As String, ByVal strBrID As String) As String()
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT CGST, SGST, UGST, IGST FROM SAM_tGSTRate WHERE BrID = @BrID", "@BrID", strBrID)))
+        Return FnDSAnswer(strUnqID, "SELECT CGST, SGST, UGST, IGST FROM SAM_tGSTRate WHERE BrID = @BrID", "@BrID", strBrID)
     End Function
 
     ''' <summary>
     ''' The stored agent numbered strAgentID (the first branch's, where several branches have one).
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strAgentID As String) As String()
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)))
+        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)
     End Function
 
     ''' <summary>
     ''' The grid of the screen: the agents numbered strAgentID, one a branch.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strAgentID As String) As String()
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
-            "SELECT BrID, AgentID, AgentName, GSTNo, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)))
-    End Function
-
-    ''' <summary>
-    ''' "-1" when the agent's branch is in the branch master.
-    ''' </summary>
-    Public Function FnSAM_sChkBrid(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tBrMst WHERE BrID = @BrID", "@BrID", FnAgent(strXML)("BrID"))
-        If CLng(objCnt) = 0 Then Return FnMsg("Branch not found")
-        Return DAComCon.FuncResult("-1")
+        Return FnDSAnswer(strUnqID,
+            "SELECT BrID, AgentID, AgentName, GSTNo, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)
     End Function
 
     ''' <summary>
@@ -83,11 +54,9 @@ Public Class DAL_Servtax_mst_Add
     ''' that number.
     ''' </summary>
     Public Function FnSAM_sSerTaxMstInsert(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Dim drAgent As DataRow = FnAgent(strXML)
+        Dim drAgent As DataRow = FnRow(strXML)
         If FnKeyCount(strUnqID, drAgent) > 0 Then Return FnMsg("Agent already exists in the branch")
-        drAgent("Approve") = "N"
-        objTxn.FuncInsertRow(strUnqID, TableName, drAgent)
-        Return DAComCon.FuncResult("-1")
+        Return FnInsertNew(strUnqID, drAgent)
     End Function
 
     ''' <summary>
@@ -95,15 +64,14 @@ Public Class DAL_Servtax_mst_Add
     ''' approved; "R" drops the new agent. "0" when there is nothing to apply.
     ''' </summary>
     Public Function FnSAM_sApprSerMst(ByVal strUnqID As String, ByVal strXML As String, ByVal strOprtn As String) As String()
-        Dim drAgent As DataRow = FnAgent(strXML)
-        Dim intRows As Integer
-        If strOprtn = "A" Then
-            drAgent("Approve") = "Y"
-            intRows = objTxn.FuncUpdateRow(strUnqID, TableName, drAgent, "BrID,AgentID")
-        Else
-            intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve = 'N'", "@BrID", drAgent("BrID"), "@AgentID", drAgent("AgentID"))
-        End If
-        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
+        Return FnApprReject(strUnqID, strXML, strOprtn)
+    End Function
+
+    ''' <summary>
+    ''' On the new agent's menu a reject counts only the agent it drops.
+    ''' </summary>
+    Protected Overrides Function FnRejectKept(ByVal strUnqID As String, ByVal drRow As DataRow) As Integer
+        Return 0
     End Function
 
     ''' <summary>
@@ -111,12 +79,9 @@ Public Class DAL_Servtax_mst_Add
     ''' screen's values; "R" keeps the agent as it was. "0" when the agent is not approved.
     ''' </summary>
     Public Function FnSAM_sApprSerMstMOD(ByVal strUnqID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strMnuID As String) As String()
-        Dim drAgent As DataRow = FnAgent(strXML)
+        Dim drAgent As DataRow = FnRow(strXML)
         If FnKeyCount(strUnqID, drAgent, "Y") = 0 Then Return DAComCon.FuncResult("0")
-        If strOprtn = "A" Then
-            drAgent("Approve") = "Y"
-            objTxn.FuncUpdateRow(strUnqID, TableName, drAgent, "BrID,AgentID")
-        End If
+        If strOprtn = "A" Then FnApprove(strUnqID, drAgent)
         Return DAComCon.FuncResult("-1")
     End Function
 End Class

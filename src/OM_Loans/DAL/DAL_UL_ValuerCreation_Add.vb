@@ -1,5 +1,3 @@
-Imports TTDataAccess.FRW.TTDataAccess
-
 Namespace Loans_DAL
 ''' <summary>
 ''' Valuers in Lon_tValuerMst, one per branch and number. The screen names its table
@@ -9,55 +7,25 @@ Namespace Loans_DAL
 ''' screen XML wrapped in MAINTAG and answer "-1" for done, "0" for not.
 ''' </summary>
 Public Class DAL_UL_ValuerCreation_Add
-    Private ReadOnly objTxn As New DAComCon
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private Const TableName As String = "Lon_tValuerMst"
-    Private Const ScrTable As String = "SAM_tDSAgentMst"
-    Private Const KeyWhere As String = " WHERE BrID = @BrID AND AgentID = @AgentID"
+    Inherits DAL_LoanMstBase
 
-    ''' <summary>
-    ''' The screen's valuer row out of the MAINTAG XML, its columns named as the table names them.
-    ''' </summary>
-    Private Function FnValuer(ByVal strXML As String) As DataRow
-        Dim dtValuer As DataTable = objTdll.FnXMLTableToDS(strXML, ScrTable).Tables(0)
-        If dtValuer.Columns.Contains("JoinDate") Then dtValuer.Columns("JoinDate").ColumnName = "Joindt"
-        If dtValuer.Columns.Contains("ExpiryDate") Then dtValuer.Columns("ExpiryDate").ColumnName = "ExpiryDt"
-        If Not dtValuer.Columns.Contains("Approve") Then dtValuer.Columns.Add("Approve", GetType(String))
-        Return dtValuer.Rows(0)
-    End Function
-
-    ''' <summary>
-    ''' A Msg table, as the screen reads a refusal.
-    ''' </summary>
-    Private Function FnMsg(ByVal strMsg As String) As String()
-        Dim dsMsg As New DataSet
-        dsMsg.Tables.Add("Table").Columns.Add("Msg", GetType(String))
-        dsMsg.Tables(0).Rows.Add(strMsg)
-        Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsMsg))
-    End Function
+    Public Sub New()
+        MyBase.New("Lon_tValuerMst", "SAM_tDSAgentMst", "BrID,AgentID", "Approve", {{"JoinDate", "Joindt"}, {"ExpiryDate", "ExpiryDt"}})
+    End Sub
 
     ''' <summary>
     ''' The stored valuer AgentID = strKeyID.
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strKeyID As String) As String()
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)))
+        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)
     End Function
 
     ''' <summary>
     ''' The grid of the screen: the valuer strKeyID in each branch that holds it.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strKeyID As String) As String()
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
-            "SELECT BrID, AgentID, AgentName, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)))
-    End Function
-
-    ''' <summary>
-    ''' "-1" when the valuer's branch is in the branch master.
-    ''' </summary>
-    Public Function FnSAM_sChkBrid(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tBrMst WHERE BrID = @BrID", "@BrID", FnValuer(strXML)("BrID"))
-        If CLng(objCnt) = 0 Then Return FnMsg("Branch not found")
-        Return DAComCon.FuncResult("-1")
+        Return FnDSAnswer(strUnqID,
+            "SELECT BrID, AgentID, AgentName, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)
     End Function
 
     ''' <summary>
@@ -65,21 +33,14 @@ Public Class DAL_UL_ValuerCreation_Add
     ''' else "0" with the branch that holds it as Msg.
     ''' </summary>
     Public Function FnSAM_sDSAChkExists(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Dim drValuer As DataRow = FnValuer(strXML)
-        Dim objBr As Object = objTxn.FuncExecScalar(strUnqID, "SELECT BrID FROM " & TableName & KeyWhere & " OR (PAN = @PAN AND PAN <> '') ORDER BY BrID LIMIT 1",
-                                                    "@BrID", drValuer("BrID"), "@AgentID", drValuer("AgentID"), "@PAN", drValuer("PAN"))
-        If objBr IsNot Nothing Then Return FnMsg(CStr(objBr))
-        Return DAComCon.FuncResult("-1")
+        Return FnChkExists(strUnqID, strXML, "PAN", "(PAN = @PAN AND PAN <> '')")
     End Function
 
     ''' <summary>
     ''' Stores a new valuer as waiting for approval.
     ''' </summary>
     Public Function FnSAM_sInsDSAgentDetls(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Dim drValuer As DataRow = FnValuer(strXML)
-        drValuer("Approve") = "N"
-        objTxn.FuncInsertRow(strUnqID, TableName, drValuer)
-        Return DAComCon.FuncResult("-1")
+        Return FnInsertNew(strUnqID, FnRow(strXML))
     End Function
 
     ''' <summary>
@@ -87,16 +48,7 @@ Public Class DAL_UL_ValuerCreation_Add
     ''' keeps an approved one as it was. "0" when the valuer is not stored.
     ''' </summary>
     Public Function FnSAM_sUPDDSAgentDetls(ByVal strUnqID As String, ByVal strXML As String, ByVal strOprtn As String) As String()
-        Dim drValuer As DataRow = FnValuer(strXML)
-        Dim intRows As Integer
-        If strOprtn = "A" Then
-            drValuer("Approve") = "Y"
-            intRows = objTxn.FuncUpdateRow(strUnqID, TableName, drValuer, "BrID,AgentID")
-        Else
-            intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve = 'N'", "@BrID", drValuer("BrID"), "@AgentID", drValuer("AgentID")) +
-                      CInt(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere, "@BrID", drValuer("BrID"), "@AgentID", drValuer("AgentID")))
-        End If
-        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
+        Return FnApprReject(strUnqID, strXML, strOprtn)
     End Function
 End Class
 End Namespace
