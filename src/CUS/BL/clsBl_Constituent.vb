@@ -1,76 +1,28 @@
-Imports TTDataAccess.FRW.TTDataAccess
-
 Namespace CUS.BL
 ''' <summary>
-''' The checks of the constituent screen on its code (ConsCode). Each
-''' answers "-1" when the record may go on, or "0" with an ERRMSG holding the message.
+''' The checks of the constituent screen on its code (ConsCode), as clsBl_CUSMaster makes them.
+''' Each answers "-1" when the record may go on, or "0" with an ERRMSG holding the message.
 ''' </summary>
 Public Class clsBl_Constituent
-    Private ReadOnly objTxn As New DAComCon
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-    Private Const TableName As String = "CUS_tConstituent"
-    Private _ScrXmlSchema, _ScrXmlCaption As String
+    Inherits clsBl_CUSMaster
 
-    Public Property ScrXmlSchema() As String
-        Get
-            Return _ScrXmlSchema
-        End Get
-        Set(ByVal Value As String)
-            _ScrXmlSchema = Value
-        End Set
-    End Property
-
-    Public Property ScrXmlCaption() As String
-        Get
-            Return _ScrXmlCaption
-        End Get
-        Set(ByVal Value As String)
-            _ScrXmlCaption = Value
-        End Set
-    End Property
-
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
+    Public Sub New()
+        MyBase.New("CUS_tConstituent", "ConsCode")
+    End Sub
 
     ''' <summary>
-    ''' "0" with message strMsgID, the caption of ConsCode filled in.
-    ''' </summary>
-    Private Function FnRefuse(ByVal strMsgID As String) As String()
-        Dim strMsg As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(_ScrXmlCaption, TableName, "ConsCode"),
-                                                                                     objTdll.FNReadResource(strMsgID, "en-US", "MSG"))
-        Return FnResult("0", objXMLMsg.FuncAppendMessage("", strMsgID, "VALIDATION", strMsg, "ConsCode"))
-    End Function
-
-    ''' <summary>
-    ''' The Approve of the stored record with the screen's code; Nothing when none.
-    ''' </summary>
-    Private Function FnStored(ByVal strUnqID As String, ByVal strXML As String) As Object
-        Dim strCode As String = objTdll.FnXMLTableToDS(strXML, TableName).Tables(0).Rows(0)("ConsCode")
-        Return objTxn.FuncExecScalar(strUnqID, "SELECT Approve FROM " & TableName & " WHERE ConsCode = @K", "@K", strCode)
-    End Function
-
-    ''' <summary>
-    ''' A new record: "0" with P009 when one with the code waits for approval, with
-    ''' V023 when one is approved.
+    ''' A new record: "0" with P009 when one with the code waits for approval, with V023 when one
+    ''' is approved.
     ''' </summary>
     Public Function FnChkConsCode(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Dim objState As Object = FnStored(strUnqID, strXML)
-        If objState Is Nothing Then Return FnResult("-1")
-        If CStr(objState) = "N" Then Return FnRefuse("P009")
-        Return FnRefuse("V023")
+        Return FnChkNewCode(strUnqID, strXML)
     End Function
 
     ''' <summary>
     ''' An existing record: "0" with V025 when there is none with the code.
     ''' </summary>
     Public Function FnChkModConsCode(ByVal strUnqID As String, ByVal strXML As String) As String()
-        If FnStored(strUnqID, strXML) Is Nothing Then Return FnRefuse("V025")
-        Return FnResult("-1")
+        Return FnChkStoredCode(strUnqID, strXML)
     End Function
 End Class
 End Namespace

@@ -30,13 +30,6 @@ Public Class clsDAL_CusDirDet
         End Set
     End Property
 
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
-
     Private Function FnRow(ByVal strXML As String, ByVal strTable As String) As DataRow
         Return objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
     End Function
@@ -54,8 +47,8 @@ Public Class clsDAL_CusDirDet
     ''' </summary>
     Private Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strBrID As String, ByVal strCusID As String, Optional ByVal strFound As String = "-1") As String()
         Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, "@Br", strBrID, "@Cus", strCusID)
-        If dsSel.Tables(0).Rows.Count = 0 Then Return FnResult("0")
-        Return FnResult(strFound, objTdll.FnDSToXML(dsSel))
+        If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
+        Return DAComCon.FuncResult(strFound, objTdll.FnDSToXML(dsSel))
     End Function
 
     ''' <summary>
@@ -99,8 +92,8 @@ Public Class clsDAL_CusDirDet
     Public Function FnGetHist(ByVal strUnqID As String, ByVal strPKID As String) As String()
         Dim dsHist As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT h.DirectorID, COALESCE(d.DirCustID, '') AS DirCustID, COALESCE(d.DirLName, '') AS DirLName, 'Y' AS Exist, 'U' AS GrdRecStatus FROM " & LinkTable &
                                                       "_H h LEFT JOIN " & DirTable & " d ON d.DirectorID = h.DirectorID WHERE h.HistID = @ID ORDER BY h.DirectorID", "@ID", strPKID)
-        If dsHist.Tables(0).Rows.Count = 0 Then Return FnResult("0")
-        Return FnResult("1", objTdll.FnDSToXML(dsHist))
+        If dsHist.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
+        Return DAComCon.FuncResult("1", objTdll.FnDSToXML(dsHist))
     End Function
 
     ''' <summary>
@@ -124,7 +117,7 @@ Public Class clsDAL_CusDirDet
             drDir("CrtdDt") = strLogDt
             objTxn.FuncInsertRow(strUnqID, DirTable, drDir)
         Next
-        Return FnResult("-1", "")
+        Return DAComCon.FuncResult("-1", "")
     End Function
 
     ''' <summary>
@@ -138,7 +131,7 @@ Public Class clsDAL_CusDirDet
             objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & LinkTable & " (BrID, CusID, DirectorID, Approve, SendToEdit, CrtdBy, CrtdDt, LstModBy, LstModDt) VALUES (@Br, @Cus, @ID, @St, @Ed, @By, @Dt, @By, @Dt)",
                                     "@Br", drAcct("BrID"), "@Cus", drAcct("CusID"), "@ID", drDir("DirectorID"), "@St", strState, "@Ed", If(strState = "Y", "N", "Y"), "@By", strUsrID, "@Dt", strLogDt)
         Next
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -149,7 +142,7 @@ Public Class clsDAL_CusDirDet
         Dim lngHist As Long = CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COALESCE(MAX(HistID), 0) + 1 FROM " & LinkTable & "_H"))
         objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & LinkTable & "_H SELECT @H, * FROM " & LinkTable & AcctWhere & " AND Approve = 'Y'", "@H", lngHist, "@Br", strBrID, "@Cus", strCusID)
         objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & LinkTable & AcctWhere, "@Br", strBrID, "@Cus", strCusID)
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -164,7 +157,7 @@ Public Class clsDAL_CusDirDet
         Else
             objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & DirTable & " SET Approve = 'Y', SendToEdit = 'N' WHERE Approve = 'N'" & AcctDirectors, "@Br", drAcct("BrID"), "@Cus", drAcct("CusID"))
         End If
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -188,7 +181,7 @@ Public Class clsDAL_CusDirDet
             intRows = objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & LinkTable & " SET Approve = 'Y', SendToEdit = 'N', LstApprvdBy = @By, LstApprvdDt = @Dt" & AcctWhere & " AND Approve IN ('N', 'M')",
                                               "@By", strUsrID, "@Dt", strLogDt, "@Br", drAcct("BrID"), "@Cus", drAcct("CusID"))
         End If
-        Return FnResult(If(intRows > 0, "-1", "0"))
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 
     ''' <summary>
@@ -215,9 +208,9 @@ Public Class clsDAL_CusDirDet
         objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & DirTable & " WHERE Approve = 'N'" & AcctDirectors, "@Br", strBrID, "@Cus", strCusID)
         objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & LinkTable & "_H" & AcctWhere, "@Br", strBrID, "@Cus", strCusID)
         If objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & LinkTable & AcctWhere, "@Br", strBrID, "@Cus", strCusID) = 0 Then
-            Return FnResult("0", objXMLMsg.FuncAppendMessage("", "P019", "PROCESS", objTdll.FNReadResource("P019", strLang, "MSG")))
+            Return DAComCon.FuncResult("0", objXMLMsg.FuncAppendMessage("", "P019", "PROCESS", objTdll.FNReadResource("P019", strLang, "MSG")))
         End If
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -226,8 +219,8 @@ Public Class clsDAL_CusDirDet
     ''' </summary>
     Public Function FnfetchDirDetl(ByVal strUnqID As String, ByVal strDirectorID As String, ByVal strBrID As String) As String()
         Dim dsDir As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT '1' AS msg, DirCustID, DirLName FROM " & DirTable & " WHERE DirectorID = @ID", "@ID", strDirectorID)
-        If dsDir.Tables(0).Rows.Count = 0 Then Return FnResult("0", "")
-        Return FnResult("-1", objTdll.FnDSToXML(dsDir))
+        If dsDir.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0", "")
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsDir))
     End Function
 
     ''' <summary>
@@ -235,7 +228,7 @@ Public Class clsDAL_CusDirDet
     ''' who is no director yet, "1" for one who is, "0" when the customer master has no such customer.
     ''' </summary>
     Public Function FnFetchCusdet(ByVal strUnqID As String, ByVal strCusID As String) As String()
-        Return FnResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID,
             "SELECT CASE WHEN c.CusID IS NULL THEN '0' WHEN EXISTS (SELECT 1 FROM " & DirTable & " d WHERE d.DirectorID = @ID OR d.DirCustID = @ID) THEN '1' ELSE '-1' END AS msg, " &
             "COALESCE(c.MemLName, '') AS MemLName FROM (SELECT 1) LEFT JOIN CUS_tCusMst c ON c.CusID = @ID", "@ID", strCusID)))
     End Function
