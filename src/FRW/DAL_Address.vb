@@ -17,13 +17,6 @@ Public Class DAL_Address
     Private Const TableName As String = "SAM_tAddDetl"
     Private Const KeyWhere As String = " WHERE PURPOSE = @P AND ID = @ID"
 
-    Private Function FnResult(ByVal strStatus As String, Optional ByVal strValue As String = "") As String()
-        Dim arrRes(2) As String
-        arrRes(0) = strStatus
-        arrRes(1) = strValue
-        Return arrRes
-    End Function
-
     ''' <summary>
     ''' Copies the approved addresses of PURPOSE/ID into the history under a new HistID.
     ''' </summary>
@@ -40,7 +33,7 @@ Public Class DAL_Address
     ''' </summary>
     Public Function FuncSetToDB(ByVal strUnqID As String, ByVal strXML As String, ByVal strReplace As String, ByVal strOprtn As String) As String()
         Dim dsAdd As DataSet = objTdll.FnXMLToDS(strXML)
-        If dsAdd.Tables.Count = 0 Then Return FnResult("-1")
+        If dsAdd.Tables.Count = 0 Then Return DAComCon.FuncResult("-1")
         Dim dtAdd As DataTable = dsAdd.Tables(0)
         If Not dtAdd.Columns.Contains("STATUS") Then dtAdd.Columns.Add("STATUS", GetType(String))
         For Each drKey As DataRow In dtAdd.DefaultView.ToTable(True, "PURPOSE", "ID").Rows
@@ -64,7 +57,7 @@ Public Class DAL_Address
                 objTxn.FuncInsertRow(strUnqID, TableName, drAdd)
             Next
         Next
-        Return FnResult("-1")
+        Return DAComCon.FuncResult("-1")
     End Function
 
     ''' <summary>
@@ -80,8 +73,8 @@ Public Class DAL_Address
     Private Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strID As String, ByVal strPurpose As String, ByVal strSubID As String) As String()
         If Not String.IsNullOrEmpty(strSubID) Then strSQL &= " AND SUBID = @S"
         Dim dsAdd As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, "@P", strPurpose, "@ID", strID, "@S", strSubID)
-        If dsAdd.Tables(0).Rows.Count = 0 Then Return FnResult("0")
-        Return FnResult("-1", objTdll.FnDSToXML(dsAdd))
+        If dsAdd.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsAdd))
     End Function
 
     ''' <summary>
