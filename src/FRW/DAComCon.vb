@@ -42,7 +42,6 @@ Public Class DAComCon
             objCon.Open()
             colConn(FnKey(strUnqID)) = objCon
         End SyncLock
-        FuncExecNonQuery(strUnqID, "PRAGMA foreign_keys = ON")
         Return True
     End Function
 
@@ -167,7 +166,7 @@ Public Class DAComCon
     ''' <summary>
     ''' The columns of a table, as the database holds them.
     ''' </summary>
-    Private Function FuncTableColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
+    Public Function FuncTableColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
         Dim lstCol As New List(Of String)
         For Each drCol As DataRow In FuncGetDataSet(strUnqID, "SELECT name FROM pragma_table_info(@T)", "@T", strTable).Tables(0).Rows
             lstCol.Add(drCol("name"))

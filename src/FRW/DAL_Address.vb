@@ -42,7 +42,7 @@ Public Class DAL_Address
                 Dim intPending As Integer = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND COALESCE(APPROVE, '') <> 'Y'", "@P", strPurpose, "@ID", strID)
                 If intPending > 0 Then
                     objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere, "@P", strPurpose, "@ID", strID)
-                    objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & TableName & " SELECT " & String.Join(", ", FnColumns(strUnqID)) & " FROM " & TableName & "_H" & KeyWhere &
+                    objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & TableName & " SELECT " & String.Join(", ", objTxn.FuncTableColumns(strUnqID, TableName)) & " FROM " & TableName & "_H" & KeyWhere &
                                             " AND HistID = (SELECT MAX(HistID) FROM " & TableName & "_H" & KeyWhere & ")", "@P", strPurpose, "@ID", strID)
                 End If
                 Continue For
@@ -58,13 +58,6 @@ Public Class DAL_Address
             Next
         Next
         Return DAComCon.FuncResult("-1")
-    End Function
-
-    ''' <summary>
-    ''' The columns of the address table, in order.
-    ''' </summary>
-    Private Function FnColumns(ByVal strUnqID As String) As IEnumerable(Of String)
-        Return objTxn.FuncGetDataSet(strUnqID, "SELECT name FROM pragma_table_info(@T)", "@T", TableName).Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("name")))
     End Function
 
     ''' <summary>
