@@ -125,3 +125,22 @@ CREATE TABLE IF NOT EXISTS SAM_tAddDetl_H (
     PURPOSE TEXT NOT NULL, ID TEXT NOT NULL, SUBID TEXT, ADDTYPE TEXT, ADD1 TEXT, ADD2 TEXT, ADD3 TEXT, CITY TEXT, STATE TEXT,
     COUNTRY TEXT, PINCODE TEXT, PHONE TEXT, EMAIL TEXT, STATUS TEXT,
     APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT);
+
+-- Fixed assets: the purchase of an asset account (OM_Purchase, OM_Purchase_1; read by OM_Asset,
+-- OM_Depreciation and the AMC screens OM_AMCMaster, OM_AMCRENEWAL, OM_AMCService). Approve: N new and
+-- waiting, Y approved. AcctStat: O waiting for approval, A approved and open, T transferred to another
+-- branch (OM_Asset; TrfFromBrID/TrfFromAcctID name the account a transferred asset came from).
+-- InsuCompaValue is the screen's InsuranceCompanyValue, AddAcct its OldAcctLink.
+CREATE TABLE IF NOT EXISTS FAM_tMasterCreation (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AccountID TEXT NOT NULL,
+    AssetDesc TEXT, Category TEXT, AssetSubCategory TEXT, HardDiskCapacity TEXT, RamCapacity TEXT, Speed TEXT,
+    SellerCode TEXT, AssetType TEXT, DateOfPurchase TEXT, InvoiceNo TEXT, InvoiceDate TEXT, DateOfInstall TEXT,
+    Qty TEXT, PriceForQty TEXT, TotalPrice TEXT, BasePrice TEXT,
+    CGSTAmount TEXT, CGSTpercentage TEXT, SGSTAmount TEXT, SGSTpercentage TEXT, UTGSTAmount TEXT, UTGSTpercentage TEXT,
+    IGSTAmount TEXT, IGSTpercentage TEXT, TDSAmount TEXT, TDSpercentage TEXT, OnNumberOf TEXT,
+    ServiceProvider TEXT, GuranteePeriod TEXT, GuranteeExpDate TEXT,
+    PolicyNo TEXT, DateOfInsurance TEXT, DateOfExpiry TEXT, InsuCompaValue TEXT, InsuranceValue TEXT, PremiumPaid TEXT,
+    ProvForDepre TEXT, ClosureMode TEXT, ClosureDate TEXT, AddAcct TEXT, SplRmk1 TEXT, SplRmk2 TEXT,
+    AcctStat TEXT, Approve TEXT, TrfFromBrID TEXT, TrfFromAcctID TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AccountID));
