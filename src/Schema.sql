@@ -144,3 +144,34 @@ CREATE TABLE IF NOT EXISTS FAM_tMasterCreation (
     AcctStat TEXT, Approve TEXT, TrfFromBrID TEXT, TrfFromAcctID TEXT,
     CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
     PRIMARY KEY (BrID, PrdID, AccountID));
+
+-- Fixed assets: the annual maintenance contracts (AMC) of asset accounts (OM_AMCMaster), their
+-- renewals for a new period (OM_AMCRENEWAL) and the service log under guarantee or contract
+-- (OM_AMCService), by BrID, PrdID and AcctID (the asset's AccountID in FAM_tMasterCreation).
+-- Approve: N new and waiting for approval, Y approved. One contract per account; renewals and
+-- service entries are kept one after another (SeqNo), one waiting per account at a time. An
+-- approved renewal's period becomes its contract's.
+CREATE TABLE IF NOT EXISTS FAM_tAMCMaster (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL,
+    AssetDesc TEXT, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT, VendorID TEXT, AMCPeriod TEXT, AMCStartDt TEXT,
+    AMCEndDt TEXT, ContractDt TEXT, Comprehensive TEXT, PartsIncludesInAMC TEXT, AMCAmount TEXT, Remarks TEXT,
+    Approve TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS FAM_tAMCRenewal (
+    SeqNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL,
+    AssetDesc TEXT, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT, VendorID TEXT, AMCPeriod TEXT, AMCStartDt TEXT,
+    AMCEndDt TEXT, ContractDt TEXT, Comprehensive TEXT, PartsIncludesInAMC TEXT, AMCAmount TEXT, Remarks TEXT,
+    Approve TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS FAM_tAMCService (
+    SeqNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL,
+    AssetDesc TEXT, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT, WarrantyExpDt TEXT, IsGurantee TEXT,
+    ComplaintDate TEXT, VisitDate TEXT, PartsReplaced TEXT, DateOfReplacement TEXT, CostIncurred TEXT,
+    Approve TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+
+-- Business rules (WELNONO.BRValidation.ClsBRValidation): the rules each menu's operation must pass,
+-- by rule id. AMCGUARANTEE: the contract starts after the asset's guarantee expires (the AMC menus
+-- AMCMST of OM_AMCMaster and AMCREN of OM_AMCRENEWAL, on NC, GC and MC).
+CREATE TABLE IF NOT EXISTS TT_tBRRule (MnuID TEXT NOT NULL, OprtnTag TEXT NOT NULL, RuleID TEXT NOT NULL, PRIMARY KEY (MnuID, OprtnTag, RuleID));
+INSERT OR IGNORE INTO TT_tBRRule VALUES
+    ('AMCMST', 'NC', 'AMCGUARANTEE'), ('AMCMST', 'GC', 'AMCGUARANTEE'), ('AMCMST', 'MC', 'AMCGUARANTEE'),
+    ('AMCREN', 'NC', 'AMCGUARANTEE'), ('AMCREN', 'GC', 'AMCGUARANTEE'), ('AMCREN', 'MC', 'AMCGUARANTEE');
