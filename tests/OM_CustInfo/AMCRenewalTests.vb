@@ -1,0 +1,40 @@
+Imports Xunit
+
+''' <summary>
+''' The contract renewal screen, OM_AMCRENEWAL, through the start.
+''' </summary>
+Public Class AMCRenewalTests
+    Private Const Scr As String = "OM_AMCRENEWAL"
+
+    Public Sub New()
+        FreshDB()
+        PurchaseTwoAssets()
+    End Sub
+
+    Private Function Save(ParamArray arrSet() As String) As String()
+        Return [Call](Scr, "FnSetToDB", Request("amcrenewal_new.xml", arrSet), "false")
+    End Function
+
+    <Fact>
+    Public Sub ApprovedRenewalGivesTheContractItsNewPeriod()
+        ApprovedContract()
+        Dim arrRes() As String = Save()
+        Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("2027-01-01", Query("SELECT AMCStartDt FROM FAM_tAMCMaster"))
+        Assert.Contains("UnApproved Records Cannot Be Viewed", [Call](Scr, "FnFetchFrmDB", Request("amcrenewal_new.xml", "evOprtnTag=V"))(1))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Assert.Equal("2028-01-01|2028-12-31|9500|CHECKER", Query("SELECT AMCStartDt || '|' || AMCEndDt || '|' || AMCAmount || '|' || LstModBy FROM FAM_tAMCMaster"))
+        Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/AMCStartDt=2029-01-01")(1)))
+        Assert.Equal("Y N", Query("SELECT group_concat(Approve, ' ') FROM (SELECT Approve FROM FAM_tAMCRenewal ORDER BY SeqNo)"))
+    End Sub
+
+    <Fact>
+    Public Sub RenewalNeedsAnApprovedContractAndStartsAfterTheGuarantee()
+        Dim arrRes() As String = Save()
+        Assert.Equal("0|", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        ApprovedContract()
+        arrRes = Save("TBLCONTROL/AMCStartDt=2026-12-01")
+        Assert.Equal("0|P020", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("0|0", Query("SELECT (SELECT COUNT(*) FROM FAM_tAMCRenewal) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth)"))
+    End Sub
+End Class

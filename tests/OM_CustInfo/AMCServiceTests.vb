@@ -1,0 +1,35 @@
+Imports Xunit
+
+''' <summary>
+''' The service log screen, OM_AMCService, through the start.
+''' </summary>
+Public Class AMCServiceTests
+    Private Const Scr As String = "OM_AMCService"
+
+    Public Sub New()
+        FreshDB()
+        PurchaseTwoAssets()
+    End Sub
+
+    Private Function Save(ParamArray arrSet() As String) As String()
+        Return [Call](Scr, "FnSetToDB", Request("amcservice_new.xml", arrSet), "false")
+    End Function
+
+    Private Function Fetch(ParamArray arrSet() As String) As String
+        Return [Call](Scr, "FnFetchFrmDB", Request("amcservice_new.xml", arrSet))(1)
+    End Function
+
+    <Fact>
+    Public Sub ServiceEntryIsStoredOnApproval()
+        ApprovedContract()
+        Dim strNew As String = Fetch("evOprtnTag=N", "TBLCONTROL/warrantyDt=", "TBLCONTROL/Value=")
+        Assert.Equal("2027-12-31|90000", Field(strNew, "TBLCONTROL/warrantyDt") & "|" & Field(strNew, "TBLCONTROL/Value"))
+        Assert.Equal("P006", MessageIDs(Save()(1)))
+        Assert.Contains("Account Already Exists", Fetch("evOprtnTag=N"))
+        Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/CostIncurred=1500")(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Assert.Equal("1500|Power supply", Field(Fetch("evOprtnTag=V", "TBLCONTROL/CostIncurred="), "TBLCONTROL/CostIncurred") & "|" & Query("SELECT PartsReplaced FROM FAM_tAMCService WHERE Approve = 'Y'"))
+        Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/VisitDt=2027-05-10")(1)))
+        Assert.Equal("2", Query("SELECT COUNT(*) FROM FAM_tAMCService"))
+    End Sub
+End Class
