@@ -5,19 +5,19 @@ Imports Xunit
 ''' </summary>
 Friend Module AMCAssets
     ''' <summary>
-    ''' Approved purchases of branch 01, product FA: account 1 with its guarantee to 2026-12-31,
+    ''' Approved purchases of branch 01, product FA: account 1 with its guarantee to 2027-01-01,
     ''' account 2 to 2027-06-30.
     ''' </summary>
     Public Sub PurchaseTwoAssets()
         Query("INSERT INTO FAM_tMasterCreation (BrID, PrdID, AccountID, AssetDesc, Qty, PriceForQty, TotalPrice, GuranteeExpDate, Approve) VALUES" &
-              " ('01', 'FA', '1', 'Desktop computer', '2', '45000', '90000', '2026-12-31', 'Y'), ('01', 'FA', '2', 'Laser printer', '1', '30000', '30000', '2027-06-30', 'Y')")
+              " ('01', 'FA', '1', 'Desktop computer', '2', '60000', '120000', '2027-01-01', 'Y'), ('01', 'FA', '2', 'Laser printer', '1', '30000', '30000', '2027-06-30', 'Y')")
     End Sub
 
     ''' <summary>
-    ''' An approved contract of account 1 for 2027.
+    ''' An approved contract of account 1 from 2027-02-01 to 2028-01-31.
     ''' </summary>
     Public Sub ApprovedContract()
-        Query("INSERT INTO FAM_tAMCMaster (BrID, PrdID, AcctID, AssetDesc, VendorID, AMCStartDt, AMCEndDt, AMCAmount, Approve) VALUES ('01', 'FA', '1', 'Desktop computer', 'V100', '2027-01-01', '2027-12-31', '9000', 'Y')")
+        Query("INSERT INTO FAM_tAMCMaster (BrID, PrdID, AcctID, AssetDesc, VendorID, AMCStartDt, AMCEndDt, AMCAmount, Approve) VALUES ('01', 'FA', '1', 'Desktop computer', 'V100', '2027-02-01', '2028-01-31', '9000', 'Y')")
     End Sub
 End Module
 
@@ -43,7 +43,7 @@ Public Class AMCMasterTests
     <Fact>
     Public Sub ContractIsStoredOnApproval()
         Dim strReply As String = Fetch("evOprtnTag=N", "TBLCONTROL/AssetDesc=", "TBLCONTROL/PricePerQty=")(1)
-        Assert.Equal("Desktop computer|45000", Field(strReply, "TBLCONTROL/AssetDesc") & "|" & Field(strReply, "TBLCONTROL/PricePerQty"))
+        Assert.Equal("Desktop computer|60000", Field(strReply, "TBLCONTROL/AssetDesc") & "|" & Field(strReply, "TBLCONTROL/PricePerQty"))
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("N|9000", Query("SELECT Approve || '|' || AMCAmount FROM FAM_tAMCMaster WHERE AcctID = '1'"))
@@ -54,7 +54,7 @@ Public Class AMCMasterTests
 
     <Fact>
     Public Sub ContractStartsAfterTheGuarantee()
-        For Each strStart As String In {"2026-06-01", "2026-12-31"}
+        For Each strStart As String In {"2026-06-01", "2027-01-01"}
             Dim arrRes() As String = Save("TBLCONTROL/AMCStartDt=" & strStart)
             Assert.Equal("0|P020", arrRes(0) & "|" & MessageIDs(arrRes(1)))
             Assert.Contains("GURANTEE EXPIRY DATE", arrRes(1))

@@ -20,11 +20,11 @@ Public Class AMCRenewalTests
         ApprovedContract()
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
-        Assert.Equal("2027-01-01", Query("SELECT AMCStartDt FROM FAM_tAMCMaster"))
+        Assert.Equal("2027-02-01", Query("SELECT AMCStartDt FROM FAM_tAMCMaster"))
         Assert.Contains("UnApproved Records Cannot Be Viewed", [Call](Scr, "FnFetchFrmDB", Request("amcrenewal_new.xml", "evOprtnTag=V"))(1))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
-        Assert.Equal("2028-01-01|2028-12-31|9500|CHECKER", Query("SELECT AMCStartDt || '|' || AMCEndDt || '|' || AMCAmount || '|' || LstModBy FROM FAM_tAMCMaster"))
-        Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/AMCStartDt=2029-01-01")(1)))
+        Assert.Equal("2028-02-01|2029-01-31|9500|CHECKER", Query("SELECT AMCStartDt || '|' || AMCEndDt || '|' || AMCAmount || '|' || LstModBy FROM FAM_tAMCMaster"))
+        Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/AMCStartDt=2029-02-01")(1)))
         Assert.Equal("Y N", Query("SELECT group_concat(Approve, ' ') FROM (SELECT Approve FROM FAM_tAMCRenewal ORDER BY SeqNo)"))
     End Sub
 

@@ -23,7 +23,7 @@ Public Class AMCServiceTests
     Public Sub ServiceEntryIsStoredOnApproval()
         ApprovedContract()
         Dim strNew As String = Fetch("evOprtnTag=N", "TBLCONTROL/warrantyDt=", "TBLCONTROL/Value=")
-        Assert.Equal("2027-12-31|90000", Field(strNew, "TBLCONTROL/warrantyDt") & "|" & Field(strNew, "TBLCONTROL/Value"))
+        Assert.Equal("2028-01-31|120000", Field(strNew, "TBLCONTROL/warrantyDt") & "|" & Field(strNew, "TBLCONTROL/Value"))
         Assert.Equal("P006", MessageIDs(Save()(1)))
         Assert.Contains("Account Already Exists", Fetch("evOprtnTag=N"))
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/CostIncurred=1500")(1)))
