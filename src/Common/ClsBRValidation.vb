@@ -52,13 +52,15 @@ Public Class ClsBRValidation
     ''' <summary>
     ''' AMCGUARANTEE: a maintenance contract of an asset account (TBLCONTROL BrId, PrdID, AcctID)
     ''' starts (AMCStartDt, yyyy-MM-dd or dd/MM/yyyy) after the guarantee of the account's approved
-    ''' purchase in FAM_tMasterCreation expires (GuranteeExpDate); a purchase without a guarantee
-    ''' date passes. V025 when the account has no approved purchase, V002 on AMCStartDt when it is
+    ''' purchase in FAM_tMasterCreation expires: its GuranteeExpDate, or where that is blank, as the
+    ''' purchase screen's UI event computes it, DateOfInstall plus GuranteePeriod months; a purchase
+    ''' with neither passes. V025 when the account has no approved purchase, V002 on AMCStartDt when it is
     ''' not a date or not after the guarantee.
     ''' </summary>
     Private Function FnAMCAfterGuarantee(ByVal strUnqID As String, ByVal strXml As String, ByVal strLang As String, ByVal strCaptions As String, ByVal strErr As String) As String
         Dim drCtl As DataRow = objTdll.FnXMLTableToDS(strXml, "TBLCONTROL").Tables(0).Rows(0)
-        Dim dtPur As DataTable = objTxn.FuncGetDataSet(strUnqID, "SELECT GuranteeExpDate FROM FAM_tMasterCreation WHERE BrID = @Br AND PrdID = @Prd AND AccountID = @Acct AND Approve = 'Y'",
+        Dim dtPur As DataTable = objTxn.FuncGetDataSet(strUnqID, "SELECT COALESCE(NULLIF(GuranteeExpDate, ''), date(DateOfInstall, '+' || GuranteePeriod || ' months'), '') AS GuranteeExpDate" &
+                                                       " FROM FAM_tMasterCreation WHERE BrID = @Br AND PrdID = @Prd AND AccountID = @Acct AND Approve = 'Y'",
                                                        "@Br", drCtl("BrId"), "@Prd", drCtl("PrdID"), "@Acct", drCtl("AcctID")).Tables(0)
         If dtPur.Rows.Count = 0 Then Return FnFail(strErr, "V025", strLang, "AcctID", strCaptions)
         Dim dtStart, dtGuarantee As Date

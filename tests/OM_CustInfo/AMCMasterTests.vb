@@ -63,6 +63,9 @@ Public Class AMCMasterTests
         Assert.Equal("0", Save("TBLCONTROL/AcctID=3", "TBLCONTROL/AMCStartDt=2030-01-01")(0))
         Assert.Equal("0|0", Query("SELECT (SELECT COUNT(*) FROM FAM_tAMCMaster) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth)"))
         Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/AcctID=2", "TBLCONTROL/AMCStartDt=2027-07-01")(1)))
+        Query("INSERT INTO FAM_tMasterCreation (BrID, PrdID, AccountID, DateOfInstall, GuranteePeriod, Approve) VALUES ('01', 'FA', '3', '2026-01-01', '24', 'Y')")
+        Assert.Equal("0", Save("TBLCONTROL/AcctID=3", "TBLCONTROL/AMCStartDt=2027-12-31")(0))
+        Assert.Equal("-1", Save("TBLCONTROL/AcctID=3", "TBLCONTROL/AMCStartDt=2028-01-02")(0))
     End Sub
 
     <Fact>
