@@ -144,3 +144,16 @@ CREATE TABLE IF NOT EXISTS FAM_tMasterCreation (
     AcctStat TEXT, Approve TEXT, TrfFromBrID TEXT, TrfFromAcctID TEXT,
     CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
     PRIMARY KEY (BrID, PrdID, AccountID));
+-- Fixed assets: the depreciation of an asset account for a period FromDt to Todt (OM_Depreciation).
+-- Approve: N waiting (MnuID is the menu it waits on), Y approved with its amount; Posted: Y once
+-- clsAutoRenewal.FnFAMPostingDEP has posted it to FAS_tJournal.
+CREATE TABLE IF NOT EXISTS FAM_tDepreciation (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, FromDt TEXT NOT NULL, Todt TEXT NOT NULL, MnuID TEXT,
+    Rate TEXT, Days TEXT, OpenValue TEXT, DepreAmt TEXT, CloseValue TEXT, Approve TEXT, Posted TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, ApprvdBy TEXT, ApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID, FromDt));
+-- Postings to the accounts made on approval (clsAutoRenewal; OM_Depreciation): one row a debit (D)
+-- or credit (C) of an account of a branch, Purpose naming the side (DEPRECIATION, ASSET).
+CREATE TABLE IF NOT EXISTS FAS_tJournal (
+    JrnlID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, TxnDate TEXT, PrdID TEXT, AcctID TEXT,
+    DrCr TEXT, Amount TEXT, Purpose TEXT, Narration TEXT, CrtdBy TEXT);

@@ -312,8 +312,8 @@ Public Class OM_Asset
                 strScrchngxml = objTDll.FnDSToXML(dsRtn)
                 strAppvRet = objuna1.FnApprove(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, strCrtdBy, strCrtdDtTime)
 
-                ' The record is transferred only when FnApprove returns "0".
-                If strAppvRet(0) = "0" Then
+                ' The record is transferred only when FnApprove approves it ("1").
+                If strAppvRet(0) = "1" Then
                     strLclRet = objdal.FuncFAM_sPurchaseAPP_transfer(strUnqID, strXml, StrtVirtAccID, StrBrId, StrAcctId, strPrdId, DsNewAccountId,
                                                                      strSellerCode, strassettype, strInvoiceNo, strDateOfPurchase, strDateOfInstall, strQty, strPriceForQty, strTotalPrice,
                                                                      strGuranteePeriod, strGuranteeExpDate, strServiceProviderValue, strprovforDepree, strClookuponClose, strClosuredate,
