@@ -280,7 +280,7 @@ Namespace OM_CustInfo
                 _ParentMnuId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
                 strDayDesc = CType(dsRtn.Tables(0).Rows(0)("AssetDesc"), String)
                 strPKID = CType(dsRtn.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID"), String)
-                strScrMnVal = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "BrId") + "|" + dsRtn.Tables(0).Rows(0)("PrdID") + "|" + dsRtn.Tables(0).Rows(0)("AccountID")
+                strScrMnVal = dsRtn.Tables(0).Rows(0)("BrId") + "|" + dsRtn.Tables(0).Rows(0)("PrdID") + "|" + dsRtn.Tables(0).Rows(0)("AccountID")
                 strTblName = dsRtn.Tables(0).TableName
                 StrDispFld = CType(dsRtn.Tables(0).Rows(0)("AssetDesc"), String)
                 tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)

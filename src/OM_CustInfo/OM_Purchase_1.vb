@@ -176,7 +176,7 @@ Namespace OM_CustInfo
                 _ParentMnuId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
                 strPurposeDesc = dsRtn.Tables(0).Rows(0)("AssetDesc")
                 strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
-                strScrMnVal = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "BrId") & "|" & dsRtn.Tables(0).Rows(0)("PrdID") & "|" & dsRtn.Tables(0).Rows(0)("AccountID")
+                strScrMnVal = dsRtn.Tables(0).Rows(0)("BrId") & "|" & dsRtn.Tables(0).Rows(0)("PrdID") & "|" & dsRtn.Tables(0).Rows(0)("AccountID")
                 strTblName = dsRtn.Tables(0).TableName
                 StrDispFld = dsRtn.Tables(0).Rows(0)("AssetDesc")
 
