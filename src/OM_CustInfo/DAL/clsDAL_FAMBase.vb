@@ -91,6 +91,7 @@ Public MustInherit Class clsDAL_FAMBase
             "@To", strToDt, "@From", strFromDt, "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID).Tables(0)
         If dtDep.Rows.Count = 0 Then Return Nothing
         Dim drDep As DataRow = dtDep.Rows(0)
+        drDep("OpenValue") = Math.Round(FnNum(drDep("OpenValue")), 2).ToString(CultureInfo.InvariantCulture)
         Dim decAmt As Decimal = Math.Round(FnNum(drDep("Cost")) * FnNum(drDep("Rate")) / 100D * FnNum(drDep("Days")) / 365D, 2, MidpointRounding.AwayFromZero)
         dtDep.Columns.Add("DepreAmt", GetType(String))
         drDep("DepreAmt") = Math.Max(0D, Math.Min(decAmt, FnNum(If(blnCapAtCost, drDep("Cost"), drDep("OpenValue"))))).ToString(CultureInfo.InvariantCulture)
