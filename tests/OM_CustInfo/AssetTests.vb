@@ -8,7 +8,7 @@ Public Class AssetTests
 
     Public Sub New()
         FreshDB()
-        PurchaseTests.ApprovedPurchase()
+        PurchaseTests.ApprovedPurchase("TBLCONTROL/AccountID=2")
     End Sub
 
     Private Function Save(ParamArray arrSet() As String) As String()
@@ -21,9 +21,9 @@ Public Class AssetTests
         Assert.Equal("1|Desktop computer", Field(strReply, "TBLCONTROL/NewAccountID") & "|" & Field(strReply, "TBLCONTROL/AssetDesc"))
         Assert.Equal("P006", MessageIDs(Save()(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
-        Assert.Equal("01 1 T|02 1 A 01 1", Query("SELECT group_concat(BrID || ' ' || AccountID || ' ' || AcctStat || IFNULL(' ' || TrfFromBrID || ' ' || TrfFromAcctID, ''), '|') FROM FAM_tMasterCreation"))
+        Assert.Equal("01 2 T|02 1 A 01 2", Query("SELECT group_concat(BrID || ' ' || AccountID || ' ' || AcctStat || IFNULL(' ' || TrfFromBrID || ' ' || TrfFromAcctID, ''), '|') FROM FAM_tMasterCreation"))
         strReply = [Call](Scr, "FnFetchFrmDB", Request("asset_new.xml", "evOprtnTag=M", "TBLCONTROL/NewAccountID=1", "TBLCONTROL/AssetDesc="))(1)
-        Assert.Equal("Desktop computer", Field(strReply, "TBLCONTROL/AssetDesc"))
+        Assert.Equal("Laptop computer", Field(strReply, "TBLCONTROL/AssetDesc"))
     End Sub
 
     <Fact>

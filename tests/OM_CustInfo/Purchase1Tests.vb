@@ -19,13 +19,13 @@ Public Class Purchase1Tests
         Assert.Equal("P006", MessageIDs(Save()(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("purchase1_new.xml", "evOprtnTag=N", "TBLCONTROL/PriceForQty=", "TBLCONTROL/DateOfPurchase="))(1)
-        Assert.Equal("2|60000|2026-01-01", Field(strReply, "TBLCONTROL/AccountID") & "|" & Field(strReply, "TBLCONTROL/PriceForQty") & "|" & Field(strReply, "TBLCONTROL/DateOfPurchase"))
+        Assert.Equal("3|60000|2026-01-01", Field(strReply, "TBLCONTROL/AccountID") & "|" & Field(strReply, "TBLCONTROL/PriceForQty") & "|" & Field(strReply, "TBLCONTROL/DateOfPurchase"))
     End Sub
 
     <Fact>
     Public Sub DepreciationToDateIsNeverMoreThanTheCost()
         Save("TBLCONTROL/DateOfInstall=2000-01-01")
         Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("purchase1_new.xml", "TBLCONTROL/DateOfInstall=2000-01-01"), "DateOfInstall", "onchange")
-        Assert.Equal("-1|120000", arrRes(0) & "|" & Field(arrRes(1), "DEPRE"))
+        Assert.Equal("-1|60000", arrRes(0) & "|" & Field(arrRes(1), "DEPRE"))
     End Sub
 End Class
