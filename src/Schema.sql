@@ -17,9 +17,14 @@ CREATE TABLE IF NOT EXISTS TT_tSequence (
 CREATE TABLE IF NOT EXISTS TT_tListItem (Purpose TEXT NOT NULL, SlNo INTEGER NOT NULL, ItemValue TEXT, ItemText TEXT, PRIMARY KEY (Purpose, SlNo));
 INSERT OR IGNORE INTO TT_tListItem VALUES ('CYCLE', 1, '5', '5'), ('CYCLE', 2, '10', '10'), ('CYCLE', 3, '15', '15');
 
--- Branches.
-CREATE TABLE IF NOT EXISTS SAM_tBrMst (BrID TEXT PRIMARY KEY, BrName TEXT);
-INSERT OR IGNORE INTO SAM_tBrMst VALUES ('01', 'Head Office');
+-- Branches, with the payroll allowance limits of each branch (OM_BrMaster): AlterBrID the branch code,
+-- Category, the HRA, city compensatory (CCA) and hill allowance rates and limits, WeDt their date.
+CREATE TABLE IF NOT EXISTS SAM_tBrMst (
+    BrID TEXT PRIMARY KEY, BrName TEXT, AlterBrID TEXT, BrType TEXT, Category TEXT,
+    HRAOff TEXT, HRAClkSub TEXT, CCA TEXT, MaxCCAOff TEXT, MaxCCAClk TEXT, MinCCAClk TEXT, MaxCCASub TEXT,
+    HillAllOff TEXT, HillAllClkSub TEXT, MAxHillAllOff TEXT, MaxHillAllClkSub TEXT, WeDt TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('01', 'Head Office');
 
 -- Loans: NACH mandates. Mandates entered with whole start and end dates (OM_15GH_mst_Add) share the
 -- table; Status holds that screen's state as Approve does for the NACH screen.
@@ -125,3 +130,23 @@ CREATE TABLE IF NOT EXISTS SAM_tAddDetl_H (
     PURPOSE TEXT NOT NULL, ID TEXT NOT NULL, SUBID TEXT, ADDTYPE TEXT, ADD1 TEXT, ADD2 TEXT, ADD3 TEXT, CITY TEXT, STATE TEXT,
     COUNTRY TEXT, PINCODE TEXT, PHONE TEXT, EMAIL TEXT, STATUS TEXT,
     APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT);
+
+-- Employees (OM_EmpMaster; read by the transfer, exit and career screens and the pay screens): the
+-- employee's personal record by EmpNo (type prefix R/C/D/JA/TS + the number of the type's sequence), the
+-- branch it works in (BranchId, moved by an approved transfer). Approve: N new and waiting, M a change
+-- waiting, Y approved. The qualification, family and language grids, one row per grid row (SlNo).
+CREATE TABLE IF NOT EXISTS SAM_tEmpMaster (
+    EmpNo TEXT PRIMARY KEY, BranchId TEXT NOT NULL, EmpName TEXT, EmpType TEXT, EmpSex TEXT, EmpCast TEXT, NameCaste TEXT,
+    EmpDesig TEXT, EmpRelign TEXT, Nation TEXT, EmpBld TEXT, EmpDOB TEXT, WheRep TEXT, DomisalPla TEXT, RepDT TEXT,
+    WheMarr TEXT, DTMarr TEXT, EmpDOJ TEXT, BnkRelNme TEXT, BnkGen TEXT, DTPromtion TEXT, BnkSplCat TEXT, RelaBank TEXT,
+    PFNo TEXT, PANNo TEXT, SBNO TEXT, FamAnnuInc TEXT,
+    Approve TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tEmpQualification (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Qualification TEXT, Institution TEXT, YearOfPass TEXT, Percentage TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+CREATE TABLE IF NOT EXISTS SAM_tEmpDependent (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, DepName TEXT, Relation TEXT, DepDOB TEXT, Occupation TEXT, DepIncome TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+CREATE TABLE IF NOT EXISTS SAM_tEmpLanguage (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Language TEXT, CanRead TEXT, CanWrite TEXT, CanSpeak TEXT,
+    PRIMARY KEY (EmpNo, SlNo));

@@ -59,9 +59,9 @@ Public Class FrameworkTests
 
     <Fact>
     Public Sub RollbackUndoesTheTransactionOnly()
-        objTxn.FuncExecNonQuery("T", "INSERT INTO SAM_tBrMst VALUES ('02', 'Before')")
+        objTxn.FuncExecNonQuery("T", "INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('02', 'Before')")
         objTxn.FuncBeginTransaction("T", DAComCon.UdtTransactionLevel.ReadCommitted)
-        objTxn.FuncExecNonQuery("T", "INSERT INTO SAM_tBrMst VALUES ('03', 'Inside')")
+        objTxn.FuncExecNonQuery("T", "INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('03', 'Inside')")
         objTxn.FuncRollbackTransaction("T")
         Assert.Equal("2", Query("SELECT COUNT(*) FROM SAM_tBrMst"))
     End Sub
