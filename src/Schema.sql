@@ -22,8 +22,7 @@ INSERT OR IGNORE INTO TT_tListItem VALUES ('CYCLE', 1, '5', '5'), ('CYCLE', 2, '
 CREATE TABLE IF NOT EXISTS SAM_tBrMst (
     BrID TEXT PRIMARY KEY, BrName TEXT, AlterBrID TEXT, BrType TEXT, Category TEXT,
     HRAOff TEXT, HRAClkSub TEXT, CCA TEXT, MaxCCAOff TEXT, MaxCCAClk TEXT, MinCCAClk TEXT, MaxCCASub TEXT,
-    HillAllOff TEXT, HillAllClkSub TEXT, MAxHillAllOff TEXT, MaxHillAllClkSub TEXT, WeDt TEXT,
-    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
+    HillAllOff TEXT, HillAllClkSub TEXT, MAxHillAllOff TEXT, MaxHillAllClkSub TEXT, WeDt TEXT);
 INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('01', 'Head Office');
 
 -- Loans: NACH mandates. Mandates entered with whole start and end dates (OM_15GH_mst_Add) share the
@@ -139,8 +138,7 @@ CREATE TABLE IF NOT EXISTS SAM_tEmpMaster (
     EmpNo TEXT PRIMARY KEY, BranchId TEXT NOT NULL, EmpName TEXT, EmpType TEXT, EmpSex TEXT, EmpCast TEXT, NameCaste TEXT,
     EmpDesig TEXT, EmpRelign TEXT, Nation TEXT, EmpBld TEXT, EmpDOB TEXT, WheRep TEXT, DomisalPla TEXT, RepDT TEXT,
     WheMarr TEXT, DTMarr TEXT, EmpDOJ TEXT, BnkRelNme TEXT, BnkGen TEXT, DTPromtion TEXT, BnkSplCat TEXT, RelaBank TEXT,
-    PFNo TEXT, PANNo TEXT, SBNO TEXT, FamAnnuInc TEXT,
-    Approve TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+    PFNo TEXT, PANNo TEXT, SBNO TEXT, FamAnnuInc TEXT, Approve TEXT);
 CREATE TABLE IF NOT EXISTS SAM_tEmpQualification (
     EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Qualification TEXT, Institution TEXT, YearOfPass TEXT, Percentage TEXT,
     PRIMARY KEY (EmpNo, SlNo));
@@ -150,3 +148,18 @@ CREATE TABLE IF NOT EXISTS SAM_tEmpDependent (
 CREATE TABLE IF NOT EXISTS SAM_tEmpLanguage (
     EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Language TEXT, CanRead TEXT, CanWrite TEXT, CanSpeak TEXT,
     PRIMARY KEY (EmpNo, SlNo));
+-- Transfers of an employee (OM_TransferDetl): one row per row of the transfer grid (SlNo in the employee's
+-- transfers), with the branch left, the pay figures at the transfer and the new branch. Approve: N waiting,
+-- Y approved (the employee then works in NewBrID).
+CREATE TABLE IF NOT EXISTS SAM_tEmpTransfer (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, OldBrID TEXT, NewBrID TEXT, Desig TEXT, OldBasic TEXT, OldScal TEXT,
+    NewScal TEXT, OldHra TEXT, TransDt TEXT, JoinDt TEXT, Remarks TEXT, Approve TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+-- The exit of an employee (OM_EmpExit), numbered EXID + the sequence ExID.
+CREATE TABLE IF NOT EXISTS SAM_tEmpExit (
+    EmpNo TEXT NOT NULL, EmpExitID TEXT NOT NULL, BranchId TEXT, TerminDt TEXT, TerminMode TEXT, TerminBenefitPay TEXT,
+    PayDt TEXT, PRIMARY KEY (EmpNo, EmpExitID));
+-- The work an employee did before joining (OM_EmpCareer), one row per row of the experience grid.
+CREATE TABLE IF NOT EXISTS SAM_tEmpCareer (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, BranchId TEXT, Employer TEXT, Designation TEXT, FromDt TEXT, ToDt TEXT,
+    Reason TEXT, PRIMARY KEY (EmpNo, SlNo));
