@@ -17,9 +17,13 @@ CREATE TABLE IF NOT EXISTS TT_tSequence (
 CREATE TABLE IF NOT EXISTS TT_tListItem (Purpose TEXT NOT NULL, SlNo INTEGER NOT NULL, ItemValue TEXT, ItemText TEXT, PRIMARY KEY (Purpose, SlNo));
 INSERT OR IGNORE INTO TT_tListItem VALUES ('CYCLE', 1, '5', '5'), ('CYCLE', 2, '10', '10'), ('CYCLE', 3, '15', '15');
 
--- Branches.
-CREATE TABLE IF NOT EXISTS SAM_tBrMst (BrID TEXT PRIMARY KEY, BrName TEXT);
-INSERT OR IGNORE INTO SAM_tBrMst VALUES ('01', 'Head Office');
+-- Branches, with the payroll allowance limits of each branch (OM_BrMaster): AlterBrID the branch code,
+-- Category, the HRA, city compensatory (CCA) and hill allowance rates and limits, WeDt their date.
+CREATE TABLE IF NOT EXISTS SAM_tBrMst (
+    BrID TEXT PRIMARY KEY, BrName TEXT, AlterBrID TEXT, BrType TEXT, Category TEXT,
+    HRAOff TEXT, HRAClkSub TEXT, CCA TEXT, MaxCCAOff TEXT, MaxCCAClk TEXT, MinCCAClk TEXT, MaxCCASub TEXT,
+    HillAllOff TEXT, HillAllClkSub TEXT, MAxHillAllOff TEXT, MaxHillAllClkSub TEXT, WeDt TEXT);
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('01', 'Head Office');
 
 -- Loans: NACH mandates. Mandates entered with whole start and end dates (OM_15GH_mst_Add) share the
 -- table; Status holds that screen's state as Approve does for the NACH screen.
@@ -188,3 +192,36 @@ CREATE TABLE IF NOT EXISTS FAM_tDepreciation (
 CREATE TABLE IF NOT EXISTS FAS_tJournal (
     JrnlID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, TxnDate TEXT, PrdID TEXT, AcctID TEXT,
     DrCr TEXT, Amount TEXT, Purpose TEXT, Narration TEXT, CrtdBy TEXT);
+-- Employees (OM_EmpMaster; read by the transfer, exit and career screens and the pay screens): the
+-- employee's personal record by EmpNo (type prefix R/C/D/JA/TS + the number of the type's sequence), the
+-- branch it works in (BranchId, moved by an approved transfer). Approve: N new and waiting, M a change
+-- waiting, Y approved. The qualification, family and language grids, one row per grid row (SlNo).
+CREATE TABLE IF NOT EXISTS SAM_tEmpMaster (
+    EmpNo TEXT PRIMARY KEY, BranchId TEXT NOT NULL, EmpName TEXT, EmpType TEXT, EmpSex TEXT, EmpCast TEXT, NameCaste TEXT,
+    EmpDesig TEXT, EmpRelign TEXT, Nation TEXT, EmpBld TEXT, EmpDOB TEXT, WheRep TEXT, DomisalPla TEXT, RepDT TEXT,
+    WheMarr TEXT, DTMarr TEXT, EmpDOJ TEXT, BnkRelNme TEXT, BnkGen TEXT, DTPromtion TEXT, BnkSplCat TEXT, RelaBank TEXT,
+    PFNo TEXT, PANNo TEXT, SBNO TEXT, FamAnnuInc TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tEmpQualification (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Qualification TEXT, Institution TEXT, YearOfPass TEXT, Percentage TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+CREATE TABLE IF NOT EXISTS SAM_tEmpDependent (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, DepName TEXT, Relation TEXT, DepDOB TEXT, Occupation TEXT, DepIncome TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+CREATE TABLE IF NOT EXISTS SAM_tEmpLanguage (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Language TEXT, CanRead TEXT, CanWrite TEXT, CanSpeak TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+-- Transfers of an employee (OM_TransferDetl): one row per row of the transfer grid (SlNo in the employee's
+-- transfers), with the branch left, the pay figures at the transfer and the new branch. Approve: N waiting,
+-- Y approved (the employee then works in NewBrID).
+CREATE TABLE IF NOT EXISTS SAM_tEmpTransfer (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, OldBrID TEXT, NewBrID TEXT, Desig TEXT, OldBasic TEXT, OldScal TEXT,
+    NewScal TEXT, OldHra TEXT, TransDt TEXT, JoinDt TEXT, Remarks TEXT, Approve TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+-- The exit of an employee (OM_EmpExit), numbered EXID + the sequence ExID.
+CREATE TABLE IF NOT EXISTS SAM_tEmpExit (
+    EmpNo TEXT NOT NULL, EmpExitID TEXT NOT NULL, BranchId TEXT, TerminDt TEXT, TerminMode TEXT, TerminBenefitPay TEXT,
+    PayDt TEXT, PRIMARY KEY (EmpNo, EmpExitID));
+-- The work an employee did before joining (OM_EmpCareer), one row per row of the experience grid.
+CREATE TABLE IF NOT EXISTS SAM_tEmpCareer (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, BranchId TEXT, Employer TEXT, Designation TEXT, FromDt TEXT, ToDt TEXT,
+    Reason TEXT, PRIMARY KEY (EmpNo, SlNo));
