@@ -225,3 +225,16 @@ CREATE TABLE IF NOT EXISTS SAM_tEmpExit (
 CREATE TABLE IF NOT EXISTS SAM_tEmpCareer (
     EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, BranchId TEXT, Employer TEXT, Designation TEXT, FromDt TEXT, ToDt TEXT,
     Reason TEXT, PRIMARY KEY (EmpNo, SlNo));
+
+-- Allowances, benefits and leave (OM_DAdetails, OM_PerBenefit, OM_EmpLeave, OM_EmpLFC, OM_SurrenderLev).
+-- The dearness-allowance (DA) rates (OM_DAdetails; read by OM_SurrenderLev): DAFactor, the DA in per cent
+-- of basic pay, in force from DADt once approved (Approve N waiting, Y approved). The rate in force on a
+-- date is the approved one with the latest DADt not after it.
+CREATE TABLE IF NOT EXISTS PAY_tDAMst (DAID TEXT PRIMARY KEY, DAFactor TEXT, DADt TEXT, Approve TEXT);
+-- The pay master of an employee, one record per EmpNo: written by the pay master screen OM_PayMst (its
+-- TBLCONTROL fields; its DBsic stored as BasicDetl; Approve N waiting, Y approved); read by OM_PerBenefit
+-- (Basic, as OldBasic) and OM_SurrenderLev (Basic, the monthly basic pay the encashment is computed on).
+CREATE TABLE IF NOT EXISTS PAY_tPayMst (
+    EmpNo TEXT PRIMARY KEY, BranchID TEXT NOT NULL, ScaleID TEXT, Basic TEXT, Bsic TEXT, BasicDetl TEXT, SplPay TEXT, CshAllow TEXT,
+    StrDt TEXT, EndDt TEXT, SplAlow TEXT, ConveyAlow TEXT, Washalow TEXT, Qtrs TEXT, Qrstype TEXT, QrtAllow TEXT, Hra TEXT, Gis TEXT,
+    Vpf TEXT, Rd TEXT, GradPay TEXT, NewsAllow TEXT, ValueDt TEXT, GISValueDt TEXT, VPFValueDt TEXT, RDValueDt TEXT, Approve TEXT);

@@ -1,0 +1,122 @@
+Imports System.Globalization
+Imports TTDataAccess.FRW.TTDataAccess
+
+Namespace DAL_CustInfo
+''' <summary>
+''' What the allowance, benefit and leave DAL classes share (OM_DAdetails, OM_PerBenefit, OM_EmpLeave,
+''' OM_EmpLFC, OM_SurrenderLev), over the customer-master members their screens were copied with: the
+''' answers in the form the screens read (a status in (0), DataSet XML in (1)), the values and grids of
+''' the screen XML a save passes, the numbers a save takes, and the stored pay figures a computation
+''' reads: the employee's approved basic pay (PAY_tPayMst) and the DA rate in force (PAY_tDAMst).
+''' Dates are yyyy-MM-dd.
+''' </summary>
+Public MustInherit Class clsDAL_PayBase
+    Inherits clsDAL_CustomerMaster
+    Protected ReadOnly objTxn As New DAComCon
+    Protected ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+
+    ''' <summary>
+    ''' "-1" with the rows of query strSQL as DataSet XML; "0" (with the empty table) when it has none.
+    ''' </summary>
+    Protected Function FnDSAnswer(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
+        Dim dsRows As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
+        Return DAComCon.FuncResult(If(dsRows.Tables(0).Rows.Count = 0, "0", "-1"), objTdll.FnDSToXML(dsRows))
+    End Function
+
+    ''' <summary>
+    ''' "-1" when a statement changed rows, "0" when it changed none.
+    ''' </summary>
+    Protected Shared Function FnDone(ByVal intRows As Integer) As String()
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
+    End Function
+
+    ''' <summary>
+    ''' The first row of element strTable of the screen XML (ENTITY for the entity values), its child
+    ''' elements as columns; the columns in arrSet (name, value pairs) are added or set.
+    ''' </summary>
+    Protected Function FnXMLRow(ByVal strXML As String, ByVal strTable As String, ByVal ParamArray arrSet() As Object) As DataRow
+        Dim drRow As DataRow = objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
+        For i As Integer = 0 To arrSet.Length - 2 Step 2
+            If Not drRow.Table.Columns.Contains(arrSet(i)) Then drRow.Table.Columns.Add(arrSet(i), GetType(String))
+            drRow(arrSet(i)) = arrSet(i + 1)
+        Next
+        Return drRow
+    End Function
+
+    ''' <summary>
+    ''' The rows (ITEMDET) of the grid that field strField of TBLCONTROL holds as XML text; none when
+    ''' it is blank.
+    ''' </summary>
+    Protected Function FnGridRows(ByVal strXML As String, ByVal strField As String) As DataRow()
+        Dim drCtl As DataRow = objTdll.FnXMLTableToDS(strXML, "TBLCONTROL").Tables(0).Rows(0)
+        If Not drCtl.Table.Columns.Contains(strField) OrElse Convert.ToString(drCtl(strField)).Trim() = "" Then Return {}
+        Dim dsGrd As DataSet = objTdll.FnXMLToDS(drCtl(strField))
+        Return If(dsGrd.Tables.Contains("ITEMDET"), dsGrd.Tables("ITEMDET").Select(), {})
+    End Function
+
+    ''' <summary>
+    ''' Replaces the rows of table strTable whose key columns (arrKey: name, value pairs) match with the
+    ''' grid rows drGrid, numbered SlNo 1, 2, ... in their order.
+    ''' </summary>
+    Protected Sub FnSaveGrid(ByVal strUnqID As String, ByVal strTable As String, ByVal drGrid() As DataRow, ByVal ParamArray arrKey() As Object)
+        Dim lstWhere As New List(Of String)
+        For i As Integer = 0 To arrKey.Length - 2 Step 2
+            lstWhere.Add(arrKey(i) & " = @" & arrKey(i))
+        Next
+        Dim arrParam() As Object = arrKey.Select(Function(o, i) If(i Mod 2 = 0, "@" & o, o)).ToArray()
+        objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & strTable & " WHERE " & String.Join(" AND ", lstWhere), arrParam)
+        For intRow As Integer = 0 To drGrid.Length - 1
+            Dim dtRow As DataTable = drGrid(intRow).Table.Clone()
+            Dim drRow As DataRow = dtRow.Rows.Add(drGrid(intRow).ItemArray)
+            For i As Integer = 0 To arrKey.Length - 2 Step 2
+                If Not dtRow.Columns.Contains(arrKey(i)) Then dtRow.Columns.Add(arrKey(i), GetType(String))
+                drRow(arrKey(i)) = arrKey(i + 1)
+            Next
+            If Not dtRow.Columns.Contains("SlNo") Then dtRow.Columns.Add("SlNo", GetType(String))
+            drRow("SlNo") = (intRow + 1).ToString()
+            objTxn.FuncInsertRow(strUnqID, strTable, drRow)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Takes number strID (its digits after strPrefix, e.g. 3 of "LVID3") from sequence strPurpose,
+    ''' the number the screen showed from GetNextValue.
+    ''' </summary>
+    Protected Sub FnTakeNumber(ByVal strUnqID As String, ByVal strPurpose As String, ByVal strID As String, Optional ByVal strPrefix As String = "")
+        Dim strNum As String = If(strPrefix <> "" AndAlso strID.StartsWith(strPrefix, StringComparison.OrdinalIgnoreCase), strID.Substring(strPrefix.Length), strID)
+        Call New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator().SetNextValue(strUnqID, strNum, strPurpose, "", "")
+    End Sub
+
+    ''' <summary>
+    ''' A number or amount as stored (text); 0 when blank.
+    ''' </summary>
+    Protected Shared Function FnNum(ByVal objVal As Object) As Decimal
+        Dim decVal As Decimal
+        Decimal.TryParse(Convert.ToString(objVal), NumberStyles.Number, CultureInfo.InvariantCulture, decVal)
+        Return decVal
+    End Function
+
+    ''' <summary>
+    ''' An amount as stored: rounded to 0.01, invariant text.
+    ''' </summary>
+    Protected Shared Function FnAmt(ByVal decVal As Decimal) As String
+        Return Math.Round(decVal, 2, MidpointRounding.AwayFromZero).ToString("0.00", CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
+    ''' The approved basic pay of employee strEmpNo in the pay master (PAY_tPayMst.Basic); Nothing
+    ''' when the employee has no approved pay record.
+    ''' </summary>
+    Protected Function FnBasicPay(ByVal strUnqID As String, ByVal strEmpNo As String) As Object
+        Return objTxn.FuncExecScalar(strUnqID, "SELECT Basic FROM PAY_tPayMst WHERE EmpNo = @Emp AND Approve = 'Y'", "@Emp", strEmpNo)
+    End Function
+
+    ''' <summary>
+    ''' The DA rate in force on strDate: the DAFactor (per cent of basic pay) of the approved rate of
+    ''' PAY_tDAMst with the latest DADt not after strDate; Nothing when none is in force yet.
+    ''' </summary>
+    Protected Function FnDAFactorOn(ByVal strUnqID As String, ByVal strDate As String) As Object
+        Return objTxn.FuncExecScalar(strUnqID, "SELECT DAFactor FROM PAY_tDAMst WHERE Approve = 'Y' AND DADt <= @Dt ORDER BY DADt DESC LIMIT 1", "@Dt", strDate)
+    End Function
+End Class
+End Namespace
