@@ -238,3 +238,23 @@ CREATE TABLE IF NOT EXISTS PAY_tPayMst (
     EmpNo TEXT PRIMARY KEY, BranchID TEXT NOT NULL, ScaleID TEXT, Basic TEXT, Bsic TEXT, BasicDetl TEXT, SplPay TEXT, CshAllow TEXT,
     StrDt TEXT, EndDt TEXT, SplAlow TEXT, ConveyAlow TEXT, Washalow TEXT, Qtrs TEXT, Qrstype TEXT, QrtAllow TEXT, Hra TEXT, Gis TEXT,
     Vpf TEXT, Rd TEXT, GradPay TEXT, NewsAllow TEXT, ValueDt TEXT, GISValueDt TEXT, VPFValueDt TEXT, RDValueDt TEXT, Approve TEXT);
+-- The leave records of employees (OM_EmpLeave): LeaveID is LVID + the number of the sequence LVID; LevTyp
+-- the leave type (PL privilege leave, CL casual leave, ...); BalDt, BalDays, BalFrcDays the balance the
+-- screen showed; Approve N waiting, Y approved. Each row of the record's grid (SlNo in the record) grants
+-- (GrantDays) or takes (TakenDays) days of its type from FromDt; a type's balance on a date is the days
+-- granted less those taken in approved records dated on or before it, less the days of that type
+-- surrendered with leave-fare claims (EMPLFC) on or before it.
+CREATE TABLE IF NOT EXISTS SAM_tEmpLeave (
+    LeaveID TEXT PRIMARY KEY, BranchId TEXT NOT NULL, EmpNo TEXT NOT NULL, DEmpNo TEXT, LevTyp TEXT, BalDt TEXT, BalDays TEXT,
+    BalFrcDays TEXT, EncshAmt TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tEmpLeaveDetl (
+    LeaveID TEXT NOT NULL, SlNo INTEGER NOT NULL, FromDt TEXT, ToDt TEXT, GrantDays TEXT, TakenDays TEXT, Remarks TEXT,
+    PRIMARY KEY (LeaveID, SlNo));
+-- The leave-fare claims (LFC/LTA) of employees (OM_EmpLFC), by BenefitID (LFC + the number of the sequence
+-- LFC): the journey, the LTA amount and advance, and the leave surrendered with it (LFCSurrDay days of
+-- type LFCSurrLEvTyp on LFCSurrDt), which counts as taken in the leave balance; Balance the balance shown.
+CREATE TABLE IF NOT EXISTS EMPLFC (
+    BenefitID TEXT PRIMARY KEY, BranchId TEXT NOT NULL, EmpNo TEXT NOT NULL, LFCTyp TEXT, LFCSancDt TEXT, LFCBlk TEXT,
+    LFCBlkStDt TEXT, LFCBlkEndDt TEXT, LFCWthFam TEXT, LFCTotMem TEXT, LTAAmt TEXT, LFCDomicPla TEXT, LFCFrmPlc TEXT,
+    LFCToPlc TEXT, LFCFrmDt TEXT, LFCToDt TEXT, LFCAdv TEXT, LFCSurrDay TEXT, LFCSurrDt TEXT, LFCSurrLEvTyp TEXT,
+    LFCLevFrmDt TEXT, LFCLevToDt TEXT, LFCCarryDt TEXT, Balance TEXT, CurBaln TEXT);
