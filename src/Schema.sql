@@ -258,3 +258,13 @@ CREATE TABLE IF NOT EXISTS EMPLFC (
     LFCBlkStDt TEXT, LFCBlkEndDt TEXT, LFCWthFam TEXT, LFCTotMem TEXT, LTAAmt TEXT, LFCDomicPla TEXT, LFCFrmPlc TEXT,
     LFCToPlc TEXT, LFCFrmDt TEXT, LFCToDt TEXT, LFCAdv TEXT, LFCSurrDay TEXT, LFCSurrDt TEXT, LFCSurrLEvTyp TEXT,
     LFCLevFrmDt TEXT, LFCLevToDt TEXT, LFCCarryDt TEXT, Balance TEXT, CurBaln TEXT);
+-- The performance benefits of employees (OM_PerBenefit): PerBenefitId is PFID + the number of the sequence
+-- PFID; OldBasic the employee's approved basic pay (PAY_tPayMst) when it was recorded; Approve N waiting, Y
+-- approved. Its grids, one row per grid row (SlNo): notable contributions and training.
+CREATE TABLE IF NOT EXISTS SAM_tPreBenefitMst (PerBenefitId TEXT PRIMARY KEY, BranchID TEXT NOT NULL, EmpNo TEXT NOT NULL, OldBasic TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPreBenefitContri (
+    EmpNo TEXT NOT NULL, PerBenefitId TEXT NOT NULL, SlNo INTEGER NOT NULL, ContriDt TEXT, Contribution TEXT, Remarks TEXT,
+    PRIMARY KEY (PerBenefitId, SlNo));
+CREATE TABLE IF NOT EXISTS SAM_tPreBenefitTraining (
+    EmpNo TEXT NOT NULL, PerBenefitId TEXT NOT NULL, SlNo INTEGER NOT NULL, TrainingName TEXT, Institute TEXT, FromDt TEXT, ToDt TEXT,
+    PRIMARY KEY (PerBenefitId, SlNo));

@@ -1,0 +1,49 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' The performance benefits of employees, OM_PerBenefit, through the start.
+''' </summary>
+Public Class PerBenefitTests
+    Private Const Scr As String = "OM_PerBenefit"
+
+    Public Sub New()
+        FreshDB()
+    End Sub
+
+    ''' <summary>
+    ''' Employee R1 and his approved pay master, as examples/payroll_r1.sql stores them.
+    ''' </summary>
+    Friend Shared Sub Payroll()
+        For Each strSQL As String In File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "examples", "payroll_r1.sql")).Split(";"c)
+            If strSQL.Contains("INSERT") Then Query(strSQL.Substring(strSQL.IndexOf("INSERT")))
+        Next
+    End Sub
+
+    Private Function Save(ParamArray arrSet() As String) As String()
+        Return [Call](Scr, "FnSetToDB", Request("perbenefit_new.xml", arrSet), "false")
+    End Function
+
+    <Fact>
+    Public Sub BenefitIsRecordedWithTheBasicPayAndApproved()
+        Payroll()
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=N", "SAM_tPreBenefitMst/OldBasic="))(1)
+        Assert.Equal("PFID1 30000", Field(strReply, "SAM_tPreBenefitMst/PerBenefitId") & " " & Field(strReply, "SAM_tPreBenefitMst/OldBasic"))
+        Assert.Equal("P020", MessageIDs(Save()(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Assert.Equal("Y|0|Credit appraisal", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) || '|' || (SELECT TrainingName FROM SAM_tPreBenefitTraining) FROM SAM_tPreBenefitMst"))
+        Assert.Contains("reconciliation arrears", Field([Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=V"))(1), "TBLCONTROL/NotableContriGrd_GrdXml"))
+        Assert.Equal("PFID2", Field([Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=N"))(1), "SAM_tPreBenefitMst/PerBenefitId"))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyWaitingBenefitsAreWithdrawnAndWithoutApprovedPayNoBasicIsShown()
+        Assert.Equal("", Field([Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=N", "SAM_tPreBenefitMst/OldBasic="))(1), "SAM_tPreBenefitMst/OldBasic"))
+        Save()
+        Assert.Equal("P002", MessageIDs([Call](Scr, "FnDeleteFrmDB", Request("perbenefit_new.xml", "evOprtnTag=D"))(1)))
+        Assert.Equal("0|0|0", Query("SELECT COUNT(*) || '|' || (SELECT COUNT(*) FROM SAM_tPreBenefitContri) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tPreBenefitMst"))
+        Assert.Equal("E001", MessageIDs([Call](Scr, "FnDeleteFrmDB", Request("perbenefit_new.xml", "evOprtnTag=D"))(1)))
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=M"))
+        Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
+    End Sub
+End Class
