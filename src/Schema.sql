@@ -268,3 +268,17 @@ CREATE TABLE IF NOT EXISTS SAM_tPreBenefitContri (
 CREATE TABLE IF NOT EXISTS SAM_tPreBenefitTraining (
     EmpNo TEXT NOT NULL, PerBenefitId TEXT NOT NULL, SlNo INTEGER NOT NULL, TrainingName TEXT, Institute TEXT, FromDt TEXT, ToDt TEXT,
     PRIMARY KEY (PerBenefitId, SlNo));
+-- The encashment of surrendered leave (OM_SurrenderLev), one per employee and pay month (CalcYr, CalcMonth
+-- 1-12): the days surrendered on SurDate for the LFC block BlockYrFrm-BlockYrTo, the monthly Basic and the
+-- DAFactor in force on SurDate it was computed on, the days of the month (MonthDays), BasicAmt = Basic x
+-- days / MonthDays, DAAmt = Basic x DAFactor / 100 x days / MonthDays, Amount their sum, the LTA amount
+-- paid with it; Posted N until it is put on the pay bill, Y after.
+CREATE TABLE IF NOT EXISTS PAY_tLeaveSurrender (
+    EmpNo TEXT NOT NULL, CalcYr INTEGER NOT NULL, CalcMonth INTEGER NOT NULL, BranchID TEXT NOT NULL, SurDate TEXT, SurNoofDays INTEGER,
+    BlockYrFrm INTEGER, BlockYrTo INTEGER, Reference TEXT, Basic TEXT, DAFactor TEXT, MonthDays INTEGER, BasicAmt TEXT, DAAmt TEXT,
+    Amount TEXT, LTAAmt TEXT, Posted TEXT, PRIMARY KEY (EmpNo, CalcYr, CalcMonth));
+-- The pay bill (OM_SurrenderLev's posting): one row per amount paid to an employee of a branch for a pay
+-- month (Year, Month) as of AsonDate, Purpose naming what it pays (SURRENDER), to his salary account SBNO.
+CREATE TABLE IF NOT EXISTS PAY_tPayBill (
+    BillID INTEGER PRIMARY KEY AUTOINCREMENT, BranchID TEXT NOT NULL, EmpNo TEXT NOT NULL, Year INTEGER, Month INTEGER, AsonDate TEXT,
+    Purpose TEXT, Amount TEXT, SBNO TEXT, PostedBy TEXT);

@@ -1,0 +1,70 @@
+Imports Xunit
+
+''' <summary>
+''' The encashment of surrendered leave, OM_SurrenderLev, through the start: the amount from the
+''' employee's pay and the DA rate in force, and its posting to the pay bill.
+''' </summary>
+Public Class SurrenderLevTests
+    Private Const Scr As String = "OM_SurrenderLev"
+
+    Public Sub New()
+        FreshDB()
+        PerBenefitTests.Payroll()
+        DARate("1", "42", "2026-01-01")
+    End Sub
+
+    ''' <summary>
+    ''' DA rate strDAID of strFactor per cent from strDate, saved and (with blnApprove) approved.
+    ''' </summary>
+    Private Shared Sub DARate(ByVal strDAID As String, ByVal strFactor As String, ByVal strDate As String, Optional ByVal blnApprove As Boolean = True)
+        Dim arrSet() As String = {"TBLCONTROL/DAID=" & strDAID, "TBLCONTROL/DAFactor=" & strFactor, "TBLCONTROL/DADt=" & strDate, "TBLCONTROLDEF/HDU_PK_ID=" & strDAID}
+        [Call]("OM_DAdetails", "FnSetToDB", Request("dadetails_new.xml", arrSet), "false")
+        If blnApprove Then [Call]("OM_DAdetails", "FnSetToDB", Request("dadetails_new.xml", arrSet.Concat({"evOprtnTag=A", "evUsrId=CHECKER"}).ToArray()), "false")
+    End Sub
+
+    Private Shared Function Calc(ParamArray arrSet() As String) As String
+        Return Field([Call](Scr, "FnSetToDB", Request("surrenderlev_new.xml", arrSet), "false")(1), "ERRMSG//MSGVALUE")
+    End Function
+
+    Private Shared Function Amounts() As String
+        Return Query("SELECT group_concat(CalcMonth || ' ' || DAFactor || ' ' || BasicAmt || ' ' || DAAmt || ' ' || Amount, '|') FROM PAY_tLeaveSurrender")
+    End Function
+
+    Private Shared Function Check() As String()
+        Return [Call](Scr, "FnCheckValidation", "", "01", "12", "2026", "2026-12-31")
+    End Function
+
+    <Fact>
+    Public Sub EncashmentIsComputedShownAndPosted()
+        Assert.Equal("Calculated Successfully", Calc())
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("surrenderlev_new.xml", "evOprtnTag=V"))(1)
+        Assert.Equal("9677.42 4064.52 13741.94 0", String.Join(" ", {"Basic", "DA", "NetPay", "HRA"}.Select(Function(c) Field(strReply, "TBLCONTROL/" & c))))
+        Assert.Equal("-1", Check()(0))
+        Assert.Equal("V328", MessageIDs([Call](Scr, "FnPayPosting", Request("surrenderlev_new.xml"), "false")(1)))
+        Assert.Equal("R1 13741.94 SB1001", Query("SELECT EmpNo || ' ' || Amount || ' ' || SBNO FROM PAY_tPayBill WHERE Purpose = 'SURRENDER' AND Year = 2026 AND Month = 12"))
+        Assert.Equal("V329", MessageIDs([Call](Scr, "FnPayPosting", Request("surrenderlev_new.xml"), "false")(1)))
+        Assert.Equal("Error", Calc())
+    End Sub
+
+    <Fact>
+    Public Sub AmountIsPayPerDayOfTheMonthAtTheDARateInForce()
+        DARate("2", "46", "2026-07-01")
+        DARate("3", "50", "2026-11-01", False)
+        Calc("TBLCONTROL/SurDate=2026-06-30", "TBLCONTROL/CalcMonth=2")
+        Calc()
+        Assert.Equal("2 42 10714.29 4500.00 15214.29|12 46 9677.42 4451.61 14129.03", Amounts())
+        Calc("TBLCONTROL/SurNoofDays=5", "TBLCONTROL/LTAAmt=2500")
+        Assert.Equal("9564.52", Field([Call](Scr, "FnFetchFrmDB", Request("surrenderlev_new.xml", "evOprtnTag=V"))(1), "TBLCONTROL/TotEar"))
+    End Sub
+
+    <Fact>
+    Public Sub NoPayNoRateOrNoSalaryAccountIsRefused()
+        Assert.Equal("Error", Calc("TBLCONTROL/SurDate=2025-12-31"))
+        Assert.Equal("Error", Calc("TBLCONTROL/EmpNo=R2"))
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("surrenderlev_new.xml", "evOprtnTag=V"))
+        Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
+        Query("UPDATE SAM_tEmpMaster SET SBNO = '' WHERE EmpNo = 'R1'")
+        Calc()
+        Assert.Equal("0", Check()(0))
+    End Sub
+End Class
