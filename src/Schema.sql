@@ -103,8 +103,15 @@ CREATE TABLE IF NOT EXISTS CUS_tConstituent (
 CREATE TABLE IF NOT EXISTS CUS_tConstituent_H (
     HistID INTEGER PRIMARY KEY AUTOINCREMENT, ConsCode TEXT, ConsName TEXT, SeqOrder TEXT,
     Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
--- The customer master, with the columns the director screen reads (a customer's name).
-CREATE TABLE IF NOT EXISTS CUS_tCusMst (BrID TEXT NOT NULL, CusID TEXT NOT NULL, MemLName TEXT, PRIMARY KEY (BrID, CusID));
+-- The customer master (OM_CustomerMaster and its copies; the director screen reads a customer's
+-- name). Approve "N" new and waiting for approval, "Y" approved; SendToEdit "Y" while a change waits.
+CREATE TABLE IF NOT EXISTS CUS_tCusMst (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, MemLName TEXT, SNo TEXT, CheckSum TEXT, ConstCode TEXT, CustomerType TEXT,
+    Title TEXT, MemFatHusLName TEXT, Gender TEXT, DOB TEXT, MaritalStatus TEXT, Education TEXT, Occupation TEXT,
+    Proffession TEXT, EmployedIn TEXT, Grade TEXT, EmployersName TEXT, Headofthefamily TEXT, SurType TEXT, IncTaxReq TEXT,
+    Constituent TEXT, AltID TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, CusID));
 CREATE TABLE IF NOT EXISTS SAM_tDirectorDetl (
     DirectorID TEXT PRIMARY KEY, DirCustID TEXT, DirLName TEXT, Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT);
 CREATE TABLE IF NOT EXISTS SAM_tCustDirectorAcctLink (
@@ -125,3 +132,34 @@ CREATE TABLE IF NOT EXISTS SAM_tAddDetl_H (
     PURPOSE TEXT NOT NULL, ID TEXT NOT NULL, SUBID TEXT, ADDTYPE TEXT, ADD1 TEXT, ADD2 TEXT, ADD3 TEXT, CITY TEXT, STATE TEXT,
     COUNTRY TEXT, PINCODE TEXT, PHONE TEXT, EMAIL TEXT, STATUS TEXT,
     APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT);
+
+-- Customer master (OM_CustomerMaster, OM_CustomerMob_Upt, OM_CDSCRecon): the customer's share account,
+-- dependants, submitted identities and account charges (one row per charge), each with the state
+-- columns of CUS_tCusMst. The _H tables keep each approved version that a change replaced, under HistID.
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst (
+    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, PrdID TEXT, AcctCyID TEXT, WhetherRepatriate TEXT,
+    RepatriateCountry TEXT, DtOfLandingIndia TEXT, PlaceOfLanding TEXT, DtOfLeaving TEXT, AcctStat TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, AcctID));
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Initial TEXT, DepndLName TEXT, DepndReln TEXT, DepndDOB TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, IdShrtDescr TEXT, IdNo TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges (
+    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, ChargeID TEXT NOT NULL,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tCusMst_H AS SELECT 0 AS HistID, * FROM CUS_tCusMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst_H AS SELECT 0 AS HistID, * FROM CUS_tShrAcctMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl_H AS SELECT 0 AS HistID, * FROM CUS_tDependentDetl WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId_H AS SELECT 0 AS HistID, * FROM CUS_tMemSubmittedId WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges_H AS SELECT 0 AS HistID, * FROM CUS_tAcctCharges WHERE 0;
+-- The share products a customer's share account is opened under (PrdShrtDesc is the share type
+-- ASRep, ASNonRep, ASInst or BS), the charges, and the charges each product takes (list LCharge).
+CREATE TABLE IF NOT EXISTS SAM_tPrdMst (PrdID TEXT PRIMARY KEY, PrdShrtDesc TEXT, PrdName TEXT, HasRepatriate TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tChargeMst (ChargeID TEXT PRIMARY KEY, ChargeDescr TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPrdCharges (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, PRIMARY KEY (PrdID, ChargeID));
+INSERT OR IGNORE INTO SAM_tPrdMst VALUES ('SH01', 'ASRep', 'A class shares, repatriable', 'Y', 'Y');
+INSERT OR IGNORE INTO SAM_tChargeMst VALUES ('ADMFEE', 'Admission fee'), ('SHRFEE', 'Share application fee');
+INSERT OR IGNORE INTO SAM_tPrdCharges VALUES ('SH01', 'ADMFEE'), ('SH01', 'SHRFEE');

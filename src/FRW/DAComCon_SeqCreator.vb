@@ -3,11 +3,12 @@ Imports TTDataAccess.FRW.TTDataAccess
 Namespace Global.WELNONOFRW.FRW.TTSeqCreator
 ''' <summary>
 ''' Number sequences by purpose and branch, kept in TT_tSequence. Each method answers DataSet XML
-''' with the number in the column "Value". A sequence that was never initialized starts at 1.
+''' with the number in the column "Value". A sequence that was never initialized starts at 1. A
+''' purpose is named without regard to case ("Cus" and "CUS" are one sequence), as on the original server.
 ''' </summary>
 Public Class DAComCon_SeqCreator
     Private ReadOnly objTxn As New DAComCon
-    Private Const KeyWhere As String = " WHERE Purpose = @Pur AND BrID = @Br"
+    Private Const KeyWhere As String = " WHERE Purpose = @Pur COLLATE NOCASE AND BrID = @Br"
 
     Private Function FnValueXML(ByVal lngValue As Long, Optional ByVal strChanged As String = Nothing) As String
         Dim dsOut As New DataSet

@@ -77,7 +77,7 @@ Public Class CusDirectorTests
 
     <Fact>
     Public Sub CustomerIsTakenAsDirectorOnlyOnce()
-        Query("INSERT INTO CUS_tCusMst VALUES ('01', 'C500', 'Meena Shah'), ('01', 'C600', 'Ravi Iyer')")
+        Query("INSERT INTO CUS_tCusMst (BrID, CusID, MemLName) VALUES ('01', 'C500', 'Meena Shah'), ('01', 'C600', 'Ravi Iyer')")
         Query("INSERT INTO SAM_tDirectorDetl (DirectorID, DirCustID, DirLName, Approve) VALUES ('C600', 'C600', 'Ravi Iyer', 'Y')")
         Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("cusdirdet_new.xml", "SAM_tDirectorDetl/DirCustID=C500"), "TXTDirCustID", "TextChanged")
         Assert.Equal("C500|Meena Shah", Field(arrRes(1), "SAM_tDirectorDetl/DirectorID") & "|" & Field(arrRes(1), "SAM_tDirectorDetl/DirLName"))
