@@ -13,7 +13,7 @@ Public Class clsDAL_DAdetails
     ''' The rate strDAID (DAdt, DAfactor, Approve); "0" when it is not stored.
     ''' </summary>
     Public Function FnPAY_sSelDAID(ByVal strUnqID As String, ByVal strDAID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT DADt AS DAdt, DAFactor AS DAfactor, Approve FROM PAY_tDAMst WHERE DAID = @ID", "@ID", strDAID)
+        Return FnFetch(strUnqID, "SELECT DADt AS DAdt, DAFactor AS DAfactor, Approve FROM PAY_tDAMst WHERE DAID = @ID", "@ID", strDAID)
     End Function
 
     ''' <summary>

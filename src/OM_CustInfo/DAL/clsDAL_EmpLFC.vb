@@ -16,7 +16,7 @@ Public Class clsDAL_EmpLFC
     ''' stored.
     ''' </summary>
     Public Function FnSelBenefitDetl(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strBenefitID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT * FROM EMPLFC" & ClaimWhere, "@Emp", strEmpNo, "@ID", strBenefitID)
+        Return FnFetch(strUnqID, "SELECT * FROM EMPLFC" & ClaimWhere, "@Emp", strEmpNo, "@ID", strBenefitID)
     End Function
 
     ''' <summary>

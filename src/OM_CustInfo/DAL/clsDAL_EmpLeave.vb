@@ -17,7 +17,7 @@ Public Class clsDAL_EmpLeave
     ''' screen) on strDate: "-1" with "Y" when his balance of it that day is above nothing, else "N".
     ''' </summary>
     Public Function FnPLElgble(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strLevTyp As String, ByVal strDate As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT @Elg AS Eligible", "@Elg", If(FnLeaveBalance(strUnqID, strEmpNo, strLevTyp, strDate) > 0, "Y", "N"))
+        Return FnFetch(strUnqID, "SELECT @Elg AS Eligible", "@Elg", If(FnLeaveBalance(strUnqID, strEmpNo, strLevTyp, strDate) > 0, "Y", "N"))
     End Function
 
     ''' <summary>
@@ -63,7 +63,7 @@ Public Class clsDAL_EmpLeave
     ''' strEmpNo of branch strBrID; "0" when it has none.
     ''' </summary>
     Public Function FnSelLVDetl(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strBrID As String, ByVal strLeaveID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT d.FromDt, d.ToDt, d.GrantDays, d.TakenDays, d.Remarks FROM SAM_tEmpLeaveDetl d JOIN SAM_tEmpLeave l ON l.LeaveID = d.LeaveID" &
+        Return FnFetch(strUnqID, "SELECT d.FromDt, d.ToDt, d.GrantDays, d.TakenDays, d.Remarks FROM SAM_tEmpLeaveDetl d JOIN SAM_tEmpLeave l ON l.LeaveID = d.LeaveID" &
                           " WHERE l.EmpNo = @Emp AND l.BranchId = @Br AND l.LeaveID = @ID ORDER BY d.SlNo", "@Emp", strEmpNo, "@Br", strBrID, "@ID", strLeaveID)
     End Function
 End Class

@@ -12,15 +12,12 @@ Namespace DAL_CustInfo
 ''' </summary>
 Public MustInherit Class clsDAL_PayBase
     Inherits clsDAL_CustomerMaster
-    Protected ReadOnly objTxn As New DAComCon
-    Protected ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-
     ''' <summary>
-    ''' "-1" with the rows of query strSQL as DataSet XML; "0" (with the empty table) when it has none.
+    ''' Removes entry intPKID (HDU_PK_ID) of the approval queue, as the screens do before their own
+    ''' approval: "-1", or "0" when there is none.
     ''' </summary>
-    Protected Function FnDSAnswer(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsRows As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        Return DAComCon.FuncResult(If(dsRows.Tables(0).Rows.Count = 0, "0", "-1"), objTdll.FnDSToXML(dsRows))
+    Public Function FnDelAuthRec(ByVal strUnqID As String, ByVal intPKID As Integer) As String()
+        Return FnDone(objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", intPKID))
     End Function
 
     ''' <summary>

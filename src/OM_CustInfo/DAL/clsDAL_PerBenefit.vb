@@ -17,14 +17,14 @@ Public Class clsDAL_PerBenefit
     ''' The notable-contribution rows of benefit strPerBenefitId of employee strEmpNo; "0" when none.
     ''' </summary>
     Public Function FnSelPRBenefitDetl(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strPerBenefitId As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT ContriDt, Contribution, Remarks FROM SAM_tPreBenefitContri" & BenefitWhere & " ORDER BY SlNo", "@Emp", strEmpNo, "@ID", strPerBenefitId)
+        Return FnFetch(strUnqID, "SELECT ContriDt, Contribution, Remarks FROM SAM_tPreBenefitContri" & BenefitWhere & " ORDER BY SlNo", "@Emp", strEmpNo, "@ID", strPerBenefitId)
     End Function
 
     ''' <summary>
     ''' The training rows of benefit strPerBenefitId of employee strEmpNo; "0" when none.
     ''' </summary>
     Public Function FnSelTrainingDetl(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strPerBenefitId As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT TrainingName, Institute, FromDt, ToDt FROM SAM_tPreBenefitTraining" & BenefitWhere & " ORDER BY SlNo", "@Emp", strEmpNo, "@ID", strPerBenefitId)
+        Return FnFetch(strUnqID, "SELECT TrainingName, Institute, FromDt, ToDt FROM SAM_tPreBenefitTraining" & BenefitWhere & " ORDER BY SlNo", "@Emp", strEmpNo, "@ID", strPerBenefitId)
     End Function
 
     ''' <summary>
@@ -32,7 +32,7 @@ Public Class clsDAL_PerBenefit
     ''' stored.
     ''' </summary>
     Public Function FnSelmain(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strPerBenefitId As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT BranchID, OldBasic, Approve FROM SAM_tPreBenefitMst" & BenefitWhere, "@Emp", strEmpNo, "@ID", strPerBenefitId)
+        Return FnFetch(strUnqID, "SELECT BranchID, OldBasic, Approve FROM SAM_tPreBenefitMst" & BenefitWhere, "@Emp", strEmpNo, "@ID", strPerBenefitId)
     End Function
 
     ''' <summary>
@@ -40,7 +40,7 @@ Public Class clsDAL_PerBenefit
     ''' approved pay record.
     ''' </summary>
     Public Function FnFetchBasic(ByVal strUnqID As String, ByVal strEmpNo As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT Basic AS OldBasic FROM PAY_tPayMst WHERE EmpNo = @Emp AND Approve = 'Y'", "@Emp", strEmpNo)
+        Return FnFetch(strUnqID, "SELECT Basic AS OldBasic FROM PAY_tPayMst WHERE EmpNo = @Emp AND Approve = 'Y'", "@Emp", strEmpNo)
     End Function
 
     ''' <summary>

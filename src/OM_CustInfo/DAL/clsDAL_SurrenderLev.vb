@@ -40,7 +40,7 @@ Public Class clsDAL_SurrenderLev
                                 "@Emp", strEmpNo, "@Yr", intCalcYr, "@Mon", intMonth, "@Br", strBrID, "@SurDt", strSurDate, "@Days", intDays, "@BlkFrm", intBlockYrFrm,
                                 "@BlkTo", intBlockYrTo, "@Ref", strReference, "@Basic", objBasic, "@DA", objDA, "@MonDays", intMonthDays, "@BasicAmt", FnAmt(decBasicAmt),
                                 "@DAAmt", FnAmt(decDAAmt), "@Amt", FnAmt(decBasicAmt + decDAAmt), "@LTA", FnAmt(CDec(dblLTAAmt)))
-        Return FnDSAnswer(strUnqID, "SELECT * FROM PAY_tLeaveSurrender" & MonthWhere & " AND EmpNo = @Emp", "@Yr", intCalcYr, "@Mon", intMonth, "@Emp", strEmpNo)
+        Return FnFetch(strUnqID, "SELECT * FROM PAY_tLeaveSurrender" & MonthWhere & " AND EmpNo = @Emp", "@Yr", intCalcYr, "@Mon", intMonth, "@Emp", strEmpNo)
     End Function
 
     ''' <summary>
@@ -51,7 +51,7 @@ Public Class clsDAL_SurrenderLev
     Public Function FnFetchPayProc(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strYear As String, ByVal strMonth As String) As String()
         Dim arrNil() As String = {"SpPay", "HRA", "SplAllow", "CCA", "ConveyAllow", "CashAllow", "WashAllow", "DeputAllow", "TotDedu", "FestAdv", "LIC", "GrpIns", "RecDep", "Pf",
                                   "VolPF", "SSLPrin", "SSLInt", "HBA1", "HBA2", "HBA3", "HBA4", "HBAInt", "VechAdv", "ScrInt", "Quarters", "IncTax", "OtherRec"}
-        Return FnDSAnswer(strUnqID, "SELECT BasicAmt AS Basic, DAAmt AS DA, printf('%.2f', Amount + LTAAmt) AS TotEar, printf('%.2f', Amount + LTAAmt) AS NetPay, " &
+        Return FnFetch(strUnqID, "SELECT BasicAmt AS Basic, DAAmt AS DA, printf('%.2f', Amount + LTAAmt) AS TotEar, printf('%.2f', Amount + LTAAmt) AS NetPay, " &
                           String.Join(", ", arrNil.Select(Function(c) "'0' AS " & c)) & " FROM PAY_tLeaveSurrender" & MonthWhere & " AND EmpNo = @Emp",
                           "@Yr", strYear, "@Mon", strMonth, "@Emp", strEmpNo)
     End Function
@@ -62,10 +62,10 @@ Public Class clsDAL_SurrenderLev
     ''' (EmpNo, SBNO); "0" with those of them that have no salary account.
     ''' </summary>
     Public Function FnChkAcctID(ByVal strUnqID As String, ByVal strMonth As String, ByVal strYear As String, ByVal strBrID As String, ByVal strDate As String) As String()
-        Dim arrRes() As String = FnDSAnswer(strUnqID, "SELECT s.EmpNo, IFNULL(e.SBNO, '') AS SBNO FROM PAY_tLeaveSurrender s LEFT JOIN SAM_tEmpMaster e ON e.EmpNo = s.EmpNo" &
+        Dim arrRes() As String = FnFetch(strUnqID, "SELECT s.EmpNo, IFNULL(e.SBNO, '') AS SBNO FROM PAY_tLeaveSurrender s LEFT JOIN SAM_tEmpMaster e ON e.EmpNo = s.EmpNo" &
                                             MonthWhere & " AND s.BranchID = @Br AND s.Posted = 'N' AND IFNULL(e.SBNO, '') = ''", "@Yr", strYear, "@Mon", strMonth, "@Br", strBrID)
         If arrRes(0) = "-1" Then Return DAComCon.FuncResult("0", arrRes(1))
-        Return FnDSAnswer(strUnqID, "SELECT s.EmpNo, e.SBNO FROM PAY_tLeaveSurrender s JOIN SAM_tEmpMaster e ON e.EmpNo = s.EmpNo" & MonthWhere & " AND s.BranchID = @Br AND s.Posted = 'N'",
+        Return FnFetch(strUnqID, "SELECT s.EmpNo, e.SBNO FROM PAY_tLeaveSurrender s JOIN SAM_tEmpMaster e ON e.EmpNo = s.EmpNo" & MonthWhere & " AND s.BranchID = @Br AND s.Posted = 'N'",
                           "@Yr", strYear, "@Mon", strMonth, "@Br", strBrID).Select(Function(s, i) If(i = 0, "-1", s)).ToArray()
     End Function
 
