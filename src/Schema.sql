@@ -125,3 +125,31 @@ CREATE TABLE IF NOT EXISTS SAM_tAddDetl_H (
     PURPOSE TEXT NOT NULL, ID TEXT NOT NULL, SUBID TEXT, ADDTYPE TEXT, ADD1 TEXT, ADD2 TEXT, ADD3 TEXT, CITY TEXT, STATE TEXT,
     COUNTRY TEXT, PINCODE TEXT, PHONE TEXT, EMAIL TEXT, STATUS TEXT,
     APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT);
+
+-- Investment screens (OM_DividendReceivedEntry, OM_GOIInvestments, OM_TransactionEntry).
+-- Dividends received on a mutual-fund holding, one entry per fund (OM_DividendReceivedEntry).
+CREATE TABLE IF NOT EXISTS INV_TDivReceivables (
+    FundCode TEXT NOT NULL, FundName TEXT NOT NULL, BuyingDate TEXT, TotalQuantity TEXT, NAVPerUnit TEXT, TotalAmount TEXT, BuyID TEXT,
+    RemainingUnits TEXT, DividendAmount TEXT, TotalDividend TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (FundCode, FundName));
+-- The purchases of a fund that a new dividend entry starts from (OM_DividendReceivedEntry reads them).
+CREATE TABLE IF NOT EXISTS INV_TPurchase (
+    FundCode TEXT NOT NULL, FundName TEXT NOT NULL, BuyID TEXT NOT NULL, BuyDate TEXT, Quantity TEXT, NAVOrNFOPrice TEXT, TotalValue TEXT,
+    PRIMARY KEY (FundCode, FundName, BuyID));
+-- Government of India securities held, by account (OM_GOIInvestments).
+CREATE TABLE IF NOT EXISTS INV_tGOIInvestments (
+    AcctID TEXT PRIMARY KEY, NameSecurity TEXT, DateIssue TEXT, DatePurchase TEXT, DateMaturity TEXT, NoUnits TEXT, FaceValue TEXT, CostPrice TEXT,
+    PurchasePrice TEXT, AmountInvestment TEXT, Investcat TEXT, PremiumAMT TEXT, BookValue TEXT, AccruedINT TEXT, CredAMT TEXT, AcctIntbal TEXT,
+    Journalvoc TEXT, Interestmod TEXT, Approve TEXT, SendToEdit TEXT);
+-- Investment transactions, by account (OM_TransactionEntry).
+CREATE TABLE IF NOT EXISTS INV_tTransaction (
+    AcctID TEXT PRIMARY KEY, Security TEXT, BookValue TEXT, IntrestAmount TEXT, InterestAcc TEXT, Perunit TEXT);
+-- Renewals of a holding into a new account (OM_RenewalDetails), and the holdings (accounts) they renew.
+CREATE TABLE IF NOT EXISTS FAM_tRenewal (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AccountID TEXT NOT NULL, NewAcctID TEXT, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT,
+    RenewalQty TEXT, RenevalAmt TEXT, ValueDt TEXT, Approve TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AccountID));
+CREATE TABLE IF NOT EXISTS INT_tAcctMst (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT, ValueDt TEXT, RenewedFrom TEXT, RenewedTo TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID));

@@ -1,0 +1,77 @@
+Imports TTDataAccess.FRW.TTDataAccess
+
+Namespace DAL_CustInfo
+''' <summary>
+''' What the DAL classes of the investment, renewal and share account screens share besides the
+''' customer-master look-ups they inherit: the screen's row out of its XML, answers of a select, a
+''' message answer, the stamps of a save and the taking of a number from a sequence.
+''' </summary>
+Public MustInherit Class clsDAL_InvestBase
+    Inherits clsDAL_CustomerMaster
+    Protected ReadOnly objTxn As New DAComCon
+    Protected ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+    Protected ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
+    Protected ReadOnly objUna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
+    Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
+
+    ''' <summary>
+    ''' The first row of table strTable of the screen XML (ENTITY for the entity values).
+    ''' </summary>
+    Protected Function FnRow(ByVal strXML As String, ByVal strTable As String) As DataRow
+        Return objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
+    End Function
+
+    ''' <summary>
+    ''' "-1" with the rows of a select as DataSet XML, "0" with its empty table when it found none.
+    ''' </summary>
+    Protected Function FnSelect(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
+        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
+        Return DAComCon.FuncResult(If(dsSel.Tables(0).Rows.Count > 0, "-1", "0"), objTdll.FnDSToXML(dsSel))
+    End Function
+
+    ''' <summary>
+    ''' A select of one row (a LEFT JOIN on "(SELECT 1)") whose column Found is 1 when it found the
+    ''' record: "-1" when it did, else "0" with the row of empty values.
+    ''' </summary>
+    Protected Function FnOneRow(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
+        Dim arrRes() As String = FnSelect(strUnqID, strSQL, arrParam)
+        If objTdll.FnXMLToDS(arrRes(1)).Tables(0).Rows(0)("Found") = "0" Then arrRes(0) = "0"
+        Return arrRes
+    End Function
+
+    ''' <summary>
+    ''' strStatus with an ERRMSG holding message strMsgID of type strType, strParam filling its {0}.
+    ''' </summary>
+    Protected Function FnMsg(ByVal strStatus As String, ByVal strMsgID As String, ByVal strType As String, Optional ByVal strParam As String = "") As String()
+        Dim strText As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strParam, objTdll.FNReadResource(strMsgID, "en-US", "MSG"))
+        Return DAComCon.FuncResult(strStatus, objXMLMsg.FuncAppendMessage("", strMsgID, strType, strText))
+    End Function
+
+    ''' <summary>
+    ''' Sets the columns of drRow named in arrSet (name, value, name, value ...), adding those it
+    ''' lacks.
+    ''' </summary>
+    Protected Sub FnStamp(ByVal drRow As DataRow, ByVal ParamArray arrSet() As String)
+        For i As Integer = 0 To arrSet.Length - 2 Step 2
+            If Not drRow.Table.Columns.Contains(arrSet(i)) Then drRow.Table.Columns.Add(arrSet(i), GetType(String))
+            drRow(arrSet(i)) = arrSet(i + 1)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Takes number strNumber from sequence strPurpose of branch strBrID, so that the screen's next
+    ''' new record is shown the number after it.
+    ''' </summary>
+    Protected Sub FnTakeNumber(ByVal strUnqID As String, ByVal strNumber As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "")
+        objSeq.SetNextValue(strUnqID, strNumber, strPurpose, "", strBrID)
+    End Sub
+
+    ''' <summary>
+    ''' The answer of an act on a stored record as these screens read it: "1" when a row was
+    ''' acted on, "-1" when there was none (they take "-1" as the failure).
+    ''' </summary>
+    Protected Function FnActed(ByVal intRows As Integer) As String()
+        Return DAComCon.FuncResult(If(intRows > 0, "1", "-1"))
+    End Function
+End Class
+End Namespace
