@@ -1,0 +1,13 @@
+''' <summary>
+''' One job of a screen of src/OM_CustInfo through the start, on the README's example request.
+''' </summary>
+Public Module ScreenJob
+    ''' <summary>
+    ''' Calls strMethod of strScreen with example strFile, its evOprtnTag set to strTag and the
+    ''' changes arrSet (as Screen.Request takes them); a save passes AllowOverride "false".
+    ''' </summary>
+    Public Function Job(ByVal strScreen As String, ByVal strFile As String, ByVal strMethod As String, ByVal strTag As String, ByVal arrSet() As String) As String()
+        Dim strXML As String = Request(strFile, {"evOprtnTag=" & strTag}.Concat(arrSet).ToArray())
+        Return If(strMethod = "FnSetToDB", [Call](strScreen, strMethod, strXML, "false"), [Call](strScreen, strMethod, strXML))
+    End Function
+End Module
