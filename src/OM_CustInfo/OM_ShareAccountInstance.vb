@@ -1638,7 +1638,7 @@ Namespace OM_CustInfo
                             ' The value just read is passed to SetNextValue. When the reply's
                             ' Changed is not "0", the reply's Value replaces it, so the caller
                             ' gets the number from the reply rather than the one first read.
-                            dsSndVal = objTDll.FnXMLToDS(.SetNextValue(strUnqID, strvalue, strPurpose, strBrID, ""), "")
+                            dsSndVal = objTDll.FnXMLToDS(.SetNextValue(strUnqID, strvalue, strPurpose, "", strBrID), "")
                             If dsSndVal.Tables(0).Rows(0).Item("Changed") <> "0" Then
 
                                 strvalue = dsSndVal.Tables(0).Rows(0).Item("Value")

@@ -8,7 +8,7 @@ Public Class clsDAL_CustomerMaster
         Return DAComCon.FuncResult("-1")
     End Function
     Public Function FuncCUS_sSelShrMemType(ByVal a As String, ByVal b As String) As String
-        Dim ds As New DataSet : ds.Tables.Add("Table").Columns.Add("HasRepatriate") : ds.Tables(0).Columns.Add("PrdShrtDesc") : ds.Tables(0).Rows.Add("No", "A Class")
+        Dim ds As New DataSet : ds.Tables.Add("Table").Columns.Add("HasRepatriate") : ds.Tables(0).Columns.Add("PrdShrtDesc") : ds.Tables(0).Columns.Add("AutoGenPurp") : ds.Tables(0).Rows.Add("No", "A Class", "ASHR")
         Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(ds)
     End Function
     Public Function FnFetchChrgeID(ByVal a As String, ByVal b As String) As String()
