@@ -12,22 +12,23 @@ Public Class DAL_ShareAccountInstance
     Inherits clsDAL_InvestBase
     Private Const TableName As String = "CUS_tShrAcctMst"
     Private Const AcctWhere As String = " WHERE BrID = @Br AND PrdID = @Prd AND AcctID = @Acct"
-    Private Const CusWhere As String = " WHERE BrID = @Br AND CusID = @Cus"
+
+    Public Property ScrXmlCaption As String
 
     ''' <summary>
-    ''' Copies the customer's approved account into the history before a change replaces it.
+    ''' Copies the customer's approved account into the history before a change replaces it, under
+    ''' a HistID above those of the customer master's history.
     ''' </summary>
-    Private Sub FnKeepHistory(ByVal strUnqID As String, ByVal drAcct As DataRow)
-        Dim lstHist As List(Of String) = objTxn.FuncTableColumns(strUnqID, TableName & "_H")
-        Dim strCols As String = String.Join(", ", objTxn.FuncTableColumns(strUnqID, TableName).FindAll(Function(c) lstHist.Contains(c, StringComparer.OrdinalIgnoreCase)))
-        objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & TableName & "_H (" & strCols & ") SELECT " & strCols & " FROM " & TableName & CusWhere & " AND Approve = 'Y'",
-                                "@Br", drAcct("BrID"), "@Cus", drAcct("CusID"))
+    Private Sub FnKeepAcctHistory(ByVal strUnqID As String, ByVal drAcct As DataRow)
+        Dim objHist As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COALESCE(MAX(HistID), 0) + 1 FROM (SELECT HistID FROM CUS_tCusMst_H UNION ALL SELECT HistID FROM " & TableName & "_H)")
+        objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & TableName & "_H SELECT @H, * FROM " & TableName & CusWhere & " AND Approve = 'Y'",
+                                "@H", objHist, "@Br", drAcct("BrID"), "@Cus", drAcct("CusID"))
     End Sub
 
     ''' <summary>
     ''' Stores the new account of the screen XML as the screen stamped it (approved at once or
-    ''' waiting): "-1" with no message; "0" with V023 when the number is taken in the branch and
-    ''' product.
+    ''' waiting): "-1" with the ERRMSG of the screen XML (the messages the save goes on with); "0"
+    ''' with V023 when the number is taken in the branch and product.
     ''' </summary>
     Public Function FuncCUS_sInsShrAccInst(ByVal strUnqID As String, ByVal strXML As String, ByVal strMultChk As String, ByVal strAllowOverride As String, ByVal strMnuID As String,
                                            ByVal strLang As String, ByVal strOprtn As String, ByVal strBusnDt As String) As String()
@@ -36,7 +37,10 @@ Public Class DAL_ShareAccountInstance
             Return FnMsg("0", "V023", "VALIDATION", "AcctID")
         End If
         objTxn.FuncInsertRow(strUnqID, TableName, drAcct)
-        Return DAComCon.FuncResult("-1", "")
+        Dim xdScr As New Xml.XmlDocument
+        xdScr.LoadXml(strXML)
+        Dim xnMsg As Xml.XmlNode = xdScr.SelectSingleNode("//ERRMSG")
+        Return DAComCon.FuncResult("-1", If(xnMsg Is Nothing, "", xnMsg.OuterXml))
     End Function
 
     ''' <summary>
@@ -56,7 +60,7 @@ Public Class DAL_ShareAccountInstance
             intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & CusWhere & " AND Approve = 'N'", arrKey) +
                       objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET SendToEdit = 'N'" & CusWhere & " AND Approve = 'Y'", arrKey)
         ElseIf strOprtn = "A" OrElse objUna.FnChkApprv(strUnqID, strMnuID)(0) = "0" Then
-            FnKeepHistory(strUnqID, drAcct)
+            FnKeepAcctHistory(strUnqID, drAcct)
             FnStamp(drAcct, "Approve", "Y", "SendToEdit", "N")
             If strOprtn = "A" Then FnStamp(drAcct, "LstApprvdBy", drEnt("evUsrId"), "LstApprvdDt", drEnt("evDateTime"))
             intRows = objTxn.FuncUpdateRow(strUnqID, TableName, drAcct, "BrID, CusID")
@@ -65,6 +69,15 @@ Public Class DAL_ShareAccountInstance
                                               arrKey.Concat({"@By", drEnt("evUsrId"), "@Dt", drEnt("evDateTime")}).ToArray())
         End If
         Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
+    End Function
+
+    ''' <summary>
+    ''' DataSet XML of the share product's HasRepatriate, PrdShrtDesc and AutoGenPurp, the sequence
+    ''' its account numbers come from (ASHR when PrdShrtDesc begins with "A", else BSHR, as the save
+    ''' takes them); "" when there is no such product.
+    ''' </summary>
+    Public Overrides Function FuncCUS_sSelShrMemType(ByVal strUnqID As String, ByVal strPrdID As String) As String
+        Return FnFetch(strUnqID, "SELECT HasRepatriate, PrdShrtDesc, CASE WHEN PrdShrtDesc LIKE 'A%' THEN 'ASHR' ELSE 'BSHR' END AS AutoGenPurp FROM SAM_tPrdMst WHERE PrdID = @Prd", "@Prd", strPrdID)(1)
     End Function
 
     ''' <summary>
@@ -81,22 +94,15 @@ Public Class DAL_ShareAccountInstance
     ''' DataSet XML of the replaced version HistID = strPKID; "" when there is none.
     ''' </summary>
     Public Function FuncCus_sSelShrAcctInst_H(ByVal strUnqID As String, ByVal strPKID As String) As String
-        Dim arrRes() As String = FnSelect(strUnqID, "SELECT * FROM " & TableName & "_H WHERE HistID = @ID", "@ID", strPKID)
+        Dim arrRes() As String = FnSelect(strUnqID, "SELECT * FROM " & TableName & "_H WHERE CAST(HistID AS TEXT) = @ID", "@ID", strPKID)
         Return If(arrRes(0) = "-1", arrRes(1), "")
     End Function
 
     ''' <summary>
     ''' "-1" with SendToEdit, LstModBy and LstModDt of the account, "0" when there is none.
     ''' </summary>
-    Public Function FnFetchRecStatus(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+    Public Overloads Function FnFetchRecStatus(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
         Return FnSelect(strUnqID, "SELECT SendToEdit, LstModBy, LstModDt FROM " & TableName & AcctWhere, "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID)
-    End Function
-
-    ''' <summary>
-    ''' The branch's name (BrName) and the customer's (CustomerName); "0" for an unknown branch.
-    ''' </summary>
-    Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strCusID As String) As String()
-        Return New CUS.DAL.clsDAL_CusDirDet().FnGetDescFld(strUnqID, strBrID, strCusID)
     End Function
 
     ''' <summary>

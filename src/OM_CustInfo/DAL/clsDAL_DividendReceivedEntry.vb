@@ -102,7 +102,7 @@ Public Class clsDAL_DividendReceivedEntry
     ''' <summary>
     ''' "-1" with SendToEdit, LstModBy and LstModDt of the fund's entry, "0" when there is none.
     ''' </summary>
-    Public Function FnFetchRecStatus(ByVal strUnqID As String, ByVal strFundCode As String, ByVal strFundName As String) As String()
+    Public Overrides Function FnFetchRecStatus(ByVal strUnqID As String, ByVal strFundCode As String, ByVal strFundName As String) As String()
         Return FnSelect(strUnqID, "SELECT SendToEdit, LstModBy, LstModDt FROM INV_TDivReceivables" & KeyWhere, "@Code", strFundCode, "@Name", strFundName)
     End Function
 End Class

@@ -3,14 +3,11 @@ Imports TTDataAccess.FRW.TTDataAccess
 Namespace DAL_CustInfo
 ''' <summary>
 ''' What the DAL classes of the investment, renewal and share account screens share besides the
-''' customer-master look-ups they inherit: the screen's row out of its XML, answers of a select, a
-''' message answer, the stamps of a save and the taking of a number from a sequence.
+''' customer-master look-ups they inherit: the screen's row out of its XML, answers of a select, the
+''' stamps of a save and the taking of a number from a sequence.
 ''' </summary>
 Public MustInherit Class clsDAL_InvestBase
     Inherits clsDAL_CustomerMaster
-    Protected ReadOnly objTxn As New DAComCon
-    Protected ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Protected ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
     Protected ReadOnly objUna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
     Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
 
@@ -40,14 +37,6 @@ Public MustInherit Class clsDAL_InvestBase
     End Function
 
     ''' <summary>
-    ''' strStatus with an ERRMSG holding message strMsgID of type strType, strParam filling its {0}.
-    ''' </summary>
-    Protected Function FnMsg(ByVal strStatus As String, ByVal strMsgID As String, ByVal strType As String, Optional ByVal strParam As String = "") As String()
-        Dim strText As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strParam, objTdll.FNReadResource(strMsgID, "en-US", "MSG"))
-        Return DAComCon.FuncResult(strStatus, objXMLMsg.FuncAppendMessage("", strMsgID, strType, strText))
-    End Function
-
-    ''' <summary>
     ''' Sets the columns of drRow named in arrSet (name, value, name, value ...), adding those it
     ''' lacks.
     ''' </summary>
@@ -65,6 +54,14 @@ Public MustInherit Class clsDAL_InvestBase
     Protected Sub FnTakeNumber(ByVal strUnqID As String, ByVal strNumber As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "")
         objSeq.SetNextValue(strUnqID, strNumber, strPurpose, "", strBrID)
     End Sub
+
+    ''' <summary>
+    ''' "-1" with seller code strSellerCode as SellerCode (the asset template's description look-up;
+    ''' this build keeps no sellers).
+    ''' </summary>
+    Public Function FnGetDesc(ByVal strUnqID As String, ByVal strSellerCode As String) As String()
+        Return FnSelect(strUnqID, "SELECT @Seller AS SellerCode", "@Seller", strSellerCode)
+    End Function
 
     ''' <summary>
     ''' The answer of an act on a stored record as these screens read it: "1" when a row was

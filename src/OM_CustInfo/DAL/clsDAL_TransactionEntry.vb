@@ -46,7 +46,7 @@ Public Class clsDAL_TransactionEntry
     ''' "-1" with the security and book value of account strAcctID's transaction whose security is
     ''' strSecurity, "0" when there is none.
     ''' </summary>
-    Public Function FnFetchRecStatus(ByVal strUnqID As String, ByVal strAcctID As String, ByVal strSecurity As String) As String()
+    Public Overrides Function FnFetchRecStatus(ByVal strUnqID As String, ByVal strAcctID As String, ByVal strSecurity As String) As String()
         Return FnSelect(strUnqID, "SELECT Security, BookValue FROM " & TableName & KeyWhere & " AND Security = @Sec", "@Acct", strAcctID, "@Sec", strSecurity)
     End Function
 End Class
