@@ -28,12 +28,12 @@ Public Class DAL_ShareAccountInstance
     ''' <summary>
     ''' Stores the new account of the screen XML as the screen stamped it (approved at once or
     ''' waiting): "-1" with the ERRMSG of the screen XML (the messages the save goes on with); "0"
-    ''' with V023 when the number is taken in the branch and product.
+    ''' with V023 when the number is taken in the branch.
     ''' </summary>
     Public Function FuncCUS_sInsShrAccInst(ByVal strUnqID As String, ByVal strXML As String, ByVal strMultChk As String, ByVal strAllowOverride As String, ByVal strMnuID As String,
                                            ByVal strLang As String, ByVal strOprtn As String, ByVal strBusnDt As String) As String()
         Dim drAcct As DataRow = FnRow(strXML, TableName)
-        If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & AcctWhere, "@Br", drAcct("BrID"), "@Prd", drAcct("PrdID"), "@Acct", drAcct("AcctID"))) > 0 Then
+        If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & " WHERE BrID = @Br AND AcctID = @Acct", "@Br", drAcct("BrID"), "@Acct", drAcct("AcctID"))) > 0 Then
             Return FnMsg("0", "V023", "VALIDATION", "AcctID")
         End If
         objTxn.FuncInsertRow(strUnqID, TableName, drAcct)
