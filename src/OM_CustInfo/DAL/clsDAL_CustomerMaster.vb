@@ -23,16 +23,7 @@ Public Class clsDAL_CustomerMaster
     Protected Const StatusCols As String = "Approve, Reject, SendToEdit, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt"
     ''' <summary>The tables of a customer besides the master, each keyed by BrID and CusID.</summary>
     Protected Shared ReadOnly ChildTables() As String = {"CUS_tShrAcctMst", "CUS_tDependentDetl", "CUS_tMemSubmittedId", "CUS_tAcctCharges"}
-    Private _ScrXmlSchema As String
-
-    Public Property ScrXmlSchema() As String
-        Get
-            Return _ScrXmlSchema
-        End Get
-        Set(ByVal Value As String)
-            _ScrXmlSchema = Value
-        End Set
-    End Property
+    Public Property ScrXmlSchema As String
 
     ''' <summary>
     ''' "-1" with the rows of a select as DataSet XML, "0" when it found none.
@@ -70,7 +61,7 @@ Public Class clsDAL_CustomerMaster
     ''' </summary>
     Protected Function FnScreen(ByVal strXML As String, ByRef drEnt As DataRow) As DataSet
         Dim dsEnt As DataSet = Nothing, dsScr As DataSet = Nothing
-        objXMLMsg.FuncGetXMLString(strXML, dsEnt, dsScr, "", _ScrXmlSchema)
+        objXMLMsg.FuncGetXMLString(strXML, dsEnt, dsScr, "", ScrXmlSchema)
         drEnt = dsEnt.Tables(0).Rows(0)
         Return dsScr
     End Function
