@@ -1,8 +1,9 @@
 Imports Xunit
 
 ''' <summary>
-''' The share account screen, OM_ShareAccountInstance, through the start; customer C100 (and C200)
-''' of branch 01 are in the customer master, product SH01 is the shipped A-class share product.
+''' The share account screen, OM_ShareAccountInstance, through the start; customers C100 and C200
+''' of branch 01 are in the customer master (for their names), product SH01 is the shipped A-class
+''' share product.
 ''' </summary>
 Public Class ShareAccountInstanceTests
     Private Const Scr As String = "OM_ShareAccountInstance"
@@ -54,8 +55,8 @@ Public Class ShareAccountInstanceTests
     End Sub
 
     <Fact>
-    Public Sub UnknownCustomerOrProductAndWaitingAccountsAreRefused()
-        Assert.Equal("V025", MessageIDs(Run("FnSetToDB", "NC", "CUS_tShrAcctMst/CusID=C999")(1)))
+    Public Sub UnknownProductAndWaitingAccountsAreRefused()
+        Assert.Equal("V002", MessageIDs(Run("FnSetToDB", "NC", "CUS_tShrAcctMst/PrdID=SH09")(1)))
         Assert.Equal("V002", MessageIDs(Run("FnCallFrmUIEvent", "NC", "CUS_tShrAcctMst/PrdID=SH09")(1)))
         Run("FnSetToDB", "NC")
         Assert.Equal("0", Run("FnSetToDB", "NC", "evDateTime=20261215140100")(0))

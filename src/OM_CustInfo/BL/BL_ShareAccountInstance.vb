@@ -40,13 +40,12 @@ Public Class BL_ShareAccountInstance
     End Function
 
     ''' <summary>
-    ''' A new account: "0" with V025 when the customer is not in the customer master of the
-    ''' branch, else "-1".
+    ''' A new account: "0" with V002 when its product (PrdID) is not an approved share product of
+    ''' SAM_tPrdMst, else "-1".
     ''' </summary>
     Public Function FnRecordValidation(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Dim drAcct As DataRow = FnAcct(strXML)
-        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM CUS_tCusMst WHERE BrID = @Br AND CusID = @Cus", "@Br", drAcct("BrID"), "@Cus", drAcct("CusID"))
-        If CLng(objCnt) = 0 Then Return FnRefuse("V025", "CusID")
+        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tPrdMst WHERE PrdID = @Prd AND Approve = 'Y'", "@Prd", FnAcct(strXML)("PrdID"))
+        If CLng(objCnt) = 0 Then Return FnRefuse("V002", "PrdID")
         Return DAComCon.FuncResult("-1")
     End Function
 End Class
