@@ -20,14 +20,32 @@ Public Class clsWELNONO
     End Function
 
     ''' <summary>
-    ''' The items of list strPurpose from TT_tListItem (ItemValue, ItemText), in their order. It runs
-    ''' on the connection open under strUnqID, or on one of its own.
+    ''' The lists read from a master by the criteria the screen passes: LCharge, the charges product
+    ''' @P_PrdID takes (every charge for "Manual", the charges chosen by hand).
+    ''' </summary>
+    Private Shared ReadOnly MasterLists As New Dictionary(Of String, String) From {
+        {"LCharge", "SELECT ChargeID AS ItemValue, ChargeDescr AS ItemText FROM SAM_tChargeMst WHERE @P_PrdID = 'Manual' OR ChargeID IN (SELECT ChargeID FROM SAM_tPrdCharges WHERE PrdID = @P_PrdID) ORDER BY ChargeID"}}
+
+    ''' <summary>
+    ''' The items of list strPurpose (ItemValue, ItemText), in their order: from its master for the lists
+    ''' of MasterLists (criteria names in colParam, their values in colParent), else from TT_tListItem.
+    ''' It runs on the connection open under strUnqID, or on one of its own.
     ''' </summary>
     Public Function FnRtnListItem(ByVal strUnqID As String, ByVal strPurpose As String, ByVal colParent As Collection, ByVal colParam As Collection) As DataSet
         Dim blnOwn As Boolean = Not objTxn.FuncIsOpen(strUnqID)
         Try
             If blnOwn Then objTxn.FuncCreateConnection(strUnqID, strConn)
-            Dim dsList As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT ItemValue, ItemText FROM TT_tListItem WHERE Purpose = @Pur ORDER BY SlNo", "@Pur", strPurpose)
+            Dim dsList As DataSet
+            If MasterLists.ContainsKey(strPurpose) Then
+                Dim lstParam As New List(Of Object)
+                For i As Integer = 1 To colParam.Count
+                    lstParam.Add(colParam(i))
+                    lstParam.Add(colParent(i))
+                Next
+                dsList = objTxn.FuncGetDataSet(strUnqID, MasterLists(strPurpose), lstParam.ToArray())
+            Else
+                dsList = objTxn.FuncGetDataSet(strUnqID, "SELECT ItemValue, ItemText FROM TT_tListItem WHERE Purpose = @Pur ORDER BY SlNo", "@Pur", strPurpose)
+            End If
             dsList.Tables(0).TableName = strPurpose
             Return dsList
         Finally

@@ -220,7 +220,8 @@ Public Class clsDAL_CustomerMaster
 
     ''' <summary>
     ''' The customer's tables as the screen holds them: CUS_tCusMst first, CUS_tShrAcctMst,
-    ''' CUS_tDependentDetl, CUS_tMemSubmittedId, CUS_tAcctCharges (ChargeID "C1|C2") and TBLCONTROL
+    ''' CUS_tDependentDetl and CUS_tMemSubmittedId (their rows GrdRecStatus "U", stored), CUS_tAcctCharges
+    ''' (ChargeID "C1|C2") and TBLCONTROL
     ''' (Constype of the constitution, Autonum = CusID, ShrType of the share product), read from
     ''' the tables named with strSuffix ("" or "_H") where strWhere holds (parameters @Br, @Cus,
     ''' @H). Nothing when the master has no such row.
@@ -230,8 +231,8 @@ Public Class clsDAL_CustomerMaster
         Dim arrSel() As String = {
             MstTable, "SELECT * FROM " & MstTable & strSuffix & strWhere,
             "CUS_tShrAcctMst", "SELECT * FROM CUS_tShrAcctMst" & strSuffix & strWhere,
-            "CUS_tDependentDetl", "SELECT * FROM CUS_tDependentDetl" & strSuffix & strWhere,
-            "CUS_tMemSubmittedId", "SELECT * FROM CUS_tMemSubmittedId" & strSuffix & strWhere,
+            "CUS_tDependentDetl", "SELECT *, 'U' AS GrdRecStatus FROM CUS_tDependentDetl" & strSuffix & strWhere,
+            "CUS_tMemSubmittedId", "SELECT *, 'U' AS GrdRecStatus FROM CUS_tMemSubmittedId" & strSuffix & strWhere,
             "CUS_tAcctCharges", "SELECT BrID, AcctID, group_concat(ChargeID, '|') AS ChargeID FROM CUS_tAcctCharges" & strSuffix & strWhere & " GROUP BY BrID, AcctID",
             "TBLCONTROL", "SELECT COALESCE(c.ConstType, '') AS Constype, m.CusID AS Autonum, COALESCE(p.PrdShrtDesc, '') AS ShrType FROM (SELECT * FROM " & MstTable & strSuffix & strWhere & ") m" &
                 " LEFT JOIN CUS_tConstitution c ON c.CONSTCODE = m.ConstCode LEFT JOIN CUS_tShrAcctMst" & strSuffix & " a ON a.BrID = m.BrID AND a.AcctID = m.CusID" &
