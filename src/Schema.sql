@@ -306,11 +306,11 @@ CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId (
 CREATE TABLE IF NOT EXISTS CUS_tAcctCharges (
     BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, ChargeID TEXT NOT NULL,
     Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
-CREATE TABLE IF NOT EXISTS CUS_tCusMst_H AS SELECT 0 AS HistID, * FROM CUS_tCusMst WHERE 0;
-CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst_H AS SELECT 0 AS HistID, * FROM CUS_tShrAcctMst WHERE 0;
-CREATE TABLE IF NOT EXISTS CUS_tDependentDetl_H AS SELECT 0 AS HistID, * FROM CUS_tDependentDetl WHERE 0;
-CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId_H AS SELECT 0 AS HistID, * FROM CUS_tMemSubmittedId WHERE 0;
-CREATE TABLE IF NOT EXISTS CUS_tAcctCharges_H AS SELECT 0 AS HistID, * FROM CUS_tAcctCharges WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tCusMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tCusMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tShrAcctMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tDependentDetl WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tMemSubmittedId WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tAcctCharges WHERE 0;
 -- The share products a customer's share account is opened under (PrdShrtDesc is the share type
 -- ASRep, ASNonRep, ASInst or BS), the charges, and the charges each product takes (list LCharge).
 CREATE TABLE IF NOT EXISTS SAM_tPrdMst (PrdID TEXT PRIMARY KEY, PrdShrtDesc TEXT, PrdName TEXT, HasRepatriate TEXT, Approve TEXT);
@@ -319,3 +319,30 @@ CREATE TABLE IF NOT EXISTS SAM_tPrdCharges (PrdID TEXT NOT NULL, ChargeID TEXT N
 INSERT OR IGNORE INTO SAM_tPrdMst VALUES ('SH01', 'ASRep', 'A class shares, repatriable', 'Y', 'Y');
 INSERT OR IGNORE INTO SAM_tChargeMst VALUES ('ADMFEE', 'Admission fee'), ('SHRFEE', 'Share application fee');
 INSERT OR IGNORE INTO SAM_tPrdCharges VALUES ('SH01', 'ADMFEE'), ('SH01', 'SHRFEE');
+-- Investment screens (OM_DividendReceivedEntry, OM_GOIInvestments, OM_TransactionEntry).
+-- Dividends received on a mutual-fund holding, one entry per fund (OM_DividendReceivedEntry).
+CREATE TABLE IF NOT EXISTS INV_TDivReceivables (
+    FundCode TEXT NOT NULL, FundName TEXT NOT NULL, BuyingDate TEXT, TotalQuantity TEXT, NAVPerUnit TEXT, TotalAmount TEXT, BuyID TEXT,
+    RemainingUnits TEXT, DividendAmount TEXT, TotalDividend TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (FundCode, FundName));
+-- The purchases of a fund that a new dividend entry starts from (OM_DividendReceivedEntry reads them).
+CREATE TABLE IF NOT EXISTS INV_TPurchase (
+    FundCode TEXT NOT NULL, FundName TEXT NOT NULL, BuyID TEXT NOT NULL, BuyDate TEXT, Quantity TEXT, NAVOrNFOPrice TEXT, TotalValue TEXT,
+    PRIMARY KEY (FundCode, FundName, BuyID));
+-- Government of India securities held, by account (OM_GOIInvestments).
+CREATE TABLE IF NOT EXISTS INV_tGOIInvestments (
+    AcctID TEXT PRIMARY KEY, NameSecurity TEXT, DateIssue TEXT, DatePurchase TEXT, DateMaturity TEXT, NoUnits TEXT, FaceValue TEXT, CostPrice TEXT,
+    PurchasePrice TEXT, AmountInvestment TEXT, Investcat TEXT, PremiumAMT TEXT, BookValue TEXT, AccruedINT TEXT, CredAMT TEXT, AcctIntbal TEXT,
+    Journalvoc TEXT, Interestmod TEXT, Approve TEXT, SendToEdit TEXT);
+-- Investment transactions, by account (OM_TransactionEntry).
+CREATE TABLE IF NOT EXISTS INV_tTransaction (
+    AcctID TEXT PRIMARY KEY, Security TEXT, BookValue TEXT, IntrestAmount TEXT, InterestAcc TEXT, Perunit TEXT);
+-- Renewals of a holding into a new account (OM_RenewalDetails), and the holdings (accounts) they renew.
+CREATE TABLE IF NOT EXISTS FAM_tRenewal (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AccountID TEXT NOT NULL, NewAcctID TEXT, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT,
+    RenewalQty TEXT, RenevalAmt TEXT, ValueDt TEXT, Approve TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AccountID));
+CREATE TABLE IF NOT EXISTS INT_tAcctMst (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT, ValueDt TEXT, RenewedFrom TEXT, RenewedTo TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID));
