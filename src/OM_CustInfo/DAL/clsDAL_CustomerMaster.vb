@@ -220,11 +220,10 @@ Public Class clsDAL_CustomerMaster
 
     ''' <summary>
     ''' The customer's tables as the screen holds them: CUS_tCusMst first, CUS_tShrAcctMst,
-    ''' CUS_tDependentDetl and CUS_tMemSubmittedId (their rows GrdRecStatus "U", stored), CUS_tAcctCharges
-    ''' (ChargeID "C1|C2") and TBLCONTROL
-    ''' (Constype of the constitution, Autonum = CusID, ShrType of the share product), read from
-    ''' the tables named with strSuffix ("" or "_H") where strWhere holds (parameters @Br, @Cus,
-    ''' @H). Nothing when the master has no such row.
+    ''' CUS_tDependentDetl and CUS_tMemSubmittedId (their rows GrdRecStatus "U", stored),
+    ''' CUS_tAcctCharges (ChargeID "C1|C2") and TBLCONTROL (Constype of the constitution, Autonum =
+    ''' CusID, ShrType of the share product), read from the tables named with strSuffix ("" or "_H")
+    ''' where strWhere holds (parameters @Br, @Cus, @H). Nothing when the master has no such row.
     ''' </summary>
     Protected Function FnSelCustomer(ByVal strUnqID As String, ByVal strSuffix As String, ByVal strWhere As String, ByVal ParamArray arrParam() As Object) As DataSet
         Dim dsOut As New DataSet

@@ -1,0 +1,11 @@
+Imports Xunit
+
+''' <summary>
+''' OM_CustomerMob_Upt, the customer master's code under another name, through the start.
+''' </summary>
+Public Class CustomerMob_UptTests
+    <Fact>
+    Public Sub NewCustomerIsSavedApprovedAndFetched()
+        Call New Customers("OM_CustomerMob_Upt", "customermob_upt_new.xml").NewCustomerIsSavedApprovedAndFetched()
+    End Sub
+End Class
