@@ -201,3 +201,7 @@ CREATE TABLE IF NOT EXISTS SAM_tEmpExit (
 CREATE TABLE IF NOT EXISTS SAM_tEmpCareer (
     EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, BranchId TEXT, Employer TEXT, Designation TEXT, FromDt TEXT, ToDt TEXT,
     Reason TEXT, PRIMARY KEY (EmpNo, SlNo));
+-- The premises of a branch and their lease (OM_BranchDetl), one per branch. Approve: N waiting, Y approved.
+CREATE TABLE IF NOT EXISTS SAM_tBranchDetl (
+    BrID TEXT PRIMARY KEY, BrName TEXT, Braddress TEXT, LndLodName TEXT, LPCertain TEXT, LPOption TEXT, RentInceYr TEXT,
+    RentIncePercent TEXT, Carpet TEXT, RentalDpt TEXT, DLFrom TEXT, DLTo TEXT, Rent TEXT, Mtc TEXT, Approve TEXT);

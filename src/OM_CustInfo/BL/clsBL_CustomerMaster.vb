@@ -55,9 +55,11 @@ Public Class clsBL_CustomerMaster
     End Function
 
     ''' <summary>
-    ''' "-1" when the customer BrId/CusID is stored (approved or waiting), else "0" with V025.
+    ''' "-1" when the customer BrId/CusID is stored (approved or waiting), else "0" with V025. The
+    ''' exit screen's XML is checked for the employee's exit (FnChkEmpExit).
     ''' </summary>
     Public Overridable Function FnChkExists(ByVal strUnqID As String, ByVal strXML As String) As String()
+        If FnIsEmpExit(strXML) Then Return FnChkEmpExit(strUnqID, strXML)
         Dim drCus As DataRow = FnCustomer(strXML)
         If objTxn.FuncExecScalar(strUnqID, "SELECT 1 FROM " & MstTable & " WHERE BrID = @Br AND CusID = @Cus", "@Br", drCus("BrId"), "@Cus", drCus("CusID")) Is Nothing Then Return FnRefuse(strXML, "V025", "CusID")
         Return DAComCon.FuncResult("-1", strXML)
