@@ -17,6 +17,7 @@ Public Class EmpExitTests
 
     <Fact>
     Public Sub ExitIsStoredAndFetched()
+        Assert.Equal("EXID1", Field([Call](Scr, "FnFetchFrmDB", Request("empexit_new.xml", "evOprtnTag=N", "SAM_tEmpExit/EmpExitID="))(1), "SAM_tEmpExit/EmpExitID"))
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P020", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("1|Resignation|45000", Query("SELECT BranchId || '|' || TerminMode || '|' || TerminBenefitPay FROM SAM_tEmpExit WHERE EmpNo = 'R1' AND EmpExitID = 'EXID1'"))
@@ -31,7 +32,9 @@ Public Class EmpExitTests
         Assert.Equal("0", Save("evDateTime=20261215100000", "SAM_tEmpExit/EmpExitID=EXID2")(0))
         Assert.Equal("0", Save("SAM_tEmpExit/EmpNo=R9")(0))
         Assert.Equal("1", Query("SELECT COUNT(*) FROM SAM_tEmpExit"))
-        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("empexit_new.xml", "evOprtnTag=V", "SAM_tEmpExit/EmpNo=R9"))
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("empexit_new.xml", "evOprtnTag=N"))
+        Assert.Equal("1|V023", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        arrRes = [Call](Scr, "FnFetchFrmDB", Request("empexit_new.xml", "evOprtnTag=V", "SAM_tEmpExit/EmpNo=R9"))
         Assert.Equal("1|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
     End Sub
 End Class
