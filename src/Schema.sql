@@ -199,6 +199,37 @@ CREATE TABLE IF NOT EXISTS FAM_tDepreciation (
 CREATE TABLE IF NOT EXISTS FAS_tJournal (
     JrnlID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, TxnDate TEXT, PrdID TEXT, AcctID TEXT,
     DrCr TEXT, Amount TEXT, Purpose TEXT, Narration TEXT, CrtdBy TEXT);
+-- Customer master (OM_CustomerMaster, OM_CustomerMob_Upt, OM_CDSCRecon): the customer's share account,
+-- dependants, submitted identities and account charges (one row per charge), each with the state
+-- columns of CUS_tCusMst. The _H tables keep each approved version that a change replaced, under HistID.
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst (
+    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, PrdID TEXT, AcctCyID TEXT, WhetherRepatriate TEXT,
+    RepatriateCountry TEXT, DtOfLandingIndia TEXT, PlaceOfLanding TEXT, DtOfLeaving TEXT, AcctStat TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, AcctID));
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Initial TEXT, DepndLName TEXT, DepndReln TEXT, DepndDOB TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, IdShrtDescr TEXT, IdNo TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges (
+    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, ChargeID TEXT NOT NULL,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tCusMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tCusMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tShrAcctMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tDependentDetl WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tMemSubmittedId WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tAcctCharges WHERE 0;
+-- The share products a customer's share account is opened under (PrdShrtDesc is the share type
+-- ASRep, ASNonRep, ASInst or BS), the charges, and the charges each product takes (list LCharge).
+CREATE TABLE IF NOT EXISTS SAM_tPrdMst (PrdID TEXT PRIMARY KEY, PrdShrtDesc TEXT, PrdName TEXT, HasRepatriate TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tChargeMst (ChargeID TEXT PRIMARY KEY, ChargeDescr TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPrdCharges (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, PRIMARY KEY (PrdID, ChargeID));
+INSERT OR IGNORE INTO SAM_tPrdMst VALUES ('SH01', 'ASRep', 'A class shares, repatriable', 'Y', 'Y');
+INSERT OR IGNORE INTO SAM_tChargeMst VALUES ('ADMFEE', 'Admission fee'), ('SHRFEE', 'Share application fee');
+INSERT OR IGNORE INTO SAM_tPrdCharges VALUES ('SH01', 'ADMFEE'), ('SH01', 'SHRFEE');
+
 -- Employees (OM_EmpMaster; read by the transfer, exit and career screens and the pay screens): the
 -- employee's personal record by EmpNo (type prefix R/C/D/JA/TS + the number of the type's sequence), the
 -- branch it works in (BranchId, moved by an approved transfer). Approve: N new and waiting, M a change
@@ -346,3 +377,7 @@ CREATE TABLE IF NOT EXISTS FAM_tRenewal (
 CREATE TABLE IF NOT EXISTS INT_tAcctMst (
     BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT, ValueDt TEXT, RenewedFrom TEXT, RenewedTo TEXT,
     PRIMARY KEY (BrID, PrdID, AcctID));
+-- The premises of a branch and their lease (OM_BranchDetl), one per branch. Approve: N waiting, Y approved.
+CREATE TABLE IF NOT EXISTS SAM_tBranchDetl (
+    BrID TEXT PRIMARY KEY, BrName TEXT, Braddress TEXT, LndLodName TEXT, LPCertain TEXT, LPOption TEXT, RentInceYr TEXT,
+    RentIncePercent TEXT, Carpet TEXT, RentalDpt TEXT, DLFrom TEXT, DLTo TEXT, Rent TEXT, Mtc TEXT, Approve TEXT);
