@@ -320,36 +320,6 @@ CREATE TABLE IF NOT EXISTS PAY_tLeaveSurrender (
 CREATE TABLE IF NOT EXISTS PAY_tPayBill (
     BillID INTEGER PRIMARY KEY AUTOINCREMENT, BranchID TEXT NOT NULL, EmpNo TEXT NOT NULL, Year INTEGER, Month INTEGER, AsonDate TEXT,
     Purpose TEXT, Amount TEXT, SBNO TEXT, PostedBy TEXT);
--- Customer master (OM_CustomerMaster, OM_CustomerMob_Upt, OM_CDSCRecon): the customer's share account,
--- dependants, submitted identities and account charges (one row per charge), each with the state
--- columns of CUS_tCusMst. The _H tables keep each approved version that a change replaced, under HistID.
-CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst (
-    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, PrdID TEXT, AcctCyID TEXT, WhetherRepatriate TEXT,
-    RepatriateCountry TEXT, DtOfLandingIndia TEXT, PlaceOfLanding TEXT, DtOfLeaving TEXT, AcctStat TEXT,
-    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
-    PRIMARY KEY (BrID, AcctID));
-CREATE TABLE IF NOT EXISTS CUS_tDependentDetl (
-    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Initial TEXT, DepndLName TEXT, DepndReln TEXT, DepndDOB TEXT,
-    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
-CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId (
-    BrID TEXT NOT NULL, CusID TEXT NOT NULL, IdShrtDescr TEXT, IdNo TEXT,
-    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
-CREATE TABLE IF NOT EXISTS CUS_tAcctCharges (
-    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, ChargeID TEXT NOT NULL,
-    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
-CREATE TABLE IF NOT EXISTS CUS_tCusMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tCusMst WHERE 0;
-CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tShrAcctMst WHERE 0;
-CREATE TABLE IF NOT EXISTS CUS_tDependentDetl_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tDependentDetl WHERE 0;
-CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tMemSubmittedId WHERE 0;
-CREATE TABLE IF NOT EXISTS CUS_tAcctCharges_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tAcctCharges WHERE 0;
--- The share products a customer's share account is opened under (PrdShrtDesc is the share type
--- ASRep, ASNonRep, ASInst or BS), the charges, and the charges each product takes (list LCharge).
-CREATE TABLE IF NOT EXISTS SAM_tPrdMst (PrdID TEXT PRIMARY KEY, PrdShrtDesc TEXT, PrdName TEXT, HasRepatriate TEXT, Approve TEXT);
-CREATE TABLE IF NOT EXISTS SAM_tChargeMst (ChargeID TEXT PRIMARY KEY, ChargeDescr TEXT);
-CREATE TABLE IF NOT EXISTS SAM_tPrdCharges (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, PRIMARY KEY (PrdID, ChargeID));
-INSERT OR IGNORE INTO SAM_tPrdMst VALUES ('SH01', 'ASRep', 'A class shares, repatriable', 'Y', 'Y');
-INSERT OR IGNORE INTO SAM_tChargeMst VALUES ('ADMFEE', 'Admission fee'), ('SHRFEE', 'Share application fee');
-INSERT OR IGNORE INTO SAM_tPrdCharges VALUES ('SH01', 'ADMFEE'), ('SH01', 'SHRFEE');
 -- Investment screens (OM_DividendReceivedEntry, OM_GOIInvestments, OM_TransactionEntry).
 -- Dividends received on a mutual-fund holding, one entry per fund (OM_DividendReceivedEntry).
 CREATE TABLE IF NOT EXISTS INV_TDivReceivables (
