@@ -16,7 +16,13 @@ Public Module Program
             Return 2
         End If
         FnCreateDB()
-        Dim objReply As Object = FnCallScreen(args(0), args(1), File.ReadAllText(args(2)), args.Skip(3).ToArray())
+        Dim objReply As Object
+        Try
+            objReply = FnCallScreen(args(0), args(1), File.ReadAllText(args(2)), args.Skip(3).ToArray())
+        Catch ex As MissingMethodException
+            Console.Error.WriteLine(ex.Message)
+            Return 1
+        End Try
         If TypeOf objReply Is String() Then
             Console.WriteLine("STATUS: " & DirectCast(objReply, String())(0))
             Console.WriteLine(DirectCast(objReply, String())(1))
@@ -43,11 +49,13 @@ Public Module Program
 
     ''' <summary>
     ''' Calls strMethod of a new screen strScreen (its class name, without namespace): parameters
-    ''' whose name holds "xml" get strXML, the others take arrArgs in order, or their defaults.
+    ''' whose name holds "xml" get strXML, the others take arrArgs in order, or their defaults. A
+    ''' method the screen does not have throws MissingMethodException.
     ''' </summary>
     Public Function FnCallScreen(ByVal strScreen As String, ByVal strMethod As String, ByVal strXML As String, ByVal arrArgs() As String) As Object
         Dim tyScreen As Type = GetType(Program).Assembly.GetTypes().First(Function(t) String.Equals(t.Name, strScreen, StringComparison.OrdinalIgnoreCase))
         Dim miCall As MethodInfo = tyScreen.GetMethod(strMethod, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
+        If miCall Is Nothing Then Throw New MissingMethodException("The screen " & tyScreen.Name & " has no method " & strMethod & ".")
         Dim lstArg As New List(Of Object)
         Dim intNext As Integer = 0
         For Each piArg As ParameterInfo In miCall.GetParameters()

@@ -62,7 +62,7 @@ CREATE TABLE IF NOT EXISTS SAM_tDSAgentMst (
     ResAdd1 TEXT, ResAdd2 TEXT, ResAdd3 TEXT, ADHARNo TEXT, ResCity TEXT, ResState TEXT, ResPincode TEXT,
     AddresProof TEXT, AddresProofID TEXT, TDSAppicable TEXT, GSTApplicable TEXT, GSTNO TEXT, Tenure TEXT, EnrollNo TEXT,
     Approve TEXT,
-    PRIMARY KEY (BrID, AgentID));
+    PRIMARY KEY (BrID, Category, AgentID));
 CREATE TABLE IF NOT EXISTS Lon_tValuerMst (
     BrID TEXT NOT NULL, AgentID TEXT NOT NULL, AgentName TEXT, DOB TEXT, PAN TEXT, AgentStatus TEXT,
     Addr1 TEXT, Addr2 TEXT, Addr3 TEXT, Joindt TEXT, ExpiryDt TEXT, TDSLimit TEXT, TDSRate TEXT, ConstiCode TEXT,

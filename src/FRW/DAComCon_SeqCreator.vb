@@ -55,21 +55,34 @@ Public Class DAComCon_SeqCreator
     End Function
 
     ''' <summary>
+    ''' The number SetNextValue takes for strCurVal, without taking it: strCurVal while it is still
+    ''' free (not below the next number), else the next free number.
+    ''' </summary>
+    Public Function GetValueToTake(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As Long
+        Dim drSeq As DataRow = FnReadSeq(strUnqID, strPurpose, strBrID)
+        Dim lngNext As Long = If(drSeq Is Nothing, 1, CLng(drSeq("CurVal")) + CLng(drSeq("IncrBy")))
+        Dim lngGiven As Long
+        Return If(Long.TryParse(strCurVal, lngGiven) AndAlso lngGiven >= lngNext, lngGiven, lngNext)
+    End Function
+
+    ''' <summary>
     ''' Takes the number strCurVal that GetNextValue showed: "Changed" "0" with that number while it
     ''' is still free, else "1" with the next free number, which is taken instead.
     ''' </summary>
     Public Function SetNextValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strPrefix As String = "", Optional ByVal strBrID As String = "") As String
-        Dim drSeq As DataRow = FnReadSeq(strUnqID, strPurpose, strBrID)
-        If drSeq Is Nothing Then
-            InitializeSeqProperties(strUnqID, strPurpose, 1, 1, Nothing, strBrID)
-            drSeq = FnReadSeq(strUnqID, strPurpose, strBrID)
-        End If
-        Dim lngNext As Long = CLng(drSeq("CurVal")) + CLng(drSeq("IncrBy"))
+        Dim lngNext As Long = TakeValue(strUnqID, strCurVal, strPurpose, strBrID)
         Dim lngGiven As Long
-        Dim strChanged As String = If(Long.TryParse(strCurVal, lngGiven) AndAlso lngGiven >= lngNext, "0", "1")
-        If strChanged = "0" Then lngNext = lngGiven
+        Return FnValueXML(lngNext, If(Long.TryParse(strCurVal, lngGiven) AndAlso lngGiven = lngNext, "0", "1"))
+    End Function
+
+    ''' <summary>
+    ''' Takes the number GetValueToTake answers for strCurVal, and answers it.
+    ''' </summary>
+    Public Function TakeValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As Long
+        If FnReadSeq(strUnqID, strPurpose, strBrID) Is Nothing Then InitializeSeqProperties(strUnqID, strPurpose, 1, 1, Nothing, strBrID)
+        Dim lngNext As Long = GetValueToTake(strUnqID, strCurVal, strPurpose, strBrID)
         objTxn.FuncExecNonQuery(strUnqID, "UPDATE TT_tSequence SET CurVal = @Cur" & KeyWhere, "@Cur", lngNext, "@Pur", strPurpose, "@Br", If(strBrID, ""))
-        Return FnValueXML(lngNext, strChanged)
+        Return lngNext
     End Function
 End Class
 End Namespace

@@ -7,7 +7,9 @@ Namespace Global.WELNONOFRW.FRW.TTParty
 ''' &lt;NewDataSet&gt;&lt;ITEMDET PURPOSE=".." ID=".." SUBID=".." ADDTYPE=".." ... STATUS=".." /&gt;
 ''' with STATUS "I" (new), "U" (stored) or "D" (to be removed), and the approval columns APPROVE,
 ''' REJECT, SENDTOEDIT and the audit columns that the screen stamps. Addresses that a save replaces
-''' are kept, where they were approved, in SAM_tAddDetl_H, one HistID for each save. Each method
+''' are kept, where they were approved, in SAM_tAddDetl_H, one HistID for each save, taken from the
+''' sequence HISTID that the screens keeping their own versions beside the addresses take theirs
+''' from too (so the ids of both follow one another in time). Each method
 ''' runs on the screen's connection and answers "-1" for done (with DataSet XML for the fetches) or
 ''' "0" (nothing found).
 ''' </summary>
@@ -18,10 +20,21 @@ Public Class DAL_Address
     Private Const KeyWhere As String = " WHERE PURPOSE = @P AND ID = @ID"
 
     ''' <summary>
-    ''' Copies the approved addresses of PURPOSE/ID into the history under a new HistID.
+    ''' Takes the next id of the sequence HISTID that numbers the versions kept in history table
+    ''' strHistTable (not below the ids it holds).
+    ''' </summary>
+    Public Shared Function FnNextHistID(ByVal strUnqID As String, ByVal strHistTable As String) As Long
+        Dim objTxn As New DAComCon
+        Return New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator().TakeValue(strUnqID, CStr(objTxn.FuncExecScalar(strUnqID, "SELECT COALESCE(MAX(HistID), 0) + 1 FROM " & strHistTable)), "HISTID")
+    End Function
+
+    ''' <summary>
+    ''' Copies the approved addresses of PURPOSE/ID, where it has any, into the history under a new
+    ''' HistID.
     ''' </summary>
     Private Sub FnKeepHistory(ByVal strUnqID As String, ByVal strPurpose As String, ByVal strID As String)
-        Dim lngHist As Long = CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COALESCE(MAX(HistID), 0) + 1 FROM " & TableName & "_H"))
+        If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere & " AND APPROVE = 'Y'", "@P", strPurpose, "@ID", strID)) = 0 Then Return
+        Dim lngHist As Long = FnNextHistID(strUnqID, TableName & "_H")
         objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & TableName & "_H SELECT @H, * FROM " & TableName & KeyWhere & " AND APPROVE = 'Y'", "@H", lngHist, "@P", strPurpose, "@ID", strID)
     End Sub
 
@@ -63,9 +76,9 @@ Public Class DAL_Address
     ''' <summary>
     ''' "-1" with the rows of a select as DataSet XML, "0" when it found none.
     ''' </summary>
-    Private Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strID As String, ByVal strPurpose As String, ByVal strSubID As String) As String()
+    Private Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strID As String, ByVal strPurpose As String, ByVal strSubID As String, Optional ByVal strHist As String = "") As String()
         If Not String.IsNullOrEmpty(strSubID) Then strSQL &= " AND SUBID = @S"
-        Dim dsAdd As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, "@P", strPurpose, "@ID", strID, "@S", strSubID)
+        Dim dsAdd As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, "@P", strPurpose, "@ID", strID, "@S", strSubID, "@H", strHist)
         If dsAdd.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
         Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsAdd))
     End Function
@@ -85,10 +98,15 @@ Public Class DAL_Address
     End Function
 
     ''' <summary>
-    ''' The addresses of party strID that the last change replaced.
+    ''' The addresses of party strID in the version the request asks for (its TBLCONTROLDEF/HDU_PK_ID,
+    ''' a HISTID): those that the first save after that version replaced, or the approved ones when
+    ''' none was replaced since. Without a version asked for, those that the last change replaced.
     ''' </summary>
     Public Function FuncFetchAddDetail_H(ByVal strUnqID As String, ByVal strID As String, ByVal strPurpose As String, ByVal strSubID As String) As String()
-        Return FnFetch(strUnqID, "SELECT * FROM " & TableName & "_H" & KeyWhere & " AND HistID = (SELECT MAX(HistID) FROM " & TableName & "_H" & KeyWhere & ")", strID, strPurpose, strSubID)
+        Dim strHist As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnRequestValue("TBLCONTROLDEF", "HDU_PK_ID")
+        Dim arrAdd() As String = FnFetch(strUnqID, "SELECT * FROM " & TableName & "_H" & KeyWhere & " AND HistID = (SELECT " & If(strHist = "", "MAX(HistID)", "MIN(HistID)") & " FROM " & TableName & "_H" & KeyWhere &
+                                         If(strHist = "", "", " AND HistID > @H") & ")", strID, strPurpose, strSubID, strHist)
+        Return If(arrAdd(0) = "-1" OrElse strHist = "", arrAdd, FuncViewAddDetail(strUnqID, strID, strPurpose, strSubID))
     End Function
 End Class
 End Namespace

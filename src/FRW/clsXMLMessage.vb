@@ -18,6 +18,17 @@ Public Class clsXMLMessage
     Private Const EntityTag As String = "ENTITY"
     Private Const MessageTag As String = "ERRMSG"
     Private ReadOnly objGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
+    <ThreadStatic> Private Shared xdRequest As XmlDocument
+
+    ''' <summary>
+    ''' The value of the first element strTable/strColumn of the screen XML that this thread read
+    ''' last (the request the screen serves), "" when it has none. The data classes read from it
+    ''' what their callers do not pass them, as the branch of a record asked for by number.
+    ''' </summary>
+    Public Shared Function FnRequestValue(ByVal strTable As String, ByVal strColumn As String) As String
+        Dim xnVal As XmlNode = If(xdRequest Is Nothing, Nothing, xdRequest.SelectSingleNode("//" & strTable & "/" & strColumn))
+        Return If(xnVal Is Nothing, "", xnVal.InnerText)
+    End Function
 
     ''' <summary>
     ''' Splits the screen XML into its entity values, its tables (read with strSchema when one is
@@ -56,11 +67,13 @@ Public Class clsXMLMessage
     End Function
 
     ''' <summary>
-    ''' Reads the tables into a new DS and the request's messages into StrErrMsg.
+    ''' Reads the tables into a new DS and the request's messages into StrErrMsg, and keeps the
+    ''' screen XML as the request of this thread (FnRequestValue).
     ''' </summary>
     Private Function FnLoadScreen(ByVal strXML As String, ByRef DS As DataSet, ByRef StrErrMsg As String, ByVal strSchema As String) As XmlDocument
         Dim xdDoc As New XmlDocument
         xdDoc.LoadXml(strXML)
+        xdRequest = xdDoc
         DS = New DataSet
         If Not String.IsNullOrEmpty(strSchema) Then DS.ReadXmlSchema(New StringReader(strSchema))
         Dim xnMsg As XmlNode = xdDoc.DocumentElement(MessageTag)

@@ -370,8 +370,8 @@ Public Class OM_DSAgentCreation
             strXml = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             strConn = objBConfg.GetCnStr        'Getting Connection String
             objTxn.FuncCreateConnection(strUnqID, strConn)
-            ' Queue key in the form branch|agent, such as "001|A10". It is computed once here,
-            ' before any renumbering below.
+            ' Queue key in the form branch|agent, such as "001|A10". It is computed here, and
+            ' again when the agent is renumbered below.
             strKeyVal = dsOM.Tables("SAM_tDSAgentMst").Rows(0)("BrID") + "|" + dsOM.Tables("SAM_tDSAgentMst").Rows(0)("AgentID")
             '*******************************  INSERT ******************************
             Select Case strOPRTN
@@ -414,6 +414,7 @@ Public Class OM_DSAgentCreation
                                 strNextNo = FnSetNextAgentID(strUnqID, dsOM.Tables("SAM_tDSAgentMst").Rows(0)("AgentID"), dsOM.Tables("SAM_tDSAgentMst").Rows(0)("Category"), strBRID)
                                 If dsOM.Tables(0).Rows(0)("AgentID") <> strNextNo Then
                                     dsOM.Tables(0).Rows(0)("AgentID") = strNextNo
+                                    strKeyVal = dsOM.Tables("SAM_tDSAgentMst").Rows(0)("BrID") + "|" + strNextNo
                                     strAuditXmlStr = objTdll.FnDSToXML(dsOM)
 
                                     'Audit

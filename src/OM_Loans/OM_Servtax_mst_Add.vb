@@ -374,6 +374,7 @@ Public Class OM_Servtax_mst_Add
                                 ' assigned number to the user.
                                 If dsOM.Tables(0).Rows(0).Item("AgentID") <> StrNewAgentID Then
                                     dsOM.Tables(0).Rows(0).Item("AgentID") = StrNewAgentID
+                                    strScrMVal = dsOM.Tables("SAM_tDSAgentMst").Rows(0).Item("BrID") + "|" + StrNewAgentID
                                     strXMLOM = objTdll.FnDSToXML(dsOM)
                                     Dim str_KeyVal1 As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrCaptnSchema, " ", "AGENTID")
                                     str_KeyVal1 = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(str_KeyVal1 & "|" & str_KeyVal1, objTdll.FNReadResource("P010", strLang, "MSG"))

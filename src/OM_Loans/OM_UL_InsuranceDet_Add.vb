@@ -434,6 +434,7 @@ Namespace OM_Loans
 
                                     If (dsOM.Tables(0).Rows(0).Item("FileNumber") <> strFileNumber) Then
                                         dsOM.Tables(0).Rows(0).Item("FileNumber") = strFileNumber
+                                        strScrMVal = dsOM.Tables("SAM_tDSAgentMst").Rows(0).Item("BrID") + "|" + strFileNumber
                                         strDSXml = objTdll.FnDSToXML(dsOM)
                                         strcustomerid = clsXMLMessage.FnReadCaption(ScrXmlCaption, " ", "FileNumber")
                                         strcustomerid = clsXMLMessage.FnAssgnMsgParam(strcustomerid & "|" & strcustomerid, objTdll.FNReadResource("P010", strLang, "MSG"))
@@ -447,7 +448,7 @@ Namespace OM_Loans
 
                                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
                                 Else
-                                    objTxn.FuncRollbackTransaction(strUnqID)
+                                    strTxnFlg = "Y"
                                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang, "MSG"), "")
                                     ReturnVals(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 

@@ -329,6 +329,7 @@ Public Class OM_UL_ValuerCreation_Add
                                 RtnValue = CType(FnSetNextAgentID(strUnqID, dsOM.Tables("SAM_tDSAgentMst").Rows(0).Item("AgentID"), "AGNTID", StrBrCode), String)
                                 If dsOM.Tables(0).Rows(0).Item("AgentID") <> RtnValue Then
                                     dsOM.Tables(0).Rows(0).Item("AgentID") = RtnValue
+                                    strScrMVal = dsOM.Tables("SAM_tDSAgentMst").Rows(0).Item("BrID") + "|" + RtnValue
                                     dsnTxnData = objTdll.FnDSToXML(dsOM)
                                     strParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, " ", "AGENTID")
                                     strParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strParam & "|" & strParam, objTdll.FNReadResource("P010", strLang, "MSG"))

@@ -136,7 +136,8 @@ Public MustInherit Class clsDAL_ApprvMaster
 
     ''' <summary>
     ''' By the request's evOprtnTag: "A" writes the screen's values and marks the record approved;
-    ''' "R" drops a new record and keeps an approved one as it was; "MC" marks the approved record as
+    ''' "R" drops a new record and brings back an approved one as it was (its stamp from the last
+    ''' approved version in the history); "MC" marks the approved record as
     ''' having a change waiting, or, when the menu needs no approval, writes the change at once.
     ''' "0" when no record is in the state the operation needs.
     ''' </summary>
@@ -154,7 +155,8 @@ Public MustInherit Class clsDAL_ApprvMaster
                 End If
             Case "R"
                 intRows = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & " WHERE " & KeyCol & " = @Key AND Approve = 'N'", "@Key", strKey) +
-                          objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'Y' WHERE " & KeyCol & " = @Key AND Approve = 'M'", "@Key", strKey)
+                          objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'Y', LstModBy = h.LstModBy, LstModDt = h.LstModDt FROM (SELECT LstModBy, LstModDt FROM " & TableName & "_H WHERE " & KeyCol &
+                                                  " = @Key ORDER BY HDU_PK_ID DESC LIMIT 1) h WHERE " & KeyCol & " = @Key AND Approve = 'M'", "@Key", strKey)
             Case Else
                 If FnNeedsApproval(strUnqID, strXML) Then
                     intRows = objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'M', LstModBy = @By, LstModDt = @Dt WHERE " & KeyCol & " = @Key AND Approve IN ('Y', 'M')",

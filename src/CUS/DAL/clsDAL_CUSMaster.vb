@@ -54,10 +54,11 @@ Public MustInherit Class clsDAL_CUSMaster
     End Function
 
     ''' <summary>
-    ''' Copies the stored record into the history table before a change replaces it.
+    ''' Copies the stored record into the history table before a change replaces it, as it stood
+    ''' approved (Approve "Y", SendToEdit "N"), not in the state of the change that waits.
     ''' </summary>
     Private Sub FnKeepHistory(ByVal strUnqID As String, ByVal strCode As String)
-        objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & TableName & "_H (" & KeyCol & ", " & DataCols & ", " & StatusCols & ") SELECT " & KeyCol & ", " & DataCols & ", " & StatusCols &
+        objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & TableName & "_H (" & KeyCol & ", " & DataCols & ", " & StatusCols & ") SELECT " & KeyCol & ", " & DataCols & ", " & StatusCols.Replace("Approve, SendToEdit", "'Y', 'N'") &
                                 " FROM " & TableName & " WHERE " & KeyCol & " = @K", "@K", strCode)
     End Sub
 
@@ -80,9 +81,10 @@ Public MustInherit Class clsDAL_CUSMaster
 
     ''' <summary>
     ''' Acts on the stored record as the screen's operation (evOprtnTag) asks: MC writes the change
-    ''' where the menu needs no approval, else marks the record "M" until approval; A writes the
-    ''' values waiting in the approval queue (the request's when none waits) and marks it approved; R
-    ''' drops a new record and keeps an approved one as it was. "0" when there is no record to act on.
+    ''' where the menu needs no approval, else marks the record "M" until approval (the change's
+    ''' user and date wait in the queue); A writes the values waiting in the approval queue (the
+    ''' request's when none waits), with a change's user and date as LstModBy and LstModDt, and
+    ''' marks it approved; R drops a new record and keeps an approved one as it was. "0" when there is no record to act on.
     ''' </summary>
     Protected Function FnUpdRec(ByVal strUnqID As String, ByVal strXML As String) As String()
         Dim drEnt As DataRow = FnRow(strXML, "ENTITY")
@@ -94,7 +96,11 @@ Public MustInherit Class clsDAL_CUSMaster
         Select Case drEnt("evOprtnTag")
             Case "A"
                 Dim arrUna() As String = objUna.FnFetchFrmUnAuth(strUnqID, drEnt("evMnuId"), strCode, drEnt("evBrId"))
-                If arrUna(0) = "-1" Then drRec = FnRow(objTdll.FnXMLToDS(arrUna(1)).Tables(0).Rows(0)(0), TableName)
+                If arrUna(0) = "-1" Then
+                    Dim drUna As DataRow = objTdll.FnXMLToDS(arrUna(1)).Tables(0).Rows(0)
+                    drRec = FnRow(drUna("XMLData"), TableName)
+                    If strState = "M" Then FnSet(drRec, "LstModBy", drUna("CrtdBy")) : FnSet(drRec, "LstModDt", drUna("CrtdDt"))
+                End If
                 If strState = "M" Then FnKeepHistory(strUnqID, strCode)
                 FnSet(drRec, "Approve", "Y")
                 FnSet(drRec, "SendToEdit", "N")
@@ -106,8 +112,7 @@ Public MustInherit Class clsDAL_CUSMaster
                           objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'Y', SendToEdit = 'N' WHERE " & KeyCol & " = @K AND Approve = 'M'", "@K", strCode)
             Case Else
                 If objUna.FnChkApprv(strUnqID, drEnt("evMnuId"))(0) <> "0" Then
-                    intRows = objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = CASE Approve WHEN 'N' THEN 'N' ELSE 'M' END, SendToEdit = 'Y', LstModBy = @By, LstModDt = @Dt WHERE " & KeyCol & " = @K",
-                                                      "@By", drEnt("evUsrId"), "@Dt", drEnt("evLogDt"), "@K", strCode)
+                    intRows = objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = CASE Approve WHEN 'N' THEN 'N' ELSE 'M' END, SendToEdit = 'Y' WHERE " & KeyCol & " = @K", "@K", strCode)
                 Else
                     FnKeepHistory(strUnqID, strCode)
                     FnSet(drRec, "Approve", "Y")

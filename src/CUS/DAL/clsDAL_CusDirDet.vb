@@ -136,10 +136,10 @@ Public Class clsDAL_CusDirDet
 
     ''' <summary>
     ''' Removes the account's links before a change writes them anew; the approved ones go to the
-    ''' history under a new HistID.
+    ''' history under a new HistID of the address store's sequence.
     ''' </summary>
     Public Function FnDelDirLnk(ByVal strUnqID As String, ByVal strBrID As String, ByVal strCusID As String) As String()
-        Dim lngHist As Long = CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COALESCE(MAX(HistID), 0) + 1 FROM " & LinkTable & "_H"))
+        Dim lngHist As Long = WELNONOFRW.FRW.TTParty.DAL_Address.FnNextHistID(strUnqID, LinkTable & "_H")
         objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & LinkTable & "_H SELECT @H, * FROM " & LinkTable & AcctWhere & " AND Approve = 'Y'", "@H", lngHist, "@Br", strBrID, "@Cus", strCusID)
         objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & LinkTable & AcctWhere, "@Br", strBrID, "@Cus", strCusID)
         Return DAComCon.FuncResult("-1")
@@ -193,10 +193,11 @@ Public Class clsDAL_CusDirDet
     End Function
 
     ''' <summary>
-    ''' "-1" when the account's links are open for editing (SendToEdit "Y": a change waits), else "0".
+    ''' "-1" when the account's links are open for editing (SendToEdit "Y") and were never approved,
+    ''' else "0": an approved account, even with a change waiting, is not deleted.
     ''' </summary>
     Public Function FnDirDtlseditChk(ByVal strUnqID As String, ByVal strBrID As String, ByVal strCusID As String) As String
-        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & LinkTable & AcctWhere & " AND SendToEdit = 'Y'", "@Br", strBrID, "@Cus", strCusID)
+        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & LinkTable & AcctWhere & " AND SendToEdit = 'Y' AND Approve = 'N'", "@Br", strBrID, "@Cus", strCusID)
         Return If(CLng(objCnt) > 0, "-1", "0")
     End Function
 

@@ -15,18 +15,18 @@ Public Class DAL_15GH_mst_Add
     End Sub
 
     ''' <summary>
-    ''' The stored mandate of account strAcctID (the first branch's, where several branches have one).
+    ''' The stored mandate of account strAcctID of the request's branch.
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strAcctID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE Acctid = @ID ORDER BY BrID", "@ID", strAcctID)
+        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE Acctid = @ID AND BrID = @Br", "@ID", strAcctID, "@Br", FnRequestBrID())
     End Function
 
     ''' <summary>
-    ''' The grid of the screen: every mandate on account strAcctID.
+    ''' The grid of the screen: the mandate on account strAcctID of the request's branch.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strAcctID As String) As String()
         Return FnDSAnswer(strUnqID,
-            "SELECT Uniqueid, BrID, Debitamt, Maxamt, Frequency, Startdate, endate, Status FROM " & TableName & " WHERE Acctid = @ID ORDER BY BrID", "@ID", strAcctID)
+            "SELECT Uniqueid, BrID, Debitamt, Maxamt, Frequency, Startdate, endate, Status FROM " & TableName & " WHERE Acctid = @ID AND BrID = @Br", "@ID", strAcctID, "@Br", FnRequestBrID())
     End Function
 
     ''' <summary>

@@ -1,6 +1,7 @@
 Namespace Loans_DAL
 ''' <summary>
-''' Direct selling agents in SAM_tDSAgentMst, one per branch and agent number. Approve holds the
+''' Direct selling agents in SAM_tDSAgentMst, one per branch, category and agent number (each
+''' category of a branch is numbered by its own sequence, named by the category). Approve holds the
 ''' record's state: "N" new and waiting for approval, "Y" approved (a change waits in the approval
 ''' queue alone). The save calls take the screen XML wrapped in MAINTAG and answer "-1" for done,
 ''' "0" for not.
@@ -9,24 +10,38 @@ Public Class DAL_DSAgentCreation
     Inherits DAL_LoanMstBase
 
     Public Sub New()
-        MyBase.New("SAM_tDSAgentMst", "SAM_tDSAgentMst", "BrID,AgentID", "Approve",
+        MyBase.New("SAM_tDSAgentMst", "SAM_tDSAgentMst", "BrID,Category,AgentID", "Approve",
                    {{"JoinDate", "Joindt"}, {"ExpiryDate", "ExpiryDt"}, {"resAddr1", "ResAdd1"}, {"resAddr2", "ResAdd2"}, {"resAddr3", "ResAdd3"},
                     {"Residential1", "AddresProof"}, {"AddrProofID", "AddresProofID"}, {"Tdsapplic", "TDSAppicable"}, {"Gstapplic", "GSTApplicable"}})
     End Sub
 
     ''' <summary>
-    ''' The stored agent AgentID = strKeyID.
+    ''' The numbers are per category: the new agent's sequence is its Category's.
     ''' </summary>
-    Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strKeyID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)
+    Protected Overrides Function FnSeqPurpose(ByVal drRow As DataRow) As String
+        Return drRow("Category")
     End Function
 
     ''' <summary>
-    ''' The grid of the screen: the agent strKeyID in each branch that holds it.
+    ''' The stored agent AgentID = strKeyID of the request's branch and category (of any category
+    ''' when the request names none).
+    ''' </summary>
+    Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strKeyID As String) As String()
+        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & AgentWhere, "@ID", strKeyID, "@Br", FnRequestBrID(), "@Cat", FnRequestCategory())
+    End Function
+
+    ''' <summary>
+    ''' The grid of the screen: the same agent, as a row.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strKeyID As String) As String()
-        Return FnDSAnswer(strUnqID,
-            "SELECT BrID, LBRID, AgentID, AgentName, Category, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)
+        Return FnDSAnswer(strUnqID, "SELECT BrID, LBRID, AgentID, AgentName, Category, AgentStatus, Approve FROM " & TableName & AgentWhere,
+                          "@ID", strKeyID, "@Br", FnRequestBrID(), "@Cat", FnRequestCategory())
+    End Function
+
+    Private Const AgentWhere As String = " WHERE AgentID = @ID AND BrID = @Br AND (@Cat = '' OR Category = @Cat) ORDER BY Category"
+
+    Private Function FnRequestCategory() As String
+        Return WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnRequestValue("SAM_tDSAgentMst", "Category")
     End Function
 
     ''' <summary>

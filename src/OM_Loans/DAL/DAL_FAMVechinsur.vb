@@ -21,18 +21,18 @@ Public Class DAL_FAMVechinsur
     End Function
 
     ''' <summary>
-    ''' The stored agent AgentID = strKeyID, from the agent master.
+    ''' The stored agent AgentID = strKeyID of the request's branch, from the agent master.
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strKeyID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT * FROM SAM_tDSAgentMst WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)
+        Return FnDSAnswer(strUnqID, "SELECT * FROM SAM_tDSAgentMst WHERE AgentID = @ID AND BrID = @Br ORDER BY Category", "@ID", strKeyID, "@Br", FnRequestBrID())
     End Function
 
     ''' <summary>
-    ''' The grid of the screen: the vehicles insured through agent strKeyID.
+    ''' The grid of the screen: the vehicles of the request's branch insured through agent strKeyID.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strKeyID As String) As String()
         Return FnDSAnswer(strUnqID,
-            "SELECT BrID, AssetID, Assetname, VGN, Insur, Insurto, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID, AssetID", "@ID", strKeyID)
+            "SELECT BrID, AssetID, Assetname, VGN, Insur, Insurto, Approve FROM " & TableName & " WHERE AgentID = @ID AND BrID = @Br ORDER BY AssetID", "@ID", strKeyID, "@Br", FnRequestBrID())
     End Function
 
     ''' <summary>

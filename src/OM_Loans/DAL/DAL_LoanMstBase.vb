@@ -6,12 +6,14 @@ Namespace Loans_DAL
 ''' the record's number), read from the screen XML wrapped in MAINTAG, with a state column: "N" new
 ''' and waiting for approval, "Y" approved. It reads the screen's row, checks its branch, answers a
 ''' refusal as a Msg table, stores a new record and approves or rejects a waiting one. Each class
-''' passes its table, the screen's name for it, its key columns, its state column and its column
-''' renames to the constructor. The save calls answer "-1" for done, "0" for not.
+''' passes its table, the screen's name for it, its key columns (the branch first, the record's
+''' number last), its state column, its column renames and the sequence that numbers its records to
+''' the constructor. The save calls answer "-1" for done, "0" for not.
 ''' </summary>
 Public MustInherit Class DAL_LoanMstBase
     Protected ReadOnly objTxn As New DAComCon
     Protected ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+    Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
     Protected ReadOnly TableName As String
     ''' <summary>
     ''' The key columns, comma separated, as FuncUpdateRow takes them; each is a parameter of its name.
@@ -31,9 +33,13 @@ Public MustInherit Class DAL_LoanMstBase
     ''' A screen column that the table numbers itself, left out of the row; "" for none.
     ''' </summary>
     Private ReadOnly DropCol As String
+    ''' <summary>
+    ''' The purpose of the branch's sequence that numbers new records; "" for none.
+    ''' </summary>
+    Private ReadOnly SeqPurpose As String
 
     Protected Sub New(ByVal strTable As String, ByVal strScreenTable As String, ByVal strKeyCols As String, ByVal strStateCol As String,
-                      Optional ByVal arrMap(,) As String = Nothing, Optional ByVal strDropCol As String = "")
+                      Optional ByVal arrMap(,) As String = Nothing, Optional ByVal strDropCol As String = "", Optional ByVal strSeqPurpose As String = "")
         TableName = strTable
         ScreenTable = strScreenTable
         KeyCols = strKeyCols
@@ -41,7 +47,23 @@ Public MustInherit Class DAL_LoanMstBase
         StateCol = strStateCol
         arrColMap = arrMap
         DropCol = strDropCol
+        SeqPurpose = strSeqPurpose
     End Sub
+
+    ''' <summary>
+    ''' The branch of the record the request asks for (BrID of its screen table): the records are
+    ''' numbered per branch, so a read by number takes it as well.
+    ''' </summary>
+    Protected Function FnRequestBrID() As String
+        Return WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnRequestValue(ScreenTable, "BrID")
+    End Function
+
+    ''' <summary>
+    ''' The purpose of the sequence that numbers the new record drRow in its branch; "" for none.
+    ''' </summary>
+    Protected Overridable Function FnSeqPurpose(ByVal drRow As DataRow) As String
+        Return SeqPurpose
+    End Function
 
     ''' <summary>
     ''' The screen's row out of the MAINTAG XML, its columns named as the table names them, without
@@ -119,9 +141,13 @@ Public MustInherit Class DAL_LoanMstBase
     End Function
 
     ''' <summary>
-    ''' Stores drRow as a new record waiting for approval.
+    ''' Stores drRow as a new record waiting for approval. Where a sequence numbers the records, it
+    ''' is stored under the number the sequence takes for the number given (the screen takes it
+    ''' next and, when it differs, answers P010 with it).
     ''' </summary>
     Protected Function FnInsertNew(ByVal strUnqID As String, ByVal drRow As DataRow) As String()
+        Dim strNumCol As String = KeyCols.Split(","c).Last()
+        If FnSeqPurpose(drRow) <> "" Then drRow(strNumCol) = objSeq.GetValueToTake(strUnqID, drRow(strNumCol), FnSeqPurpose(drRow), drRow("BrID")).ToString()
         drRow(StateCol) = "N"
         objTxn.FuncInsertRow(strUnqID, TableName, drRow)
         Return DAComCon.FuncResult("-1")

@@ -12,7 +12,7 @@ Public Class DAL_Servtax_mst_Add
     Inherits DAL_LoanMstBase
 
     Public Sub New()
-        MyBase.New("SAM_tSerTaxMst", "SAM_tDSAgentMst", "BrID,AgentID", "Approve")
+        MyBase.New("SAM_tSerTaxMst", "SAM_tDSAgentMst", "BrID,AgentID", "Approve", strSeqPurpose:="STXTDS")
     End Sub
 
     ''' <summary>
@@ -35,18 +35,18 @@ Public Class DAL_Servtax_mst_Add
     End Function
 
     ''' <summary>
-    ''' The stored agent numbered strAgentID (the first branch's, where several branches have one).
+    ''' The stored agent numbered strAgentID in the request's branch.
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strAgentID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)
+        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID AND BrID = @Br", "@ID", strAgentID, "@Br", FnRequestBrID())
     End Function
 
     ''' <summary>
-    ''' The grid of the screen: the agents numbered strAgentID, one a branch.
+    ''' The grid of the screen: the same agent, as a row.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strAgentID As String) As String()
         Return FnDSAnswer(strUnqID,
-            "SELECT BrID, AgentID, AgentName, GSTNo, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strAgentID)
+            "SELECT BrID, AgentID, AgentName, GSTNo, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID AND BrID = @Br", "@ID", strAgentID, "@Br", FnRequestBrID())
     End Function
 
     ''' <summary>

@@ -9,7 +9,7 @@ Public Class DAL_UL_InsuranceDet_Add
     Inherits DAL_LoanMstBase
 
     Public Sub New()
-        MyBase.New("Lon_tULInsuranceDet", "SAM_tDSAgentMst", "BrID,FileNumber", "Approve")
+        MyBase.New("Lon_tULInsuranceDet", "SAM_tDSAgentMst", "BrID,FileNumber", "Approve", strSeqPurpose:="FileNumber")
     End Sub
 
     ''' <summary>

@@ -10,22 +10,22 @@ Public Class DAL_UL_ValuerCreation_Add
     Inherits DAL_LoanMstBase
 
     Public Sub New()
-        MyBase.New("Lon_tValuerMst", "SAM_tDSAgentMst", "BrID,AgentID", "Approve", {{"JoinDate", "Joindt"}, {"ExpiryDate", "ExpiryDt"}})
+        MyBase.New("Lon_tValuerMst", "SAM_tDSAgentMst", "BrID,AgentID", "Approve", {{"JoinDate", "Joindt"}, {"ExpiryDate", "ExpiryDt"}}, strSeqPurpose:="AGNTID")
     End Sub
 
     ''' <summary>
-    ''' The stored valuer AgentID = strKeyID.
+    ''' The stored valuer AgentID = strKeyID of the request's branch.
     ''' </summary>
     Public Function FnGetDSAField(ByVal strUnqID As String, ByVal strKeyID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)
+        Return FnDSAnswer(strUnqID, "SELECT * FROM " & TableName & " WHERE AgentID = @ID AND BrID = @Br", "@ID", strKeyID, "@Br", FnRequestBrID())
     End Function
 
     ''' <summary>
-    ''' The grid of the screen: the valuer strKeyID in each branch that holds it.
+    ''' The grid of the screen: the same valuer, as a row.
     ''' </summary>
     Public Function FuncSelDSA_GRD(ByVal strUnqID As String, ByVal strKeyID As String) As String()
         Return FnDSAnswer(strUnqID,
-            "SELECT BrID, AgentID, AgentName, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID ORDER BY BrID", "@ID", strKeyID)
+            "SELECT BrID, AgentID, AgentName, AgentStatus, Approve FROM " & TableName & " WHERE AgentID = @ID AND BrID = @Br", "@ID", strKeyID, "@Br", FnRequestBrID())
     End Function
 
     ''' <summary>
