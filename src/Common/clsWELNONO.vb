@@ -37,10 +37,12 @@ Public Class clsWELNONO
 
     ''' <summary>
     ''' Sets the entity EVRECSTATUS: "U" while a change to the record strKey of the branch waits
-    ''' for approval on menu strMnuID, "A" when none does. The two flags are passed on by the screens and not read.
+    ''' for approval on the screen's own menu (strMnuID, or the request's evMnuId where the screen
+    ''' passes its screen id), "A" when none does. The two flags are passed on by the screens and not read.
     ''' </summary>
     Public Function FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strKey As String, ByRef Coln() As Collection, ByVal strOprtn As String, ByVal strBrID As String, Optional ByVal strFlag1 As String = "", Optional ByVal strFlag2 As String = "") As Boolean
-        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID = @Mnu AND KeyVal = @Key AND BrID = @Br", "@Mnu", strMnuID, "@Key", strKey, "@Br", strBrID)
+        Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID IN (@Mnu, @ReqMnu) AND KeyVal = @Key AND BrID = @Br", "@Mnu", strMnuID,
+                                             "@ReqMnu", WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnRequestValue("ENTITY", "evMnuId"), "@Key", strKey, "@Br", strBrID)
         Return objGen.FnChngEntColValues(Coln, "EVRECSTATUS", If(CLng(objCnt) > 0, "U", "A"))
     End Function
 

@@ -21,13 +21,20 @@ Public Class clsXMLMessage
     <ThreadStatic> Private Shared xdRequest As XmlDocument
 
     ''' <summary>
-    ''' The value of the first element strTable/strColumn of the screen XML that this thread read
-    ''' last (the request the screen serves), "" when it has none. The data classes read from it
-    ''' what their callers do not pass them, as the branch of a record asked for by number.
+    ''' The value of the first element strTable/strColumn (names without regard to case) of the
+    ''' screen XML that this thread read last (the request the screen serves), "" when it has none.
+    ''' The framework and data classes read from it what their callers do not pass them, as the
+    ''' branch of a record asked for by number or the menu of the screen (ENTITY/evMnuId).
     ''' </summary>
     Public Shared Function FnRequestValue(ByVal strTable As String, ByVal strColumn As String) As String
-        Dim xnVal As XmlNode = If(xdRequest Is Nothing, Nothing, xdRequest.SelectSingleNode("//" & strTable & "/" & strColumn))
-        Return If(xnVal Is Nothing, "", xnVal.InnerText)
+        If xdRequest Is Nothing Then Return ""
+        For Each xnRow As XmlNode In xdRequest.GetElementsByTagName("*")
+            If Not String.Equals(xnRow.Name, strTable, StringComparison.OrdinalIgnoreCase) Then Continue For
+            For Each xnCol As XmlNode In xnRow.ChildNodes
+                If String.Equals(xnCol.Name, strColumn, StringComparison.OrdinalIgnoreCase) Then Return xnCol.InnerText
+            Next
+        Next
+        Return ""
     End Function
 
     ''' <summary>
