@@ -61,4 +61,25 @@ Public Class ConstitutionTests
         Assert.Equal("P002", MessageIDs(Delete()(1)))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM CUS_tConstitution"))
     End Sub
+
+    <Fact>
+    Public Sub StatusIsThatOfTheScreensOwnMenu()
+        Save("CUS_tConstitution/CONSTCODE=HUF")
+        Save("evOprtnTag=A", "evUsrId=CHECKER", "CUS_tConstitution/CONSTCODE=HUF")
+        [Call]("clsCUSPrefInvestments", "FnSetToDB", Request("prefinv_new.xml", "CUS_tPrefInvestments/InvShrtDescr=HUF"), "false")
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("constitution_new.xml", "evOprtnTag=M", "CUS_tConstitution/CONSTCODE=HUF"))
+        Assert.Equal("A", Field(arrRes(1), "ENTITY/EVRECSTATUS"))
+        Save("evOprtnTag=MC", "CUS_tConstitution/CONSTCODE=HUF", "CUS_tConstitution/CONSTNAME=Hindu family")
+        arrRes = [Call](Scr, "FnFetchFrmDB", Request("constitution_new.xml", "evOprtnTag=V", "CUS_tConstitution/CONSTCODE=HUF"))
+        Assert.Equal("U", Field(arrRes(1), "ENTITY/EVRECSTATUS"))
+    End Sub
+
+    <Fact>
+    Public Sub RejectedChangeLeavesTheApprovedStamp()
+        Save()
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Save("evOprtnTag=MC", "evLogDt=2026-12-20", "CUS_tConstitution/CONSTNAME=Pvt Ltd")
+        Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("Y|MAKER|2026-12-15", Query("SELECT Approve || '|' || LstModBy || '|' || LstModDt FROM CUS_tConstitution"))
+    End Sub
 End Class

@@ -85,4 +85,22 @@ Public Class CusDirectorTests
         Assert.Equal("1", arrRes(0))
         Assert.Equal("V023", MessageIDs(arrRes(1)))
     End Sub
+
+    <Fact>
+    Public Sub ApprovedRecordWithAChangeWaitingIsNotDeleted()
+        SaveApproved()
+        Save("evOprtnTag=MC", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))
+        Assert.Equal("V099", MessageIDs([Call](Scr, "FnDeleteFrmDB", Request("cusdirdet_new.xml", "evOprtnTag=D"))(1)))
+        Assert.Equal("1|1|1", Query("SELECT (SELECT COUNT(*) FROM SAM_tCustDirectorAcctLink) || '|' || (SELECT COUNT(*) FROM SAM_tCustDirectorAcctLink_H) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth)"))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryShowsTheAddressesOfTheVersionAskedFor()
+        SaveApproved()
+        Save("evOprtnTag=MC", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))
+        Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("cusdirdet_new.xml", "evOprtnTag=H", "TBLCONTROLDEF/HDU_PK_ID=1", "TBLCONTROL/GrdDirDetl_GrdXml="))
+        Assert.Contains("DirectorID=""D1""", Field(arrRes(1), "TBLCONTROL/GrdDirDetl_GrdXml"))
+        Assert.Contains("12 Hill Road", Field(arrRes(1), "TBLCONTROL/GrdDirDetl_GrdXml"))
+    End Sub
 End Class

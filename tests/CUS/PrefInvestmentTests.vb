@@ -55,4 +55,18 @@ Public Class PrefInvestmentTests
         Assert.Equal("Term deposits|Y", Query("SELECT InvDescr || '|' || Approve FROM CUS_tPrefInvestments"))
         Assert.Equal("Fixed deposits", Query("SELECT InvDescr FROM CUS_tPrefInvestments_H"))
     End Sub
+
+    <Fact>
+    Public Sub RejectLeavesTheApprovedRecordAndHistoryHoldsTheApprovedVersion()
+        Save()
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Const Stamp As String = "SELECT Approve || '|' || SendToEdit || '|' || COALESCE(LstModBy, '') || '|' || COALESCE(LstModDt, '') FROM "
+        Save("evOprtnTag=MC", "evLogDt=2026-12-20", "CUS_tPrefInvestments/InvDescr=Term deposits")
+        Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("Y|N||", Query(Stamp & "CUS_tPrefInvestments"))
+        Save("evOprtnTag=MC", "evLogDt=2026-12-21", "CUS_tPrefInvestments/InvDescr=Term deposits")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("Y|N||", Query(Stamp & "CUS_tPrefInvestments_H"))
+        Assert.Equal("Y|N|MAKER|2026-12-21", Query(Stamp & "CUS_tPrefInvestments"))
+    End Sub
 End Class

@@ -103,4 +103,10 @@ Public Class FrameworkTests
         Assert.Equal("-1", objDraft.FnDeleteDraft("T", strPK)(0))
         Assert.Equal(0, objTdll.FnXMLToDS(objDraft.FnGetDraft("T", strPK)(1)).Tables(0).Rows.Count)
     End Sub
+
+    <Fact>
+    Public Sub StartRefusesAMethodTheScreenHasNot()
+        Dim strFile As String = IO.Path.Combine(AppContext.BaseDirectory, "examples", "cusdirdet_new.xml")
+        Assert.Equal(1, WELNONO.Program.Main({"clsOM_CusDirDet", "FnRtnListItem", strFile, "X"}))
+    End Sub
 End Class

@@ -31,10 +31,13 @@ Public Class DSAgentTests
     End Sub
 
     <Fact>
-    Public Sub NewAgentTakesTheNextNumberOfItsCategory()
+    Public Sub NumberShownForACategorySavesInItsBranch()
         Save()
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
         Assert.Equal("2", NextNumber())
-        Assert.Equal("1", NextNumber("SAM_tDSAgentMst/Category=BROKER"))
+        Assert.Equal("1", NextNumber("SAM_tDSAgentMst/Category=DST"))
+        Assert.Equal("P006", MessageIDs(Save("evDateTime=20261215100000", "SAM_tDSAgentMst/Category=DST", "SAM_tDSAgentMst/PAN=QQQQQ1111Q")(1)))
+        Assert.Equal("DSA|DST", Query("SELECT group_concat(Category, '|') FROM (SELECT Category FROM SAM_tDSAgentMst WHERE BrID = '01' AND AgentID = '1' ORDER BY Category)"))
     End Sub
 
     <Fact>
@@ -57,5 +60,24 @@ Public Class DSAgentTests
         Assert.Equal("9811111111", Query("SELECT Mobile FROM SAM_tDSAgentMst"))
         Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/Mobile=9899999999")
         Assert.Equal("9899999999|Y", Query("SELECT Mobile || '|' || Approve FROM SAM_tDSAgentMst"))
+    End Sub
+
+    <Fact>
+    Public Sub AgentIsOpenedInTheBranchOfTheRequest()
+        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
+        Save("SAM_tDSAgentMst/AgentName=Nirmala Agencies Pvt")
+        Save("evBrId=02", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName=Mysuru Freight", "SAM_tDSAgentMst/PAN=ZZZZZ9999Z")
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("dsagent_new.xml", "evOprtnTag=M", "evBrId=02", "SAM_tDSAgentMst/BrID=02"))(1)
+        Assert.Equal("Mysuru Freight", Field(strReply, "SAM_tDSAgentMst/AgentName"))
+        Assert.DoesNotContain("BrID=""01""", Field(strReply, "SAM_tDSAgentMst/DSADet_GrdXml"))
+    End Sub
+
+    <Fact>
+    Public Sub RenumberedAgentWaitsUnderTheNumberGiven()
+        Save()
+        Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("P010 P006", MessageIDs(Save("evDateTime=20261215100000")(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/AgentID=2")(1)))
+        Assert.Equal("2|Y", Query("SELECT AgentID || '|' || Approve FROM SAM_tDSAgentMst"))
     End Sub
 End Class

@@ -44,4 +44,14 @@ Public Class Mandate15GHTests
         Save("evOprtnTag=A", "evUsrId=CHECKER", "Lon_tNachmandate/Debitamt=2200")
         Assert.Equal("2200|Y", Query("SELECT Debitamt || '|' || Status FROM Lon_tNachmandate"))
     End Sub
+
+    <Fact>
+    Public Sub MandateIsOpenedInTheBranchOfTheRequest()
+        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
+        Save()
+        Save("evBrId=02", "Lon_tNachmandate/BrID=02", "Lon_tNachmandate/Debitamt=999")
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("15gh_new.xml", "evOprtnTag=M", "evBrId=02", "Lon_tNachmandate/BrID=02", "Lon_tNachmandate/Debitamt="))(1)
+        Assert.Equal("999", Field(strReply, "Lon_tNachmandate/Debitamt"))
+        Assert.DoesNotContain("BrID=""01""", Field(strReply, "Lon_tNachmandate/DSADet_GrdXml"))
+    End Sub
 End Class

@@ -54,4 +54,22 @@ Public Class ServtaxAgentTests
         Assert.Equal("Kiran LLP|Y", Query("SELECT AgentName || '|' || Approve FROM SAM_tSerTaxMst"))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
     End Sub
+
+    <Fact>
+    Public Sub AgentIsOpenedInTheBranchOfTheRequest()
+        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
+        Save("SAM_tDSAgentMst/AgentName=Nirmala Agencies Pvt")
+        Save("evBrId=02", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName=Mysuru Freight")
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("servtax_new.xml", "evOprtnTag=M", "evBrId=02", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName="))(1)
+        Assert.Equal("02|Mysuru Freight", Field(strReply, "SAM_tDSAgentMst/BrID") & "|" & Field(strReply, "SAM_tDSAgentMst/AgentName"))
+    End Sub
+
+    <Fact>
+    Public Sub RenumberedAgentWaitsUnderTheNumberGiven()
+        Save()
+        Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("P010 P006", MessageIDs(Save("evDateTime=20261215100000")(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/AgentID=2")(1)))
+        Assert.Equal("2|Y", Query("SELECT AgentID || '|' || Approve FROM SAM_tSerTaxMst"))
+    End Sub
 End Class

@@ -51,4 +51,15 @@ Public Class ULInsuranceTests
         Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/Lpremamt=4500")
         Assert.Equal("4500", Query("SELECT Lpremamt FROM Lon_tULInsuranceDet"))
     End Sub
+
+    <Fact>
+    Public Sub RenumberedFileWaitsUnderTheNumberGivenAndARefusedSaveLeavesNothingWaiting()
+        Save()
+        Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("P010 P006", MessageIDs(Save("evDateTime=20261215100000")(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/FileNumber=2")(1)))
+        Assert.Equal("91", MessageIDs(Save("evDateTime=20261215110000", "SAM_tDSAgentMst/FileNumber=2", "SAM_tDSAgentMst/CusName=Intruder")(1)))
+        Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+        Assert.Equal("2|Meera Iyer|Y", Query("SELECT FileNumber || '|' || CusName || '|' || Approve FROM Lon_tULInsuranceDet"))
+    End Sub
 End Class

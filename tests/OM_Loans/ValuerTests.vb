@@ -39,4 +39,23 @@ Public Class ValuerTests
         Assert.Equal("V002", MessageIDs(Save("evDateTime=20261215100000", "SAM_tDSAgentMst/AgentID=2")(1)))
         Assert.Equal("1", Query("SELECT COUNT(*) FROM Lon_tValuerMst"))
     End Sub
+
+    <Fact>
+    Public Sub ValuerIsOpenedInTheBranchOfTheRequest()
+        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
+        Save()
+        Save("evBrId=02", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName=Mysuru Valuers", "SAM_tDSAgentMst/PAN=ZZZZZ9999Z")
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("valuer_new.xml", "evOprtnTag=M", "evBrId=02", "SAM_tDSAgentMst/BrID=02"))(1)
+        Assert.Equal("Mysuru Valuers", Field(strReply, "SAM_tDSAgentMst/AgentName"))
+        Assert.DoesNotContain("BrID=""01""", Field(strReply, "SAM_tDSAgentMst/DSADet_GrdXml"))
+    End Sub
+
+    <Fact>
+    Public Sub RenumberedValuerWaitsUnderTheNumberGiven()
+        Save()
+        Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("P010 P006", MessageIDs(Save("evDateTime=20261215100000")(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/AgentID=2")(1)))
+        Assert.Equal("2|Y", Query("SELECT AgentID || '|' || Approve FROM Lon_tValuerMst"))
+    End Sub
 End Class

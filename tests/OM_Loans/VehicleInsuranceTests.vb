@@ -48,4 +48,16 @@ Public Class VehicleInsuranceTests
         Assert.Equal("Ravi Kumar", Field(strReply, "SAM_tDSAgentMst/AgentName"))
         Assert.Contains("AssetID=""VEH-001""", Field(strReply, "SAM_tDSAgentMst/DSADet_GrdXml"))
     End Sub
+
+    <Fact>
+    Public Sub AgentAndVehiclesAreThoseOfTheBranchOfTheRequest()
+        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
+        [Call]("OM_DSAgentCreation", "FnSetToDB", Request("dsagent_new.xml"), "false")
+        [Call]("OM_DSAgentCreation", "FnSetToDB", Request("dsagent_new.xml", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName=Mysuru Freight", "SAM_tDSAgentMst/PAN=ZZZZZ9999Z"), "false")
+        Save()
+        Save("evBrId=02", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/Chasisno=MA1XY0000Z0002")
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("vehinsur_new.xml", "evOprtnTag=M", "evBrId=02", "SAM_tDSAgentMst/BrID=02"))(1)
+        Assert.Equal("Mysuru Freight", Field(strReply, "SAM_tDSAgentMst/AgentName"))
+        Assert.DoesNotContain("BrID=""01""", Field(strReply, "SAM_tDSAgentMst/DSADet_GrdXml"))
+    End Sub
 End Class
