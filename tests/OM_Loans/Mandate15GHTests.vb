@@ -47,10 +47,7 @@ Public Class Mandate15GHTests
 
     <Fact>
     Public Sub MandateIsOpenedInTheBranchOfTheRequest()
-        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
-        Save()
-        Save("evBrId=02", "Lon_tNachmandate/BrID=02", "Lon_tNachmandate/Debitamt=999")
-        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("15gh_new.xml", "evOprtnTag=M", "evBrId=02", "Lon_tNachmandate/BrID=02", "Lon_tNachmandate/Debitamt="))(1)
+        Dim strReply As String = OpenedInBranch02(Scr, "15gh_new.xml", "Lon_tNachmandate", "Lon_tNachmandate/Debitamt=999")
         Assert.Equal("999", Field(strReply, "Lon_tNachmandate/Debitamt"))
         Assert.DoesNotContain("BrID=""01""", Field(strReply, "Lon_tNachmandate/DSADet_GrdXml"))
     End Sub

@@ -57,19 +57,13 @@ Public Class ServtaxAgentTests
 
     <Fact>
     Public Sub AgentIsOpenedInTheBranchOfTheRequest()
-        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
-        Save("SAM_tDSAgentMst/AgentName=Nirmala Agencies Pvt")
-        Save("evBrId=02", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName=Mysuru Freight")
-        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("servtax_new.xml", "evOprtnTag=M", "evBrId=02", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName="))(1)
+        Dim strReply As String = OpenedInBranch02(Scr, "servtax_new.xml", "SAM_tDSAgentMst", "SAM_tDSAgentMst/AgentName=Mysuru Freight")
         Assert.Equal("02|Mysuru Freight", Field(strReply, "SAM_tDSAgentMst/BrID") & "|" & Field(strReply, "SAM_tDSAgentMst/AgentName"))
     End Sub
 
     <Fact>
     Public Sub RenumberedAgentWaitsUnderTheNumberGiven()
-        Save()
-        Save("evOprtnTag=R", "evUsrId=CHECKER")
-        Assert.Equal("P010 P006", MessageIDs(Save("evDateTime=20261215100000")(1)))
-        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/AgentID=2")(1)))
+        Assert.Equal("P010 P006 | P003", RenumberedAndApproved(Scr, "servtax_new.xml", "SAM_tDSAgentMst/AgentID"))
         Assert.Equal("2|Y", Query("SELECT AgentID || '|' || Approve FROM SAM_tSerTaxMst"))
     End Sub
 End Class

@@ -54,10 +54,7 @@ Public Class ULInsuranceTests
 
     <Fact>
     Public Sub RenumberedFileWaitsUnderTheNumberGivenAndARefusedSaveLeavesNothingWaiting()
-        Save()
-        Save("evOprtnTag=R", "evUsrId=CHECKER")
-        Assert.Equal("P010 P006", MessageIDs(Save("evDateTime=20261215100000")(1)))
-        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/FileNumber=2")(1)))
+        Assert.Equal("P010 P006 | P003", RenumberedAndApproved(Scr, "ulinsurance_new.xml", "SAM_tDSAgentMst/FileNumber"))
         Assert.Equal("91", MessageIDs(Save("evDateTime=20261215110000", "SAM_tDSAgentMst/FileNumber=2", "SAM_tDSAgentMst/CusName=Intruder")(1)))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
         Assert.Equal("2|Meera Iyer|Y", Query("SELECT FileNumber || '|' || CusName || '|' || Approve FROM Lon_tULInsuranceDet"))

@@ -42,20 +42,14 @@ Public Class ValuerTests
 
     <Fact>
     Public Sub ValuerIsOpenedInTheBranchOfTheRequest()
-        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
-        Save()
-        Save("evBrId=02", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName=Mysuru Valuers", "SAM_tDSAgentMst/PAN=ZZZZZ9999Z")
-        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("valuer_new.xml", "evOprtnTag=M", "evBrId=02", "SAM_tDSAgentMst/BrID=02"))(1)
+        Dim strReply As String = OpenedInBranch02(Scr, "valuer_new.xml", "SAM_tDSAgentMst", "SAM_tDSAgentMst/AgentName=Mysuru Valuers", "SAM_tDSAgentMst/PAN=ZZZZZ9999Z")
         Assert.Equal("Mysuru Valuers", Field(strReply, "SAM_tDSAgentMst/AgentName"))
         Assert.DoesNotContain("BrID=""01""", Field(strReply, "SAM_tDSAgentMst/DSADet_GrdXml"))
     End Sub
 
     <Fact>
     Public Sub RenumberedValuerWaitsUnderTheNumberGiven()
-        Save()
-        Save("evOprtnTag=R", "evUsrId=CHECKER")
-        Assert.Equal("P010 P006", MessageIDs(Save("evDateTime=20261215100000")(1)))
-        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/AgentID=2")(1)))
+        Assert.Equal("P010 P006 | P003", RenumberedAndApproved(Scr, "valuer_new.xml", "SAM_tDSAgentMst/AgentID"))
         Assert.Equal("2|Y", Query("SELECT AgentID || '|' || Approve FROM Lon_tValuerMst"))
     End Sub
 End Class
