@@ -38,8 +38,14 @@ Public Class DAL_DSAgentCreation
                           "@ID", strKeyID, "@Br", FnRequestBrID(), "@Cat", FnRequestCategory())
     End Function
 
+    ''' <summary>
+    ''' The agent @ID of branch @Br and category @Cat (any category when @Cat is "").
+    ''' </summary>
     Private Const AgentWhere As String = " WHERE AgentID = @ID AND BrID = @Br AND (@Cat = '' OR Category = @Cat) ORDER BY Category"
 
+    ''' <summary>
+    ''' The Category of the request's agent, "" when it names none.
+    ''' </summary>
     Private Function FnRequestCategory() As String
         Return WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnRequestValue("SAM_tDSAgentMst", "Category")
     End Function
