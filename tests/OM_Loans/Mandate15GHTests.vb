@@ -44,4 +44,11 @@ Public Class Mandate15GHTests
         Save("evOprtnTag=A", "evUsrId=CHECKER", "Lon_tNachmandate/Debitamt=2200")
         Assert.Equal("2200|Y", Query("SELECT Debitamt || '|' || Status FROM Lon_tNachmandate"))
     End Sub
+
+    <Fact>
+    Public Sub MandateIsOpenedInTheBranchOfTheRequest()
+        Dim strReply As String = OpenedInBranch02(Scr, "15gh_new.xml", "Lon_tNachmandate", "Lon_tNachmandate/Debitamt=999")
+        Assert.Equal("999", Field(strReply, "Lon_tNachmandate/Debitamt"))
+        Assert.DoesNotContain("BrID=""01""", Field(strReply, "Lon_tNachmandate/DSADet_GrdXml"))
+    End Sub
 End Class

@@ -39,4 +39,17 @@ Public Class ValuerTests
         Assert.Equal("V002", MessageIDs(Save("evDateTime=20261215100000", "SAM_tDSAgentMst/AgentID=2")(1)))
         Assert.Equal("1", Query("SELECT COUNT(*) FROM Lon_tValuerMst"))
     End Sub
+
+    <Fact>
+    Public Sub ValuerIsOpenedInTheBranchOfTheRequest()
+        Dim strReply As String = OpenedInBranch02(Scr, "valuer_new.xml", "SAM_tDSAgentMst", "SAM_tDSAgentMst/AgentName=Mysuru Valuers", "SAM_tDSAgentMst/PAN=ZZZZZ9999Z")
+        Assert.Equal("Mysuru Valuers", Field(strReply, "SAM_tDSAgentMst/AgentName"))
+        Assert.DoesNotContain("BrID=""01""", Field(strReply, "SAM_tDSAgentMst/DSADet_GrdXml"))
+    End Sub
+
+    <Fact>
+    Public Sub RenumberedValuerWaitsUnderTheNumberGiven()
+        Assert.Equal("P010 P006 | P003", RenumberedAndApproved(Scr, "valuer_new.xml", "SAM_tDSAgentMst/AgentID"))
+        Assert.Equal("2|Y", Query("SELECT AgentID || '|' || Approve FROM Lon_tValuerMst"))
+    End Sub
 End Class
