@@ -7,7 +7,7 @@ Public Module LoanSteps
     ''' answers the reply of opening it (M) in branch 02. strTable is the screen's table.
     ''' </summary>
     Public Function OpenedInBranch02(ByVal strScreen As String, ByVal strFile As String, ByVal strTable As String, ParamArray arrSet02() As String) As String
-        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
+        Query("INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('02', 'Mysuru')")
         [Call](strScreen, "FnSetToDB", Request(strFile), "false")
         [Call](strScreen, "FnSetToDB", Request(strFile, {"evBrId=02", strTable & "/BrID=02"}.Concat(arrSet02).ToArray()), "false")
         Return [Call](strScreen, "FnFetchFrmDB", Request(strFile, "evOprtnTag=M", "evBrId=02", strTable & "/BrID=02"))(1)

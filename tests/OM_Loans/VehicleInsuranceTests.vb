@@ -51,7 +51,7 @@ Public Class VehicleInsuranceTests
 
     <Fact>
     Public Sub AgentAndVehiclesAreThoseOfTheBranchOfTheRequest()
-        Query("INSERT INTO SAM_tBrMst VALUES ('02', 'Mysuru')")
+        Query("INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('02', 'Mysuru')")
         [Call]("OM_DSAgentCreation", "FnSetToDB", Request("dsagent_new.xml"), "false")
         [Call]("OM_DSAgentCreation", "FnSetToDB", Request("dsagent_new.xml", "SAM_tDSAgentMst/BrID=02", "SAM_tDSAgentMst/AgentName=Mysuru Freight", "SAM_tDSAgentMst/PAN=ZZZZZ9999Z"), "false")
         Save()
