@@ -150,3 +150,23 @@ CREATE TABLE IF NOT EXISTS SAM_tEmpDependent (
 CREATE TABLE IF NOT EXISTS SAM_tEmpLanguage (
     EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Language TEXT, CanRead TEXT, CanWrite TEXT, CanSpeak TEXT,
     PRIMARY KEY (EmpNo, SlNo));
+
+-- An employee's tax schedules and loans (OM_IncomeTax and OM__ProfessionalTax: SAM_tEmpIncomeTax;
+-- OM_ProfessionalTax: SAM_tEmpProfTax; OM_HouseLoan and OM_LoanMaster: SAM_tEmpLoan). A record is
+-- kept per employee (EmpNo) and number, one row per state in Approve: N new and waiting for approval,
+-- M a change waiting beside the approved row, Y approved. The monthly pay run deducts the approved
+-- rows: MonDed (income tax a month) with Balance, InstalAmount (professional tax an instalment), and
+-- InsAmount (loan instalment a month) with BalAmount (what is still owed).
+CREATE TABLE IF NOT EXISTS SAM_tEmpIncomeTax (
+    EmpNo TEXT NOT NULL, TaxID TEXT NOT NULL, Approve TEXT NOT NULL, BranchID TEXT, StDt TEXT, EndDt TEXT,
+    MonDed TEXT, Balance TEXT, CurrnInst TEXT, TotInst TEXT,
+    PRIMARY KEY (EmpNo, TaxID, Approve));
+CREATE TABLE IF NOT EXISTS SAM_tEmpProfTax (
+    EmpNo TEXT NOT NULL, ProfTaxID TEXT NOT NULL, Approve TEXT NOT NULL, BranchID TEXT, FromDt TEXT, ToDt TEXT,
+    TaxAmount TEXT, PayMode TEXT, NoOfInstal TEXT, InstalAmount TEXT,
+    PRIMARY KEY (EmpNo, ProfTaxID, Approve));
+CREATE TABLE IF NOT EXISTS SAM_tEmpLoan (
+    EmpNo TEXT NOT NULL, LoanID TEXT NOT NULL, Approve TEXT NOT NULL, BranchID TEXT, LoanType TEXT, TransDt TEXT,
+    LoanAmount TEXT, BalAmount TEXT, RtInt TEXT, TotInstall TEXT, CurInstall TEXT, InsAmount TEXT,
+    RestInsAmt TEXT, FrstInt TEXT, StartDt TEXT, EndDt TEXT,
+    PRIMARY KEY (EmpNo, LoanID, Approve));
