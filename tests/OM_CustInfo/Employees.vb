@@ -3,6 +3,6 @@
 ''' </summary>
 Public Module Employees
     Public Sub AddEmployees()
-        Query("INSERT INTO SAM_tEmpMaster (EmpNo, BranchId, EmpName, Approve) VALUES ('E001', '01', 'Anil Sharma', 'Y'), ('E002', '01', 'Meena Iyer', 'Y')")
+        Query("INSERT INTO SAM_tEmpMaster (EmpNo, BranchId, EmpName, Approve) VALUES ('R1', '01', 'Meena Iyer', 'Y'), ('R2', '01', 'Anil Sharma', 'Y')")
     End Sub
 End Module

@@ -24,7 +24,7 @@ Public Class IncomeTaxTests
         Assert.Equal("TaxID1", Field(Fetch("evOprtnTag=N", "TBLCONTROL/TaxID=")(1), "TBLCONTROL/TaxID"))
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P020", arrRes(0) & "|" & MessageIDs(arrRes(1)))
-        Assert.Equal("N|2500", Query("SELECT Approve || '|' || MonDed FROM SAM_tEmpIncomeTax WHERE EmpNo = 'E001' AND TaxID = 'TaxID1'"))
+        Assert.Equal("N|2500", Query("SELECT Approve || '|' || MonDed FROM SAM_tEmpIncomeTax WHERE EmpNo = 'R1' AND TaxID = 'TaxID1'"))
         Assert.Equal("2500", Field(Fetch("evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=1", "TBLCONTROL/MonDed=")(1), "TBLCONTROL/MonDed"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1")(1)))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
@@ -36,8 +36,8 @@ Public Class IncomeTaxTests
     Public Sub NewSchedulesAreNumberedInTurn()
         Save()
         Assert.Equal("TaxID2", Field(Fetch("evOprtnTag=N")(1), "TBLCONTROL/TaxID"))
-        Save("evDateTime=20261215100000", "TBLCONTROL/EmpNo=E002", "TBLCONTROL/DEmpNo=Meena Iyer")
-        Assert.Equal("E001 TaxID1|E002 TaxID2", Query("SELECT group_concat(EmpNo || ' ' || TaxID, '|') FROM SAM_tEmpIncomeTax"))
+        Save("evDateTime=20261215100000", "TBLCONTROL/EmpNo=R2", "TBLCONTROL/DEmpNo=Anil Sharma")
+        Assert.Equal("R1 TaxID1|R2 TaxID2", Query("SELECT group_concat(EmpNo || ' ' || TaxID, '|') FROM SAM_tEmpIncomeTax"))
     End Sub
 
     <Fact>
@@ -54,7 +54,7 @@ Public Class IncomeTaxTests
 
     <Fact>
     Public Sub UnknownEmployeeIsRefused()
-        Dim arrRes() As String = Save("TBLCONTROL/EmpNo=E999")
+        Dim arrRes() As String = Save("TBLCONTROL/EmpNo=R999")
         Assert.Equal("0", arrRes(0))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM SAM_tEmpIncomeTax"))
     End Sub
@@ -64,6 +64,6 @@ Public Class IncomeTaxTests
         Dim arrRes() As String = [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml"), "false")
         Assert.Equal("-1", arrRes(0))
         [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml", "evOprtnTag=A", "evUsrId=CHECKER"), "false")
-        Assert.Equal("E002|TaxID1|Y", Query("SELECT EmpNo || '|' || TaxID || '|' || Approve FROM SAM_tEmpIncomeTax"))
+        Assert.Equal("R2|TaxID1|Y", Query("SELECT EmpNo || '|' || TaxID || '|' || Approve FROM SAM_tEmpIncomeTax"))
     End Sub
 End Class

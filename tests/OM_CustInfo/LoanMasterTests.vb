@@ -25,7 +25,7 @@ Public Class LoanMasterTests
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P020", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1")(1)))
-        Assert.Equal("VEH|5000|120000|Y", Query("SELECT LoanType || '|' || InsAmount || '|' || BalAmount || '|' || Approve FROM SAM_tEmpLoan WHERE EmpNo = 'E001' AND LoanID = '1'"))
+        Assert.Equal("VEH|5000|120000|Y", Query("SELECT LoanType || '|' || InsAmount || '|' || BalAmount || '|' || Approve FROM SAM_tEmpLoan WHERE EmpNo = 'R1' AND LoanID = '1'"))
         arrRes = Fetch("evOprtnTag=M", "TBLCONTROL/FrstIns=", "TBLCONTROL/Outstd=")
         Assert.Equal("-1|5000|120000", arrRes(0) & "|" & Field(arrRes(1), "TBLCONTROL/FrstIns") & "|" & Field(arrRes(1), "TBLCONTROL/Outstd"))
     End Sub
@@ -38,15 +38,15 @@ Public Class LoanMasterTests
         Assert.Contains("Already Loan Available", arrRes(1))
         Assert.Equal("0", CStr([Call]("OM_HouseLoan", "FnFetchFrmDB", Request("houseloan_new.xml", "evOprtnTag=N", "TBLCONTROL/LoanType=VEH"))(0)))
         Assert.Equal("-1", Fetch("evOprtnTag=N", "TBLCONTROL/LnType=EDU")(0))
-        Assert.Equal("-1", Fetch("evOprtnTag=N", "TBLCONTROL/EmpNo=E002")(0))
+        Assert.Equal("-1", Fetch("evOprtnTag=N", "TBLCONTROL/EmpNo=R2")(0))
     End Sub
 
     <Fact>
     Public Sub BothLoanScreensNumberFromOneSequence()
         Save()
         Assert.Equal("2", Field([Call]("OM_HouseLoan", "FnFetchFrmDB", Request("houseloan_new.xml", "evOprtnTag=N"))(1), "TBLCONTROL/LoanID"))
-        Save("evDateTime=20261215100000", "TBLCONTROL/EmpNo=E002", "TBLCONTROL/DEmpNo=Meena Iyer")
-        Assert.Equal("E001 1|E002 2", Query("SELECT group_concat(EmpNo || ' ' || LoanID, '|') FROM SAM_tEmpLoan"))
+        Save("evDateTime=20261215100000", "TBLCONTROL/EmpNo=R2", "TBLCONTROL/DEmpNo=Anil Sharma")
+        Assert.Equal("R1 1|R2 2", Query("SELECT group_concat(EmpNo || ' ' || LoanID, '|') FROM SAM_tEmpLoan"))
     End Sub
 
     <Fact>

@@ -12,8 +12,6 @@ Namespace DAL_CustInfo
 ''' </summary>
 Public MustInherit Class clsDAL_EmpDeduction
     Inherits clsDAL_CustomerMaster
-    Protected ReadOnly objDedTxn As New DAComCon
-    Protected ReadOnly objDedTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
     Private ReadOnly objDedSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
     Protected ReadOnly TableName As String
     Private ReadOnly NumCol, SeqPurpose, Prefix As String
@@ -41,7 +39,7 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' names them, with a column for the state.
     ''' </summary>
     Protected Function FnRow(ByVal strXML As String) As DataRow
-        Dim dtRow As DataTable = objDedTdll.FnXMLTableToDS(strXML, "TBLCONTROL").Tables(0)
+        Dim dtRow As DataTable = objTdll.FnXMLTableToDS(strXML, "TBLCONTROL").Tables(0)
         If arrColMap IsNot Nothing Then
             For i As Integer = 0 To arrColMap.GetUpperBound(0)
                 If dtRow.Columns.Contains(arrColMap(i, 0)) Then dtRow.Columns(arrColMap(i, 0)).ColumnName = arrColMap(i, 1)
@@ -55,7 +53,7 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' The number of rows of the record in one of the states strStates (e.g. "NM").
     ''' </summary>
     Private Function FnCount(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String, ByVal strStates As String) As Long
-        Return CLng(objDedTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere & " AND instr(@States, Approve) > 0",
+        Return CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere & " AND instr(@States, Approve) > 0",
                                              "@Emp", strEmpNo, "@Num", strNum, "@States", strStates))
     End Function
 
@@ -65,7 +63,7 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' </summary>
     Private Function FnTakeNumber(ByVal strUnqID As String, ByVal strShown As String) As String
         Dim strNum As String = If(strShown.StartsWith(Prefix), strShown.Substring(Prefix.Length), strShown)
-        Return Prefix & objDedTdll.FnXMLToDS(objDedSeq.SetNextValue(strUnqID, strNum, SeqPurpose, "", "")).Tables(0).Rows(0)("Value")
+        Return Prefix & objTdll.FnXMLToDS(objDedSeq.SetNextValue(strUnqID, strNum, SeqPurpose, "", "")).Tables(0).Rows(0)("Value")
     End Function
 
     ''' <summary>
@@ -73,12 +71,12 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' from the sequence; "-1" with that number, or "0" when the employee is not in SAM_tEmpMaster.
     ''' </summary>
     Protected Function FnInsertNew(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strXML As String) As String()
-        If CLng(objDedTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tEmpMaster WHERE EmpNo = @Emp", "@Emp", strEmpNo)) = 0 Then Return DAComCon.FuncResult("0")
+        If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tEmpMaster WHERE EmpNo = @Emp", "@Emp", strEmpNo)) = 0 Then Return DAComCon.FuncResult("0")
         Dim drRow As DataRow = FnRow(strXML)
         drRow("EmpNo") = strEmpNo
         drRow(NumCol) = FnTakeNumber(strUnqID, drRow(NumCol))
         drRow("Approve") = "N"
-        objDedTxn.FuncInsertRow(strUnqID, TableName, drRow)
+        objTxn.FuncInsertRow(strUnqID, TableName, drRow)
         Return DAComCon.FuncResult("-1", drRow(NumCol))
     End Function
 
@@ -88,14 +86,14 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' employee has no such record.
     ''' </summary>
     Protected Function FnChange(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String, ByVal strXML As String) As String()
-        Dim objState As Object = objDedTxn.FuncExecScalar(strUnqID, "SELECT Approve FROM " & TableName & KeyWhere & " AND Approve <> 'Y'", "@Emp", strEmpNo, "@Num", strNum)
+        Dim objState As Object = objTxn.FuncExecScalar(strUnqID, "SELECT Approve FROM " & TableName & KeyWhere & " AND Approve <> 'Y'", "@Emp", strEmpNo, "@Num", strNum)
         If objState Is Nothing AndAlso FnCount(strUnqID, strEmpNo, strNum, "Y") = 0 Then Return DAComCon.FuncResult("0")
         Dim drRow As DataRow = FnRow(strXML)
         drRow("EmpNo") = strEmpNo
         drRow(NumCol) = strNum
         drRow("Approve") = If(objState, "M")
         FnDropWaiting(strUnqID, strEmpNo, strNum)
-        objDedTxn.FuncInsertRow(strUnqID, TableName, drRow)
+        objTxn.FuncInsertRow(strUnqID, TableName, drRow)
         Return DAComCon.FuncResult("-1")
     End Function
 
@@ -106,8 +104,8 @@ Public MustInherit Class clsDAL_EmpDeduction
     Protected Function FnApproveWaiting(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String, Optional ByVal strXML As String = Nothing) As String()
         If FnCount(strUnqID, strEmpNo, strNum, "NM") = 0 Then Return DAComCon.FuncResult("0")
         If strXML IsNot Nothing Then FnChange(strUnqID, strEmpNo, strNum, strXML)
-        objDedTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve = 'Y'", "@Emp", strEmpNo, "@Num", strNum)
-        objDedTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'Y'" & KeyWhere, "@Emp", strEmpNo, "@Num", strNum)
+        objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve = 'Y'", "@Emp", strEmpNo, "@Num", strNum)
+        objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'Y'" & KeyWhere, "@Emp", strEmpNo, "@Num", strNum)
         Return DAComCon.FuncResult("-1")
     End Function
 
@@ -124,7 +122,7 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' when a row was dropped, else "0".
     ''' </summary>
     Protected Function FnDropWaiting(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String) As String()
-        Dim intRows As Integer = objDedTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve <> 'Y'", "@Emp", strEmpNo, "@Num", strNum)
+        Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve <> 'Y'", "@Emp", strEmpNo, "@Num", strNum)
         Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 
@@ -132,7 +130,7 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' "-1" with the approved record strNum of the employee as DataSet XML (its columns also under
     ''' the screen's names), while nothing of it waits for approval; else "0".
     ''' </summary>
-    Protected Function FnFetch(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String) As String()
+    Protected Function FnFetchApproved(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String) As String()
         If FnCount(strUnqID, strEmpNo, strNum, "NM") > 0 Then Return DAComCon.FuncResult("0")
         Dim strCols As String = "*"
         If arrColMap IsNot Nothing Then
@@ -140,9 +138,16 @@ Public MustInherit Class clsDAL_EmpDeduction
                 strCols &= ", " & arrColMap(i, 1) & " AS " & arrColMap(i, 0)
             Next
         End If
-        Dim dsRec As DataSet = objDedTxn.FuncGetDataSet(strUnqID, "SELECT " & strCols & " FROM " & TableName & KeyWhere & " AND Approve = 'Y'", "@Emp", strEmpNo, "@Num", strNum)
-        If dsRec.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
-        Return DAComCon.FuncResult("-1", objDedTdll.FnDSToXML(dsRec))
+        Return FnFetch(strUnqID, "SELECT " & strCols & " FROM " & TableName & KeyWhere & " AND Approve = 'Y'", "@Emp", strEmpNo, "@Num", strNum)
+    End Function
+
+    ''' <summary>
+    ''' Removes the approval queue entry HDU_PK_ID = strPKID, before the screen applies the approval:
+    ''' "-1"; "0" when there is none.
+    ''' </summary>
+    Public Function FnDelAuthRec(ByVal strUnqID As String, ByVal strPKID As String) As String()
+        Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", strPKID)
+        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 End Class
 End Namespace

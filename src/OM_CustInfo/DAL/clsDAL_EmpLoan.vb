@@ -29,17 +29,17 @@ Public MustInherit Class clsDAL_EmpLoan
     ''' already (approved or waiting), else "N".
     ''' </summary>
     Public Function Fnloanvalid(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strLoanType As String) As String()
-        Dim dsHas As DataSet = objDedTxn.FuncGetDataSet(strUnqID, "SELECT CASE WHEN EXISTS (SELECT 1 FROM " & TableName & " WHERE EmpNo = @Emp AND LoanType = @Type) THEN 'Y' ELSE 'N' END AS LoanExists",
+        Dim dsHas As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT CASE WHEN EXISTS (SELECT 1 FROM " & TableName & " WHERE EmpNo = @Emp AND LoanType = @Type) THEN 'Y' ELSE 'N' END AS LoanExists",
                                                         "@Emp", strEmpNo, "@Type", strLoanType)
-        Return DAComCon.FuncResult("-1", objDedTdll.FnDSToXML(dsHas))
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsHas))
     End Function
 
     ''' <summary>
     ''' The loan screens' reject (strRtrnMsg "R"): drops what of the screen's loan waits for approval,
     ''' "-1" when something was dropped. Other calls are the customer master's.
     ''' </summary>
-    Public Shadows Function FuncCUS_sUPDCusMst(ByVal strUnqID As String, ByVal strXML As String, ByVal AllowOverride As String, ByVal strRtrnMsg As String,
-                                               ByVal strRtrnPrcd As String, ByVal strOprtn As String, ByVal strCaption As String) As String()
+    Public Overrides Function FuncCUS_sUPDCusMst(ByVal strUnqID As String, ByVal strXML As String, ByVal AllowOverride As Object, ByVal strRtrnMsg As String,
+                                                 ByVal strRtrnPrcd As String, ByVal strOprtn As String, Optional ByVal strCaption As String = "") As String()
         If strRtrnMsg <> "R" Then Return MyBase.FuncCUS_sUPDCusMst(strUnqID, strXML, AllowOverride, strRtrnMsg, strRtrnPrcd, strOprtn, strCaption)
         Dim drRow As DataRow = FnRow(strXML)
         Return FnDropWaiting(strUnqID, drRow("EmpNo"), drRow("LoanID"))

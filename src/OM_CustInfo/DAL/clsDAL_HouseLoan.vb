@@ -19,7 +19,7 @@ Public Class clsDAL_HouseLoan
     ''' InsAmount, RestInsAmt, StartDt, EndDt, TransDt), or "0" when there is none or it waits.
     ''' </summary>
     Public Function FnFetchHBLLoanDetl(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strLoanID As String) As String()
-        Return FnFetch(strUnqID, strEmpNo, strLoanID)
+        Return FnFetchApproved(strUnqID, strEmpNo, strLoanID)
     End Function
 
     ''' <summary>

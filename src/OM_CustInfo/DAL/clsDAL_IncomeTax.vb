@@ -32,7 +32,7 @@ Public Class clsDAL_IncomeTax
     ''' "0" when there is none or it waits for approval.
     ''' </summary>
     Public Function FnFetchIncomeTax(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strTaxID As String) As String()
-        Return FnFetch(strUnqID, strEmpNo, strTaxID)
+        Return FnFetchApproved(strUnqID, strEmpNo, strTaxID)
     End Function
 End Class
 End Namespace

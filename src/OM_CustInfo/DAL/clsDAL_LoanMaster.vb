@@ -25,7 +25,7 @@ Public Class clsDAL_LoanMaster
     ''' FrstIns, RstIns, FrstInt, StrDt, EndDt, CurIns, TransDt), or "0" when there is none or it waits.
     ''' </summary>
     Public Function FnFetchLoanDetl(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strLoanID As String) As String()
-        Return FnFetch(strUnqID, strEmpNo, strLoanID)
+        Return FnFetchApproved(strUnqID, strEmpNo, strLoanID)
     End Function
 
     ''' <summary>

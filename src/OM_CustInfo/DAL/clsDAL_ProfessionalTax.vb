@@ -32,7 +32,7 @@ Public Class clsDAL_ProfessionalTax
     ''' NoOfInstal, InstalAmount), or "0" when there is none or it waits for approval.
     ''' </summary>
     Public Function FnFetchprofTax(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strProfTaxID As String) As String()
-        Return FnFetch(strUnqID, strEmpNo, strProfTaxID)
+        Return FnFetchApproved(strUnqID, strEmpNo, strProfTaxID)
     End Function
 End Class
 End Namespace
