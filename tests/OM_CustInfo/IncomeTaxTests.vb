@@ -64,6 +64,6 @@ Public Class IncomeTaxTests
         Dim arrRes() As String = [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml"), "false")
         Assert.Equal("-1", arrRes(0))
         [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml", "evOprtnTag=A", "evUsrId=CHECKER"), "false")
-        Assert.Equal("R2|TaxID1|Y", Query("SELECT EmpNo || '|' || TaxID || '|' || Approve FROM SAM_tEmpIncomeTax"))
+        Assert.Equal("R2|TaxID2|Y", Query("SELECT EmpNo || '|' || TaxID || '|' || Approve FROM SAM_tEmpIncomeTax"))
     End Sub
 End Class
