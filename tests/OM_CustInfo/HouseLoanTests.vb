@@ -19,7 +19,7 @@ Public Class HouseLoanTests
     Public Sub LoanSavedApprovedAndFetched()
         Assert.Equal("P020", MessageIDs(Save()(1)))
         Assert.Equal("HBL|N", Query("SELECT LoanType || '|' || Approve FROM SAM_tEmpLoan WHERE EmpNo = 'R1' AND LoanID = '2'"))
-        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1")(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3")(1)))
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("houseloan_new.xml", "evOprtnTag=V", "TBLCONTROL/InsAmount=", "TBLCONTROL/BalAmount="))
         Assert.Equal("-1|10000|1200000", arrRes(0) & "|" & Field(arrRes(1), "TBLCONTROL/InsAmount") & "|" & Field(arrRes(1), "TBLCONTROL/BalAmount"))
     End Sub

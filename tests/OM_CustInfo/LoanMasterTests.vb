@@ -24,7 +24,7 @@ Public Class LoanMasterTests
         Assert.Equal("1", Field(Fetch("evOprtnTag=N", "TBLCONTROL/LoanID=")(1), "TBLCONTROL/LoanID"))
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P020", arrRes(0) & "|" & MessageIDs(arrRes(1)))
-        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1")(1)))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3")(1)))
         Assert.Equal("VEH|5000|120000|Y", Query("SELECT LoanType || '|' || InsAmount || '|' || BalAmount || '|' || Approve FROM SAM_tEmpLoan WHERE EmpNo = 'R1' AND LoanID = '1'"))
         arrRes = Fetch("evOprtnTag=M", "TBLCONTROL/FrstIns=", "TBLCONTROL/Outstd=")
         Assert.Equal("-1|5000|120000", arrRes(0) & "|" & Field(arrRes(1), "TBLCONTROL/FrstIns") & "|" & Field(arrRes(1), "TBLCONTROL/Outstd"))
@@ -52,7 +52,7 @@ Public Class LoanMasterTests
     <Fact>
     Public Sub ChangeWaitsUntilApproval()
         Save()
-        Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1")
+        Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3")
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/Outstd=100000")(1)))
         Assert.Equal("Y 120000|M 100000", Query("SELECT group_concat(Approve || ' ' || BalAmount, '|') FROM SAM_tEmpLoan"))
         Assert.Equal("V017", MessageIDs(Fetch("evOprtnTag=M")(1)))
