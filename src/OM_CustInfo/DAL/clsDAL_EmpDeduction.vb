@@ -54,7 +54,7 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' </summary>
     Private Function FnCount(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String, ByVal strStates As String) As Long
         Return CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere & " AND instr(@States, Approve) > 0",
-                                             "@Emp", strEmpNo, "@Num", strNum, "@States", strStates))
+                                          "@Emp", strEmpNo, "@Num", strNum, "@States", strStates))
     End Function
 
     ''' <summary>

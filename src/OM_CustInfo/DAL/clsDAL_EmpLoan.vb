@@ -30,7 +30,7 @@ Public MustInherit Class clsDAL_EmpLoan
     ''' </summary>
     Public Function Fnloanvalid(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strLoanType As String) As String()
         Dim dsHas As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT CASE WHEN EXISTS (SELECT 1 FROM " & TableName & " WHERE EmpNo = @Emp AND LoanType = @Type) THEN 'Y' ELSE 'N' END AS LoanExists",
-                                                        "@Emp", strEmpNo, "@Type", strLoanType)
+                                                     "@Emp", strEmpNo, "@Type", strLoanType)
         Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsHas))
     End Function
 
