@@ -271,11 +271,11 @@ Public Class OM_EmpLeave
             ElseIf strOPRTN = "R" Then
                 tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strtxnflag = "Y"
-                strRejRet = objuna.FnReject(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
+                strRejRet = objuna.FnReject(strUnqID, StrMnuId, StrEmpNo + "|" + dsRtn.Tables("SAM_tEmpLeave").Rows(0)("DEmpNo") + "|" + StrBrId + "|" + StrLvID, StrOprBrId)
                 If strRejRet(0) = "-1" Then
                     strAppFlg = "R"
                     strEditFlg = "N"
-                    If strLclRet(0) <> "-1" Then StrCommitFld = "0"
+                    If strRejRet(0) <> "-1" Then StrCommitFld = "0"
                     If StrCommitFld = "-1" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "Process", objTDll.FNReadResource("P004", strlang, "MSG"), "")
                         StrRet(0) = "-1"

@@ -61,4 +61,11 @@ Public Class EmpLeaveTests
         Assert.Equal("0", Save("evOprtnTag=MC", Taken)(0))
         Assert.Equal("30", Query("SELECT GrantDays FROM SAM_tEmpLeaveDetl"))
     End Sub
+
+    <Fact>
+    Public Sub RejectRemovesTheWaitingSaveFromTheQueue()
+        Save()
+        Dim arrRes() As String = Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("-1 P004 0", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+    End Sub
 End Class
