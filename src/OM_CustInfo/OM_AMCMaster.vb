@@ -729,7 +729,7 @@ Public Class OM_AMCMaster
                 ' AcctStat "L" and "Y" block modification. Any other status copies the stored
                 ' values onto the TBLCONTROL row for editing.
                 If dsMD.Tables(0).Rows(0).Item("AcctStat") = "L" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Account Not Available</MSGVALUE></Process></ERRMSG>"
 
                     objtxn.FuncCommitTransaction(strUnqID)
@@ -739,7 +739,7 @@ Public Class OM_AMCMaster
 
 
                 ElseIf dsMD.Tables(0).Rows(0).Item("AcctStat") = "Y" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Approved Records Cannot be Modified</MSGVALUE></Process></ERRMSG>"
 
                     objtxn.FuncCommitTransaction(strUnqID)
@@ -796,7 +796,7 @@ Public Class OM_AMCMaster
                 ' Only a stored Approve value of "N" blocks viewing. Every other value loads the
                 ' record with the same column mapping as the modify fetch.
                 If dsAdd.Tables(0).Rows(0).Item("Approve") = "N" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>UnApproved Records Cannot Be Viewed</MSGVALUE></Process></ERRMSG>"
 
                     objtxn.FuncCommitTransaction(strUnqID)
@@ -841,7 +841,7 @@ Public Class OM_AMCMaster
                 ' only four fields are copied, from the table named "table", into the first screen
                 ' table.
                 If dsAdd.Tables(0).Rows(0).Item("AssetDesc") = "Y" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Account Already Exists</MSGVALUE></Process></ERRMSG>"
 
                     objtxn.FuncCommitTransaction(strUnqID)

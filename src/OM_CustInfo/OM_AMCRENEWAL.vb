@@ -394,13 +394,13 @@ Public Class OM_AMCRENEWAL
                 Dim strSelectDs As New DataSet
                 strSelectDs = objTDll.FnXMLToDS(StrRet(1), "")
                 If strSelectDs.Tables(0).Rows(0).Item("AcctStat") = "L" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Account Not Available</MSGVALUE></Process></ERRMSG>"
                     objtxn.FuncCommitTransaction(strUnqID)
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                     Return strLclRet
                 ElseIf strSelectDs.Tables(0).Rows(0).Item("AcctStat") = "Y" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Approved Records Cannot be Modified</MSGVALUE></Process></ERRMSG>"
                     objtxn.FuncCommitTransaction(strUnqID)
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -438,7 +438,7 @@ Public Class OM_AMCRENEWAL
                 Dim strSelectDs As New DataSet
                 strSelectDs = objTDll.FnXMLToDS(StrRet(1), "")
                 If strSelectDs.Tables(0).Rows(0).Item("Approve") = "N" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>UnApproved Records Cannot Be Viewed</MSGVALUE></Process></ERRMSG>"
                     objtxn.FuncCommitTransaction(strUnqID)
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

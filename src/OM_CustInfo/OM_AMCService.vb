@@ -500,14 +500,14 @@ Public Class OM_AMCService
                 ' already approved. Both return before the screen is filled, after committing on
                 ' the key, and leave dsRtn as posted.
                 If dsAcctSt.Tables(0).Rows(0).Item("AcctStat") = "L" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Account Not Available</MSGVALUE></Process></ERRMSG>"
                     objtxn.FuncCommitTransaction(strUnqID)
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                     Return strLclRet
                 End If
                 If dsAcctSt.Tables(0).Rows(0).Item("AcctStat") = "Y" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Approved Records Cannot be Modified</MSGVALUE></Process></ERRMSG>"
                     objtxn.FuncCommitTransaction(strUnqID)
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -555,7 +555,7 @@ Public Class OM_AMCService
                 ' Only approved records can be viewed. An Approve value of N returns a message
                 ' instead of data.
                 If dsAdd.Tables(0).Rows(0).Item("Approve") = "N" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>UnApproved Records Cannot Be Viewed</MSGVALUE></Process></ERRMSG>"
                     objtxn.FuncCommitTransaction(strUnqID)
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -584,7 +584,7 @@ Public Class OM_AMCService
                 ' For renewal, an AssetDesc value of "Y" in the lookup result stops the load with
                 ' the Account Already Exists message.
                 If dsAdd.Tables(0).Rows(0).Item("AssetDesc") = "Y" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Account Already Exists</MSGVALUE></Process></ERRMSG>"
                     objtxn.FuncCommitTransaction(strUnqID)
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

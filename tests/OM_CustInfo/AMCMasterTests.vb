@@ -19,6 +19,14 @@ Friend Module AMCAssets
     Public Sub ApprovedContract()
         Query("INSERT INTO FAM_tAMCMaster (BrID, PrdID, AcctID, AssetDesc, VendorID, AMCStartDt, AMCEndDt, AMCAmount, Approve) VALUES ('01', 'FA', '1', 'Desktop computer', 'V100', '2027-02-01', '2028-01-31', '9000', 'Y')")
     End Sub
+
+    ''' <summary>
+    ''' The status and message text of a fetch of strScreen with example strFile and the changes arrSet.
+    ''' </summary>
+    Public Function Refusal(ByVal strScreen As String, ByVal strFile As String, ParamArray arrSet() As String) As String
+        Dim arrRes() As String = [Call](strScreen, "FnFetchFrmDB", Request(strFile, arrSet))
+        Return arrRes(0) & "|" & Field(arrRes(1), "ERRMSG//MSGVALUE")
+    End Function
 End Module
 
 ''' <summary>
@@ -71,8 +79,8 @@ Public Class AMCMasterTests
     <Fact>
     Public Sub WaitingContractIsChangedRejectedOrDeletedApprovedOneIsKept()
         Save()
-        Assert.Contains("Account Already Exists", Fetch("evOprtnTag=N")(1))
-        Assert.Contains("UnApproved Records Cannot Be Viewed", Fetch("evOprtnTag=V")(1))
+        Assert.Equal("0|Account Already Exists", Refusal(Scr, "amcmaster_new.xml", "evOprtnTag=N"))
+        Assert.Equal("0|UnApproved Records Cannot Be Viewed", Refusal(Scr, "amcmaster_new.xml", "evOprtnTag=V"))
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/AMCAmount=9200")(1)))
         Assert.Equal("9200", Query("SELECT AMCAmount FROM FAM_tAMCMaster"))
         Assert.Equal("P004", MessageIDs(Save("evOprtnTag=R", "evUsrId=CHECKER")(1)))
@@ -80,10 +88,11 @@ Public Class AMCMasterTests
         Save()
         Assert.Equal("P002", MessageIDs([Call](Scr, "FnDeleteFrmDB", Request("amcmaster_new.xml", "evOprtnTag=D"))(1)))
         Assert.Equal("E001", MessageIDs([Call](Scr, "FnDeleteFrmDB", Request("amcmaster_new.xml", "evOprtnTag=D"))(1)))
-        Assert.Contains("Account Not Available", Fetch("evOprtnTag=M")(1))
+        Assert.Equal("0|Account Not Available", Refusal(Scr, "amcmaster_new.xml", "evOprtnTag=M"))
         Save()
         Save("evOprtnTag=A", "evUsrId=CHECKER")
-        Assert.Contains("Approved Records Cannot be Modified", Fetch("evOprtnTag=M")(1))
+        Assert.Equal("0|Approved Records Cannot be Modified", Refusal(Scr, "amcmaster_new.xml", "evOprtnTag=M"))
+
         Assert.Equal("E001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/AMCAmount=1")(1)))
         Dim arrDel() As String = [Call](Scr, "FnDeleteFrmDB", Request("amcmaster_new.xml", "evOprtnTag=D"))
         Assert.Contains("Approved records Cannot Be Deleted", arrDel(1))

@@ -21,16 +21,20 @@ Public Class AMCRenewalTests
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("2027-02-01", Query("SELECT AMCStartDt FROM FAM_tAMCMaster"))
-        Assert.Contains("UnApproved Records Cannot Be Viewed", [Call](Scr, "FnFetchFrmDB", Request("amcrenewal_new.xml", "evOprtnTag=V"))(1))
+        Assert.Equal("0|UnApproved Records Cannot Be Viewed", Refusal(Scr, "amcrenewal_new.xml", "evOprtnTag=V"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("2028-02-01|2029-01-31|9500|CHECKER", Query("SELECT AMCStartDt || '|' || AMCEndDt || '|' || AMCAmount || '|' || LstModBy FROM FAM_tAMCMaster"))
+        Assert.Equal("0|Approved Records Cannot be Modified", Refusal(Scr, "amcrenewal_new.xml", "evOprtnTag=M"))
+
         Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/AMCStartDt=2029-02-01")(1)))
         Assert.Equal("Y N", Query("SELECT group_concat(Approve, ' ') FROM (SELECT Approve FROM FAM_tAMCRenewal ORDER BY SeqNo)"))
     End Sub
 
     <Fact>
     Public Sub RenewalNeedsAnApprovedContractAndStartsAfterTheGuarantee()
+        Assert.Equal("0|Account Not Available", Refusal(Scr, "amcrenewal_new.xml", "evOprtnTag=M"))
         Dim arrRes() As String = Save()
+
         Assert.Equal("0|", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         ApprovedContract()
         arrRes = Save("TBLCONTROL/AMCStartDt=2026-12-01")

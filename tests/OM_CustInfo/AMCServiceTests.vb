@@ -21,14 +21,19 @@ Public Class AMCServiceTests
 
     <Fact>
     Public Sub ServiceEntryIsStoredOnApproval()
+        Assert.Equal("0|Account Not Available", Refusal(Scr, "amcservice_new.xml", "evOprtnTag=M"))
         ApprovedContract()
+
         Dim strNew As String = Fetch("evOprtnTag=N", "TBLCONTROL/warrantyDt=", "TBLCONTROL/Value=")
         Assert.Equal("2028-01-31|120000", Field(strNew, "TBLCONTROL/warrantyDt") & "|" & Field(strNew, "TBLCONTROL/Value"))
         Assert.Equal("P006", MessageIDs(Save()(1)))
-        Assert.Contains("Account Already Exists", Fetch("evOprtnTag=N"))
+        Assert.Equal("0|Account Already Exists", Refusal(Scr, "amcservice_new.xml", "evOprtnTag=N"))
+        Assert.Equal("0|UnApproved Records Cannot Be Viewed", Refusal(Scr, "amcservice_new.xml", "evOprtnTag=V"))
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/CostIncurred=1500")(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("1500|Power supply", Field(Fetch("evOprtnTag=V", "TBLCONTROL/CostIncurred="), "TBLCONTROL/CostIncurred") & "|" & Query("SELECT PartsReplaced FROM FAM_tAMCService WHERE Approve = 'Y'"))
+        Assert.Equal("0|Approved Records Cannot be Modified", Refusal(Scr, "amcservice_new.xml", "evOprtnTag=M"))
+
         Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/VisitDt=2027-05-10")(1)))
         Assert.Equal("2", Query("SELECT COUNT(*) FROM FAM_tAMCService"))
     End Sub
