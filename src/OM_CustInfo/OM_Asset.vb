@@ -455,9 +455,8 @@ Public Class OM_Asset
             strAdd = dsRtn.Tables(0).Rows(0)("NewAccountID")
             StrTrnsBrId = dsRtn.Tables(0).Rows(0)("TransferBrID")
             strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
-            ' Here the key has four parts, BrId|SellerCode|PrdID|NewAccountID, for example
-            ' "01|S3|P5|1002". FnSetToDB and FnDeleteFrmDB build it without SellerCode.
-            strScrMnVal = dsRtn.Tables(0).Rows(0)("BrId") + "|" + dsRtn.Tables(0).Rows(0)("SellerCode") + "|" + dsRtn.Tables(0).Rows(0)("PrdID") + "|" + dsRtn.Tables(0).Rows(0)("NewAccountID")
+            ' The key BrId|PrdID|NewAccountID, as FnSetToDB queues it, for example "01|P5|1002".
+            strScrMnVal = dsRtn.Tables(0).Rows(0)("BrId") + "|" + dsRtn.Tables(0).Rows(0)("PrdID") + "|" + dsRtn.Tables(0).Rows(0)("NewAccountID")
 
             strTblName = dsRtn.Tables(0).TableName
             StrDispFld = dsRtn.Tables(0).Rows(0)("AssetDesc")
@@ -467,10 +466,11 @@ Public Class OM_Asset
                 objBL.ScrXmlCaption = _ScrXmlCaption
                 ' An empty NewAccountID stops with message P020 before any read.
                 If strAdd = "" Then
-                    StrRet(0) = "0"
+                    strLclRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Select NewAccount ID</MSGVALUE></Process></ERRMSG>"
                     objtxn.FuncCommitTransaction(strUnqID)
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
+
                     Return strLclRet
                 End If
                 ' Loads the saved purchase and locks its fields: each control below is added as

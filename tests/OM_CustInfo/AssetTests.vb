@@ -30,6 +30,12 @@ Public Class AssetTests
     Public Sub TransferWaitsOnceAndIsDroppedByRejectOrDelete()
         Save()
         Assert.Equal("0", Save()(0))
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("asset_new.xml", "evOprtnTag=U", "TBLCONTROL/NewAccountID=1", "TBLCONTROLDEF/HDU_PK_ID=" & Query("SELECT HDU_PK_ID FROM TT_tUnAuth")))(1)
+        Assert.Equal("U", Field(strReply, "EVRECSTATUS"))
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("asset_new.xml", "evOprtnTag=M"))
+        Assert.Equal("0", arrRes(0))
+
+
         Assert.Equal("P004", MessageIDs(Save("evOprtnTag=R", "evUsrId=CHECKER")(1)))
         Save()
         Assert.Equal("P002", MessageIDs(PurchaseTests.Delete(Scr, "asset_new.xml", "TBLCONTROL/NewAccountID=1")(1)))
