@@ -552,7 +552,7 @@ Namespace OM_CustInfo
                     ' A NewAcctID must be chosen before an existing renewal can be loaded. An
                     ' empty value ends the call with message P020.
                     If strLnID = "" Then
-                        StrRet(0) = "0"
+                        strLclRet(0) = "0"
                         strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Select NewAccount ID</MSGVALUE></Process></ERRMSG>"
                         objtxn.FuncCommitTransaction(strUnqID)
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -564,7 +564,7 @@ Namespace OM_CustInfo
                     ' Records whose Approve flag is "Y" are refused at this point, before any
                     ' value is copied to the screen.
                     If dsAdd.Tables(0).Rows(0).Item("Approve") = "Y" Then
-                        StrRet(0) = "0"
+                        strLclRet(0) = "0"
                         strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>Approved records Cannot Be Modified</MSGVALUE></Process></ERRMSG>"
                         objtxn.FuncCommitTransaction(strUnqID)
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

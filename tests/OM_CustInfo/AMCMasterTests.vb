@@ -20,13 +20,6 @@ Friend Module AMCAssets
         Query("INSERT INTO FAM_tAMCMaster (BrID, PrdID, AcctID, AssetDesc, VendorID, AMCStartDt, AMCEndDt, AMCAmount, Approve) VALUES ('01', 'FA', '1', 'Desktop computer', 'V100', '2027-02-01', '2028-01-31', '9000', 'Y')")
     End Sub
 
-    ''' <summary>
-    ''' The status and message text of a fetch of strScreen with example strFile and the changes arrSet.
-    ''' </summary>
-    Public Function Refusal(ByVal strScreen As String, ByVal strFile As String, ParamArray arrSet() As String) As String
-        Dim arrRes() As String = [Call](strScreen, "FnFetchFrmDB", Request(strFile, arrSet))
-        Return arrRes(0) & "|" & Field(arrRes(1), "ERRMSG//MSGVALUE")
-    End Function
 End Module
 
 ''' <summary>

@@ -46,7 +46,9 @@ Public Class RenewalDetailsTests
         Assert.Equal("0", Query("SELECT COUNT(*) FROM FAM_tRenewal"))
         Run("FnSetToDB", "NC")
         Run("FnSetToDB", "A", "evUsrId=CHECKER")
-        Assert.Contains("Cannot Be Modified", Run("FnFetchFrmDB", "M")(1))
+        Assert.Equal("0|Approved records Cannot Be Modified", Refusal(Scr, "renewal_new.xml", "evOprtnTag=M"))
+        Assert.Equal("0|Select NewAccount ID", Refusal(Scr, "renewal_new.xml", "evOprtnTag=M", "FAM_tRenewal/NewAcctId="))
+
         Assert.Contains("Cannot Be Deleted", Run("FnDeleteFrmDB", "D")(1))
         Assert.Equal("P019", MessageIDs(Run("FnFetchFrmDB", "V", "FAM_tRenewal/AccountID=5")(1)))
     End Sub

@@ -10,4 +10,13 @@ Public Module ScreenJob
         Dim strXML As String = Request(strFile, {"evOprtnTag=" & strTag}.Concat(arrSet).ToArray())
         Return If(strMethod = "FnSetToDB", [Call](strScreen, strMethod, strXML, "false"), [Call](strScreen, strMethod, strXML))
     End Function
+
+    ''' <summary>
+    ''' The status and message text of a fetch of strScreen with example strFile and the changes arrSet.
+    ''' </summary>
+    Public Function Refusal(ByVal strScreen As String, ByVal strFile As String, ParamArray arrSet() As String) As String
+        Dim arrRes() As String = [Call](strScreen, "FnFetchFrmDB", Request(strFile, arrSet))
+        Return arrRes(0) & "|" & Field(arrRes(1), "ERRMSG//MSGVALUE")
+    End Function
+
 End Module
