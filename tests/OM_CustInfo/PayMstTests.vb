@@ -1,0 +1,66 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' The pay master of employees, OM_PayMst, through the start: saved, approved and shown.
+''' </summary>
+Public Class PayMstTests
+    Private Const Scr As String = "OM_PayMst"
+    ''' <summary>The officer R2's pay master: bank quarters, no HRA, a cash allowance and group insurance.</summary>
+    Friend Shared ReadOnly R2() As String = {"TBLCONTROL/EmpNo=R2", "TBLCONTROL/DEmpNo=R2", "TBLCONTROL/ScaleID=OFF1", "TBLCONTROL/Basic=40000",
+        "TBLCONTROL/SplPay=0", "TBLCONTROL/CshAllow=250", "TBLCONTROL/SplAlow=0", "TBLCONTROL/ConveyAlow=800", "TBLCONTROL/Washalow=0", "TBLCONTROL/Qtrs=Y",
+        "TBLCONTROL/QrtAllow=1200", "TBLCONTROL/Hra=N", "TBLCONTROL/Gis=120", "TBLCONTROL/Vpf=0", "TBLCONTROL/Rd=0", "TBLCONTROL/NewsAllow=0", "TBLCONTROLDEF/HDU_PK_ID=2"}
+
+    Public Sub New()
+        FreshDB()
+        Staff()
+    End Sub
+
+    ''' <summary>
+    ''' Employees R1 and R2 of branch 01 and the branch's allowance limits (examples/payroll_staff.sql).
+    ''' </summary>
+    Friend Shared Sub Staff()
+        For Each strSQL As String In File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "examples", "payroll_staff.sql")).Split(";"c)
+            Dim intAt As Integer = Math.Max(strSQL.IndexOf("INSERT"), strSQL.IndexOf("UPDATE"))
+            If intAt >= 0 Then Query(strSQL.Substring(intAt))
+        Next
+    End Sub
+
+    Friend Shared Function Save(ParamArray arrSet() As String) As String()
+        Return [Call](Scr, "FnSetToDB", Request("paymst_new.xml", arrSet), "false")
+    End Function
+
+    ''' <summary>
+    ''' The pay masters of R1 (the example) and R2, saved and approved.
+    ''' </summary>
+    Friend Shared Sub ApprovedPay()
+        Save()
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Save(R2)
+        Save(R2.Concat({"evOprtnTag=A", "evUsrId=CHECKER"}).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PayMasterIsSavedApprovedAndShown()
+        Assert.Equal("-1", CStr([Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=N"))(0)))
+        Dim arrRes() As String = Save()
+        Assert.Equal("-1 P020 N", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT Approve FROM PAY_tPayMst WHERE EmpNo = 'R1'"))
+        Assert.Equal("P003 P014", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Assert.Equal("Y 0", Query("SELECT Approve || ' ' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM PAY_tPayMst WHERE EmpNo = 'R1'"))
+        Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=V", "TBLCONTROL/Basic=", "TBLCONTROL/DBsic="))(1)
+        Assert.Equal("20000 Clerk scale, stage 5", Field(strReply, "TBLCONTROL/Basic") & " " & Field(strReply, "TBLCONTROL/DBsic"))
+    End Sub
+
+    <Fact>
+    Public Sub StoredPayIsRefusedAtNAndChangesWaitForApproval()
+        ApprovedPay()
+        Dim arrN() As String = [Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=N"))
+        Assert.Equal("0 Already Exist", arrN(0) & " " & Field(arrN(1), "ERRMSG//MSGVALUE"))
+        Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/Basic=21000")(1)))
+        Assert.Equal("21000 N", Query("SELECT Basic || ' ' || Approve FROM PAY_tPayMst WHERE EmpNo = 'R1'"))
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=M", "TBLCONTROL/BranchId=02"))
+        Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
+        arrRes = Save("TBLCONTROL/EmpNo=R9")
+        Assert.Equal("Record created and sent for approval", Field(arrRes(1), "ERRMSG//MSGVALUE"))
+    End Sub
+End Class
