@@ -339,3 +339,29 @@ CREATE TABLE IF NOT EXISTS SAM_tEmpLoan (
     LoanAmount TEXT, BalAmount TEXT, RtInt TEXT, TotInstall TEXT, CurInstall TEXT, InsAmount TEXT,
     RestInsAmt TEXT, FrstInt TEXT, StartDt TEXT, EndDt TEXT,
     PRIMARY KEY (EmpNo, LoanID, Approve));
+
+-- Pay (OM_PayProcess, OM_LeaveCalculation, OM_Billupdation, OM_SuplBillupdation, OM_FASExecution).
+-- An employee's pay of a month (Year, Month 1-12), one row per EmpNo: PAY_tSalary the monthly pay bill,
+-- written by the month's run (Source RUN, or LEAVE with the leave type LevType and the LeaveDays that
+-- reduced it, at the DA rate DAFactor) or entered by hand (BILL); PAY_tSuplBill the supplementary bill.
+-- Each holds the earnings (Basic ... DeputAllow) with their sum TotEar, the deductions (Pf ... GLother4)
+-- with their sum TotDedu, NetPay = TotEar - TotDedu, the head office's and branch's remarks, and
+-- BillPosted Y once the bill is put on the pay bill PAY_tPayBill.
+CREATE TABLE IF NOT EXISTS PAY_tSalary (
+    EmpNo TEXT NOT NULL, Year INTEGER NOT NULL, Month INTEGER NOT NULL, BranchID TEXT NOT NULL, Source TEXT, LevType TEXT, LeaveDays TEXT, DAFactor TEXT,
+    Basic TEXT, SpPay TEXT, GradPay TEXT, DA TEXT, HRA TEXT, CCA TEXT, HillAllow TEXT, SplAllow TEXT, ConveyAllow TEXT, CashAllow TEXT, WashAllow TEXT,
+    NewsAllow TEXT, DeputAllow TEXT, TotEar TEXT,
+    Pf TEXT, VolPF TEXT, GrpIns TEXT, RecDep TEXT, LIC TEXT, Quarters TEXT, IncTax TEXT, ProfTAX TEXT, FestAdv TEXT, SSLPrin TEXT, SSLInt TEXT, SSLPrin2 TEXT,
+    SSLInt2 TEXT, HBA1 TEXT, HBA2 TEXT, HBA3 TEXT, HBA4 TEXT, HBAAccu TEXT, RHFL TEXT, VechAdv TEXT, ScrInt TEXT, CarAdv TEXT, CarInt TEXT, CompLoan TEXT,
+    CompLoanInt TEXT, AdhocInt TEXT, OtherRec TEXT, OtherRec2 TEXT, OtherRec3 TEXT, OtherRec4 TEXT, GLother1 TEXT, GLother2 TEXT, GLother3 TEXT, GLother4 TEXT,
+    TotDedu TEXT, NetPay TEXT, HO_Remarks TEXT, BR_Remarks TEXT, BillPosted TEXT DEFAULT 'N', PRIMARY KEY (EmpNo, Year, Month));
+CREATE TABLE IF NOT EXISTS PAY_tSuplBill AS SELECT * FROM PAY_tSalary WHERE 0;
+-- The pay runs of a month: OM_PayProcess for all branches (BranchID ''), OM_LeaveCalculation for one
+-- branch and leave type. A month is run once, and after the first run only the month after a run month.
+CREATE TABLE IF NOT EXISTS PAY_tPayRun (
+    Year INTEGER NOT NULL, Month INTEGER NOT NULL, BranchID TEXT NOT NULL, RunType TEXT, LevType TEXT, PRIMARY KEY (Year, Month, BranchID));
+-- The posting of a branch's pay of a month to the accounts (OM_FASExecution; journal FAS_tJournal), once;
+-- the month's pay bills of the branch are not changed after it.
+CREATE TABLE IF NOT EXISTS PAY_tFASPost (
+    BranchID TEXT NOT NULL, Year INTEGER NOT NULL, Month INTEGER NOT NULL, FileType TEXT, PostType TEXT, AsonDate TEXT, PostedBy TEXT,
+    PRIMARY KEY (BranchID, Year, Month));

@@ -9,7 +9,7 @@ Public Class PayMstTests
     ''' <summary>The officer R2's pay master: bank quarters, no HRA, a cash allowance and group insurance.</summary>
     Friend Shared ReadOnly R2() As String = {"TBLCONTROL/EmpNo=R2", "TBLCONTROL/DEmpNo=R2", "TBLCONTROL/ScaleID=OFF1", "TBLCONTROL/Basic=40000",
         "TBLCONTROL/SplPay=0", "TBLCONTROL/CshAllow=250", "TBLCONTROL/SplAlow=0", "TBLCONTROL/ConveyAlow=800", "TBLCONTROL/Washalow=0", "TBLCONTROL/Qtrs=Y",
-        "TBLCONTROL/QrtAllow=1200", "TBLCONTROL/Hra=N", "TBLCONTROL/Gis=120", "TBLCONTROL/Vpf=0", "TBLCONTROL/Rd=0", "TBLCONTROL/NewsAllow=0", "TBLCONTROLDEF/HDU_PK_ID=2"}
+        "TBLCONTROL/QrtAllow=1200", "TBLCONTROL/Hra=N", "TBLCONTROL/Gis=120", "TBLCONTROL/Vpf=0", "TBLCONTROL/Rd=0", "TBLCONTROL/NewsAllow=0"}
 
     Public Sub New()
         FreshDB()
@@ -31,13 +31,19 @@ Public Class PayMstTests
     End Function
 
     ''' <summary>
+    ''' Saves a request of screen strScr and approves it under its queue entry.
+    ''' </summary>
+    Friend Shared Sub Approved(ByVal strScr As String, ByVal strFile As String, ParamArray arrSet() As String)
+        [Call](strScr, "FnSetToDB", Request(strFile, arrSet), "false")
+        [Call](strScr, "FnSetToDB", Request(strFile, arrSet.Concat({"evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=" & Query("SELECT MAX(HDU_PK_ID) FROM TT_tUnAuth")}).ToArray()), "false")
+    End Sub
+
+    ''' <summary>
     ''' The pay masters of R1 (the example) and R2, saved and approved.
     ''' </summary>
     Friend Shared Sub ApprovedPay()
-        Save()
-        Save("evOprtnTag=A", "evUsrId=CHECKER")
-        Save(R2)
-        Save(R2.Concat({"evOprtnTag=A", "evUsrId=CHECKER"}).ToArray())
+        Approved(Scr, "paymst_new.xml")
+        Approved(Scr, "paymst_new.xml", R2)
     End Sub
 
     <Fact>
