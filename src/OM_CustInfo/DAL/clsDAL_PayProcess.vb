@@ -25,16 +25,5 @@ Public Class clsDAL_PayProcess
     Public Function FnExecPayProc(ByVal strUnqID As String, ByVal strMonth As String, ByVal strYear As String) As String()
         Return FnRunPay(strUnqID, strMonth, strYear, "", "", "RUN")
     End Function
-
-    ''' <summary>
-    ''' Stores the pay slip of the screen XML (TBLCONTROL EmpNo, Year, month and the pay figures) as the
-    ''' employee's pay of that month, entered by hand, in his branch (FnSaveSheet): "-1"; "0" when he has
-    ''' one or is not an employee, or the month is posted.
-    ''' </summary>
-    Public Overloads Function FuncCus_sInsCusMst(ByVal strUnqID As String, ByVal strXML As String) As String()
-        Dim drCtl As DataRow = FnXMLRow(strXML, "TBLCONTROL")
-        Dim strBrID As String = Convert.ToString(objTxn.FuncExecScalar(strUnqID, "SELECT BranchId FROM SAM_tEmpMaster WHERE EmpNo = @Emp", "@Emp", drCtl("EmpNo")))
-        Return FnSaveSheet(strUnqID, "PAY_tSalary", strBrID, drCtl("EmpNo"), drCtl("Year"), drCtl("month"), strXML, True)
-    End Function
 End Class
 End Namespace

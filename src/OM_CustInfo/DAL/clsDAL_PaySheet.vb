@@ -44,8 +44,8 @@ Public MustInherit Class clsDAL_PaySheet
     ''' <summary>
     ''' Stores the pay of the screen XML (TBLCONTROL; HBAInt as HBAAccu, HORmrk and BRRmrk as
     ''' HO_Remarks and BR_Remarks) of employee strEmpNo of branch strBrID for month strMonth of strYear
-    ''' in strTable, new (blnNew) or changing the stored row; TotEar, TotDedu and NetPay are computed
-    ''' from the figures. "-1"; "0" when the month is posted for the branch, a new row is stored
+    ''' in strTable, new (blnNew) or changing the stored row (a figure left blank stays as stored, or 0
+    ''' in a new row); TotEar, TotDedu and NetPay are computed from the figures. "-1"; "0" when the month is posted for the branch, a new row is stored
     ''' already, a change finds none, or strEmpNo is not an employee.
     ''' </summary>
     Protected Function FnSaveSheet(ByVal strUnqID As String, ByVal strTable As String, ByVal strBrID As String, ByVal strEmpNo As String, ByVal strYear As String,
@@ -61,7 +61,7 @@ Public MustInherit Class clsDAL_PaySheet
         Dim drRow As DataRow = If(blnNew, FnNewRow(), dtOld.Rows(0))
         For Each strCol As String In Earnings.Concat(Deductions).Concat({"HO_Remarks", "BR_Remarks"})
             If Not drRow.Table.Columns.Contains(strCol) Then drRow.Table.Columns.Add(strCol)
-            If drPay.Table.Columns.Contains(strCol) Then
+            If drPay.Table.Columns.Contains(strCol) AndAlso Convert.ToString(drPay(strCol)).Trim() <> "" Then
                 drRow(strCol) = If(strCol.EndsWith("_Remarks"), drPay(strCol), FnAmt(FnNum(drPay(strCol))))
             ElseIf Not strCol.EndsWith("_Remarks") AndAlso IsDBNull(drRow(strCol)) Then
                 drRow(strCol) = FnAmt(0)
@@ -80,6 +80,19 @@ Public MustInherit Class clsDAL_PaySheet
             objTxn.FuncUpdateRow(strUnqID, strTable, drRow, "EmpNo, Year, Month")
         End If
         Return DAComCon.FuncResult("-1")
+    End Function
+
+    ''' <summary>
+    ''' Stores the pay of the screen XML (TBLCONTROL EmpNo, Year, month and the pay figures) as the
+    ''' employee's pay of that month entered by hand (FnSaveSheet), in TBLCONTROL's BranchID or else the
+    ''' employee's branch: "-1"; "0" when he has pay of the month or is not an employee, or the month is
+    ''' posted.
+    ''' </summary>
+    Public Overloads Function FuncCus_sInsCusMst(ByVal strUnqID As String, ByVal strXML As String) As String()
+        Dim drCtl As DataRow = FnXMLRow(strXML, "TBLCONTROL")
+        Dim strBrID As String = If(drCtl.Table.Columns.Contains("BranchID"), Convert.ToString(drCtl("BranchID")),
+                                   Convert.ToString(objTxn.FuncExecScalar(strUnqID, "SELECT BranchId FROM SAM_tEmpMaster WHERE EmpNo = @Emp", "@Emp", drCtl("EmpNo"))))
+        Return FnSaveSheet(strUnqID, "PAY_tSalary", strBrID, drCtl("EmpNo"), drCtl("Year"), drCtl("month"), strXML, True)
     End Function
 
     ''' <summary>
