@@ -132,7 +132,7 @@ Public MustInherit Class clsDAL_PaySheet
     ''' of approved leave of that type taken in the month (from SAM_tEmpLeaveDetl FromDt in the month)
     ''' over the days of the month. Writes the PAY_tSalary rows, takes the loan and income-tax
     ''' instalments off their balances and records the run; "-1" with the rows (EmpNo, TotEar, TotDedu,
-    ''' NetPay), "0" when no employee was run.
+    ''' NetPay), "0" with none when no employee was run.
     ''' </summary>
     Protected Function FnRunPay(ByVal strUnqID As String, ByVal strMonth As String, ByVal strYear As String, ByVal strBrID As String, ByVal strLevType As String, ByVal strSource As String) As String()
         Dim dtFirst As New DateTime(CInt(strYear), CInt(strMonth), 1)
@@ -184,7 +184,7 @@ Public MustInherit Class clsDAL_PaySheet
             FnTotals(drRow)
             objTxn.FuncInsertRow(strUnqID, "PAY_tSalary", drRow)
         Next
-        If dtEmp.Rows.Count = 0 Then Return DAComCon.FuncResult("0")
+        If dtEmp.Rows.Count = 0 Then Return DAComCon.FuncResult("0", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT EmpNo, TotEar, TotDedu, NetPay FROM PAY_tSalary WHERE 0")))
         objTxn.FuncExecNonQuery(strUnqID, "INSERT OR REPLACE INTO PAY_tPayRun (Year, Month, BranchID, RunType, LevType) VALUES (@Yr, @Mon, @Br, @Src, @Lev)",
                                 "@Yr", dtFirst.Year, "@Mon", dtFirst.Month, "@Br", strBrID, "@Src", strSource, "@Lev", strLevType)
         Return FnFetch(strUnqID, "SELECT EmpNo, TotEar, TotDedu, NetPay FROM PAY_tSalary WHERE Year = @Yr AND Month = @Mon AND Source = @Src AND (@Br = '' OR BranchID = @Br) ORDER BY EmpNo",
