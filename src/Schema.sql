@@ -320,6 +320,11 @@ INSERT OR IGNORE INTO SAM_tPrdMst VALUES ('SH01', 'ASRep', 'A class shares, repa
 INSERT OR IGNORE INTO SAM_tChargeMst VALUES ('ADMFEE', 'Admission fee'), ('SHRFEE', 'Share application fee');
 INSERT OR IGNORE INTO SAM_tPrdCharges VALUES ('SH01', 'ADMFEE'), ('SH01', 'SHRFEE');
 
+-- The premises of a branch and their lease (OM_BranchDetl), one per branch. Approve: N waiting, Y approved.
+CREATE TABLE IF NOT EXISTS SAM_tBranchDetl (
+    BrID TEXT PRIMARY KEY, BrName TEXT, Braddress TEXT, LndLodName TEXT, LPCertain TEXT, LPOption TEXT, RentInceYr TEXT,
+    RentIncePercent TEXT, Carpet TEXT, RentalDpt TEXT, DLFrom TEXT, DLTo TEXT, Rent TEXT, Mtc TEXT, Approve TEXT);
+
 -- An employee's tax schedules and loans (OM_IncomeTax and OM__ProfessionalTax: SAM_tEmpIncomeTax;
 -- OM_ProfessionalTax: SAM_tEmpProfTax; OM_HouseLoan and OM_LoanMaster: SAM_tEmpLoan). A record is
 -- kept per employee (EmpNo) and number, one row per state in Approve: N new and waiting for approval,

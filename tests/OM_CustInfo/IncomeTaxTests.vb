@@ -25,8 +25,8 @@ Public Class IncomeTaxTests
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P020", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("N|2500", Query("SELECT Approve || '|' || MonDed FROM SAM_tEmpIncomeTax WHERE EmpNo = 'R1' AND TaxID = 'TaxID1'"))
-        Assert.Equal("2500", Field(Fetch("evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=1", "TBLCONTROL/MonDed=")(1), "TBLCONTROL/MonDed"))
-        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1")(1)))
+        Assert.Equal("2500", Field(Fetch("evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=3", "TBLCONTROL/MonDed=")(1), "TBLCONTROL/MonDed"))
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3")(1)))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
         arrRes = Fetch("evOprtnTag=M", "TBLCONTROL/MonDed=", "TBLCONTROL/Balance=")
         Assert.Equal("-1|2500|30000", arrRes(0) & "|" & Field(arrRes(1), "TBLCONTROL/MonDed") & "|" & Field(arrRes(1), "TBLCONTROL/Balance"))
@@ -43,7 +43,7 @@ Public Class IncomeTaxTests
     <Fact>
     Public Sub ChangeWaitsUntilApprovalAppliesIt()
         Save()
-        Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1")
+        Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3")
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/MonDed=3000")(1)))
         Assert.Equal("Y 2500|M 3000", Query("SELECT group_concat(Approve || ' ' || MonDed, '|') FROM SAM_tEmpIncomeTax"))
         Dim arrRes() As String = Fetch("evOprtnTag=M")
@@ -64,6 +64,6 @@ Public Class IncomeTaxTests
         Dim arrRes() As String = [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml"), "false")
         Assert.Equal("-1", arrRes(0))
         [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml", "evOprtnTag=A", "evUsrId=CHECKER"), "false")
-        Assert.Equal("R2|TaxID1|Y", Query("SELECT EmpNo || '|' || TaxID || '|' || Approve FROM SAM_tEmpIncomeTax"))
+        Assert.Equal("R2|TaxID2|Y", Query("SELECT EmpNo || '|' || TaxID || '|' || Approve FROM SAM_tEmpIncomeTax"))
     End Sub
 End Class

@@ -54,14 +54,14 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' </summary>
     Private Function FnCount(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String, ByVal strStates As String) As Long
         Return CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere & " AND instr(@States, Approve) > 0",
-                                             "@Emp", strEmpNo, "@Num", strNum, "@States", strStates))
+                                          "@Emp", strEmpNo, "@Num", strNum, "@States", strStates))
     End Function
 
     ''' <summary>
     ''' Takes the number shown (Prefix and the number) from the sequence; the next free one, with
     ''' Prefix, when it was taken meanwhile.
     ''' </summary>
-    Private Function FnTakeNumber(ByVal strUnqID As String, ByVal strShown As String) As String
+    Private Function FnTakeShownNumber(ByVal strUnqID As String, ByVal strShown As String) As String
         Dim strNum As String = If(strShown.StartsWith(Prefix), strShown.Substring(Prefix.Length), strShown)
         Return Prefix & objTdll.FnXMLToDS(objDedSeq.SetNextValue(strUnqID, strNum, SeqPurpose, "", "")).Tables(0).Rows(0)("Value")
     End Function
@@ -71,10 +71,10 @@ Public MustInherit Class clsDAL_EmpDeduction
     ''' from the sequence; "-1" with that number, or "0" when the employee is not in SAM_tEmpMaster.
     ''' </summary>
     Protected Function FnInsertNew(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strXML As String) As String()
-        If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tEmpMaster WHERE EmpNo = @Emp", "@Emp", strEmpNo)) = 0 Then Return DAComCon.FuncResult("0")
+        If Not FnEmpExists(strUnqID, strEmpNo) Then Return DAComCon.FuncResult("0")
         Dim drRow As DataRow = FnRow(strXML)
         drRow("EmpNo") = strEmpNo
-        drRow(NumCol) = FnTakeNumber(strUnqID, drRow(NumCol))
+        drRow(NumCol) = FnTakeShownNumber(strUnqID, drRow(NumCol))
         drRow("Approve") = "N"
         objTxn.FuncInsertRow(strUnqID, TableName, drRow)
         Return DAComCon.FuncResult("-1", drRow(NumCol))
@@ -139,15 +139,6 @@ Public MustInherit Class clsDAL_EmpDeduction
             Next
         End If
         Return FnFetch(strUnqID, "SELECT " & strCols & " FROM " & TableName & KeyWhere & " AND Approve = 'Y'", "@Emp", strEmpNo, "@Num", strNum)
-    End Function
-
-    ''' <summary>
-    ''' Removes the approval queue entry HDU_PK_ID = strPKID, before the screen applies the approval:
-    ''' "-1"; "0" when there is none.
-    ''' </summary>
-    Public Function FnDelAuthRec(ByVal strUnqID As String, ByVal strPKID As String) As String()
-        Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", strPKID)
-        Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 End Class
 End Namespace
