@@ -10,9 +10,9 @@ Public Class LeaveCalculationTests
     Public Sub New()
         FreshDB()
         PayProcessTests.Payroll()
-        ' R1 takes 3 days of leave without pay (LOP) from 2026-12-10.
+        ' R1 takes 3 days of leave without pay (LOP) from 2027-01-10.
         PayMstTests.Approved("OM_EmpLeave", "empleave_new.xml", "SAM_tEmpLeave/LevTyp=LOP",
-                             "TBLCONTROL/LevGrd_GrdXml=<NewDataSet><ITEMDET FromDt=""2026-12-10"" ToDt=""2026-12-12"" GrantDays=""0"" TakenDays=""3"" /></NewDataSet>")
+                             "TBLCONTROL/LevGrd_GrdXml=<NewDataSet><ITEMDET FromDt=""2027-01-10"" ToDt=""2027-01-12"" GrantDays=""0"" TakenDays=""3"" /></NewDataSet>")
     End Sub
 
     Private Shared Function Run(ParamArray arrSet() As String) As String
@@ -29,10 +29,10 @@ Public Class LeaveCalculationTests
     <Fact>
     Public Sub EarningsAreReducedForTheLeaveDaysOfTheMonth()
         Run()
-        ' 28 of the 31 days of December are paid: 20000 x 28 / 31, DA 8400 x 28 / 31, ...
+        ' 28 of the 31 days of January are paid: 20000 x 28 / 31, DA 8400 x 28 / 31, ...
         Assert.Equal("3 18064.52 7587.10 2167.74 632.26 30032.26", Query("SELECT LeaveDays || ' ' || Basic || ' ' || DA || ' ' || HRA || ' ' || HillAllow || ' ' || TotEar FROM PAY_tSalary WHERE EmpNo = 'R1'"))
         Assert.Equal("0 59150.00", Query("SELECT LeaveDays || ' ' || TotEar FROM PAY_tSalary WHERE EmpNo = 'R2'"))
         Assert.Equal("Already Calculated For This Month", Run("TBLCONTROL/LevType=CL"))
-        Assert.Equal("Not Calculated For Previous Month", Run("TBLCONTROL/Year=2027", "TBLCONTROL/month=2"))
+        Assert.Equal("Not Calculated For Previous Month", Run("TBLCONTROL/month=3"))
     End Sub
 End Class

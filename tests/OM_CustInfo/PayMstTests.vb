@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 ''' <summary>
@@ -17,13 +16,15 @@ Public Class PayMstTests
     End Sub
 
     ''' <summary>
-    ''' Employees R1 and R2 of branch 01 and the branch's allowance limits (examples/payroll_staff.sql).
+    ''' Employees R1 (a clerk, the employee master's example) and R2 (an officer), saved and approved on
+    ''' the employee master, and branch 01's allowance limits (the branch master's example, changed on
+    ''' branch 01).
     ''' </summary>
     Friend Shared Sub Staff()
-        For Each strSQL As String In File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "examples", "payroll_staff.sql")).Split(";"c)
-            Dim intAt As Integer = Math.Max(strSQL.IndexOf("INSERT"), strSQL.IndexOf("UPDATE"))
-            If intAt >= 0 Then Query(strSQL.Substring(intAt))
-        Next
+        Approved("OM_EmpMaster", "empmaster_new.xml")
+        Approved("OM_EmpMaster", "empmaster_new.xml", "evDateTime=20261215093500", "SAM_tEmpMaster/EmpNo=R2", "SAM_tEmpMaster/EmpName=Anil Sharma",
+                 "SAM_tEmpMaster/EmpDesig=Officer", "SAM_tEmpMaster/SBNO=SB201")
+        [Call]("OM_BrMaster", "FnSetToDB", Request("brmaster_new.xml", "evOprtnTag=MC", "TBLCONTROL/BranchId=01", "TBLCONTROL/Branch=Head Office", "TBLCONTROL/BrCode=HO"), "false")
     End Sub
 
     Friend Shared Function Save(ParamArray arrSet() As String) As String()
@@ -51,7 +52,7 @@ Public Class PayMstTests
         Assert.Equal("-1", CStr([Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=N"))(0)))
         Dim arrRes() As String = Save()
         Assert.Equal("-1 P020 N", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT Approve FROM PAY_tPayMst WHERE EmpNo = 'R1'"))
-        Assert.Equal("P003 P014", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Assert.Equal("P003 P014", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3")(1)))
         Assert.Equal("Y 0", Query("SELECT Approve || ' ' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM PAY_tPayMst WHERE EmpNo = 'R1'"))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=V", "TBLCONTROL/Basic=", "TBLCONTROL/DBsic="))(1)
         Assert.Equal("20000 Clerk scale, stage 5", Field(strReply, "TBLCONTROL/Basic") & " " & Field(strReply, "TBLCONTROL/DBsic"))
