@@ -188,3 +188,29 @@ CREATE TABLE IF NOT EXISTS FAM_tDepreciation (
 CREATE TABLE IF NOT EXISTS FAS_tJournal (
     JrnlID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, TxnDate TEXT, PrdID TEXT, AcctID TEXT,
     DrCr TEXT, Amount TEXT, Purpose TEXT, Narration TEXT, CrtdBy TEXT);
+
+-- A customer's grids: sources of income (OM_SrcofIncome), expenses (OM_SrcofExpenses), assets and
+-- liabilities (OM_AssetsLiab), preferred investment types (OM_PrefInv) and accounts at other banks
+-- (OM_OthBnkAcct). One row per branch and customer, the grid as XML text in the column named as the
+-- screen's grid column. Approve: N new and waiting, M approved with a change waiting, Y approved;
+-- the approved grid a change replaces goes to the _H table under a new HistID.
+CREATE TABLE IF NOT EXISTS CUS_tSrcofIncome (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tSrcofIncome_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tSrcofIncome WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tExpenses (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tExpenses_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tExpenses WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tAssetLiableDetl (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, AsstLiab_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tAssetLiableDetl_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tAssetLiableDetl WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tMemPrefInvestments (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tMemPrefInvestments_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tMemPrefInvestments WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tOthBnkAcct (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tOthBnkAcct_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tOthBnkAcct WHERE 0;

@@ -11,15 +11,28 @@ Namespace CUS.DAL
 ''' "N" for a director not yet stored). The calls answer "-1" for done, "0" for not.
 ''' </summary>
 Public Class clsDAL_CusDirDet
-    Private ReadOnly objTxn As New DAComCon
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+    Protected ReadOnly objTxn As New DAComCon
+    Protected ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
     Private ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
     Private ReadOnly objUna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
-    Private Const LinkTable As String = "SAM_tCustDirectorAcctLink"
+    Protected ReadOnly LinkTable As String
     Private Const DirTable As String = "SAM_tDirectorDetl"
-    Private Const AcctWhere As String = " WHERE BrID = @Br AND CusID = @Cus"
-    Private Const AcctDirectors As String = " AND DirectorID IN (SELECT DirectorID FROM " & LinkTable & AcctWhere & ")"
+    Protected Const AcctWhere As String = " WHERE BrID = @Br AND CusID = @Cus"
+    Private ReadOnly AcctDirectors As String
     Private _ScrXmlSchema As String
+
+    Public Sub New()
+        Me.New("SAM_tCustDirectorAcctLink")
+    End Sub
+
+    ''' <summary>
+    ''' The calls on strTable, a table keyed by BrID and CusID with Approve, SendToEdit, LstModBy and
+    ''' LstModDt, and its history strTable_H.
+    ''' </summary>
+    Protected Sub New(ByVal strTable As String)
+        LinkTable = strTable
+        AcctDirectors = " AND DirectorID IN (SELECT DirectorID FROM " & LinkTable & AcctWhere & ")"
+    End Sub
 
     Public Property ScrXmlSchema() As String
         Get
@@ -30,7 +43,7 @@ Public Class clsDAL_CusDirDet
         End Set
     End Property
 
-    Private Function FnRow(ByVal strXML As String, ByVal strTable As String) As DataRow
+    Protected Function FnRow(ByVal strXML As String, ByVal strTable As String) As DataRow
         Return objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
     End Function
 
@@ -45,7 +58,7 @@ Public Class clsDAL_CusDirDet
     ''' "-1" with the rows of a select as DataSet XML (strFound in place of "-1" when given), "0"
     ''' when it found none.
     ''' </summary>
-    Private Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strBrID As String, ByVal strCusID As String, Optional ByVal strFound As String = "-1") As String()
+    Protected Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strBrID As String, ByVal strCusID As String, Optional ByVal strFound As String = "-1") As String()
         Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, "@Br", strBrID, "@Cus", strCusID)
         If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
         Return DAComCon.FuncResult(strFound, objTdll.FnDSToXML(dsSel))
@@ -55,7 +68,7 @@ Public Class clsDAL_CusDirDet
     ''' The state the rows of a save take: "Y" where the menu (evMnuId) needs no approval, else "M"
     ''' when the account was approved before, "N" when it is new.
     ''' </summary>
-    Private Function FnSaveState(ByVal strUnqID As String, ByVal strXML As String, ByVal strBrID As String, ByVal strCusID As String) As String
+    Protected Function FnSaveState(ByVal strUnqID As String, ByVal strXML As String, ByVal strBrID As String, ByVal strCusID As String) As String
         If objUna.FnChkApprv(strUnqID, FnRow(strXML, "ENTITY")("evMnuId"))(0) = "0" Then Return "Y"
         Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT (SELECT COUNT(*) FROM " & LinkTable & AcctWhere & " AND Approve IN ('Y', 'M')) + (SELECT COUNT(*) FROM " & LinkTable & "_H" & AcctWhere & ")",
                                                      "@Br", strBrID, "@Cus", strCusID)
@@ -80,7 +93,7 @@ Public Class clsDAL_CusDirDet
     ''' <summary>
     ''' The account's directors, as rows of the director grid.
     ''' </summary>
-    Public Function Fngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strCusID As String) As String()
+    Public Overridable Function Fngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strCusID As String) As String()
         Return FnFetch(strUnqID, "SELECT l.DirectorID, COALESCE(d.DirCustID, '') AS DirCustID, COALESCE(d.DirLName, '') AS DirLName, 'Y' AS Exist, 'U' AS GrdRecStatus FROM " & LinkTable &
                        " l LEFT JOIN " & DirTable & " d ON d.DirectorID = l.DirectorID WHERE l.BrID = @Br AND l.CusID = @Cus ORDER BY l.DirectorID", strBrID, strCusID)
     End Function
@@ -89,7 +102,7 @@ Public Class clsDAL_CusDirDet
     ''' "1" with the directors of the replaced version HistID = strPKID as grid rows; "0" when there is
     ''' none.
     ''' </summary>
-    Public Function FnGetHist(ByVal strUnqID As String, ByVal strPKID As String) As String()
+    Public Overridable Function FnGetHist(ByVal strUnqID As String, ByVal strPKID As String) As String()
         Dim dsHist As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT h.DirectorID, COALESCE(d.DirCustID, '') AS DirCustID, COALESCE(d.DirLName, '') AS DirLName, 'Y' AS Exist, 'U' AS GrdRecStatus FROM " & LinkTable &
                                                       "_H h LEFT JOIN " & DirTable & " d ON d.DirectorID = h.DirectorID WHERE h.HistID = @ID ORDER BY h.DirectorID", "@ID", strPKID)
         If dsHist.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
