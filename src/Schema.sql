@@ -214,3 +214,16 @@ CREATE TABLE IF NOT EXISTS CUS_tOthBnkAcct (
     BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
     CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
 CREATE TABLE IF NOT EXISTS CUS_tOthBnkAcct_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tOthBnkAcct WHERE 0;
+
+-- The salary account of an employee (OM_SalaryAccountLink): one link per branch, employee and account
+-- type. Approve: N new and waiting, Y approved. The screen's insurance-proposal leftovers read the
+-- group of a screen (TT_tScrGroup, INS for the insurance screens) and a proposal's insurance
+-- (INS_tCompanyEnt); no rows are shipped.
+CREATE TABLE IF NOT EXISTS SAM_tSalaryAcctLink (
+    BrID TEXT NOT NULL, EmpID TEXT NOT NULL, AcctType TEXT NOT NULL, AcctId TEXT, ISHOAcct TEXT, OprtnName TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, EmpID, AcctType));
+CREATE TABLE IF NOT EXISTS TT_tScrGroup (ScrID TEXT PRIMARY KEY, GrpID TEXT);
+CREATE TABLE IF NOT EXISTS INS_tCompanyEnt (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, ProposalNo TEXT NOT NULL, GrpID TEXT, InsCmpID TEXT,
+    PolicyTerm TEXT, InsuranceRate TEXT, InsurancePremium TEXT, PRIMARY KEY (BrID, PrdID, ProposalNo));

@@ -33,12 +33,13 @@ Public Class DAComCon
     End Function
 
     ''' <summary>
-    ''' Opens the connection for strUnqID, or keeps the one already open under it.
+    ''' Opens the connection for strUnqID, or keeps the one already open under it. With no
+    ''' connection string given it opens the database of the setting (CBS_Config).
     ''' </summary>
     Public Function FuncCreateConnection(ByVal strUnqID As String, ByVal strConn As String) As Boolean
         SyncLock colConn
             If colConn.ContainsKey(FnKey(strUnqID)) Then Return True
-            Dim objCon As New SqliteConnection(strConn)
+            Dim objCon As New SqliteConnection(If(String.IsNullOrEmpty(strConn), New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr(), strConn))
             objCon.Open()
             colConn(FnKey(strUnqID)) = objCon
         End SyncLock
