@@ -17,9 +17,13 @@ CREATE TABLE IF NOT EXISTS TT_tSequence (
 CREATE TABLE IF NOT EXISTS TT_tListItem (Purpose TEXT NOT NULL, SlNo INTEGER NOT NULL, ItemValue TEXT, ItemText TEXT, PRIMARY KEY (Purpose, SlNo));
 INSERT OR IGNORE INTO TT_tListItem VALUES ('CYCLE', 1, '5', '5'), ('CYCLE', 2, '10', '10'), ('CYCLE', 3, '15', '15');
 
--- Branches.
-CREATE TABLE IF NOT EXISTS SAM_tBrMst (BrID TEXT PRIMARY KEY, BrName TEXT);
-INSERT OR IGNORE INTO SAM_tBrMst VALUES ('01', 'Head Office');
+-- Branches, with the payroll allowance limits of each branch (OM_BrMaster): AlterBrID the branch code,
+-- Category, the HRA, city compensatory (CCA) and hill allowance rates and limits, WeDt their date.
+CREATE TABLE IF NOT EXISTS SAM_tBrMst (
+    BrID TEXT PRIMARY KEY, BrName TEXT, AlterBrID TEXT, BrType TEXT, Category TEXT,
+    HRAOff TEXT, HRAClkSub TEXT, CCA TEXT, MaxCCAOff TEXT, MaxCCAClk TEXT, MinCCAClk TEXT, MaxCCASub TEXT,
+    HillAllOff TEXT, HillAllClkSub TEXT, MAxHillAllOff TEXT, MaxHillAllClkSub TEXT, WeDt TEXT);
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('01', 'Head Office');
 
 -- Loans: NACH mandates. Mandates entered with whole start and end dates (OM_15GH_mst_Add) share the
 -- table; Status holds that screen's state as Approve does for the NACH screen.
@@ -103,8 +107,15 @@ CREATE TABLE IF NOT EXISTS CUS_tConstituent (
 CREATE TABLE IF NOT EXISTS CUS_tConstituent_H (
     HistID INTEGER PRIMARY KEY AUTOINCREMENT, ConsCode TEXT, ConsName TEXT, SeqOrder TEXT,
     Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
--- The customer master, with the columns the director screen reads (a customer's name).
-CREATE TABLE IF NOT EXISTS CUS_tCusMst (BrID TEXT NOT NULL, CusID TEXT NOT NULL, MemLName TEXT, PRIMARY KEY (BrID, CusID));
+-- The customer master (OM_CustomerMaster and its copies; the director screen reads a customer's
+-- name). Approve "N" new and waiting for approval, "Y" approved; SendToEdit "Y" while a change waits.
+CREATE TABLE IF NOT EXISTS CUS_tCusMst (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, MemLName TEXT, SNo TEXT, CheckSum TEXT, ConstCode TEXT, CustomerType TEXT,
+    Title TEXT, MemFatHusLName TEXT, Gender TEXT, DOB TEXT, MaritalStatus TEXT, Education TEXT, Occupation TEXT,
+    Proffession TEXT, EmployedIn TEXT, Grade TEXT, EmployersName TEXT, Headofthefamily TEXT, SurType TEXT, IncTaxReq TEXT,
+    Constituent TEXT, AltID TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, CusID));
 CREATE TABLE IF NOT EXISTS SAM_tDirectorDetl (
     DirectorID TEXT PRIMARY KEY, DirCustID TEXT, DirLName TEXT, Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT);
 CREATE TABLE IF NOT EXISTS SAM_tCustDirectorAcctLink (
@@ -188,6 +199,188 @@ CREATE TABLE IF NOT EXISTS FAM_tDepreciation (
 CREATE TABLE IF NOT EXISTS FAS_tJournal (
     JrnlID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, TxnDate TEXT, PrdID TEXT, AcctID TEXT,
     DrCr TEXT, Amount TEXT, Purpose TEXT, Narration TEXT, CrtdBy TEXT);
+-- Customer master (OM_CustomerMaster, OM_CustomerMob_Upt, OM_CDSCRecon): the customer's share account,
+-- dependants, submitted identities and account charges (one row per charge), each with the state
+-- columns of CUS_tCusMst. The _H tables keep each approved version that a change replaced, under HistID.
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst (
+    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, PrdID TEXT, AcctCyID TEXT, WhetherRepatriate TEXT,
+    RepatriateCountry TEXT, DtOfLandingIndia TEXT, PlaceOfLanding TEXT, DtOfLeaving TEXT, AcctStat TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, AcctID));
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Initial TEXT, DepndLName TEXT, DepndReln TEXT, DepndDOB TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, IdShrtDescr TEXT, IdNo TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges (
+    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, ChargeID TEXT NOT NULL,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tCusMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tCusMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tShrAcctMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tDependentDetl WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tMemSubmittedId WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tAcctCharges WHERE 0;
+-- The share products a customer's share account is opened under (PrdShrtDesc is the share type
+-- ASRep, ASNonRep, ASInst or BS), the charges, and the charges each product takes (list LCharge).
+CREATE TABLE IF NOT EXISTS SAM_tPrdMst (PrdID TEXT PRIMARY KEY, PrdShrtDesc TEXT, PrdName TEXT, HasRepatriate TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tChargeMst (ChargeID TEXT PRIMARY KEY, ChargeDescr TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPrdCharges (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, PRIMARY KEY (PrdID, ChargeID));
+INSERT OR IGNORE INTO SAM_tPrdMst VALUES ('SH01', 'ASRep', 'A class shares, repatriable', 'Y', 'Y');
+INSERT OR IGNORE INTO SAM_tChargeMst VALUES ('ADMFEE', 'Admission fee'), ('SHRFEE', 'Share application fee');
+INSERT OR IGNORE INTO SAM_tPrdCharges VALUES ('SH01', 'ADMFEE'), ('SH01', 'SHRFEE');
+
+-- Employees (OM_EmpMaster; read by the transfer, exit and career screens and the pay screens): the
+-- employee's personal record by EmpNo (type prefix R/C/D/JA/TS + the number of the type's sequence), the
+-- branch it works in (BranchId, moved by an approved transfer). Approve: N new and waiting, M a change
+-- waiting, Y approved. The qualification, family and language grids, one row per grid row (SlNo).
+CREATE TABLE IF NOT EXISTS SAM_tEmpMaster (
+    EmpNo TEXT PRIMARY KEY, BranchId TEXT NOT NULL, EmpName TEXT, EmpType TEXT, EmpSex TEXT, EmpCast TEXT, NameCaste TEXT,
+    EmpDesig TEXT, EmpRelign TEXT, Nation TEXT, EmpBld TEXT, EmpDOB TEXT, WheRep TEXT, DomisalPla TEXT, RepDT TEXT,
+    WheMarr TEXT, DTMarr TEXT, EmpDOJ TEXT, BnkRelNme TEXT, BnkGen TEXT, DTPromtion TEXT, BnkSplCat TEXT, RelaBank TEXT,
+    PFNo TEXT, PANNo TEXT, SBNO TEXT, FamAnnuInc TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tEmpQualification (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Qualification TEXT, Institution TEXT, YearOfPass TEXT, Percentage TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+CREATE TABLE IF NOT EXISTS SAM_tEmpDependent (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, DepName TEXT, Relation TEXT, DepDOB TEXT, Occupation TEXT, DepIncome TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+CREATE TABLE IF NOT EXISTS SAM_tEmpLanguage (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, Language TEXT, CanRead TEXT, CanWrite TEXT, CanSpeak TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+-- Transfers of an employee (OM_TransferDetl): one row per row of the transfer grid (SlNo in the employee's
+-- transfers), with the branch left, the pay figures at the transfer and the new branch. Approve: N waiting,
+-- Y approved (the employee then works in NewBrID).
+CREATE TABLE IF NOT EXISTS SAM_tEmpTransfer (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, OldBrID TEXT, NewBrID TEXT, Desig TEXT, OldBasic TEXT, OldScal TEXT,
+    NewScal TEXT, OldHra TEXT, TransDt TEXT, JoinDt TEXT, Remarks TEXT, Approve TEXT,
+    PRIMARY KEY (EmpNo, SlNo));
+-- The exit of an employee (OM_EmpExit), numbered EXID + the sequence ExID.
+CREATE TABLE IF NOT EXISTS SAM_tEmpExit (
+    EmpNo TEXT NOT NULL, EmpExitID TEXT NOT NULL, BranchId TEXT, TerminDt TEXT, TerminMode TEXT, TerminBenefitPay TEXT,
+    PayDt TEXT, PRIMARY KEY (EmpNo, EmpExitID));
+-- The work an employee did before joining (OM_EmpCareer), one row per row of the experience grid.
+CREATE TABLE IF NOT EXISTS SAM_tEmpCareer (
+    EmpNo TEXT NOT NULL, SlNo INTEGER NOT NULL, BranchId TEXT, Employer TEXT, Designation TEXT, FromDt TEXT, ToDt TEXT,
+    Reason TEXT, PRIMARY KEY (EmpNo, SlNo));
+
+-- Allowances, benefits and leave (OM_DAdetails, OM_PerBenefit, OM_EmpLeave, OM_EmpLFC, OM_SurrenderLev).
+-- The dearness-allowance (DA) rates (OM_DAdetails; read by OM_SurrenderLev): DAFactor, the DA in per cent
+-- of basic pay, in force from DADt once approved (Approve N waiting, Y approved). The rate in force on a
+-- date is the approved one with the latest DADt not after it.
+CREATE TABLE IF NOT EXISTS PAY_tDAMst (DAID TEXT PRIMARY KEY, DAFactor TEXT, DADt TEXT, Approve TEXT);
+-- The pay master of an employee, one record per EmpNo: written by the pay master screen OM_PayMst (its
+-- TBLCONTROL fields; its DBsic stored as BasicDetl; Approve N waiting, Y approved); read by OM_PerBenefit
+-- (Basic, as OldBasic) and OM_SurrenderLev (Basic, the monthly basic pay the encashment is computed on).
+CREATE TABLE IF NOT EXISTS PAY_tPayMst (
+    EmpNo TEXT PRIMARY KEY, BranchID TEXT NOT NULL, ScaleID TEXT, Basic TEXT, Bsic TEXT, BasicDetl TEXT, SplPay TEXT, CshAllow TEXT,
+    StrDt TEXT, EndDt TEXT, SplAlow TEXT, ConveyAlow TEXT, Washalow TEXT, Qtrs TEXT, Qrstype TEXT, QrtAllow TEXT, Hra TEXT, Gis TEXT,
+    Vpf TEXT, Rd TEXT, GradPay TEXT, NewsAllow TEXT, ValueDt TEXT, GISValueDt TEXT, VPFValueDt TEXT, RDValueDt TEXT, Approve TEXT);
+-- The leave records of employees (OM_EmpLeave): LeaveID is LVID + the number of the sequence LVID; LevTyp
+-- the leave type (PL privilege leave, CL casual leave, ...); BalDt, BalDays, BalFrcDays the balance the
+-- screen showed; Approve N waiting, Y approved. Each row of the record's grid (SlNo in the record) grants
+-- (GrantDays) or takes (TakenDays) days of its type from FromDt; a type's balance on a date is the days
+-- granted less those taken in approved records dated on or before it, less the days of that type
+-- surrendered with leave-fare claims (EMPLFC) on or before it.
+CREATE TABLE IF NOT EXISTS SAM_tEmpLeave (
+    LeaveID TEXT PRIMARY KEY, BranchId TEXT NOT NULL, EmpNo TEXT NOT NULL, DEmpNo TEXT, LevTyp TEXT, BalDt TEXT, BalDays TEXT,
+    BalFrcDays TEXT, EncshAmt TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tEmpLeaveDetl (
+    LeaveID TEXT NOT NULL, SlNo INTEGER NOT NULL, FromDt TEXT, ToDt TEXT, GrantDays TEXT, TakenDays TEXT, Remarks TEXT,
+    PRIMARY KEY (LeaveID, SlNo));
+-- The leave-fare claims (LFC/LTA) of employees (OM_EmpLFC), by BenefitID (LFC + the number of the sequence
+-- LFC): the journey, the LTA amount and advance, and the leave surrendered with it (LFCSurrDay days of
+-- type LFCSurrLEvTyp on LFCSurrDt), which counts as taken in the leave balance; Balance the balance shown.
+CREATE TABLE IF NOT EXISTS EMPLFC (
+    BenefitID TEXT PRIMARY KEY, BranchId TEXT NOT NULL, EmpNo TEXT NOT NULL, LFCTyp TEXT, LFCSancDt TEXT, LFCBlk TEXT,
+    LFCBlkStDt TEXT, LFCBlkEndDt TEXT, LFCWthFam TEXT, LFCTotMem TEXT, LTAAmt TEXT, LFCDomicPla TEXT, LFCFrmPlc TEXT,
+    LFCToPlc TEXT, LFCFrmDt TEXT, LFCToDt TEXT, LFCAdv TEXT, LFCSurrDay TEXT, LFCSurrDt TEXT, LFCSurrLEvTyp TEXT,
+    LFCLevFrmDt TEXT, LFCLevToDt TEXT, LFCCarryDt TEXT, Balance TEXT, CurBaln TEXT);
+-- The performance benefits of employees (OM_PerBenefit): PerBenefitId is PFID + the number of the sequence
+-- PFID; OldBasic the employee's approved basic pay (PAY_tPayMst) when it was recorded; Approve N waiting, Y
+-- approved. Its grids, one row per grid row (SlNo): notable contributions and training.
+CREATE TABLE IF NOT EXISTS SAM_tPreBenefitMst (PerBenefitId TEXT PRIMARY KEY, BranchID TEXT NOT NULL, EmpNo TEXT NOT NULL, OldBasic TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPreBenefitContri (
+    EmpNo TEXT NOT NULL, PerBenefitId TEXT NOT NULL, SlNo INTEGER NOT NULL, ContriDt TEXT, Contribution TEXT, Remarks TEXT,
+    PRIMARY KEY (PerBenefitId, SlNo));
+CREATE TABLE IF NOT EXISTS SAM_tPreBenefitTraining (
+    EmpNo TEXT NOT NULL, PerBenefitId TEXT NOT NULL, SlNo INTEGER NOT NULL, TrainingName TEXT, Institute TEXT, FromDt TEXT, ToDt TEXT,
+    PRIMARY KEY (PerBenefitId, SlNo));
+-- The encashment of surrendered leave (OM_SurrenderLev), one per employee and pay month (CalcYr, CalcMonth
+-- 1-12): the days surrendered on SurDate for the LFC block BlockYrFrm-BlockYrTo, the monthly Basic and the
+-- DAFactor in force on SurDate it was computed on, the days of the month (MonthDays), BasicAmt = Basic x
+-- days / MonthDays, DAAmt = Basic x DAFactor / 100 x days / MonthDays, Amount their sum, the LTA amount
+-- paid with it; Posted N until it is put on the pay bill, Y after.
+CREATE TABLE IF NOT EXISTS PAY_tLeaveSurrender (
+    EmpNo TEXT NOT NULL, CalcYr INTEGER NOT NULL, CalcMonth INTEGER NOT NULL, BranchID TEXT NOT NULL, SurDate TEXT, SurNoofDays INTEGER,
+    BlockYrFrm INTEGER, BlockYrTo INTEGER, Reference TEXT, Basic TEXT, DAFactor TEXT, MonthDays INTEGER, BasicAmt TEXT, DAAmt TEXT,
+    Amount TEXT, LTAAmt TEXT, Posted TEXT, PRIMARY KEY (EmpNo, CalcYr, CalcMonth));
+-- The pay bill (OM_SurrenderLev's posting): one row per amount paid to an employee of a branch for a pay
+-- month (Year, Month) as of AsonDate, Purpose naming what it pays (SURRENDER), to his salary account SBNO.
+CREATE TABLE IF NOT EXISTS PAY_tPayBill (
+    BillID INTEGER PRIMARY KEY AUTOINCREMENT, BranchID TEXT NOT NULL, EmpNo TEXT NOT NULL, Year INTEGER, Month INTEGER, AsonDate TEXT,
+    Purpose TEXT, Amount TEXT, SBNO TEXT, PostedBy TEXT);
+-- Customer master (OM_CustomerMaster, OM_CustomerMob_Upt, OM_CDSCRecon): the customer's share account,
+-- dependants, submitted identities and account charges (one row per charge), each with the state
+-- columns of CUS_tCusMst. The _H tables keep each approved version that a change replaced, under HistID.
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst (
+    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, PrdID TEXT, AcctCyID TEXT, WhetherRepatriate TEXT,
+    RepatriateCountry TEXT, DtOfLandingIndia TEXT, PlaceOfLanding TEXT, DtOfLeaving TEXT, AcctStat TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, AcctID));
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Initial TEXT, DepndLName TEXT, DepndReln TEXT, DepndDOB TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, IdShrtDescr TEXT, IdNo TEXT,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges (
+    BrID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, ChargeID TEXT NOT NULL,
+    Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tCusMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tCusMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tShrAcctMst_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tShrAcctMst WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tDependentDetl_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tDependentDetl WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tMemSubmittedId_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tMemSubmittedId WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tAcctCharges_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tAcctCharges WHERE 0;
+-- The share products a customer's share account is opened under (PrdShrtDesc is the share type
+-- ASRep, ASNonRep, ASInst or BS), the charges, and the charges each product takes (list LCharge).
+CREATE TABLE IF NOT EXISTS SAM_tPrdMst (PrdID TEXT PRIMARY KEY, PrdShrtDesc TEXT, PrdName TEXT, HasRepatriate TEXT, Approve TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tChargeMst (ChargeID TEXT PRIMARY KEY, ChargeDescr TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPrdCharges (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, PRIMARY KEY (PrdID, ChargeID));
+INSERT OR IGNORE INTO SAM_tPrdMst VALUES ('SH01', 'ASRep', 'A class shares, repatriable', 'Y', 'Y');
+INSERT OR IGNORE INTO SAM_tChargeMst VALUES ('ADMFEE', 'Admission fee'), ('SHRFEE', 'Share application fee');
+INSERT OR IGNORE INTO SAM_tPrdCharges VALUES ('SH01', 'ADMFEE'), ('SH01', 'SHRFEE');
+-- Investment screens (OM_DividendReceivedEntry, OM_GOIInvestments, OM_TransactionEntry).
+-- Dividends received on a mutual-fund holding, one entry per fund (OM_DividendReceivedEntry).
+CREATE TABLE IF NOT EXISTS INV_TDivReceivables (
+    FundCode TEXT NOT NULL, FundName TEXT NOT NULL, BuyingDate TEXT, TotalQuantity TEXT, NAVPerUnit TEXT, TotalAmount TEXT, BuyID TEXT,
+    RemainingUnits TEXT, DividendAmount TEXT, TotalDividend TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (FundCode, FundName));
+-- The purchases of a fund that a new dividend entry starts from (OM_DividendReceivedEntry reads them).
+CREATE TABLE IF NOT EXISTS INV_TPurchase (
+    FundCode TEXT NOT NULL, FundName TEXT NOT NULL, BuyID TEXT NOT NULL, BuyDate TEXT, Quantity TEXT, NAVOrNFOPrice TEXT, TotalValue TEXT,
+    PRIMARY KEY (FundCode, FundName, BuyID));
+-- Government of India securities held, by account (OM_GOIInvestments).
+CREATE TABLE IF NOT EXISTS INV_tGOIInvestments (
+    AcctID TEXT PRIMARY KEY, NameSecurity TEXT, DateIssue TEXT, DatePurchase TEXT, DateMaturity TEXT, NoUnits TEXT, FaceValue TEXT, CostPrice TEXT,
+    PurchasePrice TEXT, AmountInvestment TEXT, Investcat TEXT, PremiumAMT TEXT, BookValue TEXT, AccruedINT TEXT, CredAMT TEXT, AcctIntbal TEXT,
+    Journalvoc TEXT, Interestmod TEXT, Approve TEXT, SendToEdit TEXT);
+-- Investment transactions, by account (OM_TransactionEntry).
+CREATE TABLE IF NOT EXISTS INV_tTransaction (
+    AcctID TEXT PRIMARY KEY, Security TEXT, BookValue TEXT, IntrestAmount TEXT, InterestAcc TEXT, Perunit TEXT);
+-- Renewals of a holding into a new account (OM_RenewalDetails), and the holdings (accounts) they renew.
+CREATE TABLE IF NOT EXISTS FAM_tRenewal (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AccountID TEXT NOT NULL, NewAcctID TEXT, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT,
+    RenewalQty TEXT, RenevalAmt TEXT, ValueDt TEXT, Approve TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AccountID));
+CREATE TABLE IF NOT EXISTS INT_tAcctMst (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Qty TEXT, PriceForQty TEXT, TotalPrice TEXT, ValueDt TEXT, RenewedFrom TEXT, RenewedTo TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID));
+-- The premises of a branch and their lease (OM_BranchDetl), one per branch. Approve: N waiting, Y approved.
+CREATE TABLE IF NOT EXISTS SAM_tBranchDetl (
+    BrID TEXT PRIMARY KEY, BrName TEXT, Braddress TEXT, LndLodName TEXT, LPCertain TEXT, LPOption TEXT, RentInceYr TEXT,
+    RentIncePercent TEXT, Carpet TEXT, RentalDpt TEXT, DLFrom TEXT, DLTo TEXT, Rent TEXT, Mtc TEXT, Approve TEXT);
 
 -- A customer's grids: sources of income (OM_SrcofIncome), expenses (OM_SrcofExpenses), assets and
 -- liabilities (OM_AssetsLiab), preferred investment types (OM_PrefInv) and accounts at other banks

@@ -33,8 +33,9 @@ Public Class DAComCon
     End Function
 
     ''' <summary>
-    ''' Opens the connection for strUnqID, or keeps the one already open under it. With no
-    ''' connection string given it opens the database of the setting (CBS_Config).
+    ''' Opens the connection for strUnqID, or keeps the one already open under it. Without a
+    ''' connection string (a screen's public method called before any other call set it) it opens
+    ''' the configured database.
     ''' </summary>
     Public Function FuncCreateConnection(ByVal strUnqID As String, ByVal strConn As String) As Boolean
         SyncLock colConn

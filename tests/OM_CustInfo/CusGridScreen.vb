@@ -5,10 +5,10 @@ Imports Xunit
 ''' </summary>
 Friend Module CusGridScreen
     ''' <summary>
-    ''' Customer 01/C200 of the customer master, whom the examples name.
+    ''' Customer 01/1 of the customer master, whom the examples name (the customer master's example saves it).
     ''' </summary>
     Public Sub AddCustomer()
-        Query("INSERT INTO CUS_tCusMst (BrID, CusID, MemLName) VALUES ('01', 'C200', 'Meena Shah')")
+        Query("INSERT INTO CUS_tCusMst (BrID, CusID, MemLName) VALUES ('01', '1', 'Asha Rao')")
     End Sub
 
     ''' <summary>

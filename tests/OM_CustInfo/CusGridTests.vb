@@ -21,6 +21,6 @@ Public Class CusGridTests
         Dim strFetched As String = SaveApproveFetch(strScreen, strFile, strGrid)
         Assert.Contains(strRow1, strFetched)
         Assert.Contains(strRow2, strFetched)
-        Assert.Equal("01|C200|Y|0", Query("SELECT BrID || '|' || CusID || '|' || Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM " & strTable))
+        Assert.Equal("01|1|Y|0", Query("SELECT BrID || '|' || CusID || '|' || Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM " & strTable))
     End Sub
 End Class

@@ -70,7 +70,7 @@ Public Class SrcofIncomeTests
 
     <Fact>
     Public Sub MenuWithoutApprovalStoresTheGridAtOnce()
-        Query("INSERT INTO TT_tMenuApprv VALUES ('CU07', 'N')")
+        Query("INSERT INTO TT_tMenuApprv VALUES ('INC01', 'N')")
         Save()
         Assert.Equal("Y|0", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM CUS_tSrcofIncome"))
         Save("evOprtnTag=MC", ChangedGrid)
