@@ -18,6 +18,24 @@ Public Class clsXMLMessage
     Private Const EntityTag As String = "ENTITY"
     Private Const MessageTag As String = "ERRMSG"
     Private ReadOnly objGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
+    <ThreadStatic> Private Shared xdRequest As XmlDocument
+
+    ''' <summary>
+    ''' The value of the first element strTable/strColumn (names without regard to case) of the
+    ''' screen XML that this thread read last (the request the screen serves), "" when it has none.
+    ''' The framework and data classes read from it what their callers do not pass them, as the
+    ''' branch of a record asked for by number or the menu of the screen (ENTITY/evMnuId).
+    ''' </summary>
+    Public Shared Function FnRequestValue(ByVal strTable As String, ByVal strColumn As String) As String
+        If xdRequest Is Nothing Then Return ""
+        For Each xnRow As XmlNode In xdRequest.GetElementsByTagName("*")
+            If Not String.Equals(xnRow.Name, strTable, StringComparison.OrdinalIgnoreCase) Then Continue For
+            For Each xnCol As XmlNode In xnRow.ChildNodes
+                If String.Equals(xnCol.Name, strColumn, StringComparison.OrdinalIgnoreCase) Then Return xnCol.InnerText
+            Next
+        Next
+        Return ""
+    End Function
 
     ''' <summary>
     ''' Splits the screen XML into its entity values, its tables (read with strSchema when one is
@@ -56,11 +74,13 @@ Public Class clsXMLMessage
     End Function
 
     ''' <summary>
-    ''' Reads the tables into a new DS and the request's messages into StrErrMsg.
+    ''' Reads the tables into a new DS and the request's messages into StrErrMsg, and keeps the
+    ''' screen XML as the request of this thread (FnRequestValue).
     ''' </summary>
     Private Function FnLoadScreen(ByVal strXML As String, ByRef DS As DataSet, ByRef StrErrMsg As String, ByVal strSchema As String) As XmlDocument
         Dim xdDoc As New XmlDocument
         xdDoc.LoadXml(strXML)
+        xdRequest = xdDoc
         DS = New DataSet
         If Not String.IsNullOrEmpty(strSchema) Then DS.ReadXmlSchema(New StringReader(strSchema))
         Dim xnMsg As XmlNode = xdDoc.DocumentElement(MessageTag)

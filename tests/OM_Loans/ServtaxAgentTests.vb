@@ -54,4 +54,16 @@ Public Class ServtaxAgentTests
         Assert.Equal("Kiran LLP|Y", Query("SELECT AgentName || '|' || Approve FROM SAM_tSerTaxMst"))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
     End Sub
+
+    <Fact>
+    Public Sub AgentIsOpenedInTheBranchOfTheRequest()
+        Dim strReply As String = OpenedInBranch02(Scr, "servtax_new.xml", "SAM_tDSAgentMst", "SAM_tDSAgentMst/AgentName=Mysuru Freight")
+        Assert.Equal("02|Mysuru Freight", Field(strReply, "SAM_tDSAgentMst/BrID") & "|" & Field(strReply, "SAM_tDSAgentMst/AgentName"))
+    End Sub
+
+    <Fact>
+    Public Sub RenumberedAgentWaitsUnderTheNumberGiven()
+        Assert.Equal("P010 P006 | P003", RenumberedAndApproved(Scr, "servtax_new.xml", "SAM_tDSAgentMst/AgentID"))
+        Assert.Equal("2|Y", Query("SELECT AgentID || '|' || Approve FROM SAM_tSerTaxMst"))
+    End Sub
 End Class
