@@ -57,15 +57,16 @@ Public Class SrcofIncomeTests
     End Sub
 
     <Fact>
-    Public Sub OnlyAGridWaitingForApprovalIsDeleted()
+    Public Sub OnlyAGridNeverApprovedIsDeleted()
         Dim arrRes() As String = Delete()
         Assert.Equal("0|P019", arrRes(0) & "|" & MessageIDs(arrRes(1)))
-        SaveApproveFetch(Scr, File, Grid)
-        Assert.Equal("0", Delete()(0))
-        Assert.Equal("1", Query("SELECT COUNT(*) FROM CUS_tSrcofIncome"))
-        Save("evOprtnTag=MC", ChangedGrid)
+        Save()
         Assert.Equal("P002", MessageIDs(Delete()(1)))
         Assert.Equal("0|0", Query("SELECT (SELECT COUNT(*) FROM CUS_tSrcofIncome) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth)"))
+        SaveApproveFetch(Scr, File, Grid)
+        Save("evOprtnTag=MC", ChangedGrid)
+        Assert.Equal("0", Delete()(0))
+        Assert.Equal("M|1", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM CUS_tSrcofIncome"))
     End Sub
 
     <Fact>
