@@ -266,7 +266,6 @@ Public Class OM_SalaryAccountLink
     End Function
 
     Public Function FnReject() As String
-        Dim StrLclRet(3) As String
         Dim lclstrxml As String
         Dim strHistOn As String
         Dim strunqid As String

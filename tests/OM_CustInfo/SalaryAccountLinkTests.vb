@@ -48,10 +48,12 @@ Public Class SalaryAccountLinkTests
         Save("evOprtnTag=A", "evUsrId=CHECKER")
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/AccountNo=01SB000999")(1)))
         Assert.Equal("01SB000123|1", Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
-        Assert.Equal("E001", MessageIDs(Save("evOprtnTag=R", "evUsrId=CHECKER")(1)))
+        Dim arrRes() As String = Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Dim objScr As New WELNONO.OM_CustInfo.OM_SalaryAccountLink
         objScr.FnFetchFrmDB(Request(File, "evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=2"))
-        Assert.Equal("P004", MessageIDs(objScr.FnSetToDB(Request(File, "evOprtnTag=R", "evUsrId=CHECKER"), "false")(1)))
+        arrRes = objScr.FnSetToDB(Request(File, "evOprtnTag=R", "evUsrId=CHECKER"), "false")
+        Assert.Equal("-1|P004", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("01SB000123|0", Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
     End Sub
 
