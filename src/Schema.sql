@@ -398,3 +398,41 @@ CREATE TABLE IF NOT EXISTS PAY_tPayRun (
 CREATE TABLE IF NOT EXISTS PAY_tFASPost (
     BranchID TEXT NOT NULL, Year INTEGER NOT NULL, Month INTEGER NOT NULL, FileType TEXT, PostType TEXT, AsonDate TEXT, PostedBy TEXT,
     PRIMARY KEY (BranchID, Year, Month));
+-- A customer's grids: sources of income (OM_SrcofIncome), expenses (OM_SrcofExpenses), assets and
+-- liabilities (OM_AssetsLiab), preferred investment types (OM_PrefInv) and accounts at other banks
+-- (OM_OthBnkAcct). One row per branch and customer, the grid as XML text in the column named as the
+-- screen's grid column. Approve: N new and waiting, M approved with a change waiting, Y approved;
+-- the approved grid a change replaces goes to the _H table under a new HistID.
+CREATE TABLE IF NOT EXISTS CUS_tSrcofIncome (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tSrcofIncome_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tSrcofIncome WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tExpenses (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tExpenses_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tExpenses WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tAssetLiableDetl (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, AsstLiab_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tAssetLiableDetl_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tAssetLiableDetl WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tMemPrefInvestments (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tMemPrefInvestments_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tMemPrefInvestments WHERE 0;
+CREATE TABLE IF NOT EXISTS CUS_tOthBnkAcct (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, Address_GrdXml TEXT, Approve TEXT, SendToEdit TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, CusID));
+CREATE TABLE IF NOT EXISTS CUS_tOthBnkAcct_H AS SELECT CAST(0 AS INTEGER) AS HistID, * FROM CUS_tOthBnkAcct WHERE 0;
+
+-- The salary account of an employee (OM_SalaryAccountLink): one link per branch, employee and account
+-- type. Approve: N new and waiting, Y approved. The screen's insurance-proposal leftovers read the
+-- group of a screen (TT_tScrGroup, INS for the insurance screens) and a proposal's insurance
+-- (INS_tCompanyEnt); no rows are shipped.
+CREATE TABLE IF NOT EXISTS SAM_tSalaryAcctLink (
+    BrID TEXT NOT NULL, EmpID TEXT NOT NULL, AcctType TEXT NOT NULL, AcctId TEXT, ISHOAcct TEXT, OprtnName TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, EmpID, AcctType));
+CREATE TABLE IF NOT EXISTS TT_tScrGroup (ScrID TEXT PRIMARY KEY, GrpID TEXT);
+CREATE TABLE IF NOT EXISTS INS_tCompanyEnt (
+    BrID TEXT NOT NULL, PrdID TEXT NOT NULL, ProposalNo TEXT NOT NULL, GrpID TEXT, InsCmpID TEXT,
+    PolicyTerm TEXT, InsuranceRate TEXT, InsurancePremium TEXT, PRIMARY KEY (BrID, PrdID, ProposalNo));
