@@ -227,3 +227,46 @@ CREATE TABLE IF NOT EXISTS FAM_tDepreciation (
 CREATE TABLE IF NOT EXISTS FAS_tJournal (
     JrnlID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, TxnDate TEXT, PrdID TEXT, AcctID TEXT,
     DrCr TEXT, Amount TEXT, Purpose TEXT, Narration TEXT, CrtdBy TEXT);
+
+-- Share and dividend ledgers (OM_CUSInstLdgr, OM_DivPayLdgr): the operations (OprID) of a product,
+-- the menus that allow them, and their GL heads (the grid's amount columns; OptnTypeID the type of
+-- due each head pays). Operation 101 pays share capital into share accounts of product SH01 (menu
+-- CM19); 61 and 53 pay the dividend of product 738 (menu DV01).
+CREATE TABLE IF NOT EXISTS SAM_tOprtnMst (OprID TEXT PRIMARY KEY, OprtnName TEXT, PrdID TEXT, ShowApprop TEXT, OprtnType TEXT, ParentMnuID TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tMnuOprtn (MnuID TEXT NOT NULL, OprID TEXT NOT NULL, PRIMARY KEY (MnuID, OprID));
+CREATE TABLE IF NOT EXISTS SAM_tOprtnHead (OprID TEXT NOT NULL, SlNo INTEGER NOT NULL, GLHeadName TEXT NOT NULL, OptnTypeID TEXT, PRIMARY KEY (OprID, GLHeadName));
+INSERT OR IGNORE INTO SAM_tOprtnMst VALUES ('101', 'Share capital', 'SH01', 'Y', 'C', ''), ('61', 'Dividend', '738', 'Y', 'D', ''), ('53', 'Dividend by BRS transfer', '738', 'Y', 'D', '');
+INSERT OR IGNORE INTO SAM_tMnuOprtn VALUES ('CM19', '101'), ('DV01', '61'), ('DV01', '53');
+INSERT OR IGNORE INTO SAM_tOprtnHead VALUES ('101', 1, 'SHARECAPITAL', 'SHR'), ('101', 2, 'CHARGES', 'CHG'), ('61', 1, 'DIVIDEND', 'DIV'), ('53', 1, 'DIVIDEND', 'DIV');
+-- The price of a share of a product from a day on (OM_CUSInstLdgr; no screen keeps it, none shipped).
+CREATE TABLE IF NOT EXISTS CUS_tShrValue (PrdID TEXT NOT NULL, FromDt TEXT NOT NULL, ShareAmount TEXT, PRIMARY KEY (PrdID, FromDt));
+-- Dues raised on an account (demands, by due type and day) and the amounts of the charges of
+-- SAM_tChargeMst that a product takes for an operation, in slabs of the amount overdue (FixedAmt plus
+-- ChrgPct percent), raised under due type OptnTypeID (clsDALAppropriation, clsDmdChrgCalc). No screen
+-- of this program keeps them and none are shipped.
+CREATE TABLE IF NOT EXISTS SAM_tAcctDues (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, OptnTypeID TEXT NOT NULL, DueDt TEXT NOT NULL, DueAmt REAL NOT NULL);
+CREATE TABLE IF NOT EXISTS SAM_tPrdChrg (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, OprID TEXT NOT NULL, OptnTypeID TEXT, SlabFrom REAL, SlabTo REAL, FixedAmt REAL DEFAULT 0, ChrgPct REAL DEFAULT 0);
+-- Instalment groups: the header of a group (share ledger CUS_tShrInstLdgrHdr, dividend ledger
+-- INT_tInstLdgrHdr; _H the state last written to history) and its ledger entries (SAM_tInstLdgr),
+-- by branch, business day and InsGrpID (sequence INSGRP of the branch). Approve N waiting, Y approved
+-- and posted to FAS_tJournal; Reject Y rejected.
+CREATE TABLE IF NOT EXISTS CUS_tShrInstLdgrHdr (
+    BrID TEXT NOT NULL, BusnDt TEXT NOT NULL, InsGrpID INTEGER NOT NULL, MnuID TEXT, OprID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT,
+    NoOfShr TEXT, ShrAmt TEXT, CertNo TEXT, DistFrom TEXT, DistTo TEXT, Approve TEXT, Reject TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, ApprvdBy TEXT, ApprvdDt TEXT, PRIMARY KEY (BrID, BusnDt, InsGrpID));
+CREATE TABLE IF NOT EXISTS CUS_tShrInstLdgrHdr_H (
+    BrID TEXT NOT NULL, BusnDt TEXT NOT NULL, InsGrpID INTEGER NOT NULL, MnuID TEXT, OprID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT,
+    NoOfShr TEXT, ShrAmt TEXT, CertNo TEXT, DistFrom TEXT, DistTo TEXT, Approve TEXT, Reject TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, ApprvdBy TEXT, ApprvdDt TEXT, PRIMARY KEY (BrID, BusnDt, InsGrpID));
+CREATE TABLE IF NOT EXISTS SAM_tInstLdgr (
+    PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT NOT NULL, BusnDt TEXT NOT NULL, InsGrpID INTEGER NOT NULL, InsGrpSlNo INTEGER, Module TEXT,
+    OprID TEXT, AcctBrID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT, GLHeadName TEXT, OptnTypeID TEXT, TxnAmt REAL,
+    SetGLHeadID TEXT, TxnBrID TEXT, TxnPrdID TEXT, TxnAcctNo TEXT, InstrNo TEXT, InstrDt TEXT, Narration TEXT, TokenNo INTEGER, TxnID TEXT,
+    Approve TEXT, Reject TEXT, CrtdBy TEXT, ApprvdBy TEXT, ApprvdDt TEXT);
+-- Report parameters by report code (DAL_Report): section D a screen table's column, H an entity
+-- value, X the grid, V the value given. CM40 is the share instalment receipt.
+CREATE TABLE IF NOT EXISTS TT_tRptParam (RptCode TEXT NOT NULL, SlNo INTEGER NOT NULL, ParameterName TEXT, ParamTblName TEXT, ParameterField TEXT, ParamSection TEXT, ParamValue TEXT, PRIMARY KEY (RptCode, SlNo));
+INSERT OR IGNORE INTO TT_tRptParam VALUES
+    ('CM40', 1, 'BrID', '', 'evBrId', 'H', ''), ('CM40', 2, 'InsGrpID', 'CUS_tShrInstLdgrHdr', 'InsGrpID', 'D', ''), ('CM40', 3, 'AcctID', 'CUS_tShrInstLdgrHdr', 'AcctID', 'D', '');
+-- The lists of the ledger and instrument screens: business operations and currencies.
+INSERT OR IGNORE INTO TT_tListItem VALUES ('BSOPR', 1, '101', 'Share capital'), ('BSOPR', 2, '61', 'Dividend'), ('BSOPR', 3, '53', 'Dividend by BRS transfer'), ('CY', 1, 'INR', 'Indian Rupee');

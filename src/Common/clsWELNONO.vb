@@ -63,11 +63,53 @@ Public Class clsWELNONO
     End Function
 
     ''' <summary>
-    ''' The same for a transaction, named by the HeaderDetail row of its approval XML.
+    ''' The same for a transaction, named by the HeaderDetail row of its approval XML, on the
+    ''' connection open under strUnqID or on one of its own (the ledger screens ask after closing theirs).
     ''' </summary>
     Public Function FnReturnRecStatusTxn(ByVal strUnqID As String, ByVal strLang As String, ByVal strXML As String, ByRef Coln() As Collection, ByVal strApprove As String, ByVal strReject As String) As Boolean
         Dim drKey As DataRow = objUnAuth.FnTxnKey(strXML)
-        Return FnReturnRecStatusEnt(strUnqID, strLang, drKey("ScrID"), drKey("KeyVal"), Coln, "", drKey("BrID"))
+        Dim blnOwn As Boolean = Not objTxn.FuncIsOpen(strUnqID)
+        Try
+            If blnOwn Then objTxn.FuncCreateConnection(strUnqID, New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
+            Return FnReturnRecStatusEnt(strUnqID, strLang, drKey("ScrID"), drKey("KeyVal"), Coln, "", drKey("BrID"))
+        Finally
+            If blnOwn Then objTxn.FuncCloseConnection(strUnqID)
+        End Try
+    End Function
+End Class
+End Namespace
+
+Namespace DAL_WELNONO
+Partial Public Class clsWELNONO
+    ''' <summary>
+    ''' The charges due on account strAcctID (branch strBrID, product strPrdID) for operation strOprID
+    ''' on strBusnDt: those of the account's charges (CUS_tAcctCharges) that the product raises for
+    ''' that operation (SAM_tPrdChrg), XML rows
+    ''' PrdChrgID, Amt (the dues before strBusnDt the approved payments leave unpaid), Yrs, Mnths and
+    ''' Days (the age of the oldest of those dues), CalcDays (the same in days); "" when nothing is
+    ''' overdue or the product has no rule. The menu and payment option are passed by the screens.
+    ''' </summary>
+    Public Function Fn_SAM_sGetChrgs(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strOprID As String, ByVal strSetGLHeadID As String,
+                                     ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strBusnDt As String) As String
+        Dim strDt As String = clsInstLdgrPosting.FnDate(strBusnDt)
+        Dim dtChrg As DataTable = objTxn.FuncGetDataSet(strUnqID, "SELECT c.PrdChrgID, d.Amt, CAST(julianday(@Dt) - julianday(d.Oldest) AS INTEGER) AS CalcDays FROM" &
+            " (SELECT DISTINCT r.ChargeID AS PrdChrgID FROM SAM_tPrdChrg r JOIN CUS_tAcctCharges a ON a.ChargeID = r.ChargeID AND a.BrID = @Br AND a.AcctID = @Acct AND a.Approve = 'Y'" &
+            " WHERE r.PrdID = @Prd AND r.OprID = @Opr) c," &
+            " (SELECT (SELECT COALESCE(SUM(DueAmt), 0) FROM SAM_tAcctDues WHERE BrID = @Br AND PrdID = @Prd AND AcctID = @Acct AND DueDt < @Dt)" &
+            " - (SELECT COALESCE(SUM(TxnAmt), 0) FROM SAM_tInstLdgr WHERE AcctBrID = @Br AND PrdID = @Prd AND AcctID = @Acct AND Approve = 'Y') AS Amt," &
+            " (SELECT MIN(DueDt) FROM SAM_tAcctDues WHERE BrID = @Br AND PrdID = @Prd AND AcctID = @Acct AND DueDt < @Dt) AS Oldest) d WHERE d.Amt > 0",
+            "@Dt", strDt, "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID, "@Opr", strOprID).Tables(0)
+        If dtChrg.Rows.Count = 0 Then Return ""
+        For Each strCol As String In {"Yrs", "Mnths", "Days"}
+            dtChrg.Columns.Add(strCol, GetType(String))
+        Next
+        For Each drChrg As DataRow In dtChrg.Rows
+            Dim dtTo As Date = Date.ParseExact(strDt, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
+            Dim dtFrom As Date = dtTo.AddDays(-CInt(drChrg("CalcDays")))
+            Dim intMonths As Integer = (dtTo.Year - dtFrom.Year) * 12 + dtTo.Month - dtFrom.Month + If(dtTo.Day < dtFrom.Day, -1, 0)
+            drChrg("Yrs") = intMonths \ 12 : drChrg("Mnths") = intMonths Mod 12 : drChrg("Days") = (dtTo - dtFrom.AddMonths(intMonths)).Days
+        Next
+        Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLInEltFrmt(dtChrg.DataSet)
     End Function
 End Class
 End Namespace

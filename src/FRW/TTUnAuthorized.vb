@@ -103,11 +103,15 @@ Public Class TTUnAuthorized
 
     ''' <summary>
     ''' The transaction forms take the HeaderDetail row of an approval XML (ScrID, BrID, InsGrpID,
-    ''' BusnDt, CrtdBy, CrtdDt) and queue under menu ScrID and key "BrID|InsGrpID|BusnDt".
+    ''' BusnDt, CrtdBy, CrtdDt) and queue under menu ScrID and key "BrID|InsGrpID|BusnDt", the
+    ''' business date as yyyy-MM-dd whether the screen passes it so or as dd-MM-yyyy or dd/MM/yyyy.
     ''' </summary>
     Friend Function FnTxnKey(ByVal strXML As String) As DataRow
         Dim drHdr As DataRow = objTdll.FnXMLToDS(strXML).Tables("HeaderDetail").Rows(0)
-        drHdr.Table.Columns.Add("KeyVal", GetType(String), "BrID + '|' + InsGrpID + '|' + BusnDt")
+        Dim dtBusn As Date, strBusnDt As String = CStr(drHdr("BusnDt"))
+        If Date.TryParseExact(strBusnDt, {"yyyy-MM-dd", "dd-MM-yyyy", "dd/MM/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtBusn) Then strBusnDt = dtBusn.ToString("yyyy-MM-dd")
+        drHdr.Table.Columns.Add("KeyVal", GetType(String))
+        drHdr("KeyVal") = drHdr("BrID") & "|" & drHdr("InsGrpID") & "|" & strBusnDt
         Return drHdr
     End Function
 
@@ -135,8 +139,14 @@ Public Class TTUnAuthorized
         Return FnDeleteUnAuth(strUnqID, drKey("ScrID"), drKey("KeyVal"), drKey("BrID"))
     End Function
 
+    ''' <summary>
+    ''' The queued transaction of entry strPKID: "-1" with its approval XML (the HeaderDetail row:
+    ''' OprtnID, InsGrpID, BusnDt, ...), or "0" when there is none.
+    ''' </summary>
     Public Function FnGETUnAuthTXN(ByVal strUnqID As String, ByVal strPKID As String) As String()
-        Return FnGETUnAuth(strUnqID, strPKID)
+        Dim arrRes() As String = FnGETUnAuth(strUnqID, strPKID)
+        If arrRes(0) <> "-1" Then Return arrRes
+        Return DAComCon.FuncResult("-1", objTdll.FnXMLToDS(arrRes(1)).Tables(0).Rows(0)("XMLData"))
     End Function
 End Class
 End Namespace

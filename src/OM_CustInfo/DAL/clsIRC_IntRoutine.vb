@@ -1,0 +1,5 @@
+''' <summary>
+''' Created by the ledger and instrument screens and never called: a plain class.
+''' </summary>
+Public Class clsIRC_IntRoutine
+End Class
