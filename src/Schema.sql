@@ -270,3 +270,19 @@ INSERT OR IGNORE INTO TT_tRptParam VALUES
     ('CM40', 1, 'BrID', '', 'evBrId', 'H', ''), ('CM40', 2, 'InsGrpID', 'CUS_tShrInstLdgrHdr', 'InsGrpID', 'D', ''), ('CM40', 3, 'AcctID', 'CUS_tShrInstLdgrHdr', 'AcctID', 'D', '');
 -- The lists of the ledger and instrument screens: business operations and currencies.
 INSERT OR IGNORE INTO TT_tListItem VALUES ('BSOPR', 1, '101', 'Share capital'), ('BSOPR', 2, '61', 'Dividend'), ('BSOPR', 3, '53', 'Dividend by BRS transfer'), ('CY', 1, 'INR', 'Indian Rupee');
+-- Dividend ledger (OM_DivPayLdgr): the group headers (as the share ledger's, with the account paid
+-- into, BRSAcctID of product BRSPrdID, and the years FromYr to ToYr; DistFrom holds the rate and
+-- DistTo the dividend, as the screen has them), the dividend rates declared for a share product by
+-- year (no screen keeps them, none shipped) and the years paid to an account. VCH_DIV is its voucher.
+CREATE TABLE IF NOT EXISTS INT_tInstLdgrHdr (
+    BrID TEXT NOT NULL, BusnDt TEXT NOT NULL, InsGrpID INTEGER NOT NULL, MnuID TEXT, OprID TEXT, PrdID TEXT, ProdID TEXT, AcctID TEXT, CyID TEXT,
+    BRSAcctID TEXT, BRSPrdID TEXT, FromYr TEXT, ToYr TEXT, NoOfShr TEXT, ShrAmt TEXT, CertNo TEXT, DistFrom TEXT, DistTo TEXT, Approve TEXT, Reject TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, ApprvdBy TEXT, ApprvdDt TEXT, PRIMARY KEY (BrID, BusnDt, InsGrpID));
+CREATE TABLE IF NOT EXISTS INT_tInstLdgrHdr_H (
+    BrID TEXT NOT NULL, BusnDt TEXT NOT NULL, InsGrpID INTEGER NOT NULL, MnuID TEXT, OprID TEXT, PrdID TEXT, ProdID TEXT, AcctID TEXT, CyID TEXT,
+    BRSAcctID TEXT, BRSPrdID TEXT, FromYr TEXT, ToYr TEXT, NoOfShr TEXT, ShrAmt TEXT, CertNo TEXT, DistFrom TEXT, DistTo TEXT, Approve TEXT, Reject TEXT,
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, ApprvdBy TEXT, ApprvdDt TEXT, PRIMARY KEY (BrID, BusnDt, InsGrpID));
+CREATE TABLE IF NOT EXISTS CUS_tDivRate (PrdID TEXT NOT NULL, DivYr INTEGER NOT NULL, Rate REAL NOT NULL, PRIMARY KEY (PrdID, DivYr));
+CREATE TABLE IF NOT EXISTS CUS_tDivPaid (BrID TEXT NOT NULL, AcctID TEXT NOT NULL, DivYr INTEGER NOT NULL, InsGrpID INTEGER, PaidDt TEXT, PaidBy TEXT, PRIMARY KEY (BrID, AcctID, DivYr));
+INSERT OR IGNORE INTO TT_tRptParam VALUES
+    ('VCH_DIV', 1, 'BrID', '', 'evBrId', 'H', ''), ('VCH_DIV', 2, 'InsGrpID', 'INT_tInstLdgrHdr', 'InsGrpID', 'D', ''), ('VCH_DIV', 3, 'AcctID', 'INT_tInstLdgrHdr', 'BRSAcctID', 'D', '');

@@ -773,7 +773,7 @@ Public Class OM_DivPayLdgr
             objTxn.FuncCreateConnection(strUniqueID, strConn)
             objTxn.FuncBeginTransaction(strUniqueID, DAComCon.UdtTransactionLevel.dTXNLEVEL_READCOMMITED)
             strTxnFlg = "Y"
-            strResult = ObjILP.FnDeleteInstLdgrEntry(strUniqueID, strOprBrID, strBusnDt, IntInsGrp, "CUS", "Y")
+            strResult = ObjILP.FnDeleteInstLdgrEntry(strUniqueID, strOprBrID, strBusnDt, IntInsGrp, "INT", "Y")
             If strResult(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUniqueID)
                 strResult1(0) = "-1"
