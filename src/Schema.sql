@@ -286,3 +286,9 @@ CREATE TABLE IF NOT EXISTS CUS_tDivRate (PrdID TEXT NOT NULL, DivYr INTEGER NOT 
 CREATE TABLE IF NOT EXISTS CUS_tDivPaid (BrID TEXT NOT NULL, AcctID TEXT NOT NULL, DivYr INTEGER NOT NULL, InsGrpID INTEGER, PaidDt TEXT, PaidBy TEXT, PRIMARY KEY (BrID, AcctID, DivYr));
 INSERT OR IGNORE INTO TT_tRptParam VALUES
     ('VCH_DIV', 1, 'BrID', '', 'evBrId', 'H', ''), ('VCH_DIV', 2, 'InsGrpID', 'INT_tInstLdgrHdr', 'InsGrpID', 'D', ''), ('VCH_DIV', 3, 'AcctID', 'INT_tInstLdgrHdr', 'BRSAcctID', 'D', '');
+-- Drafts issued several at a time (OM_MultiInstrumentIssuance): one row a draft of an issue (branch,
+-- business day, InsgrpID), Approve N waiting, Y approved and posted to FAS_tJournal, R rejected.
+CREATE TABLE IF NOT EXISTS SAM_tMultiTransactions (
+    BrID TEXT NOT NULL, BusnDt TEXT NOT NULL, InsgrpID TEXT NOT NULL, SlNo INTEGER NOT NULL, TransBrID TEXT, CyID TEXT, InstDate TEXT, OprID TEXT,
+    InstNo TEXT, AcctID TEXT, Favouring TEXT, PayableAt TEXT, Amount REAL, Approve TEXT, CrtdBy TEXT, ApprvdBy TEXT,
+    PRIMARY KEY (BrID, BusnDt, InsgrpID, SlNo));

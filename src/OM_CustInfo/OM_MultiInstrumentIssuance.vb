@@ -475,7 +475,7 @@ Public Class OM_MultiInstrumentIssuance
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"))
                     End If
 
-                    ChkStr = FuncGenCodeChk(strUnqID, dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("InsgrpID"), "IGRP")
+                    ChkStr = FuncGenCodeChk(strUnqID, dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("InsgrpID"), "INSGRP")
                     If dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("InsgrpID") <> ChkStr Then
                         dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("InsgrpID") = ChkStr : strXml1 = objTdll.FnDSToXML(dsDep)
                         Var = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(XMLSchema, strTName, "TxnId")
