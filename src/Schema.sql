@@ -292,3 +292,8 @@ CREATE TABLE IF NOT EXISTS SAM_tMultiTransactions (
     BrID TEXT NOT NULL, BusnDt TEXT NOT NULL, InsgrpID TEXT NOT NULL, SlNo INTEGER NOT NULL, TransBrID TEXT, CyID TEXT, InstDate TEXT, OprID TEXT,
     InstNo TEXT, AcctID TEXT, Favouring TEXT, PayableAt TEXT, Amount REAL, Approve TEXT, CrtdBy TEXT, ApprvdBy TEXT,
     PRIMARY KEY (BrID, BusnDt, InsgrpID, SlNo));
+-- The tax deduction (TDS) details of a customer (OM_Cus_TaxDeduction): Approve N new and waiting,
+-- Y approved; SendToEdit Y while a change waits in the approval queue.
+CREATE TABLE IF NOT EXISTS CUS_tTaxDeduction (
+    BrID TEXT NOT NULL, CusID TEXT NOT NULL, PANNo TEXT, TDSApplicable TEXT, TDSRate TEXT, Form15GH TEXT, Form15GHDt TEXT, ExemptionLimit TEXT,
+    Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, PRIMARY KEY (BrID, CusID));
