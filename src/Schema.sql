@@ -297,3 +297,7 @@ CREATE TABLE IF NOT EXISTS SAM_tMultiTransactions (
 CREATE TABLE IF NOT EXISTS CUS_tTaxDeduction (
     BrID TEXT NOT NULL, CusID TEXT NOT NULL, PANNo TEXT, TDSApplicable TEXT, TDSRate TEXT, Form15GH TEXT, Form15GHDt TEXT, ExemptionLimit TEXT,
     Approve TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, PRIMARY KEY (BrID, CusID));
+-- Refinance claims (OM_RefinanceClosure): a claim of a refinance, open (Closed N) until its closure is
+-- approved (Y).
+CREATE TABLE IF NOT EXISTS SAM_tClaim (
+    RefiID TEXT NOT NULL, ClaimNo TEXT NOT NULL, RefiAc TEXT, ClaimAmt REAL, AsonDate TEXT, Closed TEXT, ClosedDt TEXT, PRIMARY KEY (RefiID, ClaimNo));
