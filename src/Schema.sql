@@ -288,9 +288,10 @@ INSERT OR IGNORE INTO TT_tRptParam VALUES
     ('VCH_DIV', 1, 'BrID', '', 'evBrId', 'H', ''), ('VCH_DIV', 2, 'InsGrpID', 'INT_tInstLdgrHdr', 'InsGrpID', 'D', ''), ('VCH_DIV', 3, 'AcctID', 'INT_tInstLdgrHdr', 'BRSAcctID', 'D', '');
 -- Drafts issued several at a time (OM_MultiInstrumentIssuance): one row a draft of an issue (branch,
 -- business day, InsgrpID), Approve N waiting, Y approved and posted to FAS_tJournal, R rejected.
+-- OM_DDReconciliation reconciles the approved drafts: RecnStatus Y once paid, on RecnDt.
 CREATE TABLE IF NOT EXISTS SAM_tMultiTransactions (
     BrID TEXT NOT NULL, BusnDt TEXT NOT NULL, InsgrpID TEXT NOT NULL, SlNo INTEGER NOT NULL, TransBrID TEXT, CyID TEXT, InstDate TEXT, OprID TEXT,
-    InstNo TEXT, AcctID TEXT, Favouring TEXT, PayableAt TEXT, Amount REAL, Approve TEXT, CrtdBy TEXT, ApprvdBy TEXT,
+    InstNo TEXT, AcctID TEXT, Favouring TEXT, PayableAt TEXT, Amount REAL, Approve TEXT, CrtdBy TEXT, ApprvdBy TEXT, RecnStatus TEXT, RecnDt TEXT,
     PRIMARY KEY (BrID, BusnDt, InsgrpID, SlNo));
 -- The tax deduction (TDS) details of a customer (OM_Cus_TaxDeduction): Approve N new and waiting,
 -- Y approved; SendToEdit Y while a change waits in the approval queue.
