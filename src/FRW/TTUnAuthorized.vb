@@ -141,11 +141,15 @@ Public Class TTUnAuthorized
 
     ''' <summary>
     ''' The queued transaction of entry strPKID: "-1" with its approval XML (the HeaderDetail row:
-    ''' OprtnID, InsGrpID, BusnDt, ...), or "0" when there is none.
+    ''' OprtnID, InsGrpID, BusnDt, ...), or "0" with an empty HeaderDetail table when there is none.
     ''' </summary>
     Public Function FnGETUnAuthTXN(ByVal strUnqID As String, ByVal strPKID As String) As String()
         Dim arrRes() As String = FnGETUnAuth(strUnqID, strPKID)
-        If arrRes(0) <> "-1" Then Return arrRes
+        If arrRes(0) <> "-1" Then
+            Dim dsNone As New DataSet
+            dsNone.Tables.Add("HeaderDetail").Columns.AddRange({New DataColumn("OprtnID"), New DataColumn("InsGrpID"), New DataColumn("BusnDt")})
+            Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsNone))
+        End If
         Return DAComCon.FuncResult("-1", objTdll.FnXMLToDS(arrRes(1)).Tables(0).Rows(0)("XMLData"))
     End Function
 End Class
