@@ -32,7 +32,7 @@ Public Class clsDALBusnValidation
         For Each drRow As DataRow In If(dsGrid.Tables.Count = 0, New DataRow() {}, dsGrid.Tables(0).Select())
             Dim strGrp As String = If(dsGrid.Tables(0).Columns.Contains("InsGrpID") AndAlso Not IsDBNull(drRow("InsGrpID")), CStr(drRow("InsGrpID")), "")
             Dim arrAcct() As Object = {"@Br", drRow("BrID"), "@Prd", drRow("PrdID"), "@Acct", drRow("AcctID"), "@Grp", strGrp}
-            If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM CUS_tShrAcctMst WHERE BrID = @Br AND PrdID = @Prd AND AcctID = @Acct", arrAcct)) = 0 Then
+            If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM CUS_tShrAcctMst WHERE BrID = @Br AND PrdID = @Prd AND AcctID = @Acct AND Approve = 'Y'", arrAcct)) = 0 Then
                 dtErr.Rows.Add("V025", "AcctID", drRow("AcctID"))
             ElseIf CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tInstLdgr WHERE AcctBrID = @Br AND PrdID = @Prd AND AcctID = @Acct AND Approve = 'N' AND Reject = 'N' AND CAST(InsGrpID AS TEXT) <> @Grp", arrAcct)) > 0 Then
                 dtErr.Rows.Add("V017", "AcctID", drRow("AcctID"))
