@@ -166,6 +166,16 @@ Public Class DAComCon
     End Function
 
     ''' <summary>
+    ''' The answer of a select as the DAL classes give it: strFound with its rows as DataSet XML,
+    ''' or strNone (with nothing) when it found none.
+    ''' </summary>
+    Public Function FuncGetResult(ByVal strUnqID As String, ByVal strSQL As String, ByVal strFound As String, ByVal strNone As String, ByVal ParamArray arrParam() As Object) As String()
+        Dim dsSel As DataSet = FuncGetDataSet(strUnqID, strSQL, arrParam)
+        If dsSel.Tables(0).Rows.Count = 0 Then Return FuncResult(strNone)
+        Return FuncResult(strFound, New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(dsSel))
+    End Function
+
+    ''' <summary>
     ''' The columns of a table, as the database holds them.
     ''' </summary>
     Public Function FuncTableColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)

@@ -39,9 +39,7 @@ Public Class DAL_CusInstLdgr
     ''' "-1" with the rows of a select as DataSet XML, "0" when it found none.
     ''' </summary>
     Protected Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsSel))
+        Return objTxn.FuncGetResult(strUnqID, strSQL, "-1", "0", arrParam)
     End Function
 
     Private Function FnSeqValue(ByVal strXML As String) As Long

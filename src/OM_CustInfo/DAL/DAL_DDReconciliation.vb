@@ -16,9 +16,7 @@ Public Class DAL_DDReconciliation
     Public Property ScrXmlSchema As String
 
     Private Function FnDrafts(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL & " ORDER BY InstDate, InstNo", arrParam)
-        If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsSel))
+        Return objTxn.FuncGetResult(strUnqID, strSQL & " ORDER BY InstDate, InstNo", "-1", "0", arrParam)
     End Function
 
     ''' <summary>

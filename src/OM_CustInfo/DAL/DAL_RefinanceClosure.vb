@@ -9,15 +9,12 @@ Namespace DAL_CustInfo
 ''' </summary>
 Public Class DAL_RefinanceClosure
     Private ReadOnly objTxn As New DAComCon
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
     Private Const ClaimWhere As String = " WHERE RefiID = @Refi AND ClaimNo = @Claim AND RefiAc = @Ac"
 
     Public Property ScrXmlSchema As String
 
     Private Function FnRows(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("1")
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsSel))
+        Return objTxn.FuncGetResult(strUnqID, strSQL, "-1", "1", arrParam)
     End Function
 
     ''' <summary>

@@ -6,7 +6,6 @@ Namespace DAL_Reports
 ''' </summary>
 Public Class DAL_Report
     Private ReadOnly objTxn As New DAComCon
-    Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
 
     ''' <summary>
     ''' "-1" with the parameters of report strRptCode in their order (ParameterName; ParamSection D:
@@ -14,9 +13,7 @@ Public Class DAL_Report
     ''' ParameterField, X: the screen's grid, V: ParamValue itself); "0" when the report has none.
     ''' </summary>
     Public Function FnGetParamByOrder(ByVal strUnqID As String, ByVal strRptCode As String) As String()
-        Dim dsPar As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT ParameterName, ParamTblName, ParameterField, ParamSection, ParamValue FROM TT_tRptParam WHERE RptCode = @Rpt ORDER BY SlNo", "@Rpt", strRptCode)
-        If dsPar.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsPar))
+        Return objTxn.FuncGetResult(strUnqID, "SELECT ParameterName, ParamTblName, ParameterField, ParamSection, ParamValue FROM TT_tRptParam WHERE RptCode = @Rpt ORDER BY SlNo", "-1", "0", "@Rpt", strRptCode)
     End Function
 End Class
 End Namespace

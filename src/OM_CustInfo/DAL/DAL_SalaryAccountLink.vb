@@ -18,15 +18,6 @@ Public Class DAL_SalaryAccountLink
     Public Property ScrXmlCaption As String
 
     ''' <summary>
-    ''' strFound with the rows of a select as DataSet XML, or strNone when it found none.
-    ''' </summary>
-    Private Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strFound As String, ByVal strNone As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult(strNone)
-        Return DAComCon.FuncResult(strFound, objTdll.FnDSToXML(dsSel))
-    End Function
-
-    ''' <summary>
     ''' The screen's link (TBLCONTROL) and its user and date (evUsrId, evLogDt) as query parameters.
     ''' </summary>
     Private Function FnLinkParams(ByVal strXML As String) As Object()
@@ -62,7 +53,7 @@ Public Class DAL_SalaryAccountLink
     ''' there is none.
     ''' </summary>
     Public Function FnGetARCAmt(ByVal strUnqID As String, ByVal strBrID As String, ByVal strEmpID As String, ByVal strAcctType As String) As String()
-        Return FnFetch(strUnqID, "SELECT BrID, EmpID, AcctType, ISHOAcct, OprtnName, AcctId FROM " & LinkTable & KeyWhere, "-1", "0", "@Br", strBrID, "@Emp", strEmpID, "@Type", strAcctType)
+        Return objTxn.FuncGetResult(strUnqID, "SELECT BrID, EmpID, AcctType, ISHOAcct, OprtnName, AcctId FROM " & LinkTable & KeyWhere, "-1", "0", "@Br", strBrID, "@Emp", strEmpID, "@Type", strAcctType)
     End Function
 
     ''' <summary>
@@ -79,7 +70,7 @@ Public Class DAL_SalaryAccountLink
     ''' passes its Table's BrID, PrdID and ProposalNo); "0" when there is none.
     ''' </summary>
     Public Function FnFetchRecStatus(ByVal strUnqID As String, ByVal strBrID As String, ByVal strEmpID As String, ByVal strAcctType As String) As String()
-        Return FnFetch(strUnqID, "SELECT SendToEdit, COALESCE(LstModBy, CrtdBy) AS LstModBy, COALESCE(LstModDt, CrtdDt) AS LstModDt FROM " & LinkTable & KeyWhere, "-1", "0",
+        Return objTxn.FuncGetResult(strUnqID, "SELECT SendToEdit, COALESCE(LstModBy, CrtdBy) AS LstModBy, COALESCE(LstModDt, CrtdDt) AS LstModDt FROM " & LinkTable & KeyWhere, "-1", "0",
                        "@Br", strBrID, "@Emp", strEmpID, "@Type", strAcctType)
     End Function
 
@@ -97,7 +88,7 @@ Public Class DAL_SalaryAccountLink
     ''' when there is none.
     ''' </summary>
     Public Function FnFetchInsDetails(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strProposalNo As String, ByVal strGrpID As String) As String()
-        Return FnFetch(strUnqID, "SELECT PolicyTerm, InsuranceRate, InsurancePremium FROM INS_tCompanyEnt WHERE BrID = @Br AND PrdID = @Prd AND ProposalNo = @No AND GrpID = @Grp", "1", "-1",
+        Return objTxn.FuncGetResult(strUnqID, "SELECT PolicyTerm, InsuranceRate, InsurancePremium FROM INS_tCompanyEnt WHERE BrID = @Br AND PrdID = @Prd AND ProposalNo = @No AND GrpID = @Grp", "1", "-1",
                        "@Br", strBrID, "@Prd", strPrdID, "@No", strProposalNo, "@Grp", strGrpID)
     End Function
 End Class

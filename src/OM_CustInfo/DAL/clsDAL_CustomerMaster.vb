@@ -29,9 +29,7 @@ Public Class clsDAL_CustomerMaster
     ''' "-1" with the rows of a select as DataSet XML, "0" when it found none.
     ''' </summary>
     Protected Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsSel))
+        Return objTxn.FuncGetResult(strUnqID, strSQL, "-1", "0", arrParam)
     End Function
 
     ''' <summary>
