@@ -13,7 +13,7 @@ Public Class ClsDAL_Purchase_1
     ''' PriceForQty, DateOfPurchase, both "" when the branch has no such account).
     ''' </summary>
     Public Function FnPrice(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT IFNULL(MAX(PriceForQty), '') AS PriceForQty, IFNULL(MAX(DateOfPurchase), '') AS DateOfPurchase FROM " & TableName &
+        Return FnSelect(strUnqID, "SELECT IFNULL(MAX(PriceForQty), '') AS PriceForQty, IFNULL(MAX(DateOfPurchase), '') AS DateOfPurchase FROM " & TableName &
                           " WHERE BrID = @Br AND PrdID = @Prd AND AccountID = @Acct", "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID)
     End Function
 

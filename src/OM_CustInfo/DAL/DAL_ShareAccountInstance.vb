@@ -32,7 +32,7 @@ Public Class DAL_ShareAccountInstance
     ''' </summary>
     Public Function FuncCUS_sInsShrAccInst(ByVal strUnqID As String, ByVal strXML As String, ByVal strMultChk As String, ByVal strAllowOverride As String, ByVal strMnuID As String,
                                            ByVal strLang As String, ByVal strOprtn As String, ByVal strBusnDt As String) As String()
-        Dim drAcct As DataRow = FnRow(strXML, TableName)
+        Dim drAcct As DataRow = FnXMLRow(strXML, TableName)
         If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & " WHERE BrID = @Br AND AcctID = @Acct", "@Br", drAcct("BrID"), "@Acct", drAcct("AcctID"))) > 0 Then
             Return FnMsg("0", "V023", "VALIDATION", "AcctID")
         End If
@@ -52,8 +52,8 @@ Public Class DAL_ShareAccountInstance
     ''' </summary>
     Public Function FuncCUS_sUpdShrAccInst(ByVal strUnqID As String, ByVal strXML As String, ByVal strAllowOverride As String, ByVal strFlag1 As String, ByVal strFlag2 As String,
                                            ByVal strBusnDt As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strLang As String) As String()
-        Dim drEnt As DataRow = FnRow(strXML, "ENTITY")
-        Dim drAcct As DataRow = FnRow(strXML, TableName)
+        Dim drEnt As DataRow = FnXMLRow(strXML, "ENTITY")
+        Dim drAcct As DataRow = FnXMLRow(strXML, TableName)
         Dim arrKey() As Object = {"@Br", drAcct("BrID"), "@Cus", drAcct("CusID")}
         Dim intRows As Integer
         If strOprtn = "R" Then

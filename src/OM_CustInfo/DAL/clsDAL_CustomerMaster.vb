@@ -33,6 +33,37 @@ Public Class clsDAL_CustomerMaster
     End Function
 
     ''' <summary>
+    ''' "-1" with the rows of a select as DataSet XML, "0" with its empty table when it found none.
+    ''' </summary>
+    Protected Function FnSelect(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
+        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
+        Return DAComCon.FuncResult(If(dsSel.Tables(0).Rows.Count > 0, "-1", "0"), objTdll.FnDSToXML(dsSel))
+    End Function
+
+    ''' <summary>
+    ''' The first row of element strTable of the screen XML (ENTITY for the entity values, TBLCONTROL
+    ''' for the screen's fields), its child elements as columns; the columns in arrSet (name, value
+    ''' pairs) are added or set.
+    ''' </summary>
+    Protected Function FnXMLRow(ByVal strXML As String, ByVal strTable As String, ByVal ParamArray arrSet() As Object) As DataRow
+        Dim drRow As DataRow = objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
+        For i As Integer = 0 To arrSet.Length - 2 Step 2
+            If Not drRow.Table.Columns.Contains(arrSet(i)) Then drRow.Table.Columns.Add(arrSet(i), GetType(String))
+            drRow(arrSet(i)) = arrSet(i + 1)
+        Next
+        Return drRow
+    End Function
+
+    ''' <summary>
+    ''' A number or amount as stored (text); 0 when blank.
+    ''' </summary>
+    Protected Shared Function FnNum(ByVal objVal As Object) As Decimal
+        Dim decVal As Decimal
+        Decimal.TryParse(Convert.ToString(objVal), Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, decVal)
+        Return decVal
+    End Function
+
+    ''' <summary>
     ''' The rows ERRORNO, VALUE of a check: "0" with them as DataSet XML, "-1" when it found none.
     ''' </summary>
     Protected Function FnErrorRows(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()

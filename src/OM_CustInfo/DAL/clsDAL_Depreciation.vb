@@ -36,7 +36,7 @@ Public Class clsDAL_Depreciation
     ''' DateOfInstall (DateOfPurchase when it has none); "0" when it is not an approved purchase.
     ''' </summary>
     Public Function FnFetchBasic(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT IFNULL((SELECT date(MAX(Todt), '+1 day') FROM FAM_tDepreciation" & DepWhere & "), IFNULL(NULLIF(DateOfInstall, ''), DateOfPurchase)) AS Column1" &
+        Return FnSelect(strUnqID, "SELECT IFNULL((SELECT date(MAX(Todt), '+1 day') FROM FAM_tDepreciation" & DepWhere & "), IFNULL(NULLIF(DateOfInstall, ''), DateOfPurchase)) AS Column1" &
                           " FROM FAM_tMasterCreation WHERE BrID = @Br AND PrdID = @Prd AND AccountID = @Acct AND Approve IN ('Y', 'M')", "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID)
     End Function
 
@@ -45,7 +45,7 @@ Public Class clsDAL_Depreciation
     ''' when none waits.
     ''' </summary>
     Public Function FuncFAM_sSELPurchase(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal AllowOverride As Object) As String()
-        Return FnDSAnswer(strUnqID, "SELECT u.HDU_PK_ID AS PK_ID, d.FromDt, d.Todt FROM FAM_tDepreciation d JOIN TT_tUnAuth u ON u.MnuID = d.MnuID AND u.KeyVal = d.BrID || '|' || d.PrdID || '|' || d.AcctID" &
+        Return FnSelect(strUnqID, "SELECT u.HDU_PK_ID AS PK_ID, d.FromDt, d.Todt FROM FAM_tDepreciation d JOIN TT_tUnAuth u ON u.MnuID = d.MnuID AND u.KeyVal = d.BrID || '|' || d.PrdID || '|' || d.AcctID" &
                           " WHERE d.BrID = @Br AND d.PrdID = @Prd AND d.AcctID = @Acct AND d.Approve = 'N'", "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID)
     End Function
 
@@ -54,7 +54,7 @@ Public Class clsDAL_Depreciation
     ''' CloseValue, Posted); "0" while one waits or when none is approved.
     ''' </summary>
     Public Function FuncFAM_sSELPurchaseView(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal AllowOverride As Object) As String()
-        Return FnDSAnswer(strUnqID, "SELECT FromDt, Todt, Rate, Days, OpenValue, DepreAmt, CloseValue, Posted FROM FAM_tDepreciation" & DepWhere &
+        Return FnSelect(strUnqID, "SELECT FromDt, Todt, Rate, Days, OpenValue, DepreAmt, CloseValue, Posted FROM FAM_tDepreciation" & DepWhere &
                           " AND Approve = 'Y' AND NOT EXISTS (SELECT 1 FROM FAM_tDepreciation" & DepWhere & " AND Approve = 'N') ORDER BY Todt DESC LIMIT 1",
                           "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID)
     End Function
@@ -76,7 +76,7 @@ Public Class clsDAL_Depreciation
                                 "@Usr", FnXMLRow(strXML, "ENTITY")("evUsrId"), "@Dt", strAuditDt,
                                 "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID, "@From", strFromDt, "@To", strToDt)
         If intRows = 0 Then Return DAComCon.FuncResult("0")
-        Return FnDSAnswer(strUnqID, "SELECT * FROM FAM_tDepreciation" & DepWhere & " AND FromDt = @From", "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID, "@From", strFromDt)
+        Return FnSelect(strUnqID, "SELECT * FROM FAM_tDepreciation" & DepWhere & " AND FromDt = @From", "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID, "@From", strFromDt)
     End Function
 
     ''' <summary>

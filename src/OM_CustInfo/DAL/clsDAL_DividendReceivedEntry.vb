@@ -38,7 +38,7 @@ Public Class clsDAL_DividendReceivedEntry
         objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO INV_TDivReceivables (FundCode, FundName, " & EntryCols & ", Approve, CrtdBy, CrtdDt) VALUES (@Code, @Name, @" &
                                 EntryCols.Replace(", ", ", @") & ", 'N', @By, @Dt)",
                                 FnEntryParams(strFundCode, strFundName, strBuyingDate, strTotalQty, strNAV, strTotalAmount, strBuyID, strRemainigUnits, strDividendAmount, strTotalDividend,
-                                              "@By", FnRow(strXML, "ENTITY")("evUsrId"), "@Dt", FnRow(strXML, "ENTITY")("evDateTime")))
+                                              "@By", FnXMLRow(strXML, "ENTITY")("evUsrId"), "@Dt", FnXMLRow(strXML, "ENTITY")("evDateTime")))
         Return FnMsg("-1", "P006", "PROCESS")
     End Function
 
@@ -49,7 +49,7 @@ Public Class clsDAL_DividendReceivedEntry
     Public Function FuncINV_sDividendEntryMOD(ByVal strUnqID As String, ByVal strFundCode As String, ByVal strFundName As String, ByVal strBuyingDate As String,
                                               ByVal strTotalQty As String, ByVal strNAV As String, ByVal strTotalAmount As String, ByVal strBuyID As String, ByVal strRemainigUnits As String,
                                               ByVal strDividendAmount As String, ByVal strTotalDividend As String, ByVal strXML As String, ByVal strAllowOverride As String) As String()
-        Dim drEnt As DataRow = FnRow(strXML, "ENTITY")
+        Dim drEnt As DataRow = FnXMLRow(strXML, "ENTITY")
         Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "UPDATE INV_TDivReceivables SET " & String.Join(", ", EntryCols.Split(","c).Select(Function(c) c.Trim() & " = @" & c.Trim())) &
                                                          ", Approve = 'N', SendToEdit = 'Y', LstModBy = @By, LstModDt = @Dt" & KeyWhere,
                                                          FnEntryParams(strFundCode, strFundName, strBuyingDate, strTotalQty, strNAV, strTotalAmount, strBuyID, strRemainigUnits, strDividendAmount, strTotalDividend,
@@ -63,8 +63,8 @@ Public Class clsDAL_DividendReceivedEntry
     ''' </summary>
     Public Function FuncFAM_sINSMasterCreation(ByVal strUnqID As String, ByVal strXML As String, ByVal strRefKeyID As String, ByVal strRefKeyVal As String, ByVal strRefName As String,
                                                ByVal strAllowOverride As String, ByVal strNxtLvlRj As String, ByVal strFinalApproved As String, ByVal strOprtn As String, ByVal strExtra As String) As String()
-        Dim drEnt As DataRow = FnRow(strXML, "ENTITY")
-        Dim drFund As DataRow = FnRow(strXML, "INV_TDivReceivables")
+        Dim drEnt As DataRow = FnXMLRow(strXML, "ENTITY")
+        Dim drFund As DataRow = FnXMLRow(strXML, "INV_TDivReceivables")
         Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "UPDATE INV_TDivReceivables SET Approve = @Apr, SendToEdit = 'N', LstApprvdBy = @By, LstApprvdDt = @Dt" & KeyWhere & " AND Approve = 'N'",
                                                          "@Apr", strFinalApproved, "@By", drEnt("evUsrId"), "@Dt", drEnt("evDateTime"), "@Code", drFund("FundCode"), "@Name", drFund("FundName"))
         Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))

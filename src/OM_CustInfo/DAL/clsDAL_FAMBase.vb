@@ -3,47 +3,19 @@ Imports TTDataAccess.FRW.TTDataAccess
 
 Namespace DAL_CustInfo
 ''' <summary>
-''' What the fixed asset DAL classes share: the answers in the form the screens read (a status in
-''' (0), DataSet XML or an ERRMSG in (1)), the values of the screen XML a save passes, the
-''' guarantee expiry date, and the depreciation of an asset account. Purchases are kept in
+''' What the fixed asset DAL classes share, over the answers and screen XML helpers of the customer
+''' master they inherit: the message answer of a save, the guarantee expiry date, and the
+''' depreciation of an asset account. Purchases are kept in
 ''' FAM_tMasterCreation, depreciations in FAM_tDepreciation; dates are yyyy-MM-dd.
 ''' </summary>
 Public MustInherit Class clsDAL_FAMBase
-    Protected ReadOnly objTxn As New DAComCon
-    Protected ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-
-    ''' <summary>
-    ''' "-1" with the rows of query strSQL as DataSet XML; "0" (with the empty table) when it has none.
-    ''' </summary>
-    Protected Function FnDSAnswer(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsRows As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        Return DAComCon.FuncResult(If(dsRows.Tables(0).Rows.Count = 0, "0", "-1"), objTdll.FnDSToXML(dsRows))
-    End Function
+    Inherits clsDAL_CustomerMaster
 
     ''' <summary>
     ''' strStatus with an ERRMSG holding message strMsgID, its {0} filled with strParam.
     ''' </summary>
     Protected Function FnMsgAnswer(ByVal strStatus As String, ByVal strMsgID As String, Optional ByVal strParam As String = "") As String()
-        Dim strText As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strParam, objTdll.FNReadResource(strMsgID, "en-US", "MSG"))
-        Return DAComCon.FuncResult(strStatus, objXMLMsg.FuncAppendMessage("", strMsgID, If(strStatus = "-1", "Process", "VALIDATION"), strText))
-    End Function
-
-    ''' <summary>
-    ''' The first row of element strTable of the screen XML (ENTITY for the entity values, TBLCONTROL
-    ''' for the screen's fields), its child elements as columns.
-    ''' </summary>
-    Protected Function FnXMLRow(ByVal strXML As String, ByVal strTable As String) As DataRow
-        Return objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
-    End Function
-
-    ''' <summary>
-    ''' A number or amount as stored (text); 0 when blank.
-    ''' </summary>
-    Protected Shared Function FnNum(ByVal objVal As Object) As Decimal
-        Dim decVal As Decimal
-        Decimal.TryParse(Convert.ToString(objVal), NumberStyles.Number, CultureInfo.InvariantCulture, decVal)
-        Return decVal
+        Return FnMsg(strStatus, strMsgID, If(strStatus = "-1", "Process", "VALIDATION"), strParam)
     End Function
 
     ''' <summary>
@@ -51,7 +23,7 @@ Public MustInherit Class clsDAL_FAMBase
     ''' GuranteeExpDate ("" when either is not a date or a number of months).
     ''' </summary>
     Public Function FnGetDescFld1(ByVal strUnqID As String, ByVal strDateOfInstall As String, ByVal strGuranteePeriod As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT IFNULL(date(@Dt, '+' || @Months || ' months'), '') AS GuranteeExpDate", "@Dt", strDateOfInstall, "@Months", strGuranteePeriod)
+        Return FnSelect(strUnqID, "SELECT IFNULL(date(@Dt, '+' || @Months || ' months'), '') AS GuranteeExpDate", "@Dt", strDateOfInstall, "@Months", strGuranteePeriod)
     End Function
 
     ''' <summary>
@@ -59,15 +31,15 @@ Public MustInherit Class clsDAL_FAMBase
     ''' branch is not in the branch master.
     ''' </summary>
     Public Function FnGetDesc(ByVal strUnqID As String, ByVal strBrID As String, ByVal strSellerCode As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT BrName, @Seller AS SellerCode FROM SAM_tBrMst WHERE BrID = @Br", "@Seller", strSellerCode, "@Br", strBrID)
+        Return FnSelect(strUnqID, "SELECT BrName, @Seller AS SellerCode FROM SAM_tBrMst WHERE BrID = @Br", "@Seller", strSellerCode, "@Br", strBrID)
     End Function
 
     ''' <summary>
     ''' "0" with a row (ERRORNO V017, VALUE the account) for each depreciation of the asset account
     ''' that waits for approval; "-1" when none does.
     ''' </summary>
-    Public Function FnCusChkBOChildApproval(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strBusnsDt As String) As String()
-        Dim arrRes() As String = FnDSAnswer(strUnqID, "SELECT 'V017' AS ERRORNO, AcctID AS VALUE FROM FAM_tDepreciation WHERE BrID = @Br AND PrdID = @Prd AND AcctID = @Acct AND Approve = 'N'",
+    Public Overrides Function FnCusChkBOChildApproval(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strBusnsDt As String) As String()
+        Dim arrRes() As String = FnSelect(strUnqID, "SELECT 'V017' AS ERRORNO, AcctID AS VALUE FROM FAM_tDepreciation WHERE BrID = @Br AND PrdID = @Prd AND AcctID = @Acct AND Approve = 'N'",
                                             "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID)
         arrRes(0) = If(arrRes(0) = "-1", "0", "-1")
         Return arrRes

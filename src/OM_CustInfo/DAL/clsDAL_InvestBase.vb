@@ -12,21 +12,6 @@ Public MustInherit Class clsDAL_InvestBase
     Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
 
     ''' <summary>
-    ''' The first row of table strTable of the screen XML (ENTITY for the entity values).
-    ''' </summary>
-    Protected Function FnRow(ByVal strXML As String, ByVal strTable As String) As DataRow
-        Return objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
-    End Function
-
-    ''' <summary>
-    ''' "-1" with the rows of a select as DataSet XML, "0" with its empty table when it found none.
-    ''' </summary>
-    Protected Function FnSelect(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        Return DAComCon.FuncResult(If(dsSel.Tables(0).Rows.Count > 0, "-1", "0"), objTdll.FnDSToXML(dsSel))
-    End Function
-
-    ''' <summary>
     ''' A select of one row (a LEFT JOIN on "(SELECT 1)") whose column Found is 1 when it found the
     ''' record: "-1" when it did, else "0" with the row of empty values.
     ''' </summary>

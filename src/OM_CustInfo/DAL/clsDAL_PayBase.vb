@@ -28,19 +28,6 @@ Public MustInherit Class clsDAL_PayBase
     End Function
 
     ''' <summary>
-    ''' The first row of element strTable of the screen XML (ENTITY for the entity values), its child
-    ''' elements as columns; the columns in arrSet (name, value pairs) are added or set.
-    ''' </summary>
-    Protected Function FnXMLRow(ByVal strXML As String, ByVal strTable As String, ByVal ParamArray arrSet() As Object) As DataRow
-        Dim drRow As DataRow = objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
-        For i As Integer = 0 To arrSet.Length - 2 Step 2
-            If Not drRow.Table.Columns.Contains(arrSet(i)) Then drRow.Table.Columns.Add(arrSet(i), GetType(String))
-            drRow(arrSet(i)) = arrSet(i + 1)
-        Next
-        Return drRow
-    End Function
-
-    ''' <summary>
     ''' The rows (ITEMDET) of the grid that field strField of TBLCONTROL holds as XML text; none when
     ''' it is blank.
     ''' </summary>
@@ -83,15 +70,6 @@ Public MustInherit Class clsDAL_PayBase
         Dim strNum As String = If(strPrefix <> "" AndAlso strID.StartsWith(strPrefix, StringComparison.OrdinalIgnoreCase), strID.Substring(strPrefix.Length), strID)
         Call New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator().SetNextValue(strUnqID, strNum, strPurpose, "", "")
     End Sub
-
-    ''' <summary>
-    ''' A number or amount as stored (text); 0 when blank.
-    ''' </summary>
-    Protected Shared Function FnNum(ByVal objVal As Object) As Decimal
-        Dim decVal As Decimal
-        Decimal.TryParse(Convert.ToString(objVal), NumberStyles.Number, CultureInfo.InvariantCulture, decVal)
-        Return decVal
-    End Function
 
     ''' <summary>
     ''' An amount as stored: rounded to 0.01, invariant text.

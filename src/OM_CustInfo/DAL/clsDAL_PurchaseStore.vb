@@ -27,7 +27,7 @@ Public MustInherit Class clsDAL_PurchaseStore
     ''' when it is not stored.
     ''' </summary>
     Protected Function FnSelAccount(ByVal strUnqID As String, ByVal strCol As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-        Return FnDSAnswer(strUnqID, "SELECT *, AddAcct AS OldAcctLink FROM " & TableName & " WHERE " & strCol & " = @Br AND PrdID = @Prd AND AccountID = @Acct ORDER BY rowid DESC",
+        Return FnSelect(strUnqID, "SELECT *, AddAcct AS OldAcctLink FROM " & TableName & " WHERE " & strCol & " = @Br AND PrdID = @Prd AND AccountID = @Acct ORDER BY rowid DESC",
                           "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID)
     End Function
 

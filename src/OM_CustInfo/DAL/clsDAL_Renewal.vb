@@ -62,7 +62,7 @@ Public Class clsDAL_Renewal
         Dim objTaken As Object = objTxn.FuncExecScalar(strUnqID, "SELECT (SELECT COUNT(*) FROM INT_tAcctMst WHERE BrID = @Br AND PrdID = @Prd AND AcctID = @New) + " &
                                                        "(SELECT COUNT(*) FROM FAM_tRenewal WHERE BrID = @Br AND PrdID = @Prd AND NewAcctID = @New)", "@Br", strBrID, "@Prd", strPrdID, "@New", strNewAcctID)
         If CLng(objTaken) > 0 Then Return FnMsg("0", "V023", "VALIDATION", "NewAcctId")
-        Dim drEnt As DataRow = FnRow(strXML, "ENTITY")
+        Dim drEnt As DataRow = FnXMLRow(strXML, "ENTITY")
         objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO FAM_tRenewal (BrID, PrdID, AccountID, NewAcctID, Qty, PriceForQty, TotalPrice, RenewalQty, RenevalAmt, ValueDt, Approve, CrtdBy, CrtdDt) " &
                                 "VALUES (@Br, @Prd, @Acct, @New, @Qty, @Price, @Total, @TQty, @TAmt, @Dt, 'N', @By, @On)", "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAccountID,
                                 "@New", strNewAcctID, "@Qty", strQty, "@Price", strPriceForQty, "@Total", strTotalPrice, "@TQty", strTransferQty, "@TAmt", strTransferAmt, "@Dt", strValueDt,
@@ -77,7 +77,7 @@ Public Class clsDAL_Renewal
     Public Function FuncFAM_sRenewalDetailsMODUPD(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAccountID As String, ByVal strNewAcctID As String,
                                                   ByVal strQty As String, ByVal strPriceForQty As String, ByVal strTotalPrice As String, ByVal strTransferQty As String,
                                                   ByVal strTransferAmt As String, ByVal strValueDt As String, ByVal strXML As String, ByVal strAllowOverride As String) As String()
-        Dim drEnt As DataRow = FnRow(strXML, "ENTITY")
+        Dim drEnt As DataRow = FnXMLRow(strXML, "ENTITY")
         Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "UPDATE FAM_tRenewal SET Qty = @Qty, PriceForQty = @Price, TotalPrice = @Total, RenewalQty = @TQty, RenevalAmt = @TAmt, " &
                                                          "ValueDt = @Dt, LstModBy = @By, LstModDt = @On" & KeyWhere & " AND Approve = 'N'", "@Qty", strQty, "@Price", strPriceForQty,
                                                          "@Total", strTotalPrice, "@TQty", strTransferQty, "@TAmt", strTransferAmt, "@Dt", strValueDt, "@By", drEnt("evUsrId"),
@@ -99,8 +99,8 @@ Public Class clsDAL_Renewal
                                         ByVal strValueDt As String, ByVal strTransferAmt As String, ByVal strDepNat As String, ByVal strDepMat As String, ByVal strTranAmt As String,
                                         ByVal strIntrDt As String, ByVal strAllowOverride As String, ByVal strEntries As String, ByVal strAccFlag As String, ByVal strOprtn As String,
                                         ByVal strExtra As String) As String()
-        Dim drEnt As DataRow = FnRow(strXML, "ENTITY")
-        Dim arrKey() As Object = {"@Br", strBrID, "@Prd", strPrdID, "@Acct", FnRow(strXML, "FAM_tRenewal")("AccountID")}
+        Dim drEnt As DataRow = FnXMLRow(strXML, "ENTITY")
+        Dim arrKey() As Object = {"@Br", strBrID, "@Prd", strPrdID, "@Acct", FnXMLRow(strXML, "FAM_tRenewal")("AccountID")}
         Dim dsRen As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT AccountID, NewAcctID, PriceForQty, RenewalQty, RenevalAmt, ValueDt FROM FAM_tRenewal" & KeyWhere & " AND Approve = 'N'", arrKey)
         If dsRen.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
         Dim drRen As DataRow = dsRen.Tables(0).Rows(0)
