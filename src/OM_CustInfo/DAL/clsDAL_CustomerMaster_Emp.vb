@@ -129,11 +129,11 @@ Partial Public Class clsDAL_CustomerMaster
     End Function
 
     ''' <summary>
-    ''' Removes the approval queue entry HDU_PK_ID = strPKID, before the screen applies the approval
-    ''' itself: "-1"; "0" when there is none.
+    ''' Removes the approval queue entry HDU_PK_ID = objPKID (as text or a number), before the screen
+    ''' applies the approval itself: "-1"; "0" when there is none.
     ''' </summary>
-    Public Function FnDelAuthRec(ByVal strUnqID As String, ByVal strPKID As String) As String()
-        Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", strPKID)
+    Public Function FnDelAuthRec(ByVal strUnqID As String, ByVal objPKID As Object) As String()
+        Dim intRows As Integer = objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", objPKID)
         Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
     End Function
 

@@ -13,14 +13,6 @@ Namespace DAL_CustInfo
 Public MustInherit Class clsDAL_PayBase
     Inherits clsDAL_CustomerMaster
     ''' <summary>
-    ''' Removes entry intPKID (HDU_PK_ID) of the approval queue, as the screens do before their own
-    ''' approval: "-1", or "0" when there is none.
-    ''' </summary>
-    Public Function FnDelAuthRec(ByVal strUnqID As String, ByVal intPKID As Integer) As String()
-        Return FnDone(objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", intPKID))
-    End Function
-
-    ''' <summary>
     ''' "-1" when a statement changed rows, "0" when it changed none.
     ''' </summary>
     Protected Shared Function FnDone(ByVal intRows As Integer) As String()
