@@ -4,7 +4,6 @@
 ''' </summary>
 Public Module Employee
     Public Sub SaveApprovedEmployee()
-        [Call]("OM_EmpMaster", "FnSetToDB", Request("empmaster_new.xml"), "false")
-        [Call]("OM_EmpMaster", "FnSetToDB", Request("empmaster_new.xml", "evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1"), "false")
+        Approved("OM_EmpMaster", "empmaster_new.xml")
     End Sub
 End Module

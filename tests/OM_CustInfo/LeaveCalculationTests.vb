@@ -11,7 +11,7 @@ Public Class LeaveCalculationTests
         FreshDB()
         PayProcessTests.Payroll()
         ' R1 takes 3 days of leave without pay (LOP) from 2027-01-10.
-        PayMstTests.Approved("OM_EmpLeave", "empleave_new.xml", "SAM_tEmpLeave/LevTyp=LOP",
+        Approved("OM_EmpLeave", "empleave_new.xml", "SAM_tEmpLeave/LevTyp=LOP",
                              "TBLCONTROL/LevGrd_GrdXml=<NewDataSet><ITEMDET FromDt=""2027-01-10"" ToDt=""2027-01-12"" GrantDays=""0"" TakenDays=""3"" /></NewDataSet>")
     End Sub
 

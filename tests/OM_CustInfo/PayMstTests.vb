@@ -21,23 +21,13 @@ Public Class PayMstTests
     ''' branch 01).
     ''' </summary>
     Friend Shared Sub Staff()
-        Approved("OM_EmpMaster", "empmaster_new.xml")
-        Approved("OM_EmpMaster", "empmaster_new.xml", "evDateTime=20261215093500", "SAM_tEmpMaster/EmpNo=R2", "SAM_tEmpMaster/EmpName=Anil Sharma",
-                 "SAM_tEmpMaster/EmpDesig=Officer", "SAM_tEmpMaster/SBNO=SB201")
+        AddEmployees("SAM_tEmpMaster/EmpDesig=Officer", "SAM_tEmpMaster/SBNO=SB201")
         [Call]("OM_BrMaster", "FnSetToDB", Request("brmaster_new.xml", "evOprtnTag=MC", "TBLCONTROL/BranchId=01", "TBLCONTROL/Branch=Head Office", "TBLCONTROL/BrCode=HO"), "false")
     End Sub
 
     Friend Shared Function Save(ParamArray arrSet() As String) As String()
         Return [Call](Scr, "FnSetToDB", Request("paymst_new.xml", arrSet), "false")
     End Function
-
-    ''' <summary>
-    ''' Saves a request of screen strScr and approves it under its queue entry.
-    ''' </summary>
-    Friend Shared Sub Approved(ByVal strScr As String, ByVal strFile As String, ParamArray arrSet() As String)
-        [Call](strScr, "FnSetToDB", Request(strFile, arrSet), "false")
-        [Call](strScr, "FnSetToDB", Request(strFile, arrSet.Concat({"evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=" & Query("SELECT MAX(HDU_PK_ID) FROM TT_tUnAuth")}).ToArray()), "false")
-    End Sub
 
     ''' <summary>
     ''' The pay masters of R1 (the example) and R2, saved and approved.

@@ -19,11 +19,11 @@ Public Class PayProcessTests
     ''' </summary>
     Friend Shared Sub Payroll()
         PayMstTests.Staff()
-        PayMstTests.Approved("OM_DAdetails", "dadetails_new.xml")
+        Approved("OM_DAdetails", "dadetails_new.xml")
         PayMstTests.ApprovedPay()
-        PayMstTests.Approved("OM_IncomeTax", "incometax_new.xml")
-        PayMstTests.Approved("OM_ProfessionalTax", "professionaltax_new.xml")
-        PayMstTests.Approved("OM_LoanMaster", "loanmaster_new.xml", "TBLCONTROL/StrDt=2026-12-01")
+        Approved("OM_IncomeTax", "incometax_new.xml")
+        Approved("OM_ProfessionalTax", "professionaltax_new.xml")
+        Approved("OM_LoanMaster", "loanmaster_new.xml", "TBLCONTROL/StrDt=2026-12-01")
     End Sub
 
     Friend Shared Function Run(ParamArray arrSet() As String) As String
@@ -56,7 +56,7 @@ Public Class PayProcessTests
         Assert.Equal("16800.00 0.00 400.00 900.00 250.00 800.00 59150.00 120.00 1200.00 1320.00 57830.00",
                      Pay("R2", "DA HRA CCA HillAllow CashAllow ConveyAllow TotEar GrpIns Quarters TotDedu NetPay"))
         Assert.Equal("115000.00 1 27500.00 1", Query("SELECT BalAmount || ' ' || CurInstall || ' ' || (SELECT Balance || ' ' || CurrnInst FROM SAM_tEmpIncomeTax) FROM SAM_tEmpLoan"))
-        PayMstTests.Approved("OM_DAdetails", "dadetails_new.xml", "TBLCONTROL/DAID=2", "TBLCONTROL/DAFactor=46", "TBLCONTROL/DADt=2027-01-01")
+        Approved("OM_DAdetails", "dadetails_new.xml", "TBLCONTROL/DAID=2", "TBLCONTROL/DAFactor=46", "TBLCONTROL/DADt=2027-01-01")
         Run("TBLCONTROL/Year=2027", "TBLCONTROL/month=1")
         Assert.Equal("9200.00 910.42", Pay("R1", "DA ScrInt"))
     End Sub

@@ -19,4 +19,11 @@ Public Module ScreenJob
         Return arrRes(0) & "|" & Field(arrRes(1), "ERRMSG//MSGVALUE")
     End Function
 
+    ''' <summary>
+    ''' Saves a request of screen strScr and approves it under its queue entry.
+    ''' </summary>
+    Public Sub Approved(ByVal strScr As String, ByVal strFile As String, ParamArray arrSet() As String)
+        [Call](strScr, "FnSetToDB", Request(strFile, arrSet), "false")
+        [Call](strScr, "FnSetToDB", Request(strFile, arrSet.Concat({"evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=" & Query("SELECT MAX(HDU_PK_ID) FROM TT_tUnAuth")}).ToArray()), "false")
+    End Sub
 End Module
