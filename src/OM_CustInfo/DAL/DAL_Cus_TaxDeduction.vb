@@ -51,9 +51,8 @@ Public Class DAL_Cus_TaxDeduction
     ''' screen's CUS_tCusMst columns), "" when there are none.
     ''' </summary>
     Public Function FnCUS_sViewTaxDeductDetails(ByVal strUnqID As String, ByVal strBrID As String, ByVal strCusID As String) As String
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT BrID, CusID, PANNo, TDSApplicable, TDSRate, Form15GH, Form15GHDt, ExemptionLimit FROM " & Table & CusWhere,
-                                                     "@Br", strBrID, "@Cus", strCusID)
-        Return If(dsSel.Tables(0).Rows.Count = 0, "", objTdll.FnDSToXML(dsSel))
+        Return objTxn.FuncGetResult(strUnqID, "SELECT BrID, CusID, PANNo, TDSApplicable, TDSRate, Form15GH, Form15GHDt, ExemptionLimit FROM " & Table & CusWhere, "-1", "0",
+                                    "@Br", strBrID, "@Cus", strCusID)(1)
     End Function
 
     ''' <summary>

@@ -116,9 +116,8 @@ Public Class DAL_MultiInstrumentIssuance
     ''' DataSet XML, "" when there are none.
     ''' </summary>
     Public Function FnREM_sViewMultiDDDetails(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBusnDt As String, ByVal strInsGrp As String) As String
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT SlNo, InstNo, AcctID, Favouring, PayableAt, Amount FROM SAM_tMultiTransactions" & GroupWhere & " AND Approve = 'Y' ORDER BY SlNo",
-                                                     "@Br", strBrID, "@Dt", clsInstLdgrPosting.FnDate(strBusnDt), "@Grp", strInsGrp)
-        Return If(dsSel.Tables(0).Rows.Count = 0, "", objTdll.FnDSToXML(dsSel))
+        Return objTxn.FuncGetResult(strUnqID, "SELECT SlNo, InstNo, AcctID, Favouring, PayableAt, Amount FROM SAM_tMultiTransactions" & GroupWhere & " AND Approve = 'Y' ORDER BY SlNo", "-1", "0",
+                                    "@Br", strBrID, "@Dt", clsInstLdgrPosting.FnDate(strBusnDt), "@Grp", strInsGrp)(1)
     End Function
 
     ''' <summary>
