@@ -112,6 +112,18 @@ Public Class clsXMLMessage
     End Function
 
     ''' <summary>
+    ''' The screen XML strXML (its tables read with strSchema) with one message added to those it
+    ''' holds (FuncAppendMessage).
+    ''' </summary>
+    Public Function FuncAddMessage(ByVal strXML As String, ByVal strSchema As String, ByVal strMsgID As String, ByVal strType As String, ByVal strMsgValue As String, Optional ByVal strCtrlID As String = "") As String
+        Dim colEnt() As Collection = Nothing
+        Dim dsScr As DataSet = Nothing
+        Dim strErrMsg As String = ""
+        FuncGetXMLString(strXML, colEnt, dsScr, strErrMsg, strSchema)
+        Return FuncSetXMLString(colEnt, dsScr, FuncAppendMessage(strErrMsg, strMsgID, strType, strMsgValue, strCtrlID))
+    End Function
+
+    ''' <summary>
     ''' Adds one message to the ERRMSG element StrErrMsg (an empty one when StrErrMsg is empty):
     ''' an Error element for type ERROR, Validation for VALIDATION, Process for any other.
     ''' </summary>

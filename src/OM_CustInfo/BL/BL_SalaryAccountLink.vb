@@ -23,12 +23,7 @@ Public Class BL_SalaryAccountLink
         Dim objCnt As Object = objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tSalaryAcctLink WHERE BrID = @Br AND EmpID = @Emp AND AcctType = @Type AND Approve = 'N'",
                                                      "@Br", drLink("BranchID"), "@Emp", drLink("EmployeeID"), "@Type", drLink("AccountType"))
         If CLng(objCnt) = 0 Then Return DAComCon.FuncResult("-1", strXML)
-        Dim colEnt() As Collection = Nothing
-        Dim dsScr As DataSet = Nothing
-        Dim strErrMsg As String = ""
-        objXMLMsg.FuncGetXMLString(strXML, colEnt, dsScr, strErrMsg, ScrXmlSchema)
-        strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V017", "VALIDATION", objTdll.FNReadResource("V017", "en-US", "MSG"))
-        Return DAComCon.FuncResult("0", objXMLMsg.FuncSetXMLString(colEnt, dsScr, strErrMsg))
+        Return DAComCon.FuncResult("0", objXMLMsg.FuncAddMessage(strXML, ScrXmlSchema, "V017", "VALIDATION", objTdll.FNReadResource("V017", "en-US", "MSG")))
     End Function
 
     ''' <summary>

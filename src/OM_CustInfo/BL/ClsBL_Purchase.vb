@@ -17,12 +17,7 @@ Public Class ClsBL_Purchase
     ''' "0" with the screen XML strXML and message strMsgID on field strCol.
     ''' </summary>
     Private Function FnRefuse(ByVal strXML As String, ByVal strMsgID As String, ByVal strCol As String) As String()
-        Dim colEnt() As Collection = Nothing
-        Dim dsScr As New DataSet
-        Dim strErr As String = ""
-        objXMLMsg.FuncGetXMLString(strXML, colEnt, dsScr, strErr)
-        Dim strMsg As String = objXMLMsg.FnGetMsg(strMsgID, "en-US", strCol, "TBLCONTROL", ScrXmlCaption)
-        Return DAComCon.FuncResult("0", objXMLMsg.FuncSetXMLString(colEnt, dsScr, objXMLMsg.FuncAppendMessage(strErr, strMsgID, "VALIDATION", strMsg, strCol)))
+        Return DAComCon.FuncResult("0", objXMLMsg.FuncAddMessage(strXML, "", strMsgID, "VALIDATION", objXMLMsg.FnGetMsg(strMsgID, "en-US", strCol, "TBLCONTROL", ScrXmlCaption), strCol))
     End Function
 
     ''' <summary>

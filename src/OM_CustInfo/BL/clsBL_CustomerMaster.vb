@@ -24,12 +24,7 @@ Public Class clsBL_CustomerMaster
     ''' "0" with the screen XML and message strMsgID, the caption of column strCol filled in.
     ''' </summary>
     Protected Function FnRefuse(ByVal strXML As String, ByVal strMsgID As String, ByVal strCol As String) As String()
-        Dim colEnt() As Collection = Nothing
-        Dim dsScr As DataSet = Nothing
-        Dim strErrMsg As String = ""
-        objXMLMsg.FuncGetXMLString(strXML, colEnt, dsScr, strErrMsg, ScrXmlSchema)
-        strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, strMsgID, "VALIDATION", objXMLMsg.FnGetMsg(strMsgID, "en-US", strCol, MstTable, ScrXmlCaption), strCol)
-        Return DAComCon.FuncResult("0", objXMLMsg.FuncSetXMLString(colEnt, dsScr, strErrMsg))
+        Return DAComCon.FuncResult("0", objXMLMsg.FuncAddMessage(strXML, ScrXmlSchema, strMsgID, "VALIDATION", objXMLMsg.FnGetMsg(strMsgID, "en-US", strCol, MstTable, ScrXmlCaption), strCol))
     End Function
 
     ''' <summary>
