@@ -10,7 +10,8 @@ Namespace DAL_CustInfo
 ''' screen's "C1|C2" ChargeID). Approve "N": new and waiting for approval, "Y": approved; SendToEdit
 ''' "Y" while a change waits in the approval queue. Each approved version that a change replaces is
 ''' kept in the tables' _H twins under one HistID. Calls answer "-1" for done, "0" for not, with
-''' DataSet XML or an ERRMSG in (1).
+''' DataSet XML or an ERRMSG in (1). The employee, pay, investment and asset DALs inherit it also
+''' for its helpers (FnFetch, FnSelect, FnMsg, FnXMLRow, FnNum).
 ''' </summary>
 Public Class clsDAL_CustomerMaster
     Protected ReadOnly objTxn As New DAComCon

@@ -5,8 +5,8 @@ Namespace DAL_CustInfo
 ''' <summary>
 ''' What the allowance, benefit and leave DAL classes share (OM_DAdetails, OM_PerBenefit, OM_EmpLeave,
 ''' OM_EmpLFC, OM_SurrenderLev), over the customer-master members their screens were copied with: the
-''' answers in the form the screens read (a status in (0), DataSet XML in (1)), the values and grids of
-''' the screen XML a save passes, the numbers a save takes, and the stored pay figures a computation
+''' answer of a write, the grids of the screen XML a save passes (its values come from the customer
+''' master's FnXMLRow), the numbers a save takes, and the stored pay figures a computation
 ''' reads: the employee's approved basic pay (PAY_tPayMst) and the DA rate in force (PAY_tDAMst).
 ''' Dates are yyyy-MM-dd.
 ''' </summary>
