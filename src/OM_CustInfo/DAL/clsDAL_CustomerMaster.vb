@@ -10,7 +10,8 @@ Namespace DAL_CustInfo
 ''' screen's "C1|C2" ChargeID). Approve "N": new and waiting for approval, "Y": approved; SendToEdit
 ''' "Y" while a change waits in the approval queue. Each approved version that a change replaces is
 ''' kept in the tables' _H twins under one HistID. Calls answer "-1" for done, "0" for not, with
-''' DataSet XML or an ERRMSG in (1).
+''' DataSet XML or an ERRMSG in (1). The employee, pay, investment and asset DALs inherit it also
+''' for its helpers (FnFetch, FnSelect, FnMsg, FnXMLRow, FnNum).
 ''' </summary>
 Public Class clsDAL_CustomerMaster
     Protected ReadOnly objTxn As New DAComCon
@@ -29,9 +30,38 @@ Public Class clsDAL_CustomerMaster
     ''' "-1" with the rows of a select as DataSet XML, "0" when it found none.
     ''' </summary>
     Protected Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
+        Return objTxn.FuncGetResult(strUnqID, strSQL, "-1", "0", arrParam)
+    End Function
+
+    ''' <summary>
+    ''' "-1" with the rows of a select as DataSet XML, "0" with its empty table when it found none.
+    ''' </summary>
+    Protected Function FnSelect(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
         Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsSel))
+        Return DAComCon.FuncResult(If(dsSel.Tables(0).Rows.Count > 0, "-1", "0"), objTdll.FnDSToXML(dsSel))
+    End Function
+
+    ''' <summary>
+    ''' The first row of element strTable of the screen XML (ENTITY for the entity values, TBLCONTROL
+    ''' for the screen's fields), its child elements as columns; the columns in arrSet (name, value
+    ''' pairs) are added or set.
+    ''' </summary>
+    Protected Function FnXMLRow(ByVal strXML As String, ByVal strTable As String, ByVal ParamArray arrSet() As Object) As DataRow
+        Dim drRow As DataRow = objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
+        For i As Integer = 0 To arrSet.Length - 2 Step 2
+            If Not drRow.Table.Columns.Contains(arrSet(i)) Then drRow.Table.Columns.Add(arrSet(i), GetType(String))
+            drRow(arrSet(i)) = arrSet(i + 1)
+        Next
+        Return drRow
+    End Function
+
+    ''' <summary>
+    ''' A number or amount as stored (text); 0 when blank.
+    ''' </summary>
+    Protected Shared Function FnNum(ByVal objVal As Object) As Decimal
+        Dim decVal As Decimal
+        Decimal.TryParse(Convert.ToString(objVal), Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, decVal)
+        Return decVal
     End Function
 
     ''' <summary>

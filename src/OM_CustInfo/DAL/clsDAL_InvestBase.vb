@@ -3,28 +3,14 @@ Imports TTDataAccess.FRW.TTDataAccess
 Namespace DAL_CustInfo
 ''' <summary>
 ''' What the DAL classes of the investment, renewal and share account screens share besides the
-''' customer-master look-ups they inherit: the screen's row out of its XML, answers of a select, the
-''' stamps of a save and the taking of a number from a sequence.
+''' customer-master look-ups they inherit (with the screen's row out of its XML and the answers of a
+''' select): the answer of a one-row select, the stamps of a save and the taking of a number from a
+''' sequence.
 ''' </summary>
 Public MustInherit Class clsDAL_InvestBase
     Inherits clsDAL_CustomerMaster
     Protected ReadOnly objUna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
     Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
-
-    ''' <summary>
-    ''' The first row of table strTable of the screen XML (ENTITY for the entity values).
-    ''' </summary>
-    Protected Function FnRow(ByVal strXML As String, ByVal strTable As String) As DataRow
-        Return objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
-    End Function
-
-    ''' <summary>
-    ''' "-1" with the rows of a select as DataSet XML, "0" with its empty table when it found none.
-    ''' </summary>
-    Protected Function FnSelect(ByVal strUnqID As String, ByVal strSQL As String, ByVal ParamArray arrParam() As Object) As String()
-        Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, arrParam)
-        Return DAComCon.FuncResult(If(dsSel.Tables(0).Rows.Count > 0, "-1", "0"), objTdll.FnDSToXML(dsSel))
-    End Function
 
     ''' <summary>
     ''' A select of one row (a LEFT JOIN on "(SELECT 1)") whose column Found is 1 when it found the

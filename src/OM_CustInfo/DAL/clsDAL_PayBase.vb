@@ -5,39 +5,18 @@ Namespace DAL_CustInfo
 ''' <summary>
 ''' What the allowance, benefit and leave DAL classes share (OM_DAdetails, OM_PerBenefit, OM_EmpLeave,
 ''' OM_EmpLFC, OM_SurrenderLev), over the customer-master members their screens were copied with: the
-''' answers in the form the screens read (a status in (0), DataSet XML in (1)), the values and grids of
-''' the screen XML a save passes, the numbers a save takes, and the stored pay figures a computation
+''' answer of a write, the grids of the screen XML a save passes (its values come from the customer
+''' master's FnXMLRow), the numbers a save takes, and the stored pay figures a computation
 ''' reads: the employee's approved basic pay (PAY_tPayMst) and the DA rate in force (PAY_tDAMst).
 ''' Dates are yyyy-MM-dd.
 ''' </summary>
 Public MustInherit Class clsDAL_PayBase
     Inherits clsDAL_CustomerMaster
     ''' <summary>
-    ''' Removes entry intPKID (HDU_PK_ID) of the approval queue, as the screens do before their own
-    ''' approval: "-1", or "0" when there is none.
-    ''' </summary>
-    Public Function FnDelAuthRec(ByVal strUnqID As String, ByVal intPKID As Integer) As String()
-        Return FnDone(objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", intPKID))
-    End Function
-
-    ''' <summary>
     ''' "-1" when a statement changed rows, "0" when it changed none.
     ''' </summary>
     Protected Shared Function FnDone(ByVal intRows As Integer) As String()
         Return DAComCon.FuncResult(If(intRows > 0, "-1", "0"))
-    End Function
-
-    ''' <summary>
-    ''' The first row of element strTable of the screen XML (ENTITY for the entity values), its child
-    ''' elements as columns; the columns in arrSet (name, value pairs) are added or set.
-    ''' </summary>
-    Protected Function FnXMLRow(ByVal strXML As String, ByVal strTable As String, ByVal ParamArray arrSet() As Object) As DataRow
-        Dim drRow As DataRow = objTdll.FnXMLTableToDS(strXML, strTable).Tables(0).Rows(0)
-        For i As Integer = 0 To arrSet.Length - 2 Step 2
-            If Not drRow.Table.Columns.Contains(arrSet(i)) Then drRow.Table.Columns.Add(arrSet(i), GetType(String))
-            drRow(arrSet(i)) = arrSet(i + 1)
-        Next
-        Return drRow
     End Function
 
     ''' <summary>
@@ -83,15 +62,6 @@ Public MustInherit Class clsDAL_PayBase
         Dim strNum As String = If(strPrefix <> "" AndAlso strID.StartsWith(strPrefix, StringComparison.OrdinalIgnoreCase), strID.Substring(strPrefix.Length), strID)
         Call New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator().SetNextValue(strUnqID, strNum, strPurpose, "", "")
     End Sub
-
-    ''' <summary>
-    ''' A number or amount as stored (text); 0 when blank.
-    ''' </summary>
-    Protected Shared Function FnNum(ByVal objVal As Object) As Decimal
-        Dim decVal As Decimal
-        Decimal.TryParse(Convert.ToString(objVal), NumberStyles.Number, CultureInfo.InvariantCulture, decVal)
-        Return decVal
-    End Function
 
     ''' <summary>
     ''' An amount as stored: rounded to 0.01, invariant text.
