@@ -69,13 +69,13 @@ Partial Public Class clsDAL_CustomerMaster
     End Sub
 
     ''' <summary>
-    ''' Takes the number strID (strPrefix + the number the new screen showed) into the sequence
-    ''' strPurpose, so that the next new screen shows the one after it.
+    ''' Takes the number strID (strPrefix, in any case, + the number the new screen showed) into the
+    ''' sequence strPurpose of branch strBrID, so that the next new screen shows the one after it.
     ''' </summary>
-    Protected Sub FnTakeNumber(ByVal strUnqID As String, ByVal strID As String, ByVal strPrefix As String, ByVal strPurpose As String)
+    Protected Sub FnTakeNumber(ByVal strUnqID As String, ByVal strID As String, ByVal strPrefix As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "")
         Dim lngNum As Long
-        If strID.StartsWith(strPrefix) AndAlso Long.TryParse(strID.Substring(strPrefix.Length), lngNum) Then
-            objEmpSeq.SetNextValue(strUnqID, lngNum.ToString(), strPurpose)
+        If strID.StartsWith(strPrefix, StringComparison.OrdinalIgnoreCase) AndAlso Long.TryParse(strID.Substring(strPrefix.Length), lngNum) Then
+            objEmpSeq.SetNextValue(strUnqID, lngNum.ToString(), strPurpose, "", strBrID)
         End If
     End Sub
 

@@ -23,7 +23,7 @@ Public Class clsDAL_DAdetails
     Public Function FnGetDA(ByVal strUnqID As String, ByVal strDAID As String, ByVal strXML As String) As String()
         If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM PAY_tDAMst WHERE DAID = @ID", "@ID", strDAID)) > 0 Then Return DAComCon.FuncResult("0")
         objTxn.FuncInsertRow(strUnqID, "PAY_tDAMst", FnXMLRow(strXML, "TBLCONTROL", "DAID", strDAID, "Approve", "N"))
-        FnTakeNumber(strUnqID, "DaID", strDAID)
+        FnTakeNumber(strUnqID, strDAID, "", "DaID")
         Return DAComCon.FuncResult("-1")
     End Function
 

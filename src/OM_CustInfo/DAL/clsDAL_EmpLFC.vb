@@ -26,7 +26,7 @@ Public Class clsDAL_EmpLFC
     Public Function FnInsBenifitMst(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strBenefitID As String, ByVal strXML As String) As String()
         If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM EMPLFC WHERE BenefitID = @ID", "@ID", strBenefitID)) > 0 Then Return DAComCon.FuncResult("0")
         objTxn.FuncInsertRow(strUnqID, "EMPLFC", FnXMLRow(strXML, "EMPLFC", "EmpNo", strEmpNo, "BenefitID", strBenefitID))
-        FnTakeNumber(strUnqID, "LFC", strBenefitID, "LFC")
+        FnTakeNumber(strUnqID, strBenefitID, "LFC", "LFC")
         Return DAComCon.FuncResult("-1")
     End Function
 

@@ -35,7 +35,7 @@ Public Class clsDAL_EmpLeave
         If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tEmpLeave WHERE LeaveID = @ID", "@ID", strLeaveID)) > 0 Then Return DAComCon.FuncResult("0")
         objTxn.FuncInsertRow(strUnqID, "SAM_tEmpLeave", FnXMLRow(strXML, "SAM_tEmpLeave", "EmpNo", strEmpNo, "BranchId", strBrID, "LeaveID", strLeaveID, "Approve", "N"))
         FnSaveGrid(strUnqID, "SAM_tEmpLeaveDetl", FnGridRows(strXML, Grid), "LeaveID", strLeaveID)
-        FnTakeNumber(strUnqID, "LVID", strLeaveID, "LVID")
+        FnTakeNumber(strUnqID, strLeaveID, "LVID", "LVID")
         Return DAComCon.FuncResult("-1")
     End Function
 

@@ -27,7 +27,7 @@ Public Class clsDAL_GOIInvestments
         Dim drRec As DataRow = objTdll.FnXMLToDS(strXML).Tables("TBLCONTROL").Rows(0)
         FnStamp(drRec, "AcctID", strAcctID, "Approve", "N", "SendToEdit", "Y")
         objTxn.FuncInsertRow(strUnqID, TableName, drRec)
-        FnTakeNumber(strUnqID, strAcctID, "GOI")
+        FnTakeNumber(strUnqID, strAcctID, "", "GOI")
         Return DAComCon.FuncResult("-1")
     End Function
 

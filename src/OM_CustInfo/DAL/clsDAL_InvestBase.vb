@@ -10,7 +10,6 @@ Namespace DAL_CustInfo
 Public MustInherit Class clsDAL_InvestBase
     Inherits clsDAL_CustomerMaster
     Protected ReadOnly objUna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
-    Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
 
     ''' <summary>
     ''' A select of one row (a LEFT JOIN on "(SELECT 1)") whose column Found is 1 when it found the
@@ -31,14 +30,6 @@ Public MustInherit Class clsDAL_InvestBase
             If Not drRow.Table.Columns.Contains(arrSet(i)) Then drRow.Table.Columns.Add(arrSet(i), GetType(String))
             drRow(arrSet(i)) = arrSet(i + 1)
         Next
-    End Sub
-
-    ''' <summary>
-    ''' Takes number strNumber from sequence strPurpose of branch strBrID, so that the screen's next
-    ''' new record is shown the number after it.
-    ''' </summary>
-    Protected Sub FnTakeNumber(ByVal strUnqID As String, ByVal strNumber As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "")
-        objSeq.SetNextValue(strUnqID, strNumber, strPurpose, "", strBrID)
     End Sub
 
     ''' <summary>

@@ -55,15 +55,6 @@ Public MustInherit Class clsDAL_PayBase
     End Sub
 
     ''' <summary>
-    ''' Takes number strID (its digits after strPrefix, e.g. 3 of "LVID3") from sequence strPurpose,
-    ''' the number the screen showed from GetNextValue.
-    ''' </summary>
-    Protected Sub FnTakeNumber(ByVal strUnqID As String, ByVal strPurpose As String, ByVal strID As String, Optional ByVal strPrefix As String = "")
-        Dim strNum As String = If(strPrefix <> "" AndAlso strID.StartsWith(strPrefix, StringComparison.OrdinalIgnoreCase), strID.Substring(strPrefix.Length), strID)
-        Call New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator().SetNextValue(strUnqID, strNum, strPurpose, "", "")
-    End Sub
-
-    ''' <summary>
     ''' An amount as stored: rounded to 0.01, invariant text.
     ''' </summary>
     Protected Shared Function FnAmt(ByVal decVal As Decimal) As String

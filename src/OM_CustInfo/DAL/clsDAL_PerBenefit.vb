@@ -52,7 +52,7 @@ Public Class clsDAL_PerBenefit
         If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tPreBenefitMst WHERE PerBenefitId = @ID", "@ID", strPerBenefitId)) > 0 Then Return DAComCon.FuncResult("0")
         objTxn.FuncInsertRow(strUnqID, "SAM_tPreBenefitMst", FnXMLRow(strXML, "SAM_tPreBenefitMst", "EmpNo", strEmpNo, "BranchID", strBrID, "PerBenefitId", strPerBenefitId, "Approve", "N"))
         FnSaveGrids(strUnqID, strEmpNo, strPerBenefitId, strXML)
-        FnTakeNumber(strUnqID, "PFID", strPerBenefitId, "PFID")
+        FnTakeNumber(strUnqID, strPerBenefitId, "PFID", "PFID")
         Return DAComCon.FuncResult("-1")
     End Function
 

@@ -67,7 +67,7 @@ Public Class clsDAL_Renewal
                                 "VALUES (@Br, @Prd, @Acct, @New, @Qty, @Price, @Total, @TQty, @TAmt, @Dt, 'N', @By, @On)", "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAccountID,
                                 "@New", strNewAcctID, "@Qty", strQty, "@Price", strPriceForQty, "@Total", strTotalPrice, "@TQty", strTransferQty, "@TAmt", strTransferAmt, "@Dt", strValueDt,
                                 "@By", strCrtdBy, "@On", drEnt("evDateTime"))
-        FnTakeNumber(strUnqID, strNewAcctID, strPrdID, strBrID)
+        FnTakeNumber(strUnqID, strNewAcctID, "", strPrdID, strBrID)
         Return FnMsg("-1", "P006", "PROCESS")
     End Function
 

@@ -20,7 +20,7 @@ Public Class clsDAL_TransactionEntry
         Dim drRec As DataRow = objTdll.FnXMLToDS(strXML).Tables("TBLCONTROL").Rows(0)
         If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM " & TableName & KeyWhere, "@Acct", drRec("AcctID"))) > 0 Then Return DAComCon.FuncResult("0")
         objTxn.FuncInsertRow(strUnqID, TableName, drRec)
-        FnTakeNumber(strUnqID, drRec("AcctID"), "TRANS")
+        FnTakeNumber(strUnqID, drRec("AcctID"), "", "TRANS")
         Return DAComCon.FuncResult("-1")
     End Function
 
