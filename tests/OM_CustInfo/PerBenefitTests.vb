@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 ''' <summary>
@@ -12,12 +11,12 @@ Public Class PerBenefitTests
     End Sub
 
     ''' <summary>
-    ''' Employee R1 and his approved pay master, as examples/payroll_r1.sql stores them.
+    ''' Employee R1 and his approved pay master (basic pay 20000), saved and approved through the employee
+    ''' master and pay master screens with their examples (queue entries 1 and 2).
     ''' </summary>
     Friend Shared Sub Payroll()
-        For Each strSQL As String In File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "examples", "payroll_r1.sql")).Split(";"c)
-            If strSQL.Contains("INSERT") Then Query(strSQL.Substring(strSQL.IndexOf("INSERT")))
-        Next
+        SaveApprovedEmployee()
+        PayMstTests.Approved("OM_PayMst", "paymst_new.xml")
     End Sub
 
     Private Function Save(ParamArray arrSet() As String) As String()
@@ -28,7 +27,7 @@ Public Class PerBenefitTests
     Public Sub BenefitIsRecordedWithTheBasicPayAndApproved()
         Payroll()
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=N", "SAM_tPreBenefitMst/OldBasic="))(1)
-        Assert.Equal("PFID1 30000", Field(strReply, "SAM_tPreBenefitMst/PerBenefitId") & " " & Field(strReply, "SAM_tPreBenefitMst/OldBasic"))
+        Assert.Equal("PFID1 20000", Field(strReply, "SAM_tPreBenefitMst/PerBenefitId") & " " & Field(strReply, "SAM_tPreBenefitMst/OldBasic"))
         Assert.Equal("P020", MessageIDs(Save()(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y|0|Credit appraisal", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) || '|' || (SELECT TrainingName FROM SAM_tPreBenefitTraining) FROM SAM_tPreBenefitMst"))

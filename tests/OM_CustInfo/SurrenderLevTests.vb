@@ -17,9 +17,12 @@ Public Class SurrenderLevTests
     ''' DA rate strDAID of strFactor per cent from strDate, saved and (with blnApprove) approved.
     ''' </summary>
     Private Shared Sub DARate(ByVal strDAID As String, ByVal strFactor As String, ByVal strDate As String, Optional ByVal blnApprove As Boolean = True)
-        Dim arrSet() As String = {"TBLCONTROL/DAID=" & strDAID, "TBLCONTROL/DAFactor=" & strFactor, "TBLCONTROL/DADt=" & strDate, "TBLCONTROLDEF/HDU_PK_ID=" & strDAID}
-        [Call]("OM_DAdetails", "FnSetToDB", Request("dadetails_new.xml", arrSet), "false")
-        If blnApprove Then [Call]("OM_DAdetails", "FnSetToDB", Request("dadetails_new.xml", arrSet.Concat({"evOprtnTag=A", "evUsrId=CHECKER"}).ToArray()), "false")
+        Dim arrSet() As String = {"TBLCONTROL/DAID=" & strDAID, "TBLCONTROL/DAFactor=" & strFactor, "TBLCONTROL/DADt=" & strDate}
+        If blnApprove Then
+            PayMstTests.Approved("OM_DAdetails", "dadetails_new.xml", arrSet)
+        Else
+            [Call]("OM_DAdetails", "FnSetToDB", Request("dadetails_new.xml", arrSet), "false")
+        End If
     End Sub
 
     Private Shared Function Calc(ParamArray arrSet() As String) As String
@@ -38,10 +41,10 @@ Public Class SurrenderLevTests
     Public Sub EncashmentIsComputedShownAndPosted()
         Assert.Equal("Calculated Successfully", Calc())
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("surrenderlev_new.xml", "evOprtnTag=V"))(1)
-        Assert.Equal("9677.42 4064.52 13741.94 0", String.Join(" ", {"Basic", "DA", "NetPay", "HRA"}.Select(Function(c) Field(strReply, "TBLCONTROL/" & c))))
+        Assert.Equal("6451.61 2709.68 9161.29 0", String.Join(" ", {"Basic", "DA", "NetPay", "HRA"}.Select(Function(c) Field(strReply, "TBLCONTROL/" & c))))
         Assert.Equal("-1", Check()(0))
         Assert.Equal("V328", MessageIDs([Call](Scr, "FnPayPosting", Request("surrenderlev_new.xml"), "false")(1)))
-        Assert.Equal("R1 13741.94 SB1001", Query("SELECT EmpNo || ' ' || Amount || ' ' || SBNO FROM PAY_tPayBill WHERE Purpose = 'SURRENDER' AND Year = 2026 AND Month = 12"))
+        Assert.Equal("R1 9161.29 SB200", Query("SELECT EmpNo || ' ' || Amount || ' ' || SBNO FROM PAY_tPayBill WHERE Purpose = 'SURRENDER' AND Year = 2026 AND Month = 12"))
         Assert.Equal("V329", MessageIDs([Call](Scr, "FnPayPosting", Request("surrenderlev_new.xml"), "false")(1)))
         Assert.Equal("Error", Calc())
     End Sub
@@ -52,9 +55,9 @@ Public Class SurrenderLevTests
         DARate("3", "50", "2026-11-01", False)
         Calc("TBLCONTROL/SurDate=2026-06-30", "TBLCONTROL/CalcMonth=2")
         Calc()
-        Assert.Equal("2 42 10714.29 4500.00 15214.29|12 46 9677.42 4451.61 14129.03", Amounts())
+        Assert.Equal("2 42 7142.86 3000.00 10142.86|12 46 6451.61 2967.74 9419.35", Amounts())
         Calc("TBLCONTROL/SurNoofDays=5", "TBLCONTROL/LTAAmt=2500")
-        Assert.Equal("9564.52", Field([Call](Scr, "FnFetchFrmDB", Request("surrenderlev_new.xml", "evOprtnTag=V"))(1), "TBLCONTROL/TotEar"))
+        Assert.Equal("7209.68", Field([Call](Scr, "FnFetchFrmDB", Request("surrenderlev_new.xml", "evOprtnTag=V"))(1), "TBLCONTROL/TotEar"))
     End Sub
 
     <Fact>
