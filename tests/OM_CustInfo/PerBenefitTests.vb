@@ -16,7 +16,7 @@ Public Class PerBenefitTests
     ''' </summary>
     Friend Shared Sub Payroll()
         SaveApprovedEmployee()
-        PayMstTests.Approved("OM_PayMst", "paymst_new.xml")
+        Approved("OM_PayMst", "paymst_new.xml")
     End Sub
 
     Private Function Save(ParamArray arrSet() As String) As String()

@@ -19,7 +19,7 @@ Public Class SurrenderLevTests
     Private Shared Sub DARate(ByVal strDAID As String, ByVal strFactor As String, ByVal strDate As String, Optional ByVal blnApprove As Boolean = True)
         Dim arrSet() As String = {"TBLCONTROL/DAID=" & strDAID, "TBLCONTROL/DAFactor=" & strFactor, "TBLCONTROL/DADt=" & strDate}
         If blnApprove Then
-            PayMstTests.Approved("OM_DAdetails", "dadetails_new.xml", arrSet)
+            Approved("OM_DAdetails", "dadetails_new.xml", arrSet)
         Else
             [Call]("OM_DAdetails", "FnSetToDB", Request("dadetails_new.xml", arrSet), "false")
         End If
