@@ -25,10 +25,12 @@ Public Class DAL_Draft
     End Function
 
     ''' <summary>
-    ''' "-1" with DataSet XML whose first cell is the draft's screen XML; no rows when there is none.
+    ''' "-1" with DataSet XML whose first cell is the draft's screen XML; "0" with no rows when there
+    ''' is none.
     ''' </summary>
     Public Function FnGetDraft(ByVal strUnqID As String, ByVal strPKID As String) As String()
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT XMLData, ScrID, KeyVal, BrID FROM TT_tDraft WHERE HDU_PK_ID = @PK", "@PK", strPKID)))
+        Dim dsDraft As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT XMLData, ScrID, KeyVal, BrID FROM TT_tDraft WHERE HDU_PK_ID = @PK", "@PK", strPKID)
+        Return DAComCon.FuncResult(If(dsDraft.Tables(0).Rows.Count > 0, "-1", "0"), objTdll.FnDSToXML(dsDraft))
     End Function
 
     Public Function FnDeleteDraft(ByVal strUnqID As String, ByVal strPKID As String) As String()

@@ -12,12 +12,12 @@ Friend Module CusGridScreen
     End Sub
 
     ''' <summary>
-    ''' Saves the example strFile of strScreen (MAKER), approves it (CHECKER) and answers the grid
+    ''' Saves the example strFile of strScreen (MAKER; P006), approves it (CHECKER) and answers the grid
     ''' strGrid that the M fetch then shows.
     ''' </summary>
     Public Function SaveApproveFetch(ByVal strScreen As String, ByVal strFile As String, ByVal strGrid As String) As String
         Dim arrRes() As String = [Call](strScreen, "FnSetToDB", Request(strFile), "false")
-        Assert.Equal("-1", arrRes(0))
+        Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         arrRes = [Call](strScreen, "FnSetToDB", Request(strFile, "evOprtnTag=A", "evUsrId=CHECKER"), "false")
         Assert.Equal("P003", MessageIDs(arrRes(1)))
         arrRes = [Call](strScreen, "FnFetchFrmDB", Request(strFile, "evOprtnTag=M", strGrid & "="))

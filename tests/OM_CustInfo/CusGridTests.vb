@@ -23,4 +23,19 @@ Public Class CusGridTests
         Assert.Contains(strRow2, strFetched)
         Assert.Equal("01|1|Y|0", Query("SELECT BrID || '|' || CusID || '|' || Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM " & strTable))
     End Sub
+
+    <Theory>
+    <InlineData("OM_SrcofIncome", "srcofincome_new.xml", "CUS_tSrcofIncome")>
+    <InlineData("OM_SrcofExpenses", "srcofexpenses_new.xml", "CUS_tExpenses")>
+    <InlineData("OM_AssetsLiab", "assetsliab_new.xml", "CUS_tAssetLiableDetl")>
+    <InlineData("OM_PrefInv", "custprefinv_new.xml", "CUS_tMemPrefInvestments")>
+    <InlineData("OM_OthBnkAcct", "othbnkacct_new.xml", "CUS_tOthBnkAcct")>
+    Public Sub MissingDraftIsRefusedAndASentDraftWaits(ByVal strScreen As String, ByVal strFile As String, ByVal strTable As String)
+        Dim arrRes() As String = [Call](strScreen, "FnFetchFrmDB", Request(strFile, "evOprtnTag=G", "TBLCONTROLDEF/HDU_PK_ID=9"))
+        Assert.Equal("0|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        [Call](strScreen, "FnSetToDB", Request(strFile, "evOprtnTag=NF"), "false")
+        arrRes = [Call](strScreen, "FnSetToDB", Request(strFile, "evOprtnTag=GC", "TBLCONTROLDEF/HDU_PK_ID=1"), "false")
+        Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("N|1", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM " & strTable))
+    End Sub
 End Class

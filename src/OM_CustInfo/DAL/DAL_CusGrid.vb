@@ -61,7 +61,7 @@ Public MustInherit Class DAL_CusGrid
     ''' <summary>
     ''' Saves the screen's grid: stored at once (approved) where the menu needs no approval; else a
     ''' new customer's grid is stored waiting (Approve "N") and an approved one is marked as changed
-    ''' (Approve "M", its change waits in the queue). "-1" with an empty ERRMSG.
+    ''' (Approve "M", its change waits in the queue). "-1", with an ERRMSG (P006) when it waits.
     ''' </summary>
     Protected Function FnSaveGrid(ByVal strUnqID As String, ByVal strXML As String, ByVal strLogDt As String, ByVal strUsrID As String) As String()
         Dim arrScr() As String = FnScreen(strXML)
@@ -71,7 +71,7 @@ Public MustInherit Class DAL_CusGrid
                                    "@St", strState, "@By", strUsrID, "@Dt", strLogDt, "@Br", arrScr(0), "@Cus", arrScr(1)) = 0 Then
             FnInsGrid(strUnqID, arrScr, "N", strUsrID, strLogDt)
         End If
-        Return DAComCon.FuncResult("-1", "")
+        Return DAComCon.FuncResult("-1", New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncAppendMessage("", "P006", "PROCESS", objTdll.FNReadResource("P006", FnRow(strXML, "ENTITY")("evUsrBrwLang"), "MSG")))
     End Function
 
     Private Sub FnInsGrid(ByVal strUnqID As String, ByVal arrScr() As String, ByVal strState As String, ByVal strUsrID As String, ByVal strLogDt As String)

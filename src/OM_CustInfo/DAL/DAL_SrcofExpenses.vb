@@ -10,8 +10,8 @@ Public Class DAL_SrcofExpenses
     End Sub
 
     ''' <summary>
-    ''' Saves the grid (approved at once, waiting as new, or marked as changed); "-1" with an empty
-    ''' ERRMSG.
+    ''' Saves the grid (approved at once, waiting as new, or marked as changed); "-1", with an
+    ''' ERRMSG (P006) when it waits.
     ''' </summary>
     Public Function FnInsMemSrcExp(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strLogDt As String, ByVal strUsrID As String, ByVal strEditMode As String,
                         ByVal strAprvList As String, ByVal intAuthDtl As Integer, ByVal strAllowOverride As String, ByVal strOprtn As String, ByVal strLang As String) As String()
