@@ -68,4 +68,16 @@ Public Class EmpLeaveTests
         Dim arrRes() As String = Save("evOprtnTag=R", "evUsrId=CHECKER")
         Assert.Equal("-1 P004 0", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
     End Sub
+
+    <Fact>
+    Public Sub ApprovalApprovesTheLeaveOfItsQueueEntryOnly()
+        ApprovedGrant()
+        Save("SAM_tEmpLeave/LeaveID=LVID2", Taken.Replace("7.5", "3"))
+        Save("evOprtnTag=R", "evUsrId=CHECKER", "SAM_tEmpLeave/LeaveID=LVID2")
+        Save("SAM_tEmpLeave/LeaveID=LVID3", Taken)
+        Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tEmpLeave/LeaveID=LVID3", "TBLCONTROLDEF/HDU_PK_ID=3")
+        Assert.Equal("LVID1 Y|LVID2 N|LVID3 Y", Query("SELECT group_concat(LeaveID || ' ' || Approve, '|') FROM (SELECT * FROM SAM_tEmpLeave ORDER BY LeaveID)"))
+        Dim strReply As String = Balance()(1)
+        Assert.Equal("22 0.5", Field(strReply, "SAM_tEmpLeave/BalDays") & " " & Field(strReply, "SAM_tEmpLeave/BalFrcDays"))
+    End Sub
 End Class

@@ -11,6 +11,7 @@ Namespace DAL_CustInfo
 Public Class clsDAL_EmpLeave
     Inherits clsDAL_LeaveBase
     Private Const Grid As String = "LevGrd_GrdXml"
+    Private strAppLeaveID As String = ""
 
     ''' <summary>
     ''' Whether employee strEmpNo may take leave of type strLevTyp (privilege leave, PL, on the
@@ -51,11 +52,20 @@ Public Class clsDAL_EmpLeave
     End Function
 
     ''' <summary>
-    ''' Approves the leave records of employee strEmpNo that wait: from now they count in his balance.
-    ''' "-1"; "0" when none waits.
+    ''' Removes the approval queue entry objPKID as the customer master's FnDelAuthRec does, and keeps
+    ''' the LeaveID its key (EmpNo|DEmpNo|BranchId|LeaveID) names for FnAppLeave.
+    ''' </summary>
+    Public Shadows Function FnDelAuthRec(ByVal strUnqID As String, ByVal objPKID As Object) As String()
+        strAppLeaveID = Convert.ToString(objTxn.FuncExecScalar(strUnqID, "SELECT KeyVal FROM TT_tUnAuth WHERE HDU_PK_ID = @PK", "@PK", objPKID)).Split("|"c).Last()
+        Return MyBase.FnDelAuthRec(strUnqID, objPKID)
+    End Function
+
+    ''' <summary>
+    ''' Approves the waiting leave record of employee strEmpNo that the queue entry removed by
+    ''' FnDelAuthRec names: from now it counts in his balance. "-1"; "0" when it does not wait.
     ''' </summary>
     Public Function FnAppLeave(ByVal strUnqID As String, ByVal strEmpNo As String) As String()
-        Return FnDone(objTxn.FuncExecNonQuery(strUnqID, "UPDATE SAM_tEmpLeave SET Approve = 'Y' WHERE EmpNo = @Emp AND Approve = 'N'", "@Emp", strEmpNo))
+        Return FnDone(objTxn.FuncExecNonQuery(strUnqID, "UPDATE SAM_tEmpLeave SET Approve = 'Y' WHERE EmpNo = @Emp AND LeaveID = @ID AND Approve = 'N'", "@Emp", strEmpNo, "@ID", strAppLeaveID))
     End Function
 
     ''' <summary>
