@@ -42,4 +42,16 @@ Public Class BillupdationTests
         Assert.Equal("0 Record created and sent for approval 0.00", arrRes(0) & " " & Field(arrRes(1), "ERRMSG//MSGVALUE") & " " & Query("SELECT LIC FROM PAY_tSalary WHERE EmpNo = 'R1'"))
         Assert.Equal("-1", Bill("evOprtnTag=V")(0))
     End Sub
+
+    <Fact>
+    Public Sub BillIsRefusedInABranchNotTheEmployees()
+        Dim arrRes() As String = Bill("evOprtnTag=NC", "TBLCONTROL/BranchId=02", "TBLCONTROL/EmpNo=R2", "TBLCONTROL/month=11", "TBLCONTROL/Basic=1000")
+        Assert.Equal("0 0", arrRes(0) & " " & Query("SELECT COUNT(*) FROM PAY_tSalary WHERE Month = 11"))
+        FASExecutionTests.Post()
+        Const PostedBill As String = "SELECT BranchID || ' ' || LIC || ' ' || NetPay FROM PAY_tSalary WHERE EmpNo = 'R1'"
+        Assert.Equal("0 01 0.00 23040.00", Bill("evOprtnTag=MC", "TBLCONTROL/BranchId=02", "TBLCONTROL/LIC=950")(0) & " " & Query(PostedBill))
+        ' R1 moves to branch 02: his bill of the month posted in 01 stays as posted.
+        Approved("OM_TransferDetl", "transferdetl_new.xml", "TBLCONTROL/Grdtransfer_GrdXml=<NewDataSet><ITEMDET NewBrID=""02"" TransDt=""2027-01-02"" /></NewDataSet>")
+        Assert.Equal("0 01 0.00 23040.00 02", Bill("evOprtnTag=MC", "TBLCONTROL/BranchId=02", "TBLCONTROL/LIC=950")(0) & " " & Query(PostedBill) & " " & Query("SELECT BranchId FROM SAM_tEmpMaster WHERE EmpNo = 'R1'"))
+    End Sub
 End Class

@@ -47,4 +47,11 @@ Public Class FASExecutionTests
         Dim arrRes() As String = [Call](Scr, "FnCheckValidation", "", "01", "12", "2026", "1", "2026-12-31")
         Assert.Equal("0 R2", arrRes(0) & " " & Field(arrRes(1), "Table/EmpNo"))
     End Sub
+
+    <Fact>
+    Public Sub PaySlipByHandIsRefusedInABranchNotTheEmployees()
+        Dim arrRes() As String = [Call](Scr, "FnSetToDB", Request("fasexecution_new.xml", "evOprtnTag=NC", "TBLCONTROL/BranchID=02", "TBLCONTROL/month=11", "TBLCONTROL/Basic=1000"), "false")
+        Assert.Equal("0 0", arrRes(0) & " " & Query("SELECT COUNT(*) FROM PAY_tSalary WHERE Month = 11"))
+        Assert.Equal("FAS Already Posted", Post("TBLCONTROL/BranchID=02", "TBLCONTROL/month=11"))
+    End Sub
 End Class

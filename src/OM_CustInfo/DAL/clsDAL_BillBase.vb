@@ -16,7 +16,7 @@ Public MustInherit Class clsDAL_BillBase
 
     ''' <summary>
     ''' Stores the bill of the screen XML as the new bill of employee strEmpNo of branch strBrID for
-    ''' month strMonth of strYear (FnSaveSheet): "-1"; "0" when he has one, is not an employee, or the
+    ''' month strMonth of strYear (FnSaveSheet): "-1"; "0" when he has one, is not an employee of the branch, or the
     ''' month is posted.
     ''' </summary>
     Public Function FnInsPayMst(ByVal strUnqID As String, ByVal strBrID As String, ByVal strEmpNo As String, ByVal strYear As String, ByVal strMonth As String, ByVal strXML As String) As String()
@@ -25,7 +25,7 @@ Public MustInherit Class clsDAL_BillBase
 
     ''' <summary>
     ''' Changes the stored bill to the figures of the screen XML (FnSaveSheet; figures the screen lacks
-    ''' stay): "-1"; "0" when there is none or the month is posted.
+    ''' stay): "-1"; "0" when the branch has none or the month is posted.
     ''' </summary>
     Public Function FnUpdatePayMst(ByVal strUnqID As String, ByVal strBrID As String, ByVal strEmpNo As String, ByVal strYear As String, ByVal strMonth As String, ByVal strXML As String) As String()
         Return FnSaveSheet(strUnqID, strTable, strBrID, strEmpNo, strYear, strMonth, strXML, False)

@@ -46,13 +46,13 @@ Public MustInherit Class clsDAL_PaySheet
     ''' HO_Remarks and BR_Remarks) of employee strEmpNo of branch strBrID for month strMonth of strYear
     ''' in strTable, new (blnNew) or changing the stored row (a figure left blank stays as stored, or 0
     ''' in a new row); TotEar, TotDedu and NetPay are computed from the figures. "-1"; "0" when the month is posted for the branch, a new row is stored
-    ''' already, a change finds none, or strEmpNo is not an employee.
+    ''' already (in any branch), a change finds none of the branch, or strEmpNo is not an employee of the branch.
     ''' </summary>
     Protected Function FnSaveSheet(ByVal strUnqID As String, ByVal strTable As String, ByVal strBrID As String, ByVal strEmpNo As String, ByVal strYear As String,
                                    ByVal strMonth As String, ByVal strXML As String, ByVal blnNew As Boolean) As String()
         If FnPosted(strUnqID, strBrID, strYear, strMonth) = "Y" Then Return DAComCon.FuncResult("0")
-        If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tEmpMaster WHERE EmpNo = @Emp", "@Emp", strEmpNo)) = 0 Then Return DAComCon.FuncResult("0")
-        Dim dtOld As DataTable = objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & strTable & SheetWhere, "@Emp", strEmpNo, "@Yr", strYear, "@Mon", strMonth).Tables(0)
+        If CLng(objTxn.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tEmpMaster WHERE EmpNo = @Emp AND BranchId = @Br", "@Emp", strEmpNo, "@Br", strBrID)) = 0 Then Return DAComCon.FuncResult("0")
+        Dim dtOld As DataTable = objTxn.FuncGetDataSet(strUnqID, "SELECT * FROM " & strTable & SheetWhere & If(blnNew, "", " AND BranchID = @Br"), "@Emp", strEmpNo, "@Yr", strYear, "@Mon", strMonth, "@Br", strBrID).Tables(0)
         If (dtOld.Rows.Count > 0) = blnNew Then Return DAComCon.FuncResult("0")
         Dim drPay As DataRow = FnXMLRow(strXML, "TBLCONTROL")
         For Each arrName() As String In {New String() {"HBAInt", "HBAAccu"}, New String() {"HORmrk", "HO_Remarks"}, New String() {"BRRmrk", "BR_Remarks"}}
@@ -85,7 +85,7 @@ Public MustInherit Class clsDAL_PaySheet
     ''' <summary>
     ''' Stores the pay of the screen XML (TBLCONTROL EmpNo, Year, month and the pay figures) as the
     ''' employee's pay of that month entered by hand (FnSaveSheet), in TBLCONTROL's BranchID or else the
-    ''' employee's branch: "-1"; "0" when he has pay of the month or is not an employee, or the month is
+    ''' employee's branch: "-1"; "0" when he has pay of the month or is not an employee of that branch, or the month is
     ''' posted.
     ''' </summary>
     Public Overloads Function FuncCus_sInsCusMst(ByVal strUnqID As String, ByVal strXML As String) As String()
