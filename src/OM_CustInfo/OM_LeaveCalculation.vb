@@ -239,6 +239,7 @@ Namespace OM_CustInfo
                             Dim dse As New DataSet
                             dse = objTDll.FnXMLToDS(strLclRet(1), "")
                             If dse.Tables(0).Rows.Count > 0 Then
+                                StrRet(0) = "-1"
                                 strerrmsg = "<ERRMSG>" & "<Process><ID>P020</ID><CTRLID /><MSGVALUE>Calculated Successfully </MSGVALUE></Process>" & "</ERRMSG>"
                                 objtxn.FuncCommitTransaction(strUnqID)
                                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

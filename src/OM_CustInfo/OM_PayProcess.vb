@@ -299,6 +299,7 @@ Namespace OM_CustInfo
                                         ' at the end, without the success message and without an
                                         ' explicit commit.
                                         If dsSal.Tables(0).Rows.Count > 0 Then
+                                            StrRet(0) = "-1"
                                             strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>PayProcess Calculated Successfully </MSGVALUE></Process></ERRMSG>"
                                             objtxn.FuncCommitTransaction(strUnqID)
                                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

@@ -21,7 +21,8 @@ Public Class LeaveCalculationTests
 
     <Fact>
     Public Sub BranchIsRunWithItsLeaveAndShown()
-        Assert.Equal("Calculated Successfully ", Run())
+        Dim arrRun() As String = [Call](Scr, "FnSetToDB", Request("leavecalculation_new.xml"), "false")
+        Assert.Equal("-1 Calculated Successfully ", arrRun(0) & " " & Field(arrRun(1), "ERRMSG//MSGVALUE"))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("leavecalculation_new.xml", "evOprtnTag=V"))(1)
         Assert.Equal("30032.26 10210.00 19822.26", String.Join(" ", {"TotEar", "TotDedu", "NetPay"}.Select(Function(c) Field(strReply, "TBLCONTROL/" & c))))
     End Sub

@@ -36,7 +36,8 @@ Public Class PayProcessTests
 
     <Fact>
     Public Sub MonthIsRunAndShownOnThePaySlip()
-        Assert.Equal("PayProcess Calculated Successfully ", Run())
+        Dim arrRun() As String = [Call](Scr, "FnSetToDB", Request("payprocess_new.xml"), "false")
+        Assert.Equal("-1 PayProcess Calculated Successfully ", arrRun(0) & " " & Field(arrRun(1), "ERRMSG//MSGVALUE"))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("payprocess_new.xml", "evOprtnTag=V"))(1)
         Assert.Equal("33250.00 10210.00 23040.00", String.Join(" ", {"TotEar", "TotDedu", "NetPay"}.Select(Function(c) Field(strReply, "TBLCONTROL/" & c))))
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("payprocess_new.xml", "evOprtnTag=V", "TBLCONTROL/month=11"))
