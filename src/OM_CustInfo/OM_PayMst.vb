@@ -1165,7 +1165,7 @@ Public Class OM_PayMst
                 End If
 
                 'End of checking
-                If strLclRet(0) = "0" Then
+                If strFnlRet(0) = "0" Then
                     strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                     strLclRet(0) = "1"
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)

@@ -42,6 +42,8 @@ Public Class PayMstTests
         Assert.Equal("-1", CStr([Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=N"))(0)))
         Dim arrRes() As String = Save()
         Assert.Equal("-1 P020 N", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT Approve FROM PAY_tPayMst WHERE EmpNo = 'R1'"))
+        arrRes = [Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=9"))
+        Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
         Assert.Equal("P003 P014", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3")(1)))
         Assert.Equal("Y 0", Query("SELECT Approve || ' ' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM PAY_tPayMst WHERE EmpNo = 'R1'"))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=V", "TBLCONTROL/Basic=", "TBLCONTROL/DBsic="))(1)
