@@ -341,16 +341,16 @@ Public Class OM_PerBenefit
 
                     ' Runs only after FnReject returned "-1", inside the same transaction, so a
                     ' rollback undoes both steps.
-                    strLclRet = objdal.FnPerformMst(strUnqID, StrBrId, strcusid)
+                    strLclRet = objdal.FuncCUS_sUPDCusMst(strUnqID, strXml, AllowOverride, RejFlg, strApprQuery, strOPRTN)
 
                     If strLclRet(0) <> "-1" Then
                         StrCommitFld = "0"
                     End If
                     If StrCommitFld = "-1" Then
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "Process", objTDll.FNReadResource("P004", strlang, "MSG"), "")
                         StrRet(0) = "-1"
                     Else
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "Process", objTDll.FNReadResource("P004", strlang, "MSG"), "")
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         StrRet(0) = "0"
                     End If
                 End If

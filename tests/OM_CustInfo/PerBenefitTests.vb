@@ -45,4 +45,12 @@ Public Class PerBenefitTests
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=M"))
         Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
     End Sub
+
+    <Fact>
+    Public Sub RejectWithdrawsTheWaitingBenefitWithItsQueueEntry()
+        Save()
+        Dim arrRes() As String = Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("-1 P004", arrRes(0) & " " & MessageIDs(arrRes(1)))
+        Assert.Equal("0|0|0", Query("SELECT COUNT(*) || '|' || (SELECT COUNT(*) FROM SAM_tPreBenefitTraining) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tPreBenefitMst"))
+    End Sub
 End Class

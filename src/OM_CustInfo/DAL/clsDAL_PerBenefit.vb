@@ -74,7 +74,7 @@ Public Class clsDAL_PerBenefit
 
     ''' <summary>
     ''' Approves the benefits of employee strEmpNo of branch strBrID that wait: "1" when it approved
-    ''' one, "-1" when none waits (the screen's reject reads "-1" as nothing done).
+    ''' one, "-1" when none waits.
     ''' </summary>
     Public Function FnPerformMst(ByVal strUnqID As String, ByVal strBrID As String, ByVal strEmpNo As String) As String()
         Return FnDoneOrNothing(objTxn.FuncExecNonQuery(strUnqID, "UPDATE SAM_tPreBenefitMst SET Approve = 'Y' WHERE BranchID = @Br AND EmpNo = @Emp AND Approve = 'N'", "@Br", strBrID, "@Emp", strEmpNo))
@@ -89,6 +89,18 @@ Public Class clsDAL_PerBenefit
         objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM SAM_tPreBenefitContri" & Waiting, "@Br", strBrID, "@Emp", strEmpNo)
         objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM SAM_tPreBenefitTraining" & Waiting, "@Br", strBrID, "@Emp", strEmpNo)
         Return FnDoneOrNothing(objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM SAM_tPreBenefitMst WHERE BranchID = @Br AND EmpNo = @Emp AND Approve = 'N'", "@Br", strBrID, "@Emp", strEmpNo))
+    End Function
+
+    ''' <summary>
+    ''' The screen's reject (strRtrnMsg "R"): withdraws the waiting benefits of the branch and employee of
+    ''' the screen XML (SAM_tPreBenefitMst) as FnPerformMst_Del does: "-1"; "0" when none waits. Other
+    ''' calls are the customer master's.
+    ''' </summary>
+    Public Overrides Function FuncCUS_sUPDCusMst(ByVal strUnqID As String, ByVal strXML As String, ByVal AllowOverride As Object, ByVal strRtrnMsg As String,
+                                                 ByVal strRtrnPrcd As String, ByVal strOprtn As String, Optional ByVal strCaption As String = "") As String()
+        If strRtrnMsg <> "R" Then Return MyBase.FuncCUS_sUPDCusMst(strUnqID, strXML, AllowOverride, strRtrnMsg, strRtrnPrcd, strOprtn, strCaption)
+        Dim drBen As DataRow = FnXMLRow(strXML, "SAM_tPreBenefitMst")
+        Return DAComCon.FuncResult(If(FnPerformMst_Del(strUnqID, drBen("BranchID"), drBen("EmpNo"))(0) = "1", "-1", "0"))
     End Function
 
     Private Shared Function FnDoneOrNothing(ByVal intRows As Integer) As String()
