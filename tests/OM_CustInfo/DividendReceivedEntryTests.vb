@@ -27,6 +27,14 @@ Public Class DividendReceivedEntryTests
     End Sub
 
     <Fact>
+    Public Sub ViewOfAWaitingEntryIsRefused()
+        Run("FnSetToDB", "NC")
+        Dim arrRes() As String = Run("FnFetchFrmDB", "V")
+        Assert.Equal("0", arrRes(0))
+        Assert.Equal("P019", MessageIDs(arrRes(1)))
+    End Sub
+
+    <Fact>
     Public Sub NewEntryStartsFromTheFundsLatestPurchase()
         Query("INSERT INTO INV_TPurchase VALUES ('MF01', 'Growth Fund', '1', '2026-04-01', '1000', '12.50', '12500'), ('MF01', 'Growth Fund', '2', '2026-06-01', '400', '13.00', '5200')")
         Dim arrRes() As String = Run("FnFetchFrmDB", "N")

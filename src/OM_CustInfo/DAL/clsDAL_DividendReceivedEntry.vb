@@ -92,11 +92,11 @@ Public Class clsDAL_DividendReceivedEntry
     End Function
 
     ''' <summary>
-    ''' The fund's approved entry, as FuncINV_sDividendEntrySEL answers it; no row when there is
-    ''' none approved.
+    ''' The fund's approved entry, as FuncINV_sDividendEntrySEL answers it; "0" and no table when
+    ''' there is none approved.
     ''' </summary>
     Public Function FuncINV_sDividendEntryVIEW(ByVal strUnqID As String, ByVal strFundCode As String, ByVal strFundName As String, ByVal strAllowOverride As String) As String()
-        Return FnSelect(strUnqID, "SELECT " & EntryCols & ", Approve FROM INV_TDivReceivables" & KeyWhere & " AND Approve = 'Y'", "@Code", strFundCode, "@Name", strFundName)
+        Return FnFetch(strUnqID, "SELECT " & EntryCols & ", Approve FROM INV_TDivReceivables" & KeyWhere & " AND Approve = 'Y'", "@Code", strFundCode, "@Name", strFundName)
     End Function
 
     ''' <summary>
