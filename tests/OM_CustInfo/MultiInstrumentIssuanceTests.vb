@@ -41,4 +41,12 @@ Public Class MultiInstrumentIssuanceTests
         Assert.Equal("0|V194", Fetch("evOprtnTag=M")(0) & "|" & MessageIDs(Fetch("evOprtnTag=M")(1)))
         Assert.Equal("0|V012", Fetch("evOprtnTag=N", "TBLCONTROL/OprBrID=99")(0) & "|" & MessageIDs(Fetch("evOprtnTag=N", "TBLCONTROL/OprBrID=99")(1)))
     End Sub
+
+    <Fact>
+    Public Sub NewIssueShowsTheDraftNumberAfterTheLastIssued()
+        Assert.Equal("1", Field(Fetch("evOprtnTag=N")(1), "SAM_tMultiTransactions/CheqNo"))
+        Save("TBLCONTROL/DataGrid_GrdXml=<NewDataSet><ITEMDET InstNo=""101"" AcctID=""1"" Favouring=""City Water Board"" PayableAt=""Pune"" Amount=""2500"" />" &
+             "<ITEMDET InstNo=""102"" AcctID=""1"" Favouring=""State Electricity Board"" PayableAt=""Mumbai"" Amount=""1200"" /></NewDataSet>")
+        Assert.Equal("103", Field(Fetch("evOprtnTag=N")(1), "SAM_tMultiTransactions/CheqNo"))
+    End Sub
 End Class

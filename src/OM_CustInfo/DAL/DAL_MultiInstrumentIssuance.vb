@@ -11,7 +11,6 @@ Namespace CustInfo.DAL
 Public Class DAL_MultiInstrumentIssuance
     Private ReadOnly objTxn As New DAComCon
     Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
     Private Const GroupWhere As String = " WHERE BrID = @Br AND BusnDt = @Dt AND InsgrpID = @Grp"
 
     Public Property ScrXmlSchema As String
@@ -37,12 +36,11 @@ Public Class DAL_MultiInstrumentIssuance
     End Function
 
     ''' <summary>
-    ''' "-1" with InvLstNo, the number the next draft of operation strOprID takes (sequence INST
-    ''' followed by the operation).
+    ''' "-1" with InvLstNo, the number the next draft of operation strOprID takes: the one after the
+    ''' highest draft number stored for the operation, 1 when there is none.
     ''' </summary>
     Public Function FnREM_sGetCurInstVal(ByVal strUnqID As String, ByVal strOprID As String) As String()
-        Dim strNext As String = objTdll.FnXMLToDS(objSeq.GetNextValue(strUnqID, "INST" & strOprID)).Tables(0).Rows(0)("Value")
-        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT @No AS InvLstNo", "@No", strNext)))
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(objTxn.FuncGetDataSet(strUnqID, "SELECT COALESCE(MAX(CAST(InstNo AS INTEGER)), 0) + 1 AS InvLstNo FROM SAM_tMultiTransactions WHERE OprID = @Opr", "@Opr", strOprID)))
     End Function
 
     ''' <summary>
