@@ -309,7 +309,7 @@ Public Class OM_SalaryAccountLink
             strEmpid = ds.Tables("TBLCONTROL").Rows(0).Item("EmployeeID")
             stracctType = ds.Tables("TBLCONTROL").Rows(0).Item("AccountType")
             StrLclRet = objuna.FnApprove(struniqueid, strMnuid, lclstrxml, strbrid, strCrtdBy, strCrtdDt)
-            If Not StrLclRet(0) = "-1" Then
+            If StrLclRet(0) = "1" Then
                 DFFlag = "y"
                 NDFFlag = "y"
                 StrLclRet = objdal.FnUpdate(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), DFFlag, NDFFlag) 'update existing record

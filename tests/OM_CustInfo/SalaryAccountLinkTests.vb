@@ -25,6 +25,8 @@ Public Class SalaryAccountLinkTests
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("N|01|E100|SB", Query("SELECT Approve || '|' || KeyVal FROM SAM_tSalaryAcctLink, TT_tUnAuth"))
+        Assert.Equal("P007", MessageIDs(Save("evOprtnTag=A")(1)))
+        Assert.Equal("N|1", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y|0", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
         arrRes = Fetch("evOprtnTag=M", "TBLCONTROL/AccountNo=", "TBLCONTROL/BusinessOperation=")
