@@ -328,9 +328,9 @@ Public Class OM__ProfessionalTax
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
-                ' strLclRet is a class field and is not set in this method, so this branch reads
-                ' whatever an earlier call on the same instance left in it. On "-1", its XML
+                ' The approved schedule is looked up by EmpNo and TaxID. On "-1", its XML
                 ' supplies the tax values copied into TBLControl.
+                strLclRet = objdal.FnFetchIncomeTax(strUnqID, strCusId, dsRtn.Tables("TBLCONTROL").Rows(0)("TaxID"))
                 If strLclRet(0) = "-1" Then
                     Dim drp1 As DataRow
                     Dim dsret As New DataSet

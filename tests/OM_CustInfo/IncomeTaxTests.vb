@@ -65,5 +65,9 @@ Public Class IncomeTaxTests
         Assert.Equal("-1", arrRes(0))
         [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml", "evOprtnTag=A", "evUsrId=CHECKER"), "false")
         Assert.Equal("R2|TaxID2|Y", Query("SELECT EmpNo || '|' || TaxID || '|' || Approve FROM SAM_tEmpIncomeTax"))
+        Dim arrFetch() As String = [Call]("OM__ProfessionalTax", "FnFetchFrmDB", Request("_professionaltax_new.xml", "evOprtnTag=V", "TBLCONTROL/MonDed=1", "TBLCONTROL/Balance=1", "TBLCONTROL/CurrnInst=1", "TBLCONTROL/TotInst=1"))
+        Assert.Equal("-1|2500|30000|0|12", String.Join("|", arrFetch(0), Field(arrFetch(1), "TBLCONTROL/MonDed"), Field(arrFetch(1), "TBLCONTROL/Balance"), Field(arrFetch(1), "TBLCONTROL/CurrnInst"), Field(arrFetch(1), "TBLCONTROL/TotInst")))
+        arrFetch = [Call]("OM__ProfessionalTax", "FnFetchFrmDB", Request("_professionaltax_new.xml", "evOprtnTag=M", "TBLCONTROL/TaxID=TaxID9"))
+        Assert.Equal("1|V017", arrFetch(0) & "|" & MessageIDs(arrFetch(1)))
     End Sub
 End Class
