@@ -5,10 +5,10 @@ Namespace DAL_CustInfo
 ''' The transfer of an asset account to another branch under a new account number (OM_Asset). The
 ''' new account is stored in the purchase store at the branch it goes to (BrID), numbered in that
 ''' branch, with the branch and account it came from (TrfFromBrID, TrfFromAcctID); the screen finds it
-''' by the branch it came from and its new number. It waits for approval like a new purchase; its
-''' approval opens it and marks the account it came from transferred (AcctStat "T"). The save members
-''' take the screen's fields one by one after their named arguments (arrFields); the values are those
-''' of the screen XML they carry.
+''' by the branch it came from and its new number (the latest such transfer). It waits for approval
+''' like a new purchase; its approval opens it and marks the account it came from transferred
+''' (AcctStat "T"). The save members take the screen's fields one by one after their named arguments
+''' (arrFields); the values are those of the screen XML they carry.
 ''' </summary>
 Public Class clsDAL_Asset
     Inherits clsDAL_PurchaseStore

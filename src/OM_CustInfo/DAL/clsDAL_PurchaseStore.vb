@@ -19,7 +19,7 @@ Public MustInherit Class clsDAL_PurchaseStore
 
     Protected Sub New(ByVal strBrCol As String)
         BrCol = strBrCol
-        AcctWhere = " WHERE " & strBrCol & " = @Br AND PrdID = @Prd AND AccountID = @Acct"
+        AcctWhere = " WHERE rowid = (SELECT MAX(rowid) FROM " & TableName & " WHERE " & strBrCol & " = @Br AND PrdID = @Prd AND AccountID = @Acct)"
     End Sub
 
     ''' <summary>
@@ -105,8 +105,8 @@ Public MustInherit Class clsDAL_PurchaseStore
     ''' </summary>
     Private Sub FnWrite(ByVal strUnqID As String, ByVal strXML As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String)
         Dim drEnt As DataRow = FnXMLRow(strXML, "ENTITY")
-        objTxn.FuncUpdateRow(strUnqID, TableName, FnValues(strXML, BrCol, strBrID, "PrdID", strPrdID, "AccountID", strAcctID,
-                                                           "LstModBy", drEnt("evUsrId"), "LstModDt", drEnt("evDateTime")), BrCol & ",PrdID,AccountID")
+        objTxn.FuncUpdateRow(strUnqID, TableName, FnValues(strXML, "BrID", objTxn.FuncExecScalar(strUnqID, "SELECT BrID FROM " & TableName & AcctWhere, "@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID),
+                                                           "PrdID", strPrdID, "AccountID", strAcctID, "LstModBy", drEnt("evUsrId"), "LstModDt", drEnt("evDateTime")), "BrID,PrdID,AccountID")
     End Sub
 
     ''' <summary>
