@@ -60,7 +60,7 @@ Public Class ClsBRValidation
     Private Function FnAMCAfterGuarantee(ByVal strUnqID As String, ByVal strXml As String, ByVal strLang As String, ByVal strCaptions As String, ByVal strErr As String) As String
         Dim drCtl As DataRow = objTdll.FnXMLTableToDS(strXml, "TBLCONTROL").Tables(0).Rows(0)
         Dim dtPur As DataTable = objTxn.FuncGetDataSet(strUnqID, "SELECT COALESCE(NULLIF(GuranteeExpDate, ''), date(DateOfInstall, '+' || GuranteePeriod || ' months'), '') AS GuranteeExpDate" &
-                                                       " FROM FAM_tMasterCreation WHERE BrID = @Br AND PrdID = @Prd AND AccountID = @Acct AND Approve = 'Y'",
+                                                       " FROM FAM_tMasterCreation WHERE BrID = @Br AND PrdID = @Prd AND AccountID = @Acct AND Approve IN ('Y', 'M')",
                                                        "@Br", drCtl("BrId"), "@Prd", drCtl("PrdID"), "@Acct", drCtl("AcctID")).Tables(0)
         If dtPur.Rows.Count = 0 Then Return FnFail(strErr, "V025", strLang, "AcctID", strCaptions)
         Dim dtStart, dtGuarantee As Date

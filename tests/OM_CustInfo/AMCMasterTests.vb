@@ -20,6 +20,13 @@ Friend Module AMCAssets
         Query("INSERT INTO FAM_tAMCMaster (BrID, PrdID, AcctID, AssetDesc, VendorID, AMCStartDt, AMCEndDt, AMCAmount, Approve) VALUES ('01', 'FA', '1', 'Desktop computer', 'V100', '2027-02-01', '2028-01-31', '9000', 'Y')")
     End Sub
 
+    ''' <summary>
+    ''' A change of account 1 saved on the purchase screen, waiting for approval (Approve M).
+    ''' </summary>
+    Public Sub PurchaseChangeWaits()
+        [Call]("OM_Purchase", "FnSetToDB", Request("purchase_new.xml", "evOprtnTag=MC", "TBLCONTROL/SplRmk2=Moved"), "false")
+    End Sub
+
 End Module
 
 ''' <summary>
@@ -51,6 +58,14 @@ Public Class AMCMasterTests
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y|CHECKER|0", Query("SELECT Approve || '|' || LstApprvdBy || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM FAM_tAMCMaster"))
         Assert.Equal("9000", Field(Fetch("evOprtnTag=V", "TBLCONTROL/AMCAmount=")(1), "TBLCONTROL/AMCAmount"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseWhoseChangeWaitsIsApproved()
+        PurchaseChangeWaits()
+        Assert.Equal("Desktop computer", Field(Fetch("evOprtnTag=N", "TBLCONTROL/AssetDesc=")(1), "TBLCONTROL/AssetDesc"))
+        Dim arrRes() As String = Save()
+        Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
     End Sub
 
     <Fact>

@@ -31,6 +31,13 @@ Public Class AMCRenewalTests
     End Sub
 
     <Fact>
+    Public Sub PurchaseWhoseChangeWaitsIsApproved()
+        ApprovedContract()
+        PurchaseChangeWaits()
+        Assert.Equal("P006", MessageIDs(Save()(1)))
+    End Sub
+
+    <Fact>
     Public Sub RenewalNeedsAnApprovedContractAndStartsAfterTheGuarantee()
         Assert.Equal("0|Account Not Available", Refusal(Scr, "amcrenewal_new.xml", "evOprtnTag=M"))
         Dim arrRes() As String = Save()

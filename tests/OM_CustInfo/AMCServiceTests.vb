@@ -37,4 +37,10 @@ Public Class AMCServiceTests
         Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/VisitDt=2027-05-10")(1)))
         Assert.Equal("2", Query("SELECT COUNT(*) FROM FAM_tAMCService"))
     End Sub
+
+    <Fact>
+    Public Sub PurchaseWhoseChangeWaitsIsApproved()
+        PurchaseChangeWaits()
+        Assert.Equal("120000", Field(Fetch("evOprtnTag=N", "TBLCONTROL/Value="), "TBLCONTROL/Value"))
+    End Sub
 End Class

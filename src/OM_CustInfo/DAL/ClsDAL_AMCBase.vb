@@ -123,7 +123,7 @@ Public MustInherit Class ClsDAL_AMCBase
         dsOut.Tables(0).Rows.Add(If(FnBlocked(strUnqID, strBrID, strPrdID, strAcctID), "Y", "N"))
         Dim dtAsset As DataTable = objTxn.FuncGetDataSet(strUnqID, "SELECT p.AssetDesc, p.Qty, p.PriceForQty, p.TotalPrice, m.AMCEndDt" &
             " FROM (SELECT @Br AS BrID, @Prd AS PrdID, @Acct AS AcctID) k" &
-            " LEFT JOIN FAM_tMasterCreation p ON p.BrID = k.BrID AND p.PrdID = k.PrdID AND p.AccountID = k.AcctID AND p.Approve = 'Y'" &
+            " LEFT JOIN FAM_tMasterCreation p ON p.BrID = k.BrID AND p.PrdID = k.PrdID AND p.AccountID = k.AcctID AND p.Approve IN ('Y', 'M')" &
             " LEFT JOIN FAM_tAMCMaster m ON m.BrID = k.BrID AND m.PrdID = k.PrdID AND m.AcctID = k.AcctID AND m.Approve = 'Y'",
             FnKey(strBrID, strPrdID, strAcctID)).Tables(0)
         dtAsset.DataSet.Tables.Remove(dtAsset)
