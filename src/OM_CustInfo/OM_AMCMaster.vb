@@ -500,9 +500,9 @@ Public Class OM_AMCMaster
                 ' write and the queue delete commit or roll back as one unit.
                 tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.Serializable)
                 strtxnflag = "Y"
-                ' The approval result is stored in strAppRet but is not tested before the data
-                ' call below.
+                ' The data call below runs only when FnApprove approves ("1").
                 strAppRet = objuna.FnApprove(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, strCrtdBy, strCrtdDtTime)
+                If strAppRet(0) = "1" Then
 
                 objdal.ScrXmlSchema = _ScrXmlSchema
 
@@ -544,6 +544,8 @@ Public Class OM_AMCMaster
                 strMsgID = "V040"
             ElseIf strAppRet(0) = "5" Then
                 strMsgID = "P008"
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Process", objTDll.FNReadResource(strMsgID, strlang, "MSG"), "")
+            End If
             End If
 
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

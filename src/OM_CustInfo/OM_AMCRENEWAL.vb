@@ -252,6 +252,7 @@ Public Class OM_AMCRENEWAL
                 tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                 strtxnflag = "Y"
                 strAppRet = objuna.FnApprove(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, strCrtdBy, strCrtdDtTime)
+                If strAppRet(0) = "1" Then
                 objdal.ScrXmlSchema = _ScrXmlSchema
                 Dim strXmltoDb, strAcctYN, strNew, intI As String
                 strAcctYN = "N"
@@ -276,6 +277,8 @@ Public Class OM_AMCRENEWAL
                 strMsgID = "V040"
             ElseIf strAppRet(0) = "5" Then
                 strMsgID = "P008"
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Process", objTDll.FNReadResource(strMsgID, strlang, "MSG"))
+            End If
             End If
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
             Return strLclRet

@@ -331,6 +331,7 @@ Public Class OM_AMCService
                 tranmode2 = objtxn.FuncBeginTransaction(strUnqID)
                 strtxnflag = "Y"
                 strAppRet = objuna.FnApprove(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, strCrtdBy, strCrtdDtTime)
+                If strAppRet(0) = "1" Then
                 objdal.ScrXmlSchema = _ScrXmlSchema
                 Dim strPymtStat As String = "N"
                 Dim strAuthstat As String = "Y"
@@ -348,10 +349,8 @@ Public Class OM_AMCService
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
             Else
-                ' Other operation tags only turn a code from strAppRet into a message ID: 2 gives
-                ' P014, 3 gives P007, 4 gives V040 and 5 gives P008. Only code 3 forces a
-                ' rollback. strAppRet keeps its value from an earlier A call on this instance, or
-                ' is empty.
+                ' The other FnApprove codes turn into a message ID: 2 gives P014, 3 gives P007,
+                ' 4 gives V040 and 5 gives P008, which is shown. Only code 3 forces a rollback.
                 If strAppRet(0) = "2" Then
                     strMsgID = "P014"
                 ElseIf strAppRet(0) = "3" Then
@@ -361,7 +360,9 @@ Public Class OM_AMCService
                     strMsgID = "V040"
                 ElseIf strAppRet(0) = "5" Then
                     strMsgID = "P008"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Process", objTDll.FNReadResource(strMsgID, strlang, "MSG"))
                 End If
+            End If
             End If
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
             Return strLclRet

@@ -54,6 +54,7 @@ Public Class AMCMasterTests
         Assert.Equal("Desktop computer|60000", Field(strReply, "TBLCONTROL/AssetDesc") & "|" & Field(strReply, "TBLCONTROL/PricePerQty"))
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("P008", MessageIDs(Save("evOprtnTag=A")(1)))
         Assert.Equal("N|9000", Query("SELECT Approve || '|' || AMCAmount FROM FAM_tAMCMaster WHERE AcctID = '1'"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y|CHECKER|0", Query("SELECT Approve || '|' || LstApprvdBy || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM FAM_tAMCMaster"))

@@ -20,6 +20,7 @@ Public Class AMCRenewalTests
         ApprovedContract()
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("P008", MessageIDs(Save("evOprtnTag=A")(1)))
         Assert.Equal("2027-02-01", Query("SELECT AMCStartDt FROM FAM_tAMCMaster"))
         Assert.Equal("0|UnApproved Records Cannot Be Viewed", Refusal(Scr, "amcrenewal_new.xml", "evOprtnTag=V"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
