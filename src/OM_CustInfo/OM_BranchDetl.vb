@@ -275,7 +275,7 @@ Public Class OM_BranchDetl
                     Return StrRet
                 End If
                 If strOPRTN = "NF" Then
-                    StrRet = FnSetDraft(strXml)
+                    strLclRet = FnSetDraft(strXml)
                 ElseIf strOPRTN = "A" Then
                     Dim strAppXml As String = objTDll.FnDSToXML(dsRtn)
                     Dim objUnAuthApp As New TTUnAuthorized

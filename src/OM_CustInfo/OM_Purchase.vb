@@ -418,7 +418,7 @@ Namespace OM_CustInfo
                     Return StrRet
 
                 ElseIf strOPRTN = "NF" Then
-                    StrRet = FnSetDraft(strXml)
+                    strLclRet = FnSetDraft(strXml)
                 ElseIf strOPRTN = "A" Then
 
                     strApprXML = objTDll.FnDSToXML(dsRtn)

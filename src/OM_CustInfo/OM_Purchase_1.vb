@@ -272,7 +272,7 @@ Namespace OM_CustInfo
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                     Return StrRet
                 ElseIf strOPRTN = "NF" Then
-                    StrRet = FnSetDraft(strXml)
+                    strLclRet = FnSetDraft(strXml)
                 ElseIf strOPRTN = "A" Then
                     Dim strxml22 As String
                     strxml22 = objTDll.FnDSToXML(dsRtn)

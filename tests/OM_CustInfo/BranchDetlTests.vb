@@ -37,6 +37,12 @@ Public Class BranchDetlTests
     End Sub
 
     <Fact>
+    Public Sub DraftIsStored()
+        Dim arrRes() As String = Save("evOprtnTag=NF")
+        Assert.Equal("-1|P005|1", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT COUNT(*) FROM TT_tDraft"))
+    End Sub
+
+    <Fact>
     Public Sub WaitingPremisesAreDeletedAndGuaranteeEndComputed()
         Save()
         Assert.Equal("P002", MessageIDs([Call](Scr, "FnDeleteFrmDB", Request("branchdetl_new.xml", "evOprtnTag=D"))(1)))

@@ -23,6 +23,12 @@ Public Class Purchase1Tests
     End Sub
 
     <Fact>
+    Public Sub DraftIsStored()
+        Dim arrRes() As String = Save("evOprtnTag=NF")
+        Assert.Equal("-1|P005|1", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT COUNT(*) FROM TT_tDraft"))
+    End Sub
+
+    <Fact>
     Public Sub DepreciationToDateIsNeverMoreThanTheCost()
         Save("TBLCONTROL/DateOfInstall=2000-01-01")
         Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("purchase1_new.xml", "TBLCONTROL/DateOfInstall=2000-01-01"), "DateOfInstall", "onchange")

@@ -63,6 +63,12 @@ Public Class PurchaseTests
     End Sub
 
     <Fact>
+    Public Sub DraftIsStored()
+        Dim arrRes() As String = Save("evOprtnTag=NF", "TBLCONTROL/AccountID=3")
+        Assert.Equal("-1|P005|1", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT COUNT(*) FROM TT_tDraft"))
+    End Sub
+
+    <Fact>
     Public Sub GuaranteeExpiresThePeriodInMonthsAfterInstallation()
         Dim strReply As String = [Call](Scr, "FnCallFrmUIEvent", Request("purchase_new.xml", "TBLCONTROL/GuranteePeriod=18"), "DateOfInstall", "onchange")(1)
         Assert.Equal("2027-07-01", Field(strReply, "TBLCONTROL/GuranteeExpDate"))
