@@ -20,6 +20,7 @@ Public Class AMCRenewalTests
         ApprovedContract()
         Dim arrRes() As String = Save()
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("P008", MessageIDs(Save("evOprtnTag=A")(1)))
         Assert.Equal("2027-02-01", Query("SELECT AMCStartDt FROM FAM_tAMCMaster"))
         Assert.Equal("0|UnApproved Records Cannot Be Viewed", Refusal(Scr, "amcrenewal_new.xml", "evOprtnTag=V"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
@@ -28,6 +29,13 @@ Public Class AMCRenewalTests
 
         Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/AMCStartDt=2029-02-01")(1)))
         Assert.Equal("Y N", Query("SELECT group_concat(Approve, ' ') FROM (SELECT Approve FROM FAM_tAMCRenewal ORDER BY SeqNo)"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseWhoseChangeWaitsIsApproved()
+        ApprovedContract()
+        PurchaseChangeWaits()
+        Assert.Equal("P006", MessageIDs(Save()(1)))
     End Sub
 
     <Fact>
