@@ -1115,11 +1115,11 @@ Namespace OM_CustInfo
                         If StrLclRet(0) = "0" Then
 
                             strerrmsg = StrLclRet(1)
-                            StrLclRet(0) = "0"
+                            StrRet(0) = "0"
 
                         ElseIf StrLclRet(0) = "-1" Then
 
-                            StrLclRet(0) = "0"
+                            StrRet(0) = "0"
 
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "PROCESS", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                         Else

@@ -65,4 +65,11 @@ Public Class ShareAccountInstanceTests
         Assert.Equal("0", Query("SELECT COUNT(*) FROM CUS_tShrAcctMst"))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
     End Sub
+
+    <Fact>
+    Public Sub ViewOfACustomerWithNoAccountAnswersV017()
+        Dim arrRes() As String = Run("FnFetchFrmDB", "V")
+        Assert.Equal("0", arrRes(0))
+        Assert.Equal("V017", MessageIDs(arrRes(1)))
+    End Sub
 End Class
