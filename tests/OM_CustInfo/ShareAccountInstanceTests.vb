@@ -67,6 +67,14 @@ Public Class ShareAccountInstanceTests
     End Sub
 
     <Fact>
+    Public Sub DeleteLeavesAnotherCustomersAccount()
+        Run("FnSetToDB", "NC")
+        Run("FnSetToDB", "NC", "CUS_tShrAcctMst/CusID=C200", "CUS_tShrAcctMst/AcctID=2")
+        Assert.Equal("0", Run("FnDeleteFrmDB", "D", "CUS_tShrAcctMst/AcctID=2")(0))
+        Assert.Equal("C100 1|C200 2|2", Query("SELECT group_concat(CusID || ' ' || AcctID, '|') || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM CUS_tShrAcctMst"))
+    End Sub
+
+    <Fact>
     Public Sub ViewOfACustomerWithNoAccountAnswersV017()
         Dim arrRes() As String = Run("FnFetchFrmDB", "V")
         Assert.Equal("0", arrRes(0))

@@ -125,13 +125,14 @@ Public Class DAL_ShareAccountInstance
     End Function
 
     ''' <summary>
-    ''' Deletes the account and its history: "-1", or "0" with P019 when there is no such account.
+    ''' Deletes the account and its history when it is the account of the screen XML's customer
+    ''' (CusID): "-1", or "0" with P019 when that customer has no such account.
     ''' </summary>
     Public Function FnDelShrAcct(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As String,
                                  ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLang As String) As String()
-        Dim arrKey() As Object = {"@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID}
-        objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & "_H" & AcctWhere, arrKey)
-        If objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & AcctWhere, arrKey) = 0 Then Return FnMsg("0", "P019", "PROCESS")
+        Dim arrKey() As Object = {"@Br", strBrID, "@Prd", strPrdID, "@Acct", strAcctID, "@Cus", FnXMLRow(strXML, TableName)("CusID")}
+        objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & "_H" & AcctWhere & " AND CusID = @Cus", arrKey)
+        If objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & AcctWhere & " AND CusID = @Cus", arrKey) = 0 Then Return FnMsg("0", "P019", "PROCESS")
         Return DAComCon.FuncResult("-1")
     End Function
 End Class
