@@ -67,6 +67,18 @@ Public Class ShareAccountInstanceTests
     End Sub
 
     <Fact>
+    Public Sub CustomerMastersShareAccountsTakeTheirNumbers()
+        Dim objCus As New Customers("OM_CustomerMaster", "customermaster_new.xml")
+        objCus.Save("false")
+        objCus.Approve("1")
+        objCus.Save("false", "evDateTime=20261215100000", "CUS_tCusMst/MemLName=Ravi Iyer")
+        objCus.Approve("2")
+        Assert.Equal("3", Field(Run("FnCallFrmUIEvent", "NC", "CUS_tShrAcctMst/CusID=C300", "CUS_tShrAcctMst/AcctID=")(1), "CUS_tShrAcctMst/AcctID"))
+        Assert.Equal("P006", MessageIDs(Run("FnSetToDB", "NC", "CUS_tShrAcctMst/CusID=C300", "CUS_tShrAcctMst/AcctID=3")(1)))
+        Assert.Equal("3", Query("SELECT AcctID FROM CUS_tShrAcctMst WHERE CusID = 'C300'"))
+    End Sub
+
+    <Fact>
     Public Sub DeleteLeavesAnotherCustomersAccount()
         Run("FnSetToDB", "NC")
         Run("FnSetToDB", "NC", "CUS_tShrAcctMst/CusID=C200", "CUS_tShrAcctMst/AcctID=2")

@@ -19,6 +19,7 @@ Public Class clsDAL_CustomerMaster
     Protected ReadOnly objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
     Private ReadOnly objCom As New WELNONO.CUS.DAL.clsDAL_CusComFunctions
     Private ReadOnly objAdd As New WELNONOFRW.FRW.TTParty.DAL_Address
+    Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
     Protected Const MstTable As String = "CUS_tCusMst"
     Protected Const CusWhere As String = " WHERE BrID = @Br AND CusID = @Cus"
     Protected Const StatusCols As String = "Approve, Reject, SendToEdit, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt"
@@ -129,7 +130,9 @@ Public Class clsDAL_CustomerMaster
     End Sub
 
     ''' <summary>
-    ''' Writes the customer of the screen tables: the master row, its share account (AcctID = CusID),
+    ''' Writes the customer of the screen tables: the master row, its share account (AcctID = CusID,
+    ''' a number then taken in the branch's sequence that the share account screen numbers from, ASHR
+    ''' for a product whose PrdShrtDesc begins with "A", else BSHR, unless that sequence has passed it),
     ''' the dependant and identity grids and one charge row for each id of ChargeID.
     ''' </summary>
     Protected Overridable Sub FnWriteCustomer(ByVal strUnqID As String, ByVal dsScr As DataSet, ByVal drMst As DataRow)
@@ -138,6 +141,8 @@ Public Class clsDAL_CustomerMaster
             Dim drAcct As DataRow = dsScr.Tables("CUS_tShrAcctMst").Rows(0)
             FnSet(drAcct, "AcctID", drMst("CusID"))
             FnInsChild(strUnqID, "CUS_tShrAcctMst", drAcct, drMst)
+            Dim strPurpose As String = If(Left(Convert.ToString(objTxn.FuncExecScalar(strUnqID, "SELECT PrdShrtDesc FROM SAM_tPrdMst WHERE PrdID = @Prd", "@Prd", drAcct("PrdID"))), 1) = "A", "ASHR", "BSHR")
+            If objSeq.GetValueToTake(strUnqID, drAcct("AcctID"), strPurpose, drAcct("BrID")) = FnNum(drAcct("AcctID")) Then objSeq.TakeValue(strUnqID, drAcct("AcctID"), strPurpose, drAcct("BrID"))
         End If
         For Each drDep As DataRow In FnGrid(dsScr, "CUS_tGeneral", "Detail_GrdXml")
             FnInsChild(strUnqID, "CUS_tDependentDetl", drDep, drMst)
