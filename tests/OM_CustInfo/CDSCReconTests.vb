@@ -8,4 +8,9 @@ Public Class CDSCReconTests
     Public Sub NewCustomerIsSavedApprovedAndFetched()
         Call New Customers("OM_CDSCRecon", "cdscrecon_new.xml").NewCustomerIsSavedApprovedAndFetched()
     End Sub
+
+    <Fact>
+    Public Sub ChangeToADuplicateIsRefused()
+        Call New Customers("OM_CDSCRecon", "cdscrecon_new.xml").ChangeToADuplicateIsRefused()
+    End Sub
 End Class

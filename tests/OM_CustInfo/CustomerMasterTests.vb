@@ -49,4 +49,9 @@ Public Class CustomerMasterTests
         Assert.Equal("P002", MessageIDs([Call]("OM_CustomerMaster", "FnDeleteFrmDB", strDelete)(1)))
         Assert.Equal("0", Query("SELECT (SELECT COUNT(*) FROM CUS_tCusMst) + (SELECT COUNT(*) FROM CUS_tShrAcctMst) + (SELECT COUNT(*) FROM CUS_tDependentDetl) + (SELECT COUNT(*) FROM SAM_tAddDetl)"))
     End Sub
+
+    <Fact>
+    Public Sub ChangeToADuplicateIsRefused()
+        Cus.ChangeToADuplicateIsRefused()
+    End Sub
 End Class

@@ -8,4 +8,9 @@ Public Class CustomerMob_UptTests
     Public Sub NewCustomerIsSavedApprovedAndFetched()
         Call New Customers("OM_CustomerMob_Upt", "customermob_upt_new.xml").NewCustomerIsSavedApprovedAndFetched()
     End Sub
+
+    <Fact>
+    Public Sub ChangeToADuplicateIsRefused()
+        Call New Customers("OM_CustomerMob_Upt", "customermob_upt_new.xml").ChangeToADuplicateIsRefused()
+    End Sub
 End Class

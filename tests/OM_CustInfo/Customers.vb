@@ -52,4 +52,22 @@ Public Class Customers
         Assert.Contains("Kiran Rao", Field(arrRes(1), "CUS_tGeneral/Detail_GrdXml"))
         Assert.Contains("12 Hill Road", Field(arrRes(1), "TBLCONTROL/ADDRESS"))
     End Sub
+
+    ''' <summary>
+    ''' A change of customer 2 (Meena Iyer) to customer 1's name, birth date and gender is refused
+    ''' with customer 1; overridden it takes the next SNo, and its approval stores the new CheckSum.
+    ''' </summary>
+    Public Sub ChangeToADuplicateIsRefused()
+        Save("false")
+        Approve("1")
+        Save("false", "evDateTime=20261215100000", "CUS_tCusMst/MemLName=Meena Iyer", "CUS_tCusMst/DOB=02-03-1988")
+        Approve("2")
+        Dim arrChange() As String = {"evOprtnTag=MC", "evDateTime=20261215110000", "CUS_tCusMst/CusID=2", "TBLCONTROL/AutoNum=2", "CUS_tCusMst/CheckSum=Meer02031988F"}
+        Dim arrRes() As String = Save("false", arrChange)
+        Assert.Equal("0", arrRes(0))
+        Assert.Contains("<CusID>1</CusID>", arrRes(1))
+        Assert.Equal("P001", MessageIDs(Save("true", arrChange)(1)))
+        Approve("2")
+        Assert.Equal("Asao12051980F|2", Query("SELECT CheckSum || '|' || SNo FROM CUS_tCusMst WHERE CusID = '2'"))
+    End Sub
 End Class

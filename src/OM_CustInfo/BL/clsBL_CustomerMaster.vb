@@ -29,14 +29,14 @@ Public Class clsBL_CustomerMaster
 
     ''' <summary>
     ''' The duplicate check: "0" with DataSet XML of the stored customers other than strCustId whose
-    ''' CheckSum (built by the screen from name, birth date and gender) is the screen's (BrID, CusID,
-    ''' MemLName, CheckSum, SNo; highest SNo first); "-1" when there is none.
+    ''' CheckSum is the one the screen's name, birth date and gender give, as the screen builds it
+    ''' (BrID, CusID, MemLName, CheckSum, SNo; highest SNo first); "-1" when there is none.
     ''' </summary>
     Public Overridable Function FnChkSum(ByVal strUnqID As String, ByVal strXML As String, ByVal strCustId As String, ByVal AllowOverride As Object) As String()
         Dim drCus As DataRow = FnCustomer(strXML)
         Dim dsSum As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT BrID, CusID, MemLName, CheckSum, COALESCE(NULLIF(SNo, ''), '0') AS SNo FROM " & MstTable &
                                                      " WHERE CheckSum = @Sum AND NOT (BrID = @Br AND CusID = @Cus) ORDER BY CAST(SNo AS INTEGER) DESC",
-                                                     "@Sum", drCus("CheckSum"), "@Br", drCus("BrId"), "@Cus", strCustId)
+                                                     "@Sum", Left(drCus("MemLName"), 2) & Right(drCus("MemLName"), 2) & Replace(drCus("DOB"), "-", "") & Left(drCus("Gender"), 1), "@Br", drCus("BrId"), "@Cus", strCustId)
         If dsSum.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("-1")
         Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsSum))
     End Function

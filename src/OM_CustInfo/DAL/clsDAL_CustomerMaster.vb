@@ -217,7 +217,8 @@ Public Class clsDAL_CustomerMaster
     ''' <summary>
     ''' Acts on the stored customer of the screen XML as the two flags say: ("Y", "N") a change
     ''' written at once and ("N", "Y") an approval both replace the customer with the screen's values,
-    ''' approved, the approved version they replace going to the history (an approval stamps
+    ''' approved, with the CheckSum of its name, birth date and gender (as the screens build it), the
+    ''' approved version they replace going to the history (an approval stamps
     ''' LstApprvdBy/LstApprvdDt with the approver); ("R", "N") a rejection removes a customer that was
     ''' never approved, or ends the waiting change of an approved one (its addresses come back as
     ''' approved). "0" when there is no such customer.
@@ -243,6 +244,7 @@ Public Class clsDAL_CustomerMaster
         FnSet(drMst, "Approve", "Y")
         FnSet(drMst, "Reject", "N")
         FnSet(drMst, "SendToEdit", "N")
+        FnSet(drMst, "CheckSum", Left(drMst("MemLName"), 2) & Right(drMst("MemLName"), 2) & Replace(drMst("DOB"), "-", "") & Left(drMst("Gender"), 1))
         FnSet(drMst, "CrtdBy", drStored("CrtdBy"))
         FnSet(drMst, "CrtdDt", drStored("CrtdDt"))
         If strFlag2 = "Y" Then
