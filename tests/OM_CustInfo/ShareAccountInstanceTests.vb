@@ -65,4 +65,31 @@ Public Class ShareAccountInstanceTests
         Assert.Equal("0", Query("SELECT COUNT(*) FROM CUS_tShrAcctMst"))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
     End Sub
+
+    <Fact>
+    Public Sub CustomerMastersShareAccountsTakeTheirNumbers()
+        Dim objCus As New Customers("OM_CustomerMaster", "customermaster_new.xml")
+        objCus.Save("false")
+        objCus.Approve("1")
+        objCus.Save("false", "evDateTime=20261215100000", "CUS_tCusMst/MemLName=Ravi Iyer")
+        objCus.Approve("2")
+        Assert.Equal("3", Field(Run("FnCallFrmUIEvent", "NC", "CUS_tShrAcctMst/CusID=C300", "CUS_tShrAcctMst/AcctID=")(1), "CUS_tShrAcctMst/AcctID"))
+        Assert.Equal("P006", MessageIDs(Run("FnSetToDB", "NC", "CUS_tShrAcctMst/CusID=C300", "CUS_tShrAcctMst/AcctID=3")(1)))
+        Assert.Equal("3", Query("SELECT AcctID FROM CUS_tShrAcctMst WHERE CusID = 'C300'"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteLeavesAnotherCustomersAccount()
+        Run("FnSetToDB", "NC")
+        Run("FnSetToDB", "NC", "CUS_tShrAcctMst/CusID=C200", "CUS_tShrAcctMst/AcctID=2")
+        Assert.Equal("0", Run("FnDeleteFrmDB", "D", "CUS_tShrAcctMst/AcctID=2")(0))
+        Assert.Equal("C100 1|C200 2|2", Query("SELECT group_concat(CusID || ' ' || AcctID, '|') || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM CUS_tShrAcctMst"))
+    End Sub
+
+    <Fact>
+    Public Sub ViewOfACustomerWithNoAccountAnswersV017()
+        Dim arrRes() As String = Run("FnFetchFrmDB", "V")
+        Assert.Equal("0", arrRes(0))
+        Assert.Equal("V017", MessageIDs(arrRes(1)))
+    End Sub
 End Class
