@@ -945,9 +945,6 @@ Namespace OM_CustInfo
                             If StrLclRet(0) = "-1" Then
 
                                 dsdraft = objTDll.FnXMLToDS(StrLclRet(1), "")
-                                ' An empty draft table leaves slot 0 at the "-1" returned by
-                                ' FnGetDraft, and the screen XML from the request is returned
-                                ' unchanged.
                                 If dsdraft.Tables(0).Rows.Count > 0 Then
 
                                     dsdraft = objTDll.FnXMLToDS(dsdraft.Tables(0).Rows(0).Item(0), "")

@@ -36,7 +36,7 @@ Public Class clsBL_CustomerMaster
         Dim drCus As DataRow = FnCustomer(strXML)
         Dim dsSum As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT BrID, CusID, MemLName, CheckSum, COALESCE(NULLIF(SNo, ''), '0') AS SNo FROM " & MstTable &
                                                      " WHERE CheckSum = @Sum AND NOT (BrID = @Br AND CusID = @Cus) ORDER BY CAST(SNo AS INTEGER) DESC",
-                                                     "@Sum", Left(drCus("MemLName"), 2) & Right(drCus("MemLName"), 2) & Replace(drCus("DOB"), "-", "") & Left(drCus("Gender"), 1), "@Br", drCus("BrId"), "@Cus", strCustId)
+                                                     "@Sum", DAL_CustInfo.clsDAL_CustomerMaster.FnCheckSum(drCus), "@Br", drCus("BrId"), "@Cus", strCustId)
         If dsSum.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("-1")
         Return DAComCon.FuncResult("0", objTdll.FnDSToXML(dsSum))
     End Function

@@ -57,6 +57,13 @@ Public Class clsDAL_CustomerMaster
     End Function
 
     ''' <summary>
+    ''' The CheckSum of a customer row as the screens build it from name, birth date and gender.
+    ''' </summary>
+    Public Shared Function FnCheckSum(ByVal drCus As DataRow) As String
+        Return Left(drCus("MemLName"), 2) & Right(drCus("MemLName"), 2) & Replace(drCus("DOB"), "-", "") & Left(drCus("Gender"), 1)
+    End Function
+
+    ''' <summary>
     ''' A number or amount as stored (text); 0 when blank.
     ''' </summary>
     Protected Shared Function FnNum(ByVal objVal As Object) As Decimal
@@ -244,7 +251,7 @@ Public Class clsDAL_CustomerMaster
         FnSet(drMst, "Approve", "Y")
         FnSet(drMst, "Reject", "N")
         FnSet(drMst, "SendToEdit", "N")
-        FnSet(drMst, "CheckSum", Left(drMst("MemLName"), 2) & Right(drMst("MemLName"), 2) & Replace(drMst("DOB"), "-", "") & Left(drMst("Gender"), 1))
+        FnSet(drMst, "CheckSum", FnCheckSum(drMst))
         FnSet(drMst, "CrtdBy", drStored("CrtdBy"))
         FnSet(drMst, "CrtdDt", drStored("CrtdDt"))
         If strFlag2 = "Y" Then
