@@ -77,7 +77,7 @@ Public Class DAL_ShareAccountInstance
     ''' takes them); "" when there is no such product.
     ''' </summary>
     Public Overrides Function FuncCUS_sSelShrMemType(ByVal strUnqID As String, ByVal strPrdID As String) As String
-        Return FnFetch(strUnqID, "SELECT HasRepatriate, PrdShrtDesc, CASE WHEN PrdShrtDesc LIKE 'A%' THEN 'ASHR' ELSE 'BSHR' END AS AutoGenPurp FROM SAM_tPrdMst WHERE PrdID = @Prd", "@Prd", strPrdID)(1)
+        Return FnFetch(strUnqID, "SELECT HasRepatriate, PrdShrtDesc, " & ShrPurpose & " AS AutoGenPurp FROM SAM_tPrdMst WHERE PrdID = @Prd", "@Prd", strPrdID)(1)
     End Function
 
     ''' <summary>

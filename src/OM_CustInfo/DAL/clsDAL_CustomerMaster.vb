@@ -22,6 +22,8 @@ Public Class clsDAL_CustomerMaster
     Private ReadOnly objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
     Protected Const MstTable As String = "CUS_tCusMst"
     Protected Const CusWhere As String = " WHERE BrID = @Br AND CusID = @Cus"
+    ''' <summary>The sequence a share product's account numbers come from, as the share account screen's save takes it (SAM_tPrdMst).</summary>
+    Protected Const ShrPurpose As String = "CASE WHEN substr(PrdShrtDesc, 1, 1) = 'A' THEN 'ASHR' ELSE 'BSHR' END"
     Protected Const StatusCols As String = "Approve, Reject, SendToEdit, CrtdBy, CrtdDt, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt"
     ''' <summary>The tables of a customer besides the master, each keyed by BrID and CusID.</summary>
     Protected Shared ReadOnly ChildTables() As String = {"CUS_tShrAcctMst", "CUS_tDependentDetl", "CUS_tMemSubmittedId", "CUS_tAcctCharges"}
@@ -148,7 +150,7 @@ Public Class clsDAL_CustomerMaster
             Dim drAcct As DataRow = dsScr.Tables("CUS_tShrAcctMst").Rows(0)
             FnSet(drAcct, "AcctID", drMst("CusID"))
             FnInsChild(strUnqID, "CUS_tShrAcctMst", drAcct, drMst)
-            Dim strPurpose As String = If(Left(Convert.ToString(objTxn.FuncExecScalar(strUnqID, "SELECT PrdShrtDesc FROM SAM_tPrdMst WHERE PrdID = @Prd", "@Prd", drAcct("PrdID"))), 1) = "A", "ASHR", "BSHR")
+            Dim strPurpose As String = objTxn.FuncExecScalar(strUnqID, "SELECT COALESCE((SELECT " & ShrPurpose & " FROM SAM_tPrdMst WHERE PrdID = @Prd), 'BSHR')", "@Prd", drAcct("PrdID"))
             If objSeq.GetValueToTake(strUnqID, drAcct("AcctID"), strPurpose, drAcct("BrID")) = FnNum(drAcct("AcctID")) Then objSeq.TakeValue(strUnqID, drAcct("AcctID"), strPurpose, drAcct("BrID"))
         End If
         For Each drDep As DataRow In FnGrid(dsScr, "CUS_tGeneral", "Detail_GrdXml")
