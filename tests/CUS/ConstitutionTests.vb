@@ -63,6 +63,16 @@ Public Class ConstitutionTests
     End Sub
 
     <Fact>
+    Public Sub WaitingChangeIsNotDeletedAndItsApprovalStoresIt()
+        Save()
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Save("evOprtnTag=MC", "CUS_tConstitution/CONSTNAME=Pvt Ltd")
+        Assert.Equal("0", Delete()(0))
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("Pvt Ltd|Y", Query("SELECT CONSTNAME || '|' || Approve FROM CUS_tConstitution"))
+    End Sub
+
+    <Fact>
     Public Sub StatusIsThatOfTheScreensOwnMenu()
         Save("CUS_tConstitution/CONSTCODE=HUF")
         Save("evOprtnTag=A", "evUsrId=CHECKER", "CUS_tConstitution/CONSTCODE=HUF")

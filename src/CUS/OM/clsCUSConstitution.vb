@@ -173,12 +173,13 @@ Namespace CUS.OM
                         End If
                         If EFlag = True Then
                             objtxn.FuncRollbackTransaction(struniqueid)
+                            StrLclRet(0) = "0"
                         Else
                             objtxn.FuncCommitTransaction(struniqueid)
+                            StrLclRet(0) = "-1"
                         End If
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
 
-                        StrLclRet(0) = "-1"
                         Return StrLclRet
                     End If
                 ElseIf mode = "MC" Then
@@ -356,7 +357,7 @@ Namespace CUS.OM
                             FnAssignToDS(ds, dssupd.Tables(0).Columns(i).ToString, CStr(dssupd.Tables(0).Rows(0).Item(i)))
                         Next
                         objdal.ScrXmlSchema = _ScrXmlSchema
-                        StrLclRet = objdal.FuncCUS_sUpdConstitution(struniqueid, strXml, allowoverride)
+                        StrLclRet = objdal.FuncCUS_sUpdConstitution(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                         If StrLclRet(0) = "0" Then
                             EFlag = True
                         End If
@@ -707,6 +708,7 @@ Namespace CUS.OM
                             objDATxn.FuncRollbackTransaction(struniqueid)
                             TxnFlag = False
                         End If
+                        StrRet(0) = StrLclRet(0)
                 End Select
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                 StrRet(1) = StrLclRet(1)
