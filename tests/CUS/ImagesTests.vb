@@ -43,4 +43,12 @@ Public Class ImagesTests
         Assert.Equal("0", arrRes(0))
         Assert.Equal("V017", MessageIDs(arrRes(1)))
     End Sub
+
+    <Fact>
+    Public Sub UnknownImageTypeIsNotChangedAndAMissingDraftAnswers0()
+        Dim arrRes() As String = Save("evOprtnTag=MC")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+        Assert.Equal("0", Fetch("evOprtnTag=G", "TBLCONTROLDEF/HDU_PK_ID=1")(0))
+    End Sub
 End Class

@@ -149,6 +149,7 @@ Public Class clsCUSImages
 
             tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)
             Dim index, i As Integer
+            EFlag = False
             If mode = "NC" Or mode = "GC" Then
 
                 objBL.ScrXmlSchema = _ScrXmlSchema
@@ -265,7 +266,7 @@ Public Class clsCUSImages
                         objtxn.FuncCommitTransaction(struniqueid)
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                    StrLclRet(0) = "-1"
+                    If EFlag = True Then StrLclRet(0) = "0" Else StrLclRet(0) = "-1"
                     FnSetToDB = StrLclRet
                     Exit Function
 
@@ -310,7 +311,7 @@ Public Class clsCUSImages
                         dsby = ds.Copy()
                         Call FnAssignToDS(dsby, "LSTMODDT", strCrtdDt)
                         Call FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
-                        objdal.FuncCUS_sUpdImage(struniqueid, strXml, allowoverride)
+                        StrLclRet = objdal.FuncCUS_sUpdImage(struniqueid, strXml, allowoverride)
 
                         If StrLclRet(0) = "0" Then
                             EFlag = True
@@ -359,13 +360,14 @@ Public Class clsCUSImages
                 End If
                 ' The success and failure messages are always read with "en-US", not with the
                 ' user's strlang.
-                If StrLclRet(0) = "-1" Then
+                If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                     'errors are appended to the strerrmsg
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "PROCESS", objTDll.FNReadResource("P001", "en-US", "MSG"), "")
                     StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     StrLclRet(0) = "-1"
                 Else
+                    StrLclRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", "en-US", "MSG"), "")
                     StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -527,16 +529,17 @@ Public Class clsCUSImages
 
                     ' This is the last step before commit, so the pending entry is removed only
                     ' when the whole approval commits.
-                    objuna.FnDeleteUnAuth(struniqueid, strmnuid, strScrMnVal, StrOprBrID)
+                    StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strmnuid, strScrMnVal, StrOprBrID)
 
                     If StrLclRet(0) = "0" Then
                         EFlag = True
 
                     End If
 
-                    If StrLclRet(0) = "-1" Then
+                    If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                         strMsgID = "P003"
-
+                    Else
+                        StrLclRet(0) = "0"
                     End If
                 ElseIf StrLclRet(0) = "2" Then
                     strMsgID = "P014"
@@ -748,6 +751,11 @@ Public Class clsCUSImages
                     FnFetchFrmDB = StrLclRet
                     Exit Function
 
+                Else
+                    StrLclRet(0) = "0"
+                    StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                    FnFetchFrmDB = StrLclRet
+                    Exit Function
                 End If
 
             ElseIf strOprntag = "U" Then
