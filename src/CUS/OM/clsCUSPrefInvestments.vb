@@ -197,6 +197,7 @@ Public Class clsCUSPrefInvestments
                 ElseIf StrLclRet(0) = "-1" Then
 
                     strtxnflag = "Y"
+                    EFlag = False
                     ' When FnChkApprv returns "0", the record is only written. Otherwise it is
                     ' written and also placed in the approval queue.
                     StrLclRet = objuna.FnChkApprv(struniqueid, strmnuid)
@@ -280,11 +281,7 @@ Public Class clsCUSPrefInvestments
 
                     If EFlag = True Then
                         objtxn.FuncRollbackTransaction(struniqueid)
-                    Else
-                        objtxn.FuncCommitTransaction(struniqueid)
-                    End If
-
-                    If StrLclRet(0) = "-1" Then
+                    ElseIf StrLclRet(0) = "-1" Then
                         objtxn.FuncCommitTransaction(struniqueid)
                     Else
                         objtxn.FuncRollbackTransaction(struniqueid)
@@ -325,9 +322,10 @@ Public Class clsCUSPrefInvestments
                         FnAssignToDS(dsby, "LSTMODDT", strCrtdDt)
                         FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
 
-                        objdal.FuncCUS_sUpdPrefInvest(struniqueid, strXml, allowoverride)
+                        StrLclRet = objdal.FuncCUS_sUpdPrefInvest(struniqueid, strXml, allowoverride)
 
 
+                        If StrLclRet(0) = "-1" Then
                         If _ParentMnuId <> "" Then
 
 
@@ -349,6 +347,7 @@ Public Class clsCUSPrefInvestments
 
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, StrOprBrID, strDispFields, strCrtdBy, strCrtdDt, strscreenxml)
 
+                        End If
                         End If
                     Else
 
@@ -464,7 +463,7 @@ Public Class clsCUSPrefInvestments
                 ' Rejection is keyed by menu, short description and branch, in the same way as the
                 ' queue lookups.
                 StrLclRet = objuna.FnReject(struniqueid, strmnuid, strScrMnVal, StrOprBrID)
-                StrLclRet = objdal.FuncCUS_sUpdPrefInvest(struniqueid, strXml, allowoverride)
+                If StrLclRet(0) = "-1" Then StrLclRet = objdal.FuncCUS_sUpdPrefInvest(struniqueid, strXml, allowoverride)
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")
 
@@ -491,6 +490,7 @@ Public Class clsCUSPrefInvestments
                 ' Return codes from FnApprove: "1" means the queued data came back for writing,
                 ' and "2" to "5" each choose a message below.
                 StrLclRet = objuna.FnApprove(struniqueid, strmnuid, strScrMnVal, StrOprBrID, strCrtdBy, strCrtdDt)
+                strMsgID = "E001"
 
                 If StrLclRet(0) = "1" Then
 
@@ -534,7 +534,7 @@ Public Class clsCUSPrefInvestments
                     strMsgID = "P008"
                 End If
 
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, IIf(strMsgID = "E001", "ERROR", "PROCESS"), objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
 
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)
