@@ -43,6 +43,13 @@ Public Class ConstituentTests
     End Sub
 
     <Fact>
+    Public Sub UnknownCodeIsNotChanged()
+        Dim arrRes() As String = Save("evOprtnTag=MC")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub ChangeIsStoredOnlyOnApprovalAndRejectKeepsTheRecord()
         Save()
         Save("evOprtnTag=A", "evUsrId=CHECKER")

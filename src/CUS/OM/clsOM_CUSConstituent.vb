@@ -181,10 +181,13 @@ Namespace CUS.OM
                         Else
                             objtxn.FuncCommitTransaction(struniqueid)
                         End If
-                        ' The status is always "-1" on this path, even after a rollback. Whether
-                        ' the save held shows only in the message text returned by the data layer.
+                        ' The status is "-1" after a commit and "0" after a rollback.
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                        StrLclRet(0) = "-1"
+                        If EFlag = True Then
+                            StrLclRet(0) = "0"
+                        Else
+                            StrLclRet(0) = "-1"
+                        End If
                         Return StrLclRet
                     End If
                 ElseIf mode = "MC" Then
@@ -249,10 +252,10 @@ Namespace CUS.OM
                             End If
                         End If
                     End If
-                    ' The message is chosen from the last call's status alone. EFlag still carries
-                    ' failures from earlier steps, so a "P001" message can come back with a
-                    ' rolled-back transaction.
-                    If StrLclRet(0) = "-1" Then
+                    ' The message is chosen from the last call's status and from EFlag, which
+                    ' carries failures from earlier steps, so "P001" comes back only when the
+                    ' transaction is committed.
+                    If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                         ' Message text for this mode is read in en-US regardless of evUsrBrwLang.
                         ' NF and GF use strlang.
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "PROCESS", objTDll.FNReadResource("P001", "en-US", "MSG"))
@@ -260,6 +263,7 @@ Namespace CUS.OM
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                         StrLclRet(0) = "-1"
                     Else
+                        StrLclRet(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", "en-US", "MSG"))
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -329,8 +333,7 @@ Namespace CUS.OM
                     tranmode2 = objtxn.FuncBeginTransaction(struniqueid, DAComCon.UdtTransactionLevel.ReadUncommitted)
                     strtxnflag = "Y"
                     ' The reject result sets EFlag, and then StrLclRet is replaced by the update
-                    ' result. The message reflects only the update, while the rollback decision
-                    ' covers both calls.
+                    ' result. The message and the rollback decision cover both calls.
                     StrLclRet = objuna.FnReject(struniqueid, strMnuid, strScrMnVal, StrOprBrID)
                     If StrLclRet(0) = "0" Then 'Trn_Blck
                         EFlag = True
@@ -339,7 +342,7 @@ Namespace CUS.OM
                     If StrLclRet(0) = "0" Then
                         EFlag = True
                     End If
-                    If StrLclRet(0) = "-1" Then
+                    If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"))
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -350,15 +353,17 @@ Namespace CUS.OM
                     End If
                     If EFlag = True Then
                         objtxn.FuncRollbackTransaction(struniqueid)
+                        StrLclRet(0) = "0"
                     Else
                         objtxn.FuncCommitTransaction(struniqueid)
-                        ' "-1" is forced only after a commit. After a rollback the caller gets the
-                        ' update call's own status.
+                        ' "-1" is forced only after a commit. After a rollback the caller gets
+                        ' "0".
                         StrLclRet(0) = "-1"
                     End If
                     Return StrLclRet
                 ElseIf mode = "A" Then 'Trn_Ent_Aprv
                     strtxnflag = "Y"
+                    strMsgID = "E001"
                     tranmode2 = objtxn.FuncBeginTransaction(struniqueid, DAComCon.UdtTransactionLevel.ReadUncommitted)
                     ' Only "1" and "2" keep the transaction. "1" applies the pending change. "2"
                     ' is reported as success with message P014 and writes nothing.
@@ -389,8 +394,10 @@ Namespace CUS.OM
                         If StrLclRet(0) = "0" Then
                             EFlag = True
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                             strMsgID = "P003"
+                        Else
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "2" Then
                         strMsgID = "P014"
@@ -402,7 +409,7 @@ Namespace CUS.OM
                     ElseIf StrLclRet(0) = "5" Then
                         strMsgID = "P008"
                     End If
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTDll.FNReadResource(strMsgID, "en-US", "MSG"))
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, IIf(strMsgID = "E001", "ERROR", "PROCESS"), objTDll.FNReadResource(strMsgID, "en-US", "MSG"))
                     If EFlag = True Then
                         objtxn.FuncRollbackTransaction(struniqueid)
                     Else
