@@ -367,6 +367,7 @@ Public Class OM_AMCService
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
             Return strLclRet
         Catch ex As Exception
+            StrCommitFld = "0"
             Throw
         Finally
             If StrCommitFld = "-1" Then
@@ -457,6 +458,7 @@ Public Class OM_AMCService
                     strLclRet(1) = strerrmsg
                 Next
             End If
+            Return strLclRet
         Catch ex As Exception
             Throw
         End Try
@@ -696,6 +698,8 @@ Public Class OM_AMCService
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
     Private Function FnAssignDescrFlds(ByVal ds As DataSet)
@@ -937,7 +941,7 @@ Public Class OM_AMCService
                 If strSeqV = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strNxtseqV = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                    Return objTDll.FnXMLToDS(strSeqV).Tables(0).Rows(0).Item("Value")
+                    Return objTDll.FnXMLToDS(strNxtseqV).Tables(0).Rows(0).Item("Value")
                 Else
                     strNxtseqV = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return objTDll.FnXMLToDS(strNxtseqV).Tables(0).Rows(0).Item("Value")
