@@ -139,7 +139,7 @@ Public Class OM_AssetsLiab
                                 dsRtn.Tables("TBLCONTROL").Rows(0)("AsstLiab_GrdXml") = objTheDll.FnXMLInAttrFrmt(dssel)
                                 dsRtn.Tables("TBLCONTROL").Rows(0)("Busnsdt") = strbusnsdt
 
-                                objsys.FnReturnRecStatusEnt(strunqid, strlang, strMnuID, strScrMval, ColnEntVar, strOPRTN, "Y", "N", "N")
+                                objsys.FnReturnRecStatusEnt(strunqid, strlang, strMnuID, strScrMval, ColnEntVar, strOPRTN, StrOprBrId, "N", "N")
 
                                 If strOPRTN = "M" Then
                                     StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrid, StrCusId)
@@ -268,6 +268,7 @@ Public Class OM_AssetsLiab
                     End With
                     If StrLclRet(0) <> "1" Then
                         StrErrMsg = StrLclRet(1)
+                        StrRet(0) = "0"
 
                     Else
                         Dim hisxml() As String
@@ -279,6 +280,7 @@ Public Class OM_AssetsLiab
                             StrRet(0) = "-1"
                         Else
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", strLang, "MSG"), "")
+                            StrRet(0) = "0"
                         End If
                     End If
 
@@ -365,6 +367,7 @@ Public Class OM_AssetsLiab
                             StrErrMsg = StrLclRet(1)
                         End If
                         If StrLclRet(0) <> "-1" Then
+                            StrErrMsg = StrLclRet(1)
                             StrCommitFld = "0"
                         End If
                         For Outercnt = 0 To ds.tables(0).rows.count - 1
@@ -437,7 +440,7 @@ Public Class OM_AssetsLiab
                                 If StrAuth(0) = "0" Then
                                     StrLclRet = objdal.FnInsAssetLiab(strUnqID, strMnuID, StringXml, strDtTime, strUsrID, StrAuditVal, StrRejectVal, strpl, AllowOverride, strOPRTN, StrLang)
                                     If StrLclRet(0) <> "-1" Then
-                                        gridxml = "0"
+                                        StrCommitFld = "0"
                                     End If
 
                                     For Outercnt = 0 To ds.tables(0).rows.count - 1
@@ -567,7 +570,7 @@ Public Class OM_AssetsLiab
                     Else
 
 
-                        StrRet(1) = "0"
+                        StrRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "validation", objTheDll.FNReadResource("E001", strLang, "MSG"), "")
 
 
