@@ -401,6 +401,7 @@ Namespace OM_CustInfo
                                 dsAddRef = objTDll.FnXMLToDS(STrID, "")
                                 STrID = objTDll.FnXMLInEltFrmt(dsAddRef)
                                 dsAddRef = objTDll.FnXMLToDS(STrID, "")
+                                dsAdd = New DataSet
                                 dsAdd.Tables.Add("ITEMDET")
                                 dradd = dsAdd.Tables("ITEMDET").NewRow
                                 dsAdd.Tables("ITEMDET").Rows.Add(dradd)
@@ -469,11 +470,12 @@ Namespace OM_CustInfo
                             strtxnflag = "N"
                             StrRet(0) = "0"
                             StrCommitFld = "0"
+                            Return strLclRet
                         End If
                         If strLclRet(0) = "-1" Then
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                             If strLclRet(0) <> "-1" Then
-                                StrCommitFld = "-1"
+                                StrCommitFld = "0"
                             End If
                             strMsgID = "V040"
                         End If
@@ -794,6 +796,7 @@ Namespace OM_CustInfo
                 ' Reached for any other tag, or in M mode when the validity check does not return
                 ' "-1". Sets the task name so the screen loads its check lists.
                 objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTaskName", "ChkLstBoxLoad")
+                StrRet(0) = ""
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return StrRet
             Catch
@@ -822,6 +825,7 @@ Namespace OM_CustInfo
                 strPKID = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                 strScrMnVal = ds.Tables(0).Rows(0)("BrId") + "|" + ds.Tables(0).Rows(0)("CusID")
                 strTblName = ds.Tables(0).TableName
+                objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
                 ' ScrMVal and MnuID are written into the request before it is serialized, so
                 ' FnDelCusMst receives them in strXml.
                 ds.Tables("TBLCONTROL").Rows(0)("ScrMVal") = strScrMnVal
@@ -829,7 +833,6 @@ Namespace OM_CustInfo
 
                 StrDispFld = ds.Tables("CUS_tCusMst").Rows(0)("MemLName")
 
-                objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
                 strXml = objTDll.FnDSToXML(ds)
 
                 objtxn.FuncCreateConnection(strUnqID, strconn)
@@ -1008,6 +1011,9 @@ Namespace OM_CustInfo
                 tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
 
                 If strconstcode <> "" And ctrlname = "TXTConstCode" Then
+                    strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strconstcode)
+                    dss = objTDll.FnXMLToDS(strLclRet(1))
+                    If dss.Tables.Count = 0 OrElse dss.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
                     If strLclRet(0) = "-1" Then
                         dss = objTDll.FnXMLToDS(strLclRet(1))
                         ' "Individual" gives "I" and any other constitution type gives "O". That
@@ -1374,7 +1380,7 @@ Namespace OM_CustInfo
                         Call .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", "1", "", "", "", "", 0)
                         strReturn = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
 
-                        Return objTDll.FnXMLToDS(strval).Tables(0).Rows(0)("Value")
+                        Return objTDll.FnXMLToDS(strReturn).Tables(0).Rows(0)("Value")
 
                     Else
                         strReturn = .GetNextValue(strUnqID, Purpose, strlocation)
@@ -1574,11 +1580,9 @@ Namespace OM_CustInfo
                     Next
                 Else
                     If Not (ItmVal = "") Then
-                        ' For an existing column, only the row at index inti is written. inti is a
-                        ' class field that the charge loop in FnCallFrmUIEvent also uses; it is
-                        ' not a parameter. A new column gets the value in every row instead. An
-                        ' empty value writes nothing in either case.
-                        DSet.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
+                        ' For an existing column, only row 0 is written. A new column gets the
+                        ' value in every row instead. An empty value writes nothing in either case.
+                        DSet.Tables(TblNumber).Rows(0)(ItmName) = ItmVal.ToString
                     End If
                 End If
 
