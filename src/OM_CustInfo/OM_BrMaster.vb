@@ -617,7 +617,7 @@ Public Class OM_BrMaster
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                         If strLclRet(0) <> "-1" Then
-                            StrCommitFld = "-1"
+                            StrCommitFld = "0"
                         End If
                         strMsgID = "V040"
                     End If
@@ -1133,6 +1133,11 @@ Public Class OM_BrMaster
 
             Dim strConstitType As String
             If StrConstitution <> "" And ctrlname = "TXTConstCode" Then
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, StrConstitution)
+                dsType = objTDll.FnXMLToDS(strLclRet(1), "")
+                If dsType.Tables.Count = 0 OrElse dsType.Tables(0).Rows.Count = 0 Then
+                    strLclRet(0) = "0"
+                End If
                 If strLclRet(0) = "-1" Then
                     dsType = objTDll.FnXMLToDS(strLclRet(1), "")
                     ' Only "Individual" gives "I"; every other constitution type gives "O".
@@ -1592,7 +1597,7 @@ Public Class OM_BrMaster
 
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     Stvaluenext = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    dsSeqNoValue = objTDll.FnXMLToDS(StrSeqNoValue, "")
+                    dsSeqNoValue = objTDll.FnXMLToDS(Stvaluenext, "")
                     Return dsSeqNoValue.Tables(0).Rows(0).Item("Value")
 
                 Else

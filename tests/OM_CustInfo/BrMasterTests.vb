@@ -38,4 +38,10 @@ Public Class BrMasterTests
         Dim arrRes() As String = Fetch("evOprtnTag=V", "TBLCONTROL/BranchId=9")
         Assert.Equal("1|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
     End Sub
+
+    <Fact>
+    Public Sub UnknownConstitutionCodeIsRefused()
+        Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("brmaster_new.xml", "CUS_tCusMst/ConstCode=XX"), "TXTConstCode", "onblur")
+        Assert.Equal("0|V002", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+    End Sub
 End Class
