@@ -127,13 +127,13 @@ Namespace OM_CustInfo
                 dsRtn.Tables(0).Rows(0)("ConstCode") = DsObj.Tables(0).Rows(0)("CONSTCODE")
                 dsRtn.Tables(0).Rows(0)("DConstCode") = DsObj.Tables(0).Rows(0)("CONSTNAME")
                 dsRtn.Tables("TBLCONTROL").Rows(0)("ConstypeHdn") = DsObj.Tables(0).Rows(0)("ConstType")
-                objtxn.FuncCloseConnection(strUnqID)
                 strReturn(0) = "-1"
                 strReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return strReturn
             Catch ex As Exception
                 Throw
             Finally
+                objtxn.FuncCloseConnection(strUnqID)
             End Try
         End Function
 #End Region
@@ -1052,7 +1052,6 @@ Namespace OM_CustInfo
                         Else
                             objtxn.FuncCommitTransaction(strUnqID)
                         End If
-                        objtxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                     Else
                         objtxn.FuncRollbackTransaction(strUnqID)
@@ -1290,15 +1289,13 @@ Namespace OM_CustInfo
                             'Server side validation error condition
                             strerrmsg = strLclRet(1)
                             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
-                            objtxn.FuncRollbackTransaction(strUnqID)
-                            strtxnflag = "N"
                             StrRet(0) = "0"
                             StrCommitFld = "0"
                         End If
                         If strLclRet(0) = "-1" Then
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                             If strLclRet(0) <> "-1" Then
-                                StrCommitFld = "-1"
+                                StrCommitFld = "0"
                             End If
                             strMsgID = "V040"
                         End If
@@ -1787,7 +1784,7 @@ Namespace OM_CustInfo
                         Call Fntask(dsRtn, strOPRTN, strConstType)
 
                         ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, _
-                                StrMnuId, strScrMnVal, ColnEntVar, mode, StrOprBrId, "Y", "N")
+                                StrMnuId, strScrMnVal, ColnEntVar, strOPRTN, StrOprBrId, "Y", "N")
                         Dim objReceDS(2) As DataSet
                         objReceDS(0) = New DataSet()
                         StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrId, strCusId)
@@ -2486,7 +2483,7 @@ Namespace OM_CustInfo
                         'Initialising sequence for first time for a given branch
                         Call .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         strRetXML = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                        Return objTDll.FnXMLToDS(strVal, "").Tables(0).Rows(0)("Value")
+                        Return objTDll.FnXMLToDS(strRetXML, "").Tables(0).Rows(0)("Value")
                     Else
                         strRetXML = .GetNextValue(strUnqID, Purpose, strlocation)
                         Return objTDll.FnXMLToDS(strRetXML, "").Tables(0).Rows(0)("Value")
@@ -2655,7 +2652,9 @@ Namespace OM_CustInfo
                     Next
                 Else
                     If Not ItmVal = "" Then
-                        DSet.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
+                        For intCount = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                            DSet.Tables(TblNumber).Rows(intCount)(ItmName) = ItmVal.ToString
+                        Next
                     End If
                 End If
             Catch ex As Exception
@@ -2675,7 +2674,7 @@ Namespace OM_CustInfo
             End Try
         End Function
         ''' <summary>
-        ''' Same contract as FnAssignToDS, but the value goes to every row whether or not the column
+        ''' Same contract as FnAssignToDS: the value goes to every row whether or not the column
         ''' existed. StrTblNum is likewise a table name, not an index. Approval relies on this so
         ''' the audit values from FnApprove reach every grid row.
         ''' </summary>
