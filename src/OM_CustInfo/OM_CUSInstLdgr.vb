@@ -177,6 +177,8 @@ Namespace OM_CustInfo
                 Return strResult
             Catch ex As Exception
                 Throw
+            Finally
+                objTxn.FuncCloseConnection(strUniqueID)
             End Try
         End Function
         Public Function FnGetFldValues(ByVal Ds As DataSet, ByVal TableName As String, ByVal FieldName As String) As String
@@ -239,6 +241,7 @@ Namespace OM_CustInfo
                             End If
                         End If
                     End If
+                    Return "-1"
                 End If
 
             Catch ex As Exception
@@ -273,6 +276,7 @@ Namespace OM_CustInfo
                                             DsAppropDetEdit.Tables("ApprRec").Rows(i)("PrevPendingAmt") = Math.Round(CDbl(DsAppropDetEdit.Tables("ApprRec").Rows(i)("PrevPendingAmt")), 2) - dblTemp
                                             dblTemp = 0
                                         Else
+                                            dblTemp = Math.Round(dblTemp - CDbl(DsAppropDetEdit.Tables("ApprRec").Rows(i)("PrevPendingAmt")), 2)
                                             DsAppropDetEdit.Tables("ApprRec").Rows(i)("PrevPendingAmt") = 0
                                         End If
                                         If dblTemp <= DsAppropDetEdit.Tables("ApprRec").Rows(i)("CurrPendingAmt") Then
@@ -311,6 +315,7 @@ Namespace OM_CustInfo
                                         DsAppropDetEdit.Tables("ApprRec").Rows(i)("PrevPendingAmt") = Math.Round(CDbl(DsAppropDetEdit.Tables("ApprRec").Rows(i)("PrevPendingAmt")), 2) - dblTemp
                                         dblTemp = 0
                                     Else
+                                        dblTemp = Math.Round(dblTemp - CDbl(DsAppropDetEdit.Tables("ApprRec").Rows(i)("PrevPendingAmt")), 2)
                                         DsAppropDetEdit.Tables("ApprRec").Rows(i)("PrevPendingAmt") = 0
                                     End If
                                     If dblTemp <= DsAppropDetEdit.Tables("ApprRec").Rows(i)("CurrPendingAmt") Then
@@ -368,6 +373,7 @@ Namespace OM_CustInfo
 
                         strResult = ObjDalBusnValdn.Fn_SAM_sCHKOperation(strUniqueID, strMnuId, strOprBrID, stroprID)
                         If strResult(0) = "-1" Then
+                            dsDum = New DataSet
                             strResult = objDalTxn.Fn_SAM_sSelOprtnPrdID(strUniqueID, dsCus.Tables("CUS_tShrInstLdgrHdr").Rows(0)("OprID"), strMnuId)
                             If strResult(0) = "-1" Then
                                 dsDum = objTdll.FnXMLToDS(strResult(1), "")
@@ -392,7 +398,7 @@ Namespace OM_CustInfo
                                 objBnkSysGen.FnChngEntColValues(ColnEntVar, "evTaskName", "TskBshrCtrl|TskEditKeyFields")
                             End If
                             FnTaskGroup(dsCus, "TXTAcctID", , , , , , "TXTAcctID")
-                            StrRetVal(0) = "-1"
+                            If StrRetVal(0) <> "0" Then StrRetVal(0) = "-1"
                         Else
                             StrRetVal(0) = "0"
                             Dim StrTempMsg As String
@@ -720,7 +726,7 @@ Namespace OM_CustInfo
                         If dsCus.Tables("CUS_tShrInstLdgrHdr").Rows(0)("PrdID") = "46" Then
                             dsCus.Tables("TBLCONTROL").Rows(0)("ShareAmount") = dsshrvalues.Tables(0).Rows(0)("ShareAmount")
                         End If
-                        strRetVal(0) = "-1"
+                        If strRetVal(0) <> "0" Then strRetVal(0) = "-1"
                     Else
                         strRetVal(0) = "0"
                         FnTaskGroup(dsCus, "TXTAcctID", , , , , "Y", "TXTAcctID")
@@ -905,7 +911,7 @@ Namespace OM_CustInfo
                     strResult(0) = "0"
                 End If
 
-                If strMnuId <> "CM55" And strMnuId <> "CM56" Then
+                If strResult(0) = "-1" And strMnuId <> "CM55" And strMnuId <> "CM56" Then
                     Noofshares = dsCus.Tables(StrtblNm).Rows(0)("NoOfShr")
                     CurVal = dsCus.Tables("CUS_tShrInstLdgrHdr").Rows(0)("CertNo")
                     If dsCus.Tables("TBLCONTROL").Columns.Contains("ShrSusTxnID") Then
@@ -1055,6 +1061,7 @@ Namespace OM_CustInfo
                     objTxn.FuncCommitTransaction(strUniqueID)
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                 ElseIf StrRetVal(0) = "0" And strTxnStatus = "N" Then
+                    objTxn.FuncRollbackTransaction(strUniqueID)
 
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                 Else
@@ -1495,7 +1502,7 @@ Namespace OM_CustInfo
                     Else
                         StrRetVal(0) = "0"
                     End If
-                    If StrRetVal(0) = "-1" Then
+                    If StrRetVal(0) = "-1" And strApprvalRes(0) <> "-1" Then
                         StrRetVal = objDalTxn.Func_CUS_sINSInstLdgr_H(strOprBrID, IntInsGrp, strBusnDt, strUniqueID)
 
                     End If
@@ -1750,8 +1757,13 @@ Namespace OM_CustInfo
 
                                 dsCus.Tables("TBLCONTROL").Rows(0)("HdrCnt") = hdrcnt
                                 ''fetching total gl used in control for pk_ID combination.
-                                dsCus.Tables("TBLCONTROL").Rows(0)("BOXML") = FnGetTxnDetForEdit()
-                                StrRetVal(0) = "-1"
+                                Dim strRetValTxn As String = FnGetTxnDetForEdit()
+                                If strRetValTxn <> "" And strRetValTxn <> "0" And strRetValTxn <> "2" And strRetValTxn <> "3" Then
+                                    dsCus.Tables("TBLCONTROL").Rows(0)("BOXML") = strRetValTxn
+                                    StrRetVal(0) = "-1"
+                                Else
+                                    StrRetVal(0) = "0"
+                                End If
 
                                 Dim IsRetVal_IsCus(2) As String
                                 Dim strCusID As String
@@ -1935,6 +1947,7 @@ Namespace OM_CustInfo
                     End If
                 End If
             Catch ex As Exception
+                Throw
             End Try
         End Function
         Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrChrgPrdID As String, ByRef DsAppr As DataSet) As DataSet
@@ -1974,6 +1987,7 @@ Namespace OM_CustInfo
                 Return DsApp1
 
             Catch ex As Exception
+                Throw
             End Try
         End Function
 

@@ -72,6 +72,14 @@ Public Class CUSInstLdgrTests
     End Sub
 
     <Fact>
+    Public Sub OpenedGroupTakesWhatExceedsTheOverdueOffTheCurrentDues()
+        Query("INSERT INTO SAM_tAcctDues VALUES ('01', 'SH01', '1', 'SHR', '2026-11-01', 500), ('01', 'SH01', '1', 'SHR', '2026-12-15', 300)")
+        Save("TBLCONTROL/BOXML=<NewDataSet><ITEMDET BrID=""01"" PrdID=""SH01"" AcctID=""1"" SHARECAPITAL=""600"" Option=""TCSH"" /></NewDataSet>")
+        Dim strEdit As String = [Call](Scr, "FnFetchFrmDB", Request("cusinstldgr_new.xml", "evOprtnTag=M", "CUS_tShrInstLdgrHdr/InsGrpID=1"))(1)
+        Assert.Equal("0 200 200", String.Join(" ", {"PrevPendingAmt", "CurrPendingAmt", "PendAmt"}.Select(Function(a) Due(strEdit, "SHR", a))))
+    End Sub
+
+    <Fact>
     Public Sub WrongRequestsAreRefused()
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("cusinstldgr_new.xml", "evOprtnTag=N", "CUS_tShrInstLdgrHdr/OprID=61"))
         Assert.Equal("0|V031", arrRes(0) & "|" & MessageIDs(arrRes(1)))
