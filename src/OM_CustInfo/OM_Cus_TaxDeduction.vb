@@ -400,11 +400,12 @@ Public Class OM_Cus_TaxDeduction
                     Call objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
 
                     FnArray = objDal.FnCUS_sINSTaxDeductionDetls(strUnqID, strdsVal, strOperation)
-                    If FnArray(0) = "-1" Then
-                        Call objTxn.FuncCommitTransaction(strUnqID)
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
+                    If Not FnArray(0) = "-1" Then
+                        strTxnFlg = "Y"
                     End If
-                    If Not _ParentMnuId = "" Then
+                    If strTxnFlg = "Y" Then
+                        'Detail insert failed, nothing is queued for approval
+                    ElseIf Not _ParentMnuId = "" Then
                         FnArray = objApprval.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strCurVal, strOprBrID)
                         If FnArray(0) = "0" Then
                             FnArray = objApprval.FnInsertUnAuth(strUnqID, _ParentMnuId, strCurVal, strOprBrID, StrDispFld, strCrtdBy, strCrtdDtTime, _ParentXML)
@@ -428,8 +429,12 @@ Public Class OM_Cus_TaxDeduction
                             strCurValRet = "0"
                         End If
                     End If
+                    If strCurValRet = "0" Then strTxnFlg = "Y"
                     If strTxnFlg = "Y" Then
-                        Call objTxn.FuncRollbackTransaction(strUniqueID)
+                        Call objTxn.FuncRollbackTransaction(strUnqID)
+                    Else
+                        Call objTxn.FuncCommitTransaction(strUnqID)
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
                     End If
                     FnArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                     Return FnArray
@@ -443,7 +448,8 @@ Public Class OM_Cus_TaxDeduction
                     Call objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                     FnArray = objApprval.FnChkApprv(strUnqID, strMnuId)
                     If FnArray(0) = "0" Then
-                        strTxnFlg = "Y"
+                        FnArray = objDal.FnCUS_sINSTaxDeductionDetls(strUnqID, strdsVal, "A")
+                        If FnArray(0) = "0" Then strTxnFlg = "Y"
                     Else
                         strCurValParent = objTdll.FnDSToXML(dsDep)
                         FnArray_ParentApprv = objApprval.FnFetchFrmUnAuth(strUnqID, strMnuId, strCurVal, strOprBrID)
@@ -473,6 +479,7 @@ Public Class OM_Cus_TaxDeduction
                             FnArray = objApprval.FnUpdateUnAuth(strUnqID, strMnuId, strCurVal, strOprBrID, StrDispFld, strCurValParent, strCrtdBy, strCrtdDtTime)
                             If FnArray(0) = "0" Then strTxnFlg = "Y"
                         End If
+                    End If
                         If FnArray(0) = "-1" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                             FnArray(1) = StrErrMsg
@@ -489,7 +496,6 @@ Public Class OM_Cus_TaxDeduction
                             Call objTxn.FuncCommitTransaction(strUnqID)
                         End If
                         Return FnArray
-                    End If
 
                 Case "A"
                     Dim dsApprovDt As DataSet, dsApprovDet As DataSet
@@ -500,6 +506,7 @@ Public Class OM_Cus_TaxDeduction
                     strdsVal = strdsVal.Replace("&amp;lt;", "<")
                     strdsVal = "<MAINTAG>" + strdsVal + "</MAINTAG>"
                     Call objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
+                    strMsgID = "E001"
                     FnArray = objApprval.FnApprove(strUnqID, strMnuId, strCurVal, strOprBrID, strCrtdBy, strCrtdDtTime)
                     If Not FnArray(0) = "1" And Not FnArray(0) = "2" Then
                         strTxnFlg = "Y"
@@ -540,7 +547,7 @@ Public Class OM_Cus_TaxDeduction
                     ElseIf FnArray(0) = "5" Then
                         strMsgID = "P008"
                     End If
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgID, "Process", objTdll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgID, "Process", objTdll.FNReadResource(strMsgID, strLang, "MSG"), "")
                     If strTxnFlg = "Y" Then
                         Call objTxn.FuncRollbackTransaction(strUnqID)
                     Else
@@ -617,7 +624,6 @@ Public Class OM_Cus_TaxDeduction
             FnArray = objApprval.FnChkApprv(strUniqueID, strMnuId)
             If FnArray(0) = "-1" Then
                 FnArray_Aprv = objApprval.FnDelUnAuthRecs(strUniqueID, strMnuId, strCurVal, strLang)
-                If FnArray_Aprv(0) = "-1" Then
                     If FnArray_Aprv(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P002", "PROCESS", objTdll.FNReadResource("P002", strLang, "MSG"), "")
                         FnArray_Aprv(1) = StrErrMsg
@@ -625,7 +631,6 @@ Public Class OM_Cus_TaxDeduction
                         StrErrMsg = FnArray_Aprv(1)
                         FnArray_Aprv(0) = "0"
                     End If
-                End If
             End If
             If FnArray_Aprv(0) = "-1" Then
                 Call objTxn.FuncCommitTransaction(strUniqueID)
@@ -633,6 +638,7 @@ Public Class OM_Cus_TaxDeduction
                 Call objTxn.FuncRollbackTransaction(strUniqueID)
             End If
             FnArray_Aprv(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
+            FnValue(0) = FnArray_Aprv(0)
             FnValue(1) = FnArray_Aprv(1)
             Return FnValue
         Catch

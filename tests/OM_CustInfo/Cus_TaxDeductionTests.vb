@@ -43,4 +43,14 @@ Public Class Cus_TaxDeductionTests
         Save("evOprtnTag=A", "evUsrId=CHECKER", "CUS_tCusMst/TDSRate=20")
         Assert.Equal("Y N 20", Stored())
     End Sub
+
+    <Fact>
+    Public Sub AChangeOnAMenuWithoutApprovalIsStoredAtOnce()
+        Save()
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Query("INSERT INTO TT_tMenuApprv VALUES ('CUTDS', 'N')")
+        Dim arrRes() As String = Save("evOprtnTag=MC", "CUS_tCusMst/TDSRate=20")
+        Assert.Equal("-1|P001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("Y N 20|0", Stored() & "|" & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+    End Sub
 End Class
