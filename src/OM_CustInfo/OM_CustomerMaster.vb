@@ -108,8 +108,8 @@ Namespace OM_CustInfo
         Dim strAppRet(2) As String
         Dim StrSelChkLstItems() As String
         ''' <summary>
-        ''' inti is the field that FnAssignToDS uses as its row index. FnSetToDB declares its own
-        ''' local inti, which hides this one, so its loops do not move the row FnAssignToDS writes.
+        ''' inti is a class field loop counter. FnSetToDB declares its own local inti, which hides
+        ''' this one.
         ''' </summary>
         Dim inti As Integer
         Dim IntVald As Integer
@@ -236,6 +236,8 @@ Namespace OM_CustInfo
             Try
                 StrCommitFlds = "0"
                 StrCommitFld = "-1"
+                strapprove = ""
+                dsAdd = New DataSet
                 FnAssgnEvToStr(strXml, ColnEntVar, ds)
                 objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, dsRtn, strerrmsg, _ScrXmlSchema)
 
@@ -583,6 +585,7 @@ Namespace OM_CustInfo
                             End If
 
                             dsRtn.Tables("TBLCONTROL").Rows(0).Item("ADDRESS") = stradd
+                        End If
 
                             inti = 0
                             dsAppSch = New DataSet
@@ -631,7 +634,6 @@ Namespace OM_CustInfo
                             If StrRet(0) <> "-1" Then
                                 StrCommitFld = "0"
                             End If
-                        End If
                     End If
 
                     ' The draft deletion joins the same transaction, so the draft remains if the
@@ -667,8 +669,8 @@ Namespace OM_CustInfo
 
                     End If
 
-                    ' After a successful save, FnChkApprv is asked again. With auto-approval an
-                    ' unauth entry is inserted once more, and if that insert fails the whole save
+                    ' After a successful save, FnChkApprv is asked again. With auto-approval the
+                    ' unauth entry inserted above is updated, and if that update fails the whole save
                     ' is rolled back. Otherwise the transaction is committed.
                     If StrCommitFld = "-1" Then
                         strAppRet = objuna.FnChkApprv(strUnqID, StrMnuId)
@@ -676,7 +678,7 @@ Namespace OM_CustInfo
                         If strAppRet(0) = "0" Then
                             Dim StrRetauth(2) As String
 
-                            StrRetauth = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strScrChangXML)
+                            StrRetauth = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
 
                             If StrRetauth(0) <> "-1" Then
 
@@ -803,10 +805,11 @@ Namespace OM_CustInfo
                             StrCommitFld = "0"
                         End If
 
-                        ' The address XML is read by position again. No empty check is made in
-                        ' this branch.
+                        ' The address XML is read by position again, and an empty value skips the
+                        ' address save in this branch.
                         dsModDl = dsRtn.Copy
                         strAddsXml = dsModDl.Tables("TBLCONTROL").Rows(0).Item(0)
+                        If strAddsXml <> "" Then
 
                         dsAddRef = objTDll.FnXMLToDS(strAddsXml, "")
                         strAddsXml = objTDll.FnXMLInEltFrmt(dsAddRef)
@@ -859,6 +862,7 @@ Namespace OM_CustInfo
                         StrAddRet = objadd.FuncSetToDB(strUnqID, stradds, "Y", "")
                         If StrAddRet(0) <> "-1" Then
                             StrCommitFld = "0"
+                        End If
                         End If
 
                     Else
@@ -1126,7 +1130,6 @@ Namespace OM_CustInfo
                         Else
                             objtxn.FuncCommitTransaction(strUnqID)
                         End If
-                        objtxn.FuncCommitTransaction(strUnqID)
 
                         strtxnflag = "N"
                     Else
@@ -1406,6 +1409,7 @@ Namespace OM_CustInfo
                             StrRet(0) = "0"
 
                             StrCommitFld = "0"
+                            Return strLclRet
                         End If
 
                         If strLclRet(0) = "-1" Then
@@ -1413,7 +1417,7 @@ Namespace OM_CustInfo
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
 
                             If strLclRet(0) <> "-1" Then
-                                StrCommitFld = "-1"
+                                StrCommitFld = "0"
                             End If
                             strMsgID = "V040"
                         End If
@@ -1659,6 +1663,7 @@ Namespace OM_CustInfo
                                             ' dsnew is a class field, and the dependant table is
                                             ' renamed through Tables(0), so it must be the first
                                             ' table in dsnew.
+                                            dsnew = New DataSet
                                             dsnew.Tables.Add(tbl)
                                             dsnew.Tables(0).TableName = "ITEMDET"
                                             dsRtn.Tables("CUS_tGeneral").Rows(0).Item("Detail_GrdXml") = objTDll.FnXMLInAttrFrmt(dsnew)
@@ -1903,7 +1908,7 @@ Namespace OM_CustInfo
                         Fntask(dsRtn, strOPRTN, strConstType)
 
                         ''---Get Acct Status'
-                        ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, StrMnuId, strScrMnVal, ColnEntVar, mode, StrOprBrId, "Y", "N")
+                        ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, StrMnuId, strScrMnVal, ColnEntVar, strOPRTN, StrOprBrId, "Y", "N")
 
                         Dim ds1 As New DataSet
                         StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrId, strCusId)
@@ -1958,6 +1963,7 @@ Namespace OM_CustInfo
                                 ''---for dependant detail
                                 If DsSel.Tables.Contains("CUS_tDependentDetl") Then
                                     tbl = DsSel.Tables("CUS_tDependentDetl").Copy
+                                    dsnew = New DataSet
                                     dsnew.Tables.Add(tbl)
                                     dsnew.Tables(0).TableName = "ITEMDET"
                                     dsRtn.Tables("CUS_tGeneral").Rows(0).Item("Detail_GrdXml") = objTDll.FnXMLInAttrFrmt(dsnew)
@@ -2342,12 +2348,13 @@ Namespace OM_CustInfo
                         ' number. Non-numeric text would throw InvalidCastException.
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
 
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
 
                                 ' IDs are joined with "|" between them and none after the last:
-                                ' rows C1, C2 and C3 give "C1|C2|C3". They are added to whatever
-                                ' ChargeId already holds.
+                                ' rows C1, C2 and C3 give "C1|C2|C3". They replace whatever
+                                ' ChargeId held before.
                                 If (((dsChrgTmp.Tables(0).Rows.Count - 1) = inti) Or (dsChrgTmp.Tables(0).Rows.Count = 1)) Then
                                     dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") += dsChrgTmp.Tables(0).Rows(inti).Item("ChargeID")
                                 Else
@@ -2831,8 +2838,7 @@ Namespace OM_CustInfo
 
         ''' <summary>
         ''' Sets column ItmName in table TblNumber. A missing column is created as String and filled
-        ''' on every row. An existing column is written on one row only: the row whose index is in
-        ''' the class field inti, not the caller's loop counter. An empty ItmVal is skipped, so
+        ''' on every row. An existing column is also written on every row. An empty ItmVal is skipped, so
         ''' passing "" never clears a value, and a newly added column stays DBNull.
         ''' </summary>
         Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String, Optional ByVal TblNumber As String = "0")
@@ -2847,7 +2853,9 @@ Namespace OM_CustInfo
                     Next
                 Else
                     If ItmVal <> "" Then
-                        DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString()
+                        For intRow = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                            DSet.Tables(TblNumber).Rows(intRow).Item(ItmName) = ItmVal.ToString()
+                        Next
                     End If
                 End If
 

@@ -54,4 +54,24 @@ Public Class CustomerMasterTests
     Public Sub ChangeToADuplicateIsRefused()
         Cus.ChangeToADuplicateIsRefused()
     End Sub
+
+    <Fact>
+    Public Sub CustomerWithoutAddressIsChangedAtOnceOrWaitsForApproval()
+        CustomerWithoutAddress(Cus, "CU10")
+    End Sub
+
+    ''' <summary>
+    ''' A customer saved without an address on menu strMnu: where the menu needs no approval it is
+    ''' stored and changed at once; else it waits in the queue and is approved.
+    ''' </summary>
+    Friend Shared Sub CustomerWithoutAddress(ByVal objCus As Customers, ByVal strMnu As String)
+        Query("INSERT INTO TT_tMenuApprv VALUES ('" & strMnu & "', 'N')")
+        objCus.Save("false", "TBLCONTROL/ADDRESS=")
+        Dim arrRes() As String = objCus.Save("false", "evOprtnTag=MC", "evDateTime=20261215100000", "CUS_tCusMst/CusID=1", "TBLCONTROL/AutoNum=1", "CUS_tCusMst/CheckSum=Asao12051980F", "TBLCONTROL/ADDRESS=", "CUS_tCusMst/MemFatHusLName=Ravi Rao")
+        Assert.Equal("-1|P001|Ravi Rao", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT MemFatHusLName FROM CUS_tCusMst"))
+        Query("DELETE FROM TT_tMenuApprv")
+        objCus.Save("false", "evDateTime=20261215110000", "CUS_tCusMst/MemLName=Ravi Iyer", "TBLCONTROL/ADDRESS=")
+        Assert.Equal("P003", MessageIDs(objCus.Approve("2")(1)))
+        Assert.Equal("Y", Query("SELECT Approve FROM CUS_tCusMst WHERE CusID = '2'"))
+    End Sub
 End Class
