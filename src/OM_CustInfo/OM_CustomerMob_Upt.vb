@@ -87,7 +87,6 @@ Namespace OM_CustInfo
                 dsRtn.Tables(0).Rows(0)("DConstCode") = DsObj.Tables(0).Rows(0)("CONSTNAME")
                 dsRtn.Tables("TBLCONTROL").Rows(0)("ConstypeHdn") = DsObj.Tables(0).Rows(0)("ConstType")
 
-                objtxn.FuncCloseConnection(strUnqID)
 
 
                 strInitRet(0) = "-1"
@@ -96,6 +95,8 @@ Namespace OM_CustInfo
 
             Catch
                 Throw
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
             End Try
         End Function
 #Region "Properties"
@@ -727,6 +728,7 @@ Namespace OM_CustInfo
                         strAddRef = ds1.Tables("TBLCONTROL").Rows(0)(0)
 
                         dsAddRef = objTDll.FnXMLToDS(strAddRef, "")
+                        If dsAddRef.Tables.Count > 0 Then
                         strAddRef = objTDll.FnXMLInEltFrmt(dsAddRef)
                         dsAddRef = objTDll.FnXMLToDS(strAddRef, "")
                         dsAdd.Tables.Add("ITEMDET")
@@ -774,6 +776,7 @@ Namespace OM_CustInfo
                         StrAddRet = objadd.FuncSetToDB(strUnqID, strAdds, "Y", "")
                         If StrAddRet(0) <> "-1" Then
                             StrCommitFld = "0"
+                        End If
                         End If
                     Else
                         ' When a checker is required, the answer here picks the queue action. "0"
@@ -1024,7 +1027,6 @@ Namespace OM_CustInfo
                         Else
                             objtxn.FuncCommitTransaction(strUnqID)
                         End If
-                        objtxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                     Else
                         objtxn.FuncRollbackTransaction(strUnqID)
@@ -1306,7 +1308,7 @@ Namespace OM_CustInfo
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
 
                             If strLclRet(0) <> "-1" Then
-                                StrCommitFld = "-1"
+                                StrCommitFld = "0"
                             End If
                             strMsgID = "V040"
                         End If
@@ -1821,7 +1823,7 @@ Namespace OM_CustInfo
 
                         Fntask(dsRtn, strOPRTN, structype)
 
-                        ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, StrMnuId, strScrMnVal, ColnEntVar, mode, StrOprBrId, "Y", "N")
+                        ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, StrMnuId, strScrMnVal, ColnEntVar, strOPRTN, StrOprBrId, "Y", "N")
                         Dim DsApp As New DataSet
                         StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrId, strCusId)
                         If StrRetLcl(0) = "-1" Then
@@ -2483,7 +2485,7 @@ Namespace OM_CustInfo
                     If curval = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         seq = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                        Return objTDll.FnXMLToDS(curval, "").Tables(0).Rows(0)("Value")
+                        Return objTDll.FnXMLToDS(seq, "").Tables(0).Rows(0)("Value")
                     Else
                         seq = .GetNextValue(strUnqID, Purpose, strlocation)
                         Return objTDll.FnXMLToDS(seq, "").Tables(0).Rows(0)("Value")
@@ -2701,7 +2703,9 @@ Namespace OM_CustInfo
                     Next
                 Else
                     If ItmVal <> "" Then
-                        DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString()
+                        For i = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                            DSet.Tables(TblNumber).Rows(i).Item(ItmName) = ItmVal.ToString()
+                        Next
                     End If
                 End If
             Catch
