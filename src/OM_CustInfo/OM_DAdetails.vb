@@ -234,6 +234,7 @@ Public Class OM_DAdetails
             ' For NC and GC the record is put in the approval queue only when FnFetchFrmUnAuth
             ' returns "0" for this menu and key.
             If (strOPRTN = "NC" Or strOPRTN = "GC") Then
+                objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 ' The queued XML is built from ds, the dataset filled by FnAssgnEvToStr, while the
                 ' DA write below uses dsRtn.
                 strXml = objTDll.FnDSToXML(ds)
@@ -287,14 +288,23 @@ Public Class OM_DAdetails
 
                 ' CType to Integer throws when HDU_PK_ID is not numeric, before anything is
                 ' approved. The queue record is removed before ApproveDA runs.
+                objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 objdal.FnDelAuthRec(strUnqID, CType(strPKID, Integer))
                 strAfterAppXML = objTDll.FnDSToXML(dsRtn)
 
                 strLclRet = objdal.ApproveDA(strUnqID, strAppId)
+                If strLclRet(0) <> "-1" Then
+                    objtxn.FuncRollbackTransaction(strUnqID)
+                    StrRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
+                    StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
+                    Return StrRet
+                End If
+                objtxn.FuncCommitTransaction(strUnqID)
                 ' The approval message is always read in "en-US", not in strlang.
                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
             End If
-            ' Operation A, and any operation other than NC, GC and MC, ends here with "-1".
+            ' An approved operation A, and any operation other than NC, GC and MC, ends here with "-1".
             StrRet(0) = "-1"
             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
 
@@ -443,7 +453,7 @@ Public Class OM_DAdetails
                         .Item("HDU_PK_ID") = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                     End With
                 End If
-                If strLclRet(0) = "0" Then
+                If strRtn(0) <> "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                     strLclRet(0) = "1"
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -1080,7 +1090,7 @@ Public Class OM_DAdetails
                 If StrGetVal = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, CShort(1), CShort(1), CShort(""), "", CStr(1), "", "", "", CInt(""), 0)
                     StrNextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    Return objTDll.FnXMLToDS(StrGetVal, "").Tables(0).Rows(0).Item("Value")
+                    Return objTDll.FnXMLToDS(StrNextVal, "").Tables(0).Rows(0).Item("Value")
                 End If
                 'Already genrated case
                 StrNextVal = .GetNextValue(strUnqID, Purpose, strlocation)

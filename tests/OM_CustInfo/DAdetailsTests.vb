@@ -36,4 +36,15 @@ Public Class DAdetailsTests
         arrRes = [Call](Scr, "FnFetchFrmDB", Request("dadetails_new.xml", "evOprtnTag=V", "TBLCONTROL/DAID=9"))
         Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
     End Sub
+
+    <Fact>
+    Public Sub RefusedApprovalOrSaveLeavesTheQueueAsItWas()
+        Save()
+        Dim arrRes() As String = Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROL/DAID=9")
+        Assert.Equal("0 E001", arrRes(0) & " " & MessageIDs(arrRes(1)))
+        Assert.Equal("N|1", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM PAY_tDAMst"))
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("0", Save()(0))
+        Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+    End Sub
 End Class
