@@ -124,6 +124,8 @@ Namespace OM_CustInfo
                 End Select
 
             Catch ex As Exception
+            Finally
+                objDATxn.FuncCloseConnection(strunqid)
             End Try
         End Function
 #Region "SetToDB"
@@ -160,6 +162,8 @@ Namespace OM_CustInfo
                         strxmlTemp = Replace(strxmlTemp, "&lt;", "<")
 
                         objDATxn.FuncCreateConnection(strunqid, strconn)
+                        objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.Wait)
+                        TxnFlag = True
 
                         ' The first element of the result is the status code. "0" rejects the
                         ' update, and any other value falls through to commit.
@@ -183,6 +187,7 @@ Namespace OM_CustInfo
                         ' the work back.
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = StrLclRet(0)
 
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -253,6 +258,7 @@ Namespace OM_CustInfo
                 ' Nothing.
                 Return newArr
             Catch ex As Exception
+                Throw
             Finally
                 If TxnFlag = True Then
                     objDATxn.FuncRollbackTransaction(strunqid)
@@ -398,6 +404,7 @@ Namespace OM_CustInfo
                 ' The name is set before parsing so the parsed tables load into a dataset named
                 ' DETAIL.
                 ds.DataSetName = "DETAIL"
+                FnAssgnEvToStr(strxml, colnEntVar, dsobj)
                 objxmlmsg.FuncGetXMLString(strxml, colnEntVar, ds, StrErrMsg, ScrXmlSchema)
                 objDATxn.FuncCreateConnection(strunqid, strconn)
                 strRet(0) = "-1"
@@ -425,7 +432,7 @@ Namespace OM_CustInfo
                 Dim ClrType As String
                 Dim BrId As String
                 Dim BnkID As String
-                Dim strRes() As String
+                Dim strRes(2) As String
                 Dim LodgeDt As String
 
 
@@ -509,7 +516,7 @@ Namespace OM_CustInfo
                 Dim BrId As String
                 Dim BnkCode As String
                 Dim dss As DataSet = New DataSet
-                Dim strRes() As String
+                Dim strRes(2) As String
                 Dim InstNum As String
 
                 FnAssgnEvToStr(xmlstr, colnEntVar, dsobj)
@@ -576,6 +583,8 @@ Namespace OM_CustInfo
                 strxmlTempnew = Replace(strxmlTempnew, "&lt;", "<")
 
                 objDATxn.FuncCreateConnection(strunqid, strconn)
+                objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.Wait)
+                TxnFlag = True
 
                 StrLclRet = objdal.FnREM_sUpdateInstDetails(strunqid, strxmlTempnew)
 
