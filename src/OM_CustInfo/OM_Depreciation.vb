@@ -276,25 +276,26 @@ Public Class OM_Depreciation
                 Dim strAuthPers As String
                 strAuthPers = "Y"
 
-                ' Only a "-1" result lets the change be queued: the check's message is kept in
-                ' strerrmsg and an unauthorized record is inserted. Any other result sets
+                ' The check's message is kept in strerrmsg. Only a "-1" result lets the change be
+                ' queued: an unauthorized record is inserted. Any other result sets
                 ' StrCommitFld to "0", so the Finally block rolls back everything done in this
                 ' branch.
                 strLclRet = objdal.FnFAMProfitExists1(strUnqID, strXml, StrBrId, strPrdId, strAcctId, StrFromDt, strToDate)
                 If strLclRet(0) <> "-1" Then
                     StrCommitFld = "0"
+                    strerrmsg = strLclRet(1)
                 Else
                     StrCommitFld = "-1"
                     strerrmsg = strLclRet(1)
                 End If
                 If StrCommitFld = "-1" Then
                     strAuth = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strXml)
+                    strScrChangXML = objTDll.FnDSToXML(dsRtn)
+                    ' This runs only when the check passed and stores the current screen as XML on
+                    ' the pending record. Its result array is what the method returns at the end, with
+                    ' element 1 replaced by the screen XML.
+                    strLclRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
                 End If
-                strScrChangXML = objTDll.FnDSToXML(dsRtn)
-                ' This runs whatever the check returned and stores the current screen as XML on
-                ' the pending record. Its result array is what the method returns at the end, with
-                ' element 1 replaced by the screen XML.
-                strLclRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
 
             ElseIf strOPRTN = "MC" Then
                 ' MC stores the edited screen on the existing pending record.
@@ -304,8 +305,9 @@ Public Class OM_Depreciation
 
                 StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
 
-                If strAuth(0) = "-1" Then
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P006", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
+                If StrRet(0) <> "-1" Then
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
+                    strLclRet(0) = "0"
                     objtxn.FuncRollbackTransaction(strUnqID)
                 Else
 
@@ -349,7 +351,8 @@ Public Class OM_Depreciation
                 Dim ObjstrDll As New StrManip
                 tranmode2 = objtxn.FuncBeginTransaction(strUnqID, objtxn.UdtTransactionLevel.ReadCommitted) 'txn began
 
-                ' A result other than "-1" skips posting and falls through to the common return.
+                ' A result other than "-1" skips posting, sets StrCommitFld to "0" and falls
+                ' through to the common return.
                 ' That return sends back this call's result array with the screen XML in element
                 ' 1.
                 strLclRet = objdal.FuncFAM_sDeprectionAPP(strUnqID, strXml, StrBrId, strPrdId, StrAccountId, straudtdt, StrFromDt, strDepToDate)
@@ -371,6 +374,8 @@ Public Class OM_Depreciation
                     End If
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                     Return StrRet
+                Else
+                    StrCommitFld = "0"
                 End If
 
             End If
@@ -380,12 +385,13 @@ Public Class OM_Depreciation
             Return strLclRet
 
         Catch ex As Exception
+            StrCommitFld = "0"
             Throw
         Finally
             ' This runs after every exit from FnSetToDB, including the early returns and whatever
             ' a branch already did. It commits while StrCommitFld is still "-1" and rolls back
             ' otherwise, then closes the connection keyed by strUnqID. StrCommitFld starts at
-            ' "-1", and only the NC and GC branch can set it to "0".
+            ' "-1"; a failed NC or GC check, a failed approval or an exception sets it to "0".
             If StrCommitFld = "-1" Then
 
                 objtxn.FuncCommitTransaction(strUnqID)
@@ -674,6 +680,8 @@ Public Class OM_Depreciation
 
         Catch
             Throw
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
     Private Function FnAssignDescrFlds(ByVal ds As DataSet)

@@ -47,6 +47,17 @@ Public Class DepreciationTests
     End Sub
 
     <Fact>
+    Public Sub SaveThatStoresNothingIsRefused()
+        Save()
+        Dim arrRes() As String = Save("TBLCONTROL/ToDate=2026-02-28")
+        Assert.Equal("0|V023", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        arrRes = Save("evOprtnTag=MC")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("2026-03-31|0", Query("SELECT group_concat(Todt) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM FAM_tDepreciation"))
+    End Sub
+
+    <Fact>
     Public Sub RejectAndDeleteDropTheWaitingPeriod()
         Save()
         Assert.Equal("P020", MessageIDs([Call](Scr, "FnFetchFrmDB", Request("depreciation_new.xml", "evOprtnTag=V"))(1)))
