@@ -386,6 +386,8 @@ Public Class OM_DivPayLdgr
             Return StrRtn
         Catch ex As Exception
             Throw
+        Finally
+            objTxn.FuncCloseConnection(strUniqueID)
         End Try
     End Function
 
@@ -541,7 +543,7 @@ Public Class OM_DivPayLdgr
                         Fn_SAM_sFrameChrgs(strUniqueID, DView, ds)
                         For IntSlNo As Integer = 0 To ds.Tables("ApprRec").Rows.Count - 1
                             For introw As Integer = 0 To DView.Table.DefaultView.Count - 1
-                                If ds.Tables("ApprRec").Rows(IntSlNo).Item("BrID") = DView.Table.DefaultView(introw).Item("BrID") And ds.Tables("ApprRec").Rows(IntSlNo).Item("PrdID") = dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("PrdID") And ds.Tables("ApprRec").Rows(IntSlNo).Item("AcctID") = dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("BRSAcctID") And ds.Tables("ApprRec").Rows(IntSlNo).Item("OptnTypeID") = DView.Table.DefaultView(introw).Item("OptnTypeID") Then
+                                If ds.Tables("ApprRec").Rows(IntSlNo).Item("BrID") = DView.Table.DefaultView(introw).Item("BrID") And ds.Tables("ApprRec").Rows(IntSlNo).Item("PrdID") = dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("BRSPrdID") And ds.Tables("ApprRec").Rows(IntSlNo).Item("AcctID") = dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("BRSAcctID") And ds.Tables("ApprRec").Rows(IntSlNo).Item("OptnTypeID") = DView.Table.DefaultView(introw).Item("OptnTypeID") Then
                                     Dim CurrAmount As Double
                                     ' Each ledger line matching branch, product, account and
                                     ' option type takes its amount off the pending figures,
@@ -675,14 +677,15 @@ Public Class OM_DivPayLdgr
 
                         ' The product lookup uses the header OprID, not the operation chosen above
                         ' from BRSPrdID.
+                        dsDum = New DataSet
                         strResult = objDalTxn.Fn_SAM_sSelOprtnPrdID(strUniqueID, dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("OprID"), strMnuId)
                         If strResult(0) = "-1" Then
                             dsDum = objTdll.FnXMLToDS(strResult(1))
                         End If
 
                         objBnkSysGen.FnChngEntColValues(ColnEntVar, "EVRECSTATUS", "")
-                        ' dsDum is a class field, so when the lookup above fails it still holds
-                        ' the result of an earlier call.
+                        ' dsDum is reset before the lookup, so when the lookup above fails it
+                        ' holds no tables.
                         If dsDum.Tables.Count <> 0 Then
                             If dsDum.Tables(0).Rows.Count <> 0 Then
 
@@ -727,6 +730,8 @@ Public Class OM_DivPayLdgr
             Return strRes
         Catch ex As Exception
             Throw
+        Finally
+            objTxn.FuncCloseConnection(strUniqueID)
         End Try
     End Function
 
@@ -1089,19 +1094,20 @@ Public Class OM_DivPayLdgr
                     strres = objDalTxn.Fn_CUS_sGetShrAmt(strUniqueID, dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("BRSPrdId"), strBusnDt)
                     dsMain = objTdll.FnXMLToDS(strres(1))
 
-                    dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("ShrAmt") = IIf(FnChkDBNull(dsMain.Tables(0).Rows(0).Item("ShareAmount"), "Int32") = "", 0, dsMain.Tables(0).Rows(0).Item("ShareAmount"))
+                    dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("ShrAmt") = IIf(FnChkDBNull(dsMain.Tables(0).Rows(0).Item("ShareAmount"), "Int32") = "0", 0, dsMain.Tables(0).Rows(0).Item("ShareAmount"))
                     If dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("PrdID") = "46" Then
                         dsCus.Tables("TBLCONTROL").Rows(0).Item("ShareAmount") = dsMain.Tables(0).Rows(0).Item("ShareAmount")
                     End If
 
+                    strBrID = dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("BrID")
                     StrApop = objDalTxn.Fn_CUS_sSelDivAmt(strUniqueID, strBrID, strAcctID, strPrdID, dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("FromYr"), dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("ToYr"))
                     dsDiv = objTdll.FnXMLToDS(StrApop(1))
 
                     ' DistFrom carries the dividend rate and DistTo the dividend amount.
                     ' FnGetTxnDetForEdit fills them the same way from DivRate and DivAmt.
-                    dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("NoOfShr") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("NoOfShr"), "Int32") = "", 0, dsDiv.Tables(0).Rows(0).Item("NoOfShr"))
-                    dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("DistFrom") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("Rate"), "Int32") = "", 0, dsDiv.Tables(0).Rows(0).Item("Rate"))
-                    dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("DistTo") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("DivAmt"), "Int32") = "", 0, dsDiv.Tables(0).Rows(0).Item("DivAmt"))
+                    dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("NoOfShr") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("NoOfShr"), "Int32") = "0", 0, dsDiv.Tables(0).Rows(0).Item("NoOfShr"))
+                    dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("DistFrom") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("Rate"), "Int32") = "0", 0, dsDiv.Tables(0).Rows(0).Item("Rate"))
+                    dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("DistTo") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("DivAmt"), "Int32") = "0", 0, dsDiv.Tables(0).Rows(0).Item("DivAmt"))
                     StrRtn(0) = "-1"
 
                 Else
@@ -1127,6 +1133,8 @@ Public Class OM_DivPayLdgr
             Return StrRtn
         Catch ex As Exception
             Throw
+        Finally
+            objTxn.FuncCloseConnection(strUniqueID)
         End Try
     End Function
 
@@ -1285,8 +1293,22 @@ Public Class OM_DivPayLdgr
                             strResult = objApprval.FnInsertUnauthTxn(strUniqueID, FnRtnXMLForApprvl())
                         End If
                     Else
-                        strResult = objApprval.FnInsertUnauthTxn(strUniqueID, FnRtnXMLForApprvl())
+                        strResult(0) = "0"
+                        If StrRes(1) <> "0" Then
+                            StrErrMsg = StrRes(1)
+                        Else
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                        End If
                     End If
+                Else
+                    dsReslt = objTdll.FnXMLToDS(strResult1(1))
+                    For inti = 0 To dsReslt.Tables(0).Rows.Count - 1
+                        strMsg = objXMLMsg.FnGetMsg(dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), strLang, dsReslt.Tables(0).Rows(inti).Item("CTRL"), "INT_tInstLdgrHdr", ScrXmlCaption)
+                        strMsg += " " & dsReslt.Tables(0).Rows(inti).Item("VALUE")
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), "VALIDATION", strMsg, "")
+                    Next
+                    strResult(0) = "0"
+                    strErrFlg = "Y"
                 End If
 
                 ' For a draft confirm, the draft named by HDU_PK_ID is deleted. A failure adds
@@ -1876,6 +1898,7 @@ Public Class OM_DivPayLdgr
                     If strResult(0) = "1" Then
                         ObjILP.ScrXmlCaption = ScrXmlCaption
                         strResult1 = ObjAutoRen.FnJLPosting_DIV(strUniqueID, strUserID, strBusnDt, strOprBrID, StrXML, AllowOverride)
+                        If strResult1(0) <> "-1" Then blnContinue = False
                         strResult1 = objDalTxn.FnJL_GetLdgrDetl_CUS(strUniqueID, strOprBrID, strUserID, strBusnDt, StrXML, IntInsGrp)
                         StrRes = ObjILP.FnApproveInstLdgrEntry(strUniqueID, StrXML, "INT", "", AllowOverride, 0)
                         If StrRes(0) = "-1" Then
@@ -1922,9 +1945,9 @@ Public Class OM_DivPayLdgr
                 Else
                     strResult(0) = "0"
                 End If
-                ' Func_CUS_sINSInstLdgr_H runs here for every outcome mapped to "-1", the final
-                ' approval included.
-                If strResult(0) = "-1" Then
+                ' Func_CUS_sINSInstLdgr_H runs here for every other outcome mapped to "-1"; the
+                ' final approval has already run it above.
+                If strResult(0) = "-1" And StrRes(0) <> "-1" Then
                     strResult = objDalTxn.Func_CUS_sINSInstLdgr_H(strOprBrID, IntInsGrp, strBusnDt, strUniqueID)
                 End If
             Else
@@ -2435,7 +2458,7 @@ Public Class OM_DivPayLdgr
     ''' is skipped when the table already shows, for its account, branch and product, exactly this
     ''' charge as OverDueAmt with this option type. A charge of 50 on a row with OverDueAmt 200 and
     ''' PendAmt 200 makes both 250. dsTrmp2 is the same object as DsAppr, so the caller sees the
-    ''' change; on an exception the function returns Nothing.
+    ''' change; an exception is passed on to the caller.
     ''' </summary>
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef DsAppr As DataSet) As DataSet
         Try
@@ -2473,7 +2496,7 @@ Public Class OM_DivPayLdgr
             Return dsTrmp2
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
     ''' <summary>

@@ -35,6 +35,14 @@ Public Class DivPayLdgrTests
     End Sub
 
     <Fact>
+    Public Sub SaveWhileAGroupWaitsIsRefused()
+        Save()
+        Dim arrRes() As String = Save("evDateTime=20261215100100")
+        Assert.Equal("0|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("1", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub WaitingGroupIsViewedRejectedOrDeleted()
         Save()
         Dim strWaiting As String = [Call](Scr, "FnFetchFrmDB", Request("divpayldgr_new.xml", "evOprtnTag=U", "evUsrId=CHECKER", "INT_tInstLdgrHdr/InsGrpID=1", "TBLCONTROLDEF/HDU_PK_ID=1"))(1)
