@@ -272,6 +272,7 @@ Public Class OM_DividendReceivedEntry
                 strLclRet = objdal.FuncINV_sDividendEntry(strUnqID, strXml, strFundCode, StrFundName, StrBuyingdate, StrTotalQty, StrNAV, StrTotalAmount, StrBuyID, StrRemainigUnits, StrDividendAmount, StrTotalDividend, AllowOverride, strlang, strscrcd, strCrtdBy, struniqueID, strOPRTN)
                 If strLclRet(0) <> "-1" Then
                     StrCommitFld = "0"
+                    strerrmsg = strLclRet(1)
                 Else
                     StrCommitFld = "-1"
                     strerrmsg = strLclRet(1)
@@ -286,6 +287,7 @@ Public Class OM_DividendReceivedEntry
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", strlang, "MSG"), "")
                 Else
                     strMsgID = "E001"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTheDll.FNReadResource("E001", strlang, "MSG"), "")
                 End If
 
             ElseIf strOPRTN = "A" Then
@@ -303,11 +305,16 @@ Public Class OM_DividendReceivedEntry
                 Dim strNxtlvlRj As String = "N"
                 Dim strFinalApproved As String = "Y"
                 strLclRet = objdal.FuncFAM_sINSMasterCreation(strUnqID, strXml, strRefKeyID, strRefkeyval, strRefname, AllowOverride, strNxtlvlRj, strFinalApproved, strOPRTN, "")
+                If strAppRet(0) = "0" Or strLclRet(0) <> "-1" Then
+                    StrCommitFld = "0"
+                    strLclRet(0) = "0"
+                End If
                 If StrCommitFld = "-1" Then
                     strMsgID = "P003"
                 Else
 
                     strMsgID = "E001"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTheDll.FNReadResource("E001", strlang, "MSG"), "")
                 End If
 
                 'UnAuthorized Insert
@@ -434,6 +441,7 @@ Public Class OM_DividendReceivedEntry
                 ' becomes RemainigUnits.
                 StrRet = objdal.FuncINV_sDividendEntrySEL(strUnqID, strFundCode, StrFundName, AllowOverride)
 
+                If StrRet(0) = "-1" Then
                 dsAdd = New DataSet
                 dsAdd = objTDll.FnXMLToDS(StrRet(1), "")
 
@@ -447,6 +455,10 @@ Public Class OM_DividendReceivedEntry
                 dsRtn.Tables("TBLCONTROL").Rows(0)("TotalDividend") = dsAdd.Tables("table").Rows(0)("TotalDividend")
 
                 StrRet(0) = "-1"
+                Else
+                    StrRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P019", "PROCESS", objTDll.FNReadResource("P019", strlang, "MSG"), "")
+                End If
 
             ElseIf strOPRTN = "N" Then
                 objBL.ScrXmlSchema = _ScrXmlSchema
@@ -468,8 +480,9 @@ Public Class OM_DividendReceivedEntry
                 StrRet(0) = "-1"
 
             ElseIf strOPRTN = "U" Then
-                ' strPKID is a class field not set in this method, so it holds the value left by
-                ' an earlier call on this instance.
+                ' strPKID is read from the request's control table before the pending record is
+                ' loaded.
+                strPKID = CStr(dsRtn.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID"))
                 strLclRet = objuna.FnGETUnAuth(strUnqID, strPKID)
                 dss = objTDll.FnXMLToDS(strLclRet(1), "")
                 ' The pending record is stored as XML inside the first cell of the first table, so
@@ -881,8 +894,9 @@ Public Class OM_DividendReceivedEntry
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
-                        ' Charge IDs are joined with "|" and no trailing separator, and added to
-                        ' the current ChargeId value. For example, rows C1, C2, C3 add "C1|C2|C3".
+                        ' Charge IDs are joined with "|" and no trailing separator, and replace
+                        ' the current ChargeId value. For example, rows C1, C2, C3 give "C1|C2|C3".
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                 dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") += dsChrgTmp.Tables(0).Rows(inti)("ChargeID")
@@ -1175,7 +1189,7 @@ Public Class OM_DividendReceivedEntry
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strNextValue = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
 
-                    Return objTDll.FnXMLToDS(strGetValue, "").Tables(0).Rows(0).Item("Value")
+                    Return objTDll.FnXMLToDS(strNextValue, "").Tables(0).Rows(0).Item("Value")
                 End If
 
                 strNextValue = .GetNextValue(strUnqID, Purpose, strlocation)

@@ -45,7 +45,9 @@ Public Class DividendReceivedEntryTests
     <Fact>
     Public Sub SecondEntryUnknownFundAndEmptyKeyAreRefused()
         Run("FnSetToDB", "NC")
-        Assert.Equal("0", Run("FnSetToDB", "NC", "evDateTime=20261215100100")(0))
+        Dim arrSecond() As String = Run("FnSetToDB", "NC", "evDateTime=20261215100100")
+        Assert.Equal("0", arrSecond(0))
+        Assert.Equal("V023", MessageIDs(arrSecond(1)))
         Assert.Equal("1", Query("SELECT COUNT(*) FROM INV_TDivReceivables"))
         Dim arrRes() As String = Run("FnFetchFrmDB", "V", "INV_TDivReceivables/FundCode=MF09")
         Assert.Equal("1", arrRes(0))
@@ -53,5 +55,14 @@ Public Class DividendReceivedEntryTests
         Assert.Equal("V002", MessageIDs(Run("FnFetchFrmDB", "V", "INV_TDivReceivables/FundCode=")(1)))
         Dim arrUI() As String = [Call](Scr, "FnCallFrmUIEvent", Request("dividend_new.xml", "CUS_tCusMst/ConstCode=XX"), "TXTConstCode", "onchange")
         Assert.Equal("V002", MessageIDs(arrUI(1)))
+    End Sub
+
+    <Fact>
+    Public Sub ProductsChargesReplaceThoseShownAndMissingEntryIsNotOpened()
+        Dim arrUI() As String = [Call](Scr, "FnCallFrmUIEvent", Request("dividend_new.xml", "CUS_tShrAcctMst/PrdID=SH01", "CUS_tAcctCharges/ChargeId=OLDFEE"), "TXTPrdID", "onchange")
+        Assert.Equal("ADMFEE|SHRFEE", Field(arrUI(1), "CUS_tAcctCharges/ChargeId"))
+        Dim arrRes() As String = Run("FnFetchFrmDB", "M")
+        Assert.Equal("0", arrRes(0))
+        Assert.Equal("P019", MessageIDs(arrRes(1)))
     End Sub
 End Class
