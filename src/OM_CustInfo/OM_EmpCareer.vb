@@ -153,6 +153,8 @@ Public Class OM_EmpCareer
                 strScrMnVal = dsRtn.Tables("TBLCONTROL").Rows(0).Item("BranchId") + "|" + dsRtn.Tables("TBLCONTROL").Rows(0).Item("EmpNo")
 
                 Dim xmlDS As String = objTDll.FnDSToXML(dsRtn)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+                strtxnflag = "Y"
                 strLclRet = objdal.FnInsCareer(strUnqID, StrBrId, strCusId, xmlDS)
 
                 ' For the data-access calls here, "-1" means success; any other value rolls back.
@@ -168,6 +170,7 @@ Public Class OM_EmpCareer
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
+                strtxnflag = "N"
                 strRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return strRet
             ElseIf strOPRTN = "MC" Then
@@ -176,6 +179,8 @@ Public Class OM_EmpCareer
 
                 Dim xmlDS As String = objTDll.FnDSToXML(dsRtn)
 
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+                strtxnflag = "Y"
                 strLclRet = objdal.FnUpdateCareer(strUnqID, StrBrId, strCusId, xmlDS)
 
                 If strLclRet(0) = "-1" Then
@@ -187,6 +192,7 @@ Public Class OM_EmpCareer
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
+                strtxnflag = "N"
                 strRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return strRet
             ElseIf strOPRTN = "NF" Then
@@ -360,6 +366,7 @@ Public Class OM_EmpCareer
                         FnAssignToDSApp(dsnew, "LSTAPPRVDBY", strCrtdBy, "CUS_tAcctCharges")
                     End If
                     'Chk for Child approval pending
+                    strLclRet = New String() {"-1", "", ""}
                     FnChkChildApproval(strUnqID, ds, strLclRet)
                     'End of child approval pending check
 
@@ -399,6 +406,7 @@ Public Class OM_EmpCareer
                             strAddsXml = objTDll.FnXMLInEltFrmt(dsAddRef)
                             dsAddRef = objTDll.FnXMLToDS(strAddsXml)
                             'Populating grid data
+                            dsAdd = New DataSet
                             dsAdd.Tables.Add("ITEMDET")
                             dradd = dsAdd.Tables("ITEMDET").NewRow
                             dsAdd.Tables("ITEMDET").Rows.Add(dradd)
@@ -469,11 +477,13 @@ Public Class OM_EmpCareer
                         strtxnflag = "N"
                         strRet(0) = "0"
                         StrCommitFld = "0"
+                        strRet(1) = strLclRet(1)
+                        Return strRet
                     End If
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                         If strLclRet(0) <> "-1" Then
-                            StrCommitFld = "-1"
+                            StrCommitFld = "0"
                         End If
                         strMsgID = "V040"
                     End If
@@ -505,7 +515,7 @@ Public Class OM_EmpCareer
                 If strRtn(0) = "-1" Then
                     Dim strAdt As String = "R"
                     Dim strPrcFlag As String = "N"
-                    If strLclRet(0) <> "-1" Then
+                    If strRtn(0) <> "-1" Then
                         StrCommitFld = "0"
                     End If
                     If StrCommitFld = "-1" Then
@@ -597,8 +607,8 @@ Public Class OM_EmpCareer
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
-                ' "-1" means previous-work rows were found, "0" means none. Any other code skips
-                ' both blocks below and still returns "-1".
+                ' "-1" means previous-work rows were found, "0" means none. Any other code is
+                ' reported as a failure with code "0".
                 strLclRet = objdal.FnEmpPrvExp(strUnqID, strCusId)
                 If strLclRet(0) = "-1" Then
                     Dim dsdel As New DataSet
@@ -631,6 +641,12 @@ Public Class OM_EmpCareer
                     ' No rows is reported as code "1" with message V017, which is distinct from
                     ' both success and failure.
                     strLclRet(0) = "1"
+                    strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                    Return strLclRet
+                End If
+                If strLclRet(0) <> "-1" Then
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"))
+                    strLclRet(0) = "0"
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     Return strLclRet
                 End If
@@ -849,6 +865,9 @@ Public Class OM_EmpCareer
             Dim value As Object = dsRtn.Tables("CUS_tCusMst").Rows(0).Item("ConstCode")
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
             If (value <> "") And ctrlname = "TXTConstCode" Then
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, CStr(value))
+                dsout = objTDll.FnXMLToDS(strLclRet(1))
+                If dsout.Tables.Count = 0 OrElse dsout.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
                 If strLclRet(0) = "-1" Then
                     dsout = objTDll.FnXMLToDS(strLclRet(1))
                     If dsout.Tables(0).Rows(0).Item("ConstType") = "Individual" Then
@@ -1194,7 +1213,7 @@ Public Class OM_EmpCareer
                 If (strGet = "") Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", Nothing)
                     strSet = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                    Return objTDll.FnXMLToDS(strGet).Tables(0).Rows(0).Item("Value")
+                    Return objTDll.FnXMLToDS(strSet).Tables(0).Rows(0).Item("Value")
                 Else
                     strSet = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return objTDll.FnXMLToDS(strSet).Tables(0).Rows(0).Item("Value")
@@ -1357,8 +1376,8 @@ Public Class OM_EmpCareer
     End Function
     ''' <summary>
     ''' TblNumber is a String, so it selects a table by name; the callers here pass "ITEMDET". A new
-    ''' column is filled on all rows, while an existing column is written only on the row at the
-    ''' class field inti. An empty value is never written and leaves DBNull.
+    ''' column and an existing column are both filled on all rows. An empty value is never written
+    ''' and leaves DBNull.
     ''' </summary>
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String, Optional ByVal TblNumber As String = "0")
         Try
@@ -1370,7 +1389,9 @@ Public Class OM_EmpCareer
                     If ItmVal <> "" Then DSet.Tables(TblNumber).Rows(i).Item(ItmName) = ItmVal.ToString
                 Next
             Else
-                If ItmVal <> "" Then DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString
+                For i = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If ItmVal <> "" Then DSet.Tables(TblNumber).Rows(i).Item(ItmName) = ItmVal.ToString
+                Next
 
             End If
         Catch ex As Exception
