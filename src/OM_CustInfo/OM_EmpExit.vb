@@ -178,6 +178,8 @@ Namespace OM_CustInfo
                 If strOPRTN = "NC" Or strOPRTN = "GC" Then
                     Dim strCustDet As String
                     strCustDet = objTDll.FnDSToXML(dsRtn)
+                    tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
+                    strtxnflag = "Y"
                     strLclRet = objdal.FnInsExit(strUnqID, strEmpNo, StrEmpExitID, strCustDet)
                     If strLclRet(0) = "-1" Then
                         StrRet(0) = "-1"
@@ -188,6 +190,7 @@ Namespace OM_CustInfo
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)
                     End If
+                    strtxnflag = "N"
 
 
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -199,6 +202,8 @@ Namespace OM_CustInfo
                     objBL.ScrXmlCaption = _ScrXmlCaption
                     Dim strEmpUpdate As String
                     strEmpUpdate = objTDll.FnDSToXML(dsRtn)
+                    tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
+                    strtxnflag = "Y"
                     strLclRet = objdal.FnUpdateExit(strUnqID, strEmpNo, StrEmpExitID, strEmpUpdate)
 
                     If strLclRet(0) = "-1" Then
@@ -210,6 +215,7 @@ Namespace OM_CustInfo
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)
                     End If
+                    strtxnflag = "N"
 
 
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -430,6 +436,7 @@ Namespace OM_CustInfo
                                 straddsecisdc = objTDll.FnXMLInEltFrmt(dsAddRef)
 
                                 dsAddRef = objTDll.FnXMLToDS(straddsecisdc, "")
+                                dsAdd = New DataSet
                                 dsAdd.Tables.Add("ITEMDET")
                                 dradd = dsAdd.Tables("ITEMDET").NewRow
                                 dsAdd.Tables("ITEMDET").Rows.Add(dradd)
@@ -510,7 +517,7 @@ Namespace OM_CustInfo
                         If strLclRet(0) = "-1" Then
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                             If Not strLclRet(0) = "-1" Then
-                                StrCommitFld = "-1"
+                                StrCommitFld = "0"
                             End If
                             strMsgID = "V040"
                         End If
@@ -535,7 +542,7 @@ Namespace OM_CustInfo
                         strtxnflag = "N"
                         StrRet(0) = "-1"
                     Else
-                        objtxn.FuncRollbackTransaction(strUnqID)
+                        If strtxnflag = "Y" Then objtxn.FuncRollbackTransaction(strUnqID)
                         strtxnflag = "N"
                         StrRet(0) = "0"
                     End If
@@ -892,8 +899,8 @@ Namespace OM_CustInfo
                 Dim strIndiCode As String
                 Dim strConstMsg, strPrdMsg As String
                 Dim drwChrg As DataRow
-                ' strLclRet(0) is set to "-1" at the start, so the constitution branch below
-                ' always takes its first path and reads ConstType from strLclRet(1).
+                ' strLclRet(0) is set to "-1" at the start. The constitution branch below looks
+                ' up the code and reads ConstType from strLclRet(1) when a row is found.
                 strLclRet(0) = "-1"
                 FnAssgnEvToStr(xmlstr, ColnEntVar, ds)
                 objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, dsRtn, strerrmsg, _ScrXmlSchema)
@@ -906,6 +913,13 @@ Namespace OM_CustInfo
                 tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
 
                 If strConstCodeHead <> "" And ctrlname = "TXTConstCode" Then
+                    strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strConstCodeHead)
+                    dsdirec = objTDll.FnXMLToDS(strLclRet(1), "")
+                    If dsdirec.Tables.Count > 0 AndAlso dsdirec.Tables(0).Rows.Count > 0 Then
+                        strLclRet(0) = "-1"
+                    Else
+                        strLclRet(0) = "0"
+                    End If
 
                     If strLclRet(0) = "-1" Then
                         dsdirec = objTDll.FnXMLToDS(strLclRet(1), "")
@@ -1268,7 +1282,7 @@ Namespace OM_CustInfo
                                                  "", _
                                                  0)
                         nextvalue = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")   'after initializing the sequence code is generated and returned
-                        FnSeqNoGen = objTDll.FnXMLToDS(currvalue, "").Tables(0).Rows(0)("Value")
+                        FnSeqNoGen = objTDll.FnXMLToDS(nextvalue, "").Tables(0).Rows(0)("Value")
                     Else
 
                         ' Existing sequences take the next value scoped by strlocation. Prefix and
