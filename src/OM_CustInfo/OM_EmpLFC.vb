@@ -236,6 +236,7 @@ Public Class OM_EmpLFC
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
             If strOPRTN = "NC" = True Or strOPRTN = "GC" = True Then
                 strScrMnVal = dsRtn.Tables("EMPLFC").Rows(0).Item("BranchId") + "|" + dsRtn.Tables("EMPLFC").Rows(0).Item("EmpNo")
+                objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strchrgXml = objTDll.FnDSToXML(dsRtn)
                 ' The whole screen dataset is sent as XML together with the employee number and
                 ' benefit id.
@@ -254,6 +255,7 @@ Public Class OM_EmpLFC
                 Return StrRet
             ElseIf strOPRTN = "MC" = True Then
                 Dim strChgVal As String = objTDll.FnDSToXML(dsRtn)
+                objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 Dim strBenid As String = dsRtn.Tables("EMPLFC").Rows(0).Item("BenefitID")
                 strLclRet = objdal.FnUpdateBFMst(strUnqID, strEmp, strBenid, strChgVal)
                 If strLclRet(0) = "-1" Then
@@ -482,6 +484,7 @@ Public Class OM_EmpLFC
                 End If
                 Fntask(dsRtn, strOPRTN, strIndiv)
                 ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, StrMnuId, strScrMnVal, ColnEntVar, strOPRTN, StrOprBrId, "N", "N")
+                strCusId = dsRtn.Tables("CUS_tCusMst").Rows(0).Item("CusID")
                 Dim DsRec As New DataSet
                 StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrId, strCusId)
                 If StrRetLcl(0) = "-1" Then
@@ -555,7 +558,8 @@ Public Class OM_EmpLFC
                         FntaskMember(dsRtn, "NonMem", "")
                     End If
                     Fntask(dsRtn, strOPRTN, strIndiv)
-                    ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, StrMnuId, strScrMnVal, ColnEntVar, mode, StrOprBrId, "Y", "N")
+                    ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, StrMnuId, strScrMnVal, ColnEntVar, strOPRTN, StrOprBrId, "Y", "N")
+                    strCusId = dsRtn.Tables("CUS_tCusMst").Rows(0).Item("CusID")
                     Dim DsRec As New DataSet
                     StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrId, strCusId)
                     If StrRetLcl(0) = "-1" Then
@@ -1139,7 +1143,7 @@ Public Class OM_EmpLFC
                 If strXml = "" = True Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    dsSeq = objTDll.FnXMLToDS(strXml, "")
+                    dsSeq = objTDll.FnXMLToDS(strVal, "")
                     Return dsSeq.Tables(0).Rows(0).Item("Value")
                 End If
                 strVal = .GetNextValue(strUnqID, Purpose, strlocation)
@@ -1361,9 +1365,11 @@ Public Class OM_EmpLFC
                     End If
                 Next
             Else
-                If ItmVal <> "" Then
-                    DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString
-                End If
+                For intRow = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If ItmVal <> "" Then
+                        DSet.Tables(TblNumber).Rows(intRow).Item(ItmName) = ItmVal.ToString
+                    End If
+                Next
             End If
         Catch ex As Exception
             Throw
