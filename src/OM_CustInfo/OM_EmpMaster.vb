@@ -182,7 +182,7 @@ Public Class OM_EmpMaster
                     ' string. The prefix and suffix apply only on this path.
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strnewid = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    Return objTDll.FnXMLToDS(strcurval).Tables(0).Rows(0)("Value")
+                    Return objTDll.FnXMLToDS(strnewid).Tables(0).Rows(0)("Value")
                 Else
                     ' An existing sequence is read for strlocation.
                     strnewid = .GetNextValue(strUnqID, Purpose, strlocation)
@@ -614,7 +614,7 @@ Public Class OM_EmpMaster
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                         If strLclRet(0) <> "-1" Then
-                            StrCommitFld = "-1"
+                            StrCommitFld = "0"
                         End If
                         strMsgID = "V040"
                     End If
@@ -1233,6 +1233,13 @@ Public Class OM_EmpMaster
             ' Runs only for the constitution control with a non-empty code. It refreshes
             ' ConstypeHdn and the member and constitution control rows.
             If objConstCode <> "" And ctrlname = "TXTConstCode" Then
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, objConstCode)
+                dsConst = objTDll.FnXMLToDS(strLclRet(1))
+                If dsConst.Tables.Count > 0 AndAlso dsConst.Tables(0).Rows.Count > 0 Then
+                    strLclRet(0) = "-1"
+                Else
+                    strLclRet(0) = "0"
+                End If
                 If strLclRet(0) = "-1" Then
                     dsConst = objTDll.FnXMLToDS(strLclRet(1))
                     If dsConst.Tables(0).Rows(0).Item("ConstType") = "Individual" Then
@@ -1724,9 +1731,11 @@ Public Class OM_EmpMaster
                     End If
                 Next
             Else
-                If ItmVal <> "" Then
-                    dsTarget.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
-                End If
+                For intRow = 0 To dsTarget.Tables(TblNumber).Rows.Count - 1
+                    If ItmVal <> "" Then
+                        dsTarget.Tables(TblNumber).Rows(intRow)(ItmName) = ItmVal.ToString
+                    End If
+                Next
             End If
         Catch ex As Exception
             Throw
