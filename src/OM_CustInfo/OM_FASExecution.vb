@@ -157,8 +157,11 @@ Namespace OM_CustInfo
         ''' </summary>
         Public Function FnCheckValidation(ByVal StrbrID As String, ByVal StrMnth As String, ByVal StrYr As String, ByVal StrPosttype As String, ByVal StrDate As String) As String()
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
-            strLclRet = objdal.FnChkAcctID(strUnqID, StrMnth, StrYr, StrbrID, StrPosttype, StrDate)
-            objtxn.FuncCloseConnection(strUnqID)
+            Try
+                strLclRet = objdal.FnChkAcctID(strUnqID, StrMnth, StrYr, StrbrID, StrPosttype, StrDate)
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
+            End Try
             Return strLclRet
         End Function
 
@@ -174,6 +177,7 @@ Namespace OM_CustInfo
             StrBusDate = dsRtn.Tables("TBLCONTROL").Rows(0)("AsonDate")
             strUsrID = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId")
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
+            Try
             strLclRet = objdal.FnPayBillPost(strUnqID, BrCode, StrMonth, StrYear, StrPostType, StrBusDate, strUsrID)
             ' Both outcomes return "-1" in element 0. Success and failure differ only in the
             ' message, V328 or V329. Element 1 is then replaced by the full screen XML carrying
@@ -188,7 +192,9 @@ Namespace OM_CustInfo
                 strLclRet(0) = "-1"
             End If
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
-            objtxn.FuncCloseConnection(strUnqID)
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
+            End Try
             Return strLclRet
         End Function
         Public Function FnSetToDB(ByVal strXml As String, ByVal AllowOverride As String) As String()
@@ -225,7 +231,7 @@ Namespace OM_CustInfo
                         objtxn.FuncCommitTransaction(strUnqID)
                     Else
                         StrRet(0) = "0"
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P006", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)
                     End If
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -261,6 +267,8 @@ Namespace OM_CustInfo
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                     Return StrRet
                 ElseIf strOPRTN = "NF" Then
+                    strScrMnVal = dsRtn.Tables(0).Rows(0).Item("BrId") + "|" + dsRtn.Tables(0).Rows(0).Item("CusID")
+                    StrDispFld = dsRtn.Tables("CUS_tCusMst").Rows(0).Item("MemLName")
                     tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadUnCommitted)
                     strtxnflag = "Y"
                     ' A new draft stores dsRtn as the screen XML.
@@ -307,6 +315,7 @@ Namespace OM_CustInfo
                         strtxnflag = "N"
                     End If
                 ElseIf strOPRTN = "A" Then
+                    strScrMnVal = dsRtn.Tables(0).Rows(0).Item("BrId") + "|" + dsRtn.Tables(0).Rows(0).Item("CusID")
                     strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                     tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadUnCommitted)
                     strtxnflag = "Y"
@@ -482,6 +491,7 @@ Namespace OM_CustInfo
                                 dsAddRef = objTDll.FnXMLToDS(strAddXml, "")
                                 strAddXml = objTDll.FnXMLInEltFrmt(dsAddRef)
                                 dsAddRef = objTDll.FnXMLToDS(strAddXml, "")
+                                dsAdd = New DataSet
                                 dsAdd.Tables.Add("ITEMDET")
                                 dradd = dsAdd.Tables("ITEMDET").NewRow
                                 dsAdd.Tables("ITEMDET").Rows.Add(dradd)
@@ -554,7 +564,7 @@ Namespace OM_CustInfo
                         If strLclRet(0) = "-1" Then
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                             If strLclRet(0) <> "-1" Then
-                                StrCommitFld = "-1"
+                                StrCommitFld = "0"
                             End If
                             strMsgID = "V040"
                         End If
@@ -573,12 +583,13 @@ Namespace OM_CustInfo
                         objtxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                         StrRet(0) = "-1"
-                    Else
+                    ElseIf strtxnflag = "Y" Then
                         objtxn.FuncRollbackTransaction(strUnqID)
                         strtxnflag = "N"
                         StrRet(0) = "0"
                     End If
                 ElseIf strOPRTN = "R" Then
+                    strScrMnVal = dsRtn.Tables(0).Rows(0).Item("BrId") + "|" + dsRtn.Tables(0).Rows(0).Item("CusID")
                     tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadUnCommitted)
                     strtxnflag = "Y"
                     Dim RejRet() As String
@@ -951,8 +962,8 @@ Namespace OM_CustInfo
 
                 Dim consti, strMsg1, strMsg2 As String
                 If Consttcode <> "" And ctrlname = "TXTConstCode" Then
-                    If strLclRet(0) = "-1" Then
-                        dsVC = objTDll.FnXMLToDS(strLclRet(1), "")
+                    dsVC = objTDll.FnXMLToDS(objdal.FuncCUS_sSelConstitution(strUnqID, Consttcode), "")
+                    If dsVC.Tables.Count > 0 AndAlso dsVC.Tables(0).Rows.Count > 0 Then
 
                         ' Only the exact constitution type "Individual" counts as individual.
                         ' Everything else is passed to Fntask as "O".
@@ -1351,7 +1362,7 @@ Namespace OM_CustInfo
                     If strValSeqGetCurVal = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         strValSeqGetNextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                        Return objTDll.FnXMLToDS(strValSeqGetCurVal, "").Tables(0).Rows(0)("Value")
+                        Return objTDll.FnXMLToDS(strValSeqGetNextVal, "").Tables(0).Rows(0)("Value")
                     Else
                         strValSeqGetNextVal = .GetNextValue(strUnqID, Purpose, strlocation)
                         Return objTDll.FnXMLToDS(strValSeqGetNextVal, "").Tables(0).Rows(0)("Value")
@@ -1542,11 +1553,11 @@ Namespace OM_CustInfo
                     Next
                 Else
                     If ItmVal <> "" Then
-                        ' When the column already exists, only the row at the class-level index
-                        ' inti is written, not every row. inti is the index last left by the
-                        ' charge loop in FnCallFrmUIEvent. When the column is new, every row is
-                        ' filled instead.
-                        DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString
+                        ' When the column already exists, every row is written, as when the
+                        ' column is new.
+                        For IntRow = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                            DSet.Tables(TblNumber).Rows(IntRow).Item(ItmName) = ItmVal.ToString
+                        Next
                     End If
                 End If
             Catch ex As Exception

@@ -54,4 +54,10 @@ Public Class FASExecutionTests
         Assert.Equal("0 0", arrRes(0) & " " & Query("SELECT COUNT(*) FROM PAY_tSalary WHERE Month = 11"))
         Assert.Equal("FAS Already Posted", Post("TBLCONTROL/BranchID=02", "TBLCONTROL/month=11"))
     End Sub
+
+    <Fact>
+    Public Sub UnknownConstitutionIsRefused()
+        Dim arrUI() As String = [Call](Scr, "FnCallFrmUIEvent", Request("fasexecution_new.xml", "CUS_tCusMst/ConstCode=XX"), "TXTConstCode", "onchange")
+        Assert.Equal("0|V002", arrUI(0) & "|" & MessageIDs(arrUI(1)))
+    End Sub
 End Class
