@@ -238,7 +238,7 @@ Public Class OM_GOIInvestments
                     objtxn.FuncCommitTransaction(strUnqID)
                 Else
                     strRetValue(0) = "-1"
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P020", strlang, "MSG"))
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
                 strRetValue(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -274,7 +274,10 @@ Public Class OM_GOIInvestments
                 ElseIf StrRetDet(0) = "5" Then
                     strMsgNum = "P008"
                 End If
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgNum, "Process", objTDll.FNReadResource(strMsgNum, strlang, "MSG"))
+                If strMsgNum <> "" Then
+                    strRetValue(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgNum, "Process", objTDll.FNReadResource(strMsgNum, strlang, "MSG"))
+                End If
                 strRetValue(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return strRetValue
 
@@ -314,11 +317,11 @@ Public Class OM_GOIInvestments
                 If strLclRet(0) = "-1" Then
                     strRetValue(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
-                    objtxn.FuncCommitTransaction(strUnqID)
+                    objtxn.FuncRollbackTransaction(strUnqID)
                 Else
                     strRetValue(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"))
-                    objtxn.FuncRollbackTransaction(strUnqID)
+                    objtxn.FuncCommitTransaction(strUnqID)
                 End If
                 strRetValue(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return strRetValue
@@ -331,14 +334,14 @@ Public Class OM_GOIInvestments
                 If strLclRet(0) = "-1" Then
                     strRetValue(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
-                    objtxn.FuncCommitTransaction(strUnqID)
+                    objtxn.FuncRollbackTransaction(strUnqID)
                 Else
                     ' Rejection also clears the pending unauthorised entries for the account, so
                     ' the record leaves the approval queue.
                     strLclRet = objuna.FnDelUnAuthRecs(strUnqID, StrMnuId, strScrMnVal, strlang)
                     strRetValue(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "Process", objTDll.FNReadResource("P004", strlang, "MSG"))
-                    objtxn.FuncRollbackTransaction(strUnqID)
+                    objtxn.FuncCommitTransaction(strUnqID)
                 End If
                 strRetValue(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return strRetValue
@@ -466,10 +469,9 @@ Public Class OM_GOIInvestments
                         drnewrow("Interestmod") = dsAPD.Tables(0).Rows(0)("Interestmod")
                         drnewrow = Nothing
                     End If
-                    ' The status returned here comes from strLclRet as left by an earlier call on
-                    ' this instance, not from the fetch above. "0" turns into status "1" with
-                    ' message V017.
-                    If strLclRet(0) = "0" Then
+                    ' The status returned here comes from the fetch above. Any result other than
+                    ' "-1" turns into status "1" with message V017.
+                    If Not StrRet(0) = "-1" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"))
                         strLclRet(0) = "1"
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -480,15 +482,15 @@ Public Class OM_GOIInvestments
                         Return strLclRet
                     End If
                 Else
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V194", "VALIDATION", objTDll.FNReadResource("V038", "en-US", "MSG"))
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V194", "VALIDATION", objTDll.FNReadResource("V194", strlang, "MSG"))
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     StrRet(0) = "0"
                     Return StrRet
                 End If
             ElseIf strOPRTN = "N" Then
                 objBL.ScrXmlSchema = _ScrXmlSchema
-                ' A new record gets the next "GOI" sequence number as its account id. The branch
-                ' passed is the StrBrId field as last set on this instance.
+                ' A new record gets the next "GOI" sequence number as its account id, under no
+                ' branch.
                 dsRtn.Tables("TBLCONTROL").Rows(0)("AcctID") = (FnGetAutoNum(strUnqID, "GOI"))
 
                 StrRet(0) = "-1"
@@ -640,7 +642,8 @@ Public Class OM_GOIInvestments
         Catch Ex As Exception
             Throw
 
-
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
         End Try
         ''Try Section End
     End Function
@@ -1107,7 +1110,7 @@ Public Class OM_GOIInvestments
                 If strval = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strval1 = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    Return (objTDll.FnXMLToDS(strval)).Tables(0).Rows(0)("Value")
+                    Return (objTDll.FnXMLToDS(strval1)).Tables(0).Rows(0)("Value")
                 Else
                     strval1 = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return (objTDll.FnXMLToDS(strval1)).Tables(0).Rows(0)("Value")
@@ -1212,7 +1215,7 @@ Public Class OM_GOIInvestments
         End Try
     End Function
     ''' <summary>
-    ''' Only reads the next number without SetNextValue, using the class field StrBrId as branch. It
+    ''' Only reads the next number without SetNextValue, under no branch, where the save takes it. It
     ''' returns Nothing when no row comes back.
     ''' </summary>
     Private Function FnGetAutoNum(ByVal strUnqID As String, ByVal strPurpose As String)
@@ -1221,7 +1224,7 @@ Public Class OM_GOIInvestments
         Try
             Dim strval1 As String
             With objseq
-                dsaut = objTDll.FnXMLToDS(.GetNextValue(strUnqID, strPurpose, StrBrId))
+                dsaut = objTDll.FnXMLToDS(.GetNextValue(strUnqID, strPurpose, ""))
                 If dsaut.Tables(0).Rows.Count > 0 Then
                     strval1 = dsaut.Tables(0).Rows(0)("Value")
                     Return strval1

@@ -2,7 +2,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The GOI investment screen, OM_GOIInvestments, through the start. Each test has its own
-''' evDateTime: the screen's delete leaves its connection open under the request's key.
+''' evDateTime.
 ''' </summary>
 Public Class GOIInvestmentsTests
     Private Const Scr As String = "OM_GOIInvestments"
