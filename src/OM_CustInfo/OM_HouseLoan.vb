@@ -256,8 +256,8 @@ Public Class OM_HouseLoan
                     objtxn.FuncCommitTransaction(strUnqID)
 
                 Else
-                    StrRet(0) = "-1"
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
+                    StrRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -271,8 +271,8 @@ Public Class OM_HouseLoan
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
                 Else
-                    StrRet(0) = "-1"
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
+                    StrRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -327,13 +327,15 @@ Public Class OM_HouseLoan
                     strtxnflag = "N"
                 End If
             ElseIf strOPRTN = "A" Then
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, CType(4096, UdtTransactionLevel))
+                strtxnflag = "Y"
                 strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
                 objdal.FnDelAuthRec(strUnqID, strPKID)
                 strXml = objTDll.FnDSToXML(dsRtn)
                 strloandetail = dsRtn.Tables("TBLCONTROL").Rows(0).Item("LoanID")
 
 
-                strLclRet = objdal.FnAppHBLMst(strUnqID, StrBrId, strEmp, strloandetail)
+                strAppRet = objdal.FnAppHBLMst(strUnqID, StrBrId, strEmp, strloandetail)
 
                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
 
@@ -479,6 +481,7 @@ Public Class OM_HouseLoan
                             ' dsAdd holds a single ITEMDET row that is reused for every address
                             ' row. The columns are added only on the first pass, and each pass
                             ' overwrites the row's values.
+                            dsAdd = New DataSet
                             dsAdd.Tables.Add("ITEMDET")
                             dradd = dsAdd.Tables("ITEMDET").NewRow()
                             dsAdd.Tables("ITEMDET").Rows.Add(dradd)
@@ -550,7 +553,7 @@ Public Class OM_HouseLoan
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                         If Not strLclRet(0) = "-1" Then
-                            StrCommitFld = "-1"
+                            StrCommitFld = "0"
                         End If
                         strMsgID = "V040"
                     End If
@@ -799,7 +802,7 @@ Public Class OM_HouseLoan
                     Drw1 = Nothing
                 End If
 
-                If strLclRet(0) = "0" Then
+                If Not strRtn(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                     strLclRet(0) = "1"
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -1023,6 +1026,9 @@ Public Class OM_HouseLoan
             ' ConstType "Individual" maps to "I" and anything else to "O". That choice decides
             ' which field set Fntask shows.
             If strConstcode <> "" And ctrlname = "TXTConstCode" Then
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strConstcode)
+                dstmp = objTDll.FnXMLToDS(strLclRet(1), "")
+                If dstmp.Tables.Count = 0 OrElse dstmp.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
                 If strLclRet(0) = "-1" Then
                     dstmp = objTDll.FnXMLToDS(strLclRet(1), "")
                     If dstmp.Tables(0).Rows(0).Item("ConstType") = "Individual" Then
@@ -1408,7 +1414,7 @@ Public Class OM_HouseLoan
                                              "",
                                              "", 1, "", "", "", "", 0)
                     strNextNo = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    Return objTDll.FnXMLToDS(strCurNo, "").Tables(0).Rows(0).Item("Value")
+                    Return objTDll.FnXMLToDS(strNextNo, "").Tables(0).Rows(0).Item("Value")
                 Else
                     strNextNo = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return objTDll.FnXMLToDS(strNextNo, "").Tables(0).Rows(0).Item("Value")
@@ -1612,7 +1618,9 @@ lllReturn:
                     If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(intLp)(ItmName) = ItmVal.ToString
                 Next
             Else
-                If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
+                For intLp = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(intLp)(ItmName) = ItmVal.ToString
+                Next
             End If
         Catch ex As Exception
             Throw

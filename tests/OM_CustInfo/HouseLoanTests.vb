@@ -31,4 +31,11 @@ Public Class HouseLoanTests
         Assert.Equal("0|0", Query("SELECT (SELECT COUNT(*) FROM SAM_tEmpLoan) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth)"))
         Assert.Equal("-1", CStr([Call](Scr, "FnFetchFrmDB", Request("houseloan_new.xml", "evOprtnTag=N"))(0)))
     End Sub
+
+    <Fact>
+    Public Sub FailedSaveAndChangeAreRefused()
+        Dim arrRes() As String = Save("TBLCONTROL/EmpNo=R999")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("0", Save("evOprtnTag=MC", "TBLCONTROL/LoanID=9")(0))
+    End Sub
 End Class
