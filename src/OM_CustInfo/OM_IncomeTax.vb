@@ -153,6 +153,7 @@ Public Class OM_IncomeTax
 
             strTblName = dsRtn.Tables(0).TableName
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
+            objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
             _ParentMnuId = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evScrId")
             Dim strEmpCusId As String
             strEmpCusId = dsRtn.Tables("TBLCONTROL").Rows(0)("EmpNo")
@@ -219,8 +220,15 @@ Public Class OM_IncomeTax
                 Dim stryz As String
                 stryz = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnAppIncTax(strUnqID, Strempno, stryz)
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
-                StrRet(0) = "-1"
+                If strLclRet(0) = "-1" Then
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                    StrRet(0) = "-1"
+                    objtxn.FuncCommitTransaction(strUnqID)
+                Else
+                    StrRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E014", "ERROR", objTDll.FNReadResource("E014", strlang, "MSG"), "")
+                    objtxn.FuncRollbackTransaction(strUnqID)
+                End If
             End If
 
             ' Only the MC and A paths and unmatched tags reach this point; NC and GC return above.
@@ -372,7 +380,7 @@ Public Class OM_IncomeTax
                     End With
                 End If
 
-                If strLclRet(0) = "0" Then
+                If Not strRtn(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                     strLclRet(0) = "1"
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -964,7 +972,7 @@ Public Class OM_IncomeTax
                 If strGtDsOut = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strSetDsOut = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    FnSeqNoGen = objTDll.FnXMLToDS(strGtDsOut, "").Tables(0).Rows(0).Item("Value")
+                    FnSeqNoGen = objTDll.FnXMLToDS(strSetDsOut, "").Tables(0).Rows(0).Item("Value")
                 Else
                     strSetDsOut = .GetNextValue(strUnqID, Purpose, strlocation)
                     FnSeqNoGen = objTDll.FnXMLToDS(strSetDsOut, "").Tables(0).Rows(0).Item("Value")

@@ -60,6 +60,15 @@ Public Class IncomeTaxTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfNothingWaitingAndUnknownEntryAreRefused()
+        Save()
+        Dim arrRes() As String = Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3", "TBLCONTROL/TaxID=TaxID9")
+        Assert.Equal("0|E014|1", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+        arrRes = Fetch("evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=9")
+        Assert.Equal("1|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+    End Sub
+
+    <Fact>
     Public Sub CopyUnderAnotherClassSavesAndApproves()
         Dim arrRes() As String = [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml"), "false")
         Assert.Equal("-1", arrRes(0))
