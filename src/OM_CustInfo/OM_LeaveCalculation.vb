@@ -416,6 +416,7 @@ Namespace OM_CustInfo
                         ' Pads the branch id to three characters before it goes into the account
                         ' number: "" becomes "00", "7" becomes "007", "12" becomes "012", and
                         ' three or more characters are left unchanged.
+                        StrBrId = dsRtn.Tables("CUS_tCusMst").Rows(0).Item("BrID")
                         If Len(StrBrId) <= 1 Then
                             StrBrId = "00" & StrBrId
                         ElseIf Len(StrBrId) >= 2 And Len(StrBrId) < 3 Then
@@ -597,7 +598,7 @@ Namespace OM_CustInfo
 
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                             If Not strLclRet(0) = "-1" Then
-                                StrCommitFld = "-1"
+                                StrCommitFld = "0"
                             End If
 
                             strMsgID = "V040"
@@ -1069,6 +1070,8 @@ RFRSH:
                 ' gives "O". Member or non-member fields are set first, because Fntask appends to
                 ' the TBLOMTASK table that FntaskMember builds.
                 If strConstCode <> "" And ctrlname = "TXTConstCode" Then
+                    strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strConstCode)
+                    If strLclRet(1) = "" Then strLclRet(0) = "0"
                     If strLclRet(0) = "-1" Then
                         dsAcct = objTDll.FnXMLToDS(strLclRet(1), "")
                         If dsAcct.Tables(0).Rows(0).Item("ConstType") = "Individual" Then
@@ -1477,7 +1480,7 @@ RFRSH:
                     If value = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         s1 = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                        Return objTDll.FnXMLToDS(value, "").Tables(0).Rows(0).Item("Value")
+                        Return objTDll.FnXMLToDS(s1, "").Tables(0).Rows(0).Item("Value")
                     Else
                         s1 = .GetNextValue(strUnqID, Purpose, strlocation)
                         Return objTDll.FnXMLToDS(s1, "").Tables(0).Rows(0).Item("Value")

@@ -36,4 +36,10 @@ Public Class LeaveCalculationTests
         Assert.Equal("Already Calculated For This Month", Run("TBLCONTROL/LevType=CL"))
         Assert.Equal("Not Calculated For Previous Month", Run("TBLCONTROL/month=3"))
     End Sub
+
+    <Fact>
+    Public Sub UnknownConstitutionIsRefusedOnItsEvent()
+        Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("leavecalculation_new.xml", "CUS_tCusMst/ConstCode=XX"), "TXTConstCode", "onchange")
+        Assert.Equal("0 V002", arrRes(0) & " " & MessageIDs(arrRes(1)))
+    End Sub
 End Class
