@@ -219,6 +219,8 @@ Public Class OM_LoanMaster
             ' whatever evBrId held.
             StrOprBrId = "1"
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.SERIALIZABLE)
+                strtxnflag = "Y"
                 strXml = objTDll.FnDSToXML(ds)
                 If _ParentMnuId <> "" Then
                     ' An unauthorized record is inserted only when the fetch for this key returns
@@ -236,10 +238,12 @@ Public Class OM_LoanMaster
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
+                    strtxnflag = "N"
                 Else
                     StrRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
+                    strtxnflag = "N"
                 End If
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return StrRet
@@ -252,7 +256,7 @@ Public Class OM_LoanMaster
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
                 Else
-                    StrRet(0) = "-1"
+                    StrRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
@@ -316,7 +320,7 @@ Public Class OM_LoanMaster
                 objdal.FnDelAuthRec(strUnqID, strPKID)
                 f1 = objTDll.FnDSToXML(dsRtn)
                 m1 = dsRtn.Tables("TBLCONTROL").Rows(0)("LoanID")
-                strLclRet = objdal.FnAppLoanMst(strUnqID, StrBrId, EmpNoHd, m1)
+                strAppRet = objdal.FnAppLoanMst(strUnqID, StrBrId, EmpNoHd, m1)
                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
                 If strAppRet(0) = "1" Then
                     Dim RetDs As New DataSet
@@ -529,7 +533,7 @@ Public Class OM_LoanMaster
                     End If
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
-                        If strLclRet(0) <> "-1" Then StrCommitFld = "-1"
+                        If strLclRet(0) <> "-1" Then StrCommitFld = "0"
                         strMsgID = "V040"
                     End If
                 ElseIf strAppRet(0) = "5" Then
@@ -803,7 +807,7 @@ Public Class OM_LoanMaster
 
                 End If
 
-                If strLclRet(0) = "0" Then
+                If strRtn(0) <> "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                     strLclRet(0) = "1"
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -1060,6 +1064,9 @@ L:
             Dim ConstCode = dsRtn.Tables("CUS_tCusMst").Rows(0)("ConstCode")
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
             If ConstCode <> "" And ctrlname = "TXTConstCode" Then
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, ConstCode)
+                type = objTDll.FnXMLToDS(strLclRet(1), "")
+                If type.Tables.Count = 0 OrElse type.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
 
                 If strLclRet(0) = "-1" Then
                     type = objTDll.FnXMLToDS(strLclRet(1), "")
@@ -1457,7 +1464,7 @@ L:
                 If rstmp = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     rsGetNext = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    FnSeqNoGen = objTDll.FnXMLToDS(rstmp, "").Tables(0).Rows(0)("Value")
+                    FnSeqNoGen = objTDll.FnXMLToDS(rsGetNext, "").Tables(0).Rows(0)("Value")
                 Else
                     rsGetNext = .GetNextValue(strUnqID, Purpose, strlocation)
                     FnSeqNoGen = objTDll.FnXMLToDS(rsGetNext, "").Tables(0).Rows(0)("Value")

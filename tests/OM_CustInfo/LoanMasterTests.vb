@@ -59,4 +59,10 @@ Public Class LoanMasterTests
         Save("evOprtnTag=A", "evUsrId=CHECKER")
         Assert.Equal("Y 100000", Query("SELECT group_concat(Approve || ' ' || BalAmount, '|') FROM SAM_tEmpLoan"))
     End Sub
+
+    <Fact>
+    Public Sub FailedSaveAndChangeAreRefused()
+        Assert.Equal("0|0", Save("TBLCONTROL/EmpNo=R999")(0) & "|" & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+        Assert.Equal("0", Save("evOprtnTag=MC", "TBLCONTROL/LoanID=9")(0))
+    End Sub
 End Class
