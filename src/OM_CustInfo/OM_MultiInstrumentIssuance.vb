@@ -248,7 +248,9 @@ Public Class OM_MultiInstrumentIssuance
 
                             End If
 
-                            dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("CheqNo") = Dstmp.Tables(0).Rows(0)("InvLstNo") ' Fetching the Current Instrument Value and put it in the Check No Field
+                            If Dstmp.Tables.Count > 0 Then
+                                dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("CheqNo") = Dstmp.Tables(0).Rows(0)("InvLstNo") ' Fetching the Current Instrument Value and put it in the Check No Field
+                            End If
 
                         End If
                         strResult(0) = "-1"
@@ -279,10 +281,10 @@ Public Class OM_MultiInstrumentIssuance
                             Tmpds = objTdll.FnXMLToDS(strResult(1), "")
 
                             Dim TmpDyn As DataSet
-                            TmpDyn = objTdll.FnXMLToDS(Tmpds.Tables(0).Rows(0).Item(0), "")
-                            dsDep.Tables(1).Rows(0).Item("DataGrid_GrdXml") = TmpDyn.Tables(1).Rows(0).Item("DataGrid_GrdXml")
 
                             If Tmpds.Tables.Count > 0 Then
+                                TmpDyn = objTdll.FnXMLToDS(Tmpds.Tables(0).Rows(0).Item(0), "")
+                                dsDep.Tables(1).Rows(0).Item("DataGrid_GrdXml") = TmpDyn.Tables(1).Rows(0).Item("DataGrid_GrdXml")
                                 DynTlbr = dsDep.Tables("TBLCONTROLDEF").Copy
 
                                 Tmpds.Tables.Add(DynTlbr)
@@ -473,6 +475,11 @@ Public Class OM_MultiInstrumentIssuance
                     If strResult(0) = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"))
+                    Else
+                        objTxn.FuncRollbackTransaction(strUnqID)
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                        strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
+                        Return strResult
                     End If
 
                     ChkStr = FuncGenCodeChk(strUnqID, dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("InsgrpID"), "INSGRP")
@@ -508,7 +515,7 @@ Public Class OM_MultiInstrumentIssuance
                     End If
 
                     If strTxnFlg = "Y" Then
-                        objTxn.FuncRollbackTransaction(strUniqueID)
+                        objTxn.FuncRollbackTransaction(strUnqID)
                     End If
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                     Return strResult
@@ -526,6 +533,10 @@ Public Class OM_MultiInstrumentIssuance
                     strResult = objApprval.FnChkApprv(strUnqID, strMnuId)
                     If strResult(0) = "0" Then   'Checking the whether the transaction has to treated as Unauth or not
                         strTxnFlg = "Y"
+                        objTxn.FuncRollbackTransaction(strUnqID)
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                        strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
+                        Return strResult
                     Else
                         strXml1 = objTdll.FnDSToXML(dsDep)
                         strLocalRetArr = objApprval.FnFetchFrmUnAuth(strUnqID, strMnuId, hdr, strOprBrID)
@@ -573,12 +584,12 @@ Public Class OM_MultiInstrumentIssuance
                                 strTxnFlg = "Y"
                             End If
                         End If
-                        If strResult(0) = "-1" Then
+                        If strResult(0) = "-1" AndAlso strTxnFlg <> "Y" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                             strResult(1) = StrErrMsg : strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg) : strResult(0) = "-1"
                         Else
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
-                            strResult(1) = StrErrMsg : strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
+                            strResult(1) = StrErrMsg : strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg) : strResult(0) = "0"
                         End If
 
                         If strTxnFlg = "Y" Then
@@ -633,8 +644,10 @@ Public Class OM_MultiInstrumentIssuance
                         If strResult(0) = "0" Then   'Checking the whether the transaction has to treated as Unauth or not
                             strTxnFlg = "Y"
                         End If
-                        If strResult(0) = "-1" Then
+                        If strResult(0) = "-1" AndAlso strTxnFlg <> "Y" Then
                             strMsgID = "P003"
+                        Else
+                            strMsgID = "E001" : strResult(0) = "0"
                         End If
 
                     ElseIf strResult(0) = "2" Then
@@ -645,6 +658,8 @@ Public Class OM_MultiInstrumentIssuance
                         strMsgID = "V040"                        'Send for Editing
                     ElseIf strResult(0) = "5" Then
                         strMsgID = "P008"                        'Send for verifying
+                    Else
+                        strMsgID = "E001"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgID, "Process", objTdll.FNReadResource(strMsgID, "en-US", "MSG"), "")
 
@@ -718,7 +733,7 @@ Public Class OM_MultiInstrumentIssuance
             objTxn.FuncCreateConnection(strUniqueID, strConn)
 
             objTxn.FuncBeginTransaction(strUniqueID)
-            strTxnFlg = ""
+            strTxnFlg = "Y"
             strResult = objApprval.FnChkApprv(strUniqueID, strMnuId)
             If strResult(0) = "-1" Then   'Checking the whether the transaction has to treated as Unauth or not
 
@@ -737,9 +752,12 @@ Public Class OM_MultiInstrumentIssuance
             End If
             If strLocalRet(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUniqueID)
+                strLclRet(0) = "-1"
             Else
                 objTxn.FuncRollbackTransaction(strUniqueID)
+                strLclRet(0) = "0"
             End If
+            strTxnFlg = ""
             strLocalRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
             strLclRet(1) = strLocalRet(1)
             Return strLclRet

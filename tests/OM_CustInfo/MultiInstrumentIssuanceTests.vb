@@ -43,6 +43,16 @@ Public Class MultiInstrumentIssuanceTests
     End Sub
 
     <Fact>
+    Public Sub SaveOfAStoredIssueFailsAndDeleteAnswersDone()
+        Save()
+        Dim arrRes() As String = Save()
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("1", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+        arrRes = [Call](Scr, "FnDeleteFrmDB", Request("multiinstrument_new.xml", "evOprtnTag=D"), "false")
+        Assert.Equal("-1|P002", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+    End Sub
+
+    <Fact>
     Public Sub NewIssueShowsTheDraftNumberAfterTheLastIssued()
         Assert.Equal("1", Field(Fetch("evOprtnTag=N")(1), "SAM_tMultiTransactions/CheqNo"))
         Save("TBLCONTROL/DataGrid_GrdXml=<NewDataSet><ITEMDET InstNo=""101"" AcctID=""1"" Favouring=""City Water Board"" PayableAt=""Pune"" Amount=""2500"" />" &
