@@ -229,7 +229,7 @@ Public Class OM_OthBnkAcct
 
                                 dsRtn.Tables("TBLCONTROL").Rows(0).Item("BusnsDt") = strbusnsdt
 
-                                objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, "Y", "N", "N")
+                                objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrId, "Y", "N")
 
                                 If strOPRTN = "M" Then
                                     StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrid, StrCusId)
@@ -394,6 +394,7 @@ Public Class OM_OthBnkAcct
                     objbl.ScrXmlCaption = _ScrXmlCaption
                     StrLclRet = objbl.FnRecValdtn(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg))
 
+                    StrRet(0) = "0"
                     If StrLclRet(0) <> "1" Then
                         StrErrMsg = StrLclRet(1)
                     Else
@@ -754,7 +755,7 @@ exitfunction:
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objTheDll.FNReadResource("P005", strLang, "MSG"), "")
                         StrRet(0) = "-1"
                     Else
-                        StrRet(1) = "0"
+                        StrRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "validation", objTheDll.FNReadResource("E001", strLang, "MSG"), "")
                     End If
 
