@@ -273,7 +273,7 @@ Namespace OM_CustInfo
                             If strLclRet(0) = "-1" Then
                                 Dim strPay As New DataSet
                                 strPay = objTDll.FnXMLToDS(strLclRet(1), "")
-                                If dss.Tables(0).Rows.Count > 0 Then
+                                If strPay.Tables(0).Rows.Count > 0 Then
 
                                     If strPay.Tables(0).Rows(0).Item(0) = "PN" Then
                                         StrRet(0) = "-1"
@@ -379,6 +379,7 @@ Namespace OM_CustInfo
 
                     tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.Serializable)
                     strtxnflag = "Y"
+                    strMsgID = ""
                     ' FnApprove decides the path. "1" applies the pending record. "2", "3" and "5"
                     ' only report a message, and "3" and "5" roll back. "4" runs the child
                     ' approval check and removes the pending record.
@@ -458,6 +459,7 @@ Namespace OM_CustInfo
                         ' Pads a one- or two-character branch ID to three characters: "7" becomes
                         ' "007" and "12" becomes "012". An empty value becomes "00", and three or
                         ' more characters are left as they are.
+                        StrBrId = dsRtn.Tables("CUS_tCusMst").Rows(0).Item("BrID")
                         If Len(StrBrId) <= 1 Then
                             StrBrId = "00" & StrBrId
                         ElseIf Len(StrBrId) >= 2 And Len(StrBrId) < 3 Then
@@ -541,6 +543,7 @@ Namespace OM_CustInfo
                                 dsAddRef = objTDll.FnXMLToDS(strAddRef, "")
                                 strAddRef = objTDll.FnXMLInEltFrmt(dsAddRef)
                                 dsAddRef = objTDll.FnXMLToDS(strAddRef, "")
+                                dsAdd = New DataSet
                                 dsAdd.Tables.Add("ITEMDET")
                                 dradd = dsAdd.Tables("ITEMDET").NewRow
                                 dsAdd.Tables("ITEMDET").Rows.Add(dradd)
@@ -621,7 +624,7 @@ Namespace OM_CustInfo
                         If strLclRet(0) = "-1" Then
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                             If strLclRet(0) <> "-1" Then
-                                StrCommitFld = "-1"
+                                StrCommitFld = "0"
                             End If
                             strMsgID = "V040"
                         End If
@@ -1068,6 +1071,8 @@ Namespace OM_CustInfo
                 Dim strPrdMsg As String
 
                 If CusConst <> "" And ctrlname = "TXTConstCode" Then
+                    strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, CusConst)
+                    If strLclRet(1) = "" Then strLclRet(0) = "0"
 
                     If strLclRet(0) = "-1" Then
                         lclDsChk = objTDll.FnXMLToDS(strLclRet(1), "")
@@ -1482,7 +1487,7 @@ Namespace OM_CustInfo
                     If strLastVal = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, , , , "")
                         strNewVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                        Return objTDll.FnXMLToDS(strLastVal, "").Tables(0).Rows(0).Item("Value")
+                        Return objTDll.FnXMLToDS(strNewVal, "").Tables(0).Rows(0).Item("Value")
                     End If
                     strNewVal = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return objTDll.FnXMLToDS(strNewVal, "").Tables(0).Rows(0).Item("Value")
@@ -1703,7 +1708,9 @@ Namespace OM_CustInfo
                     Next
 
                 Else
-                    If ItmVal <> "" Then DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString
+                    For intcnt = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                        If ItmVal <> "" Then DSet.Tables(TblNumber).Rows(intcnt).Item(ItmName) = ItmVal.ToString
+                    Next
                 End If
             Catch ex As Exception
                 Throw

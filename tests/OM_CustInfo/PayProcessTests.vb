@@ -71,4 +71,10 @@ Public Class PayProcessTests
         Assert.Equal("SSLDemand Not yet Raised For This Month", Run())
         Assert.Equal("2026 11", Query("SELECT group_concat(Year || ' ' || Month) FROM PAY_tPayRun"))
     End Sub
+
+    <Fact>
+    Public Sub UnknownConstitutionIsRefusedOnItsEvent()
+        Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("payprocess_new.xml", "CUS_tCusMst/ConstCode=XX"), "TXTConstCode", "onchange")
+        Assert.Equal("0 V002", arrRes(0) & " " & MessageIDs(arrRes(1)))
+    End Sub
 End Class
