@@ -150,7 +150,7 @@ Public Class OM_PrefInv
                                 dssel = objTheDll.FnXMLToDS(Str(1))
                                 dssel.Tables(0).TableName = "ITEMDET"
                                 dsRtn.Tables("TBLCONTROL").Rows(0).Item("Address_GrdXml") = objTheDll.FnXMLInAttrFrmt(dssel)
-                                objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, "Y")
+                                objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrId, "Y")
                                 If strOPRTN = "M" Then
                                     StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrid, StrCusId)
                                     If StrRetLcl(0) = "-1" Then
@@ -270,6 +270,7 @@ Public Class OM_PrefInv
                     objbl.ScrXmlCaption = _ScrXmlCaption
                     StrLclRet = objbl.FnRecValdtn(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg))
                     If StrLclRet(0) <> "1" Then
+                        StrRet(0) = "0"
                         StrErrMsg = StrLclRet(1)
                     Else
                         Dim Str() As String
@@ -280,6 +281,7 @@ Public Class OM_PrefInv
                             dsRtn.Tables("TBLCONTROL").Rows(0).Item("Address_GrdXml") = objTheDll.FnXMLInAttrFrmt(dsun)
                             StrRet(0) = -1
                         Else
+                            StrRet(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", strLang, "MSG"))
                         End If
                     End If
@@ -585,6 +587,9 @@ Public Class OM_PrefInv
                         Next
                         strXML = objTheDll.FnDSToXML(dsxml)
                         StrLclRet = objdal.FnUpdMemPrefInv(strMnuID, strUnqID, strXML, strDtTime, strUsrID, strEditUserConfpend, intappcnt, strOPRTN, strLang)
+                        If StrLclRet(0) <> "-1" Then
+                            StrCommitFld = "0"
+                        End If
                         StrLclRet = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrId)
                         If StrLclRet(0) <> "-1" Then
                             StrCommitFld = "0"

@@ -30,4 +30,10 @@ Public Class PrefInvTests
         Assert.Equal("0|V002", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("Y|0", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM CUS_tMemPrefInvestments"))
     End Sub
+
+    <Fact>
+    Public Sub MissingHistoryAnswers0()
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request(File, "evOprtnTag=H", "TBLCONTROLDEF/HDU_PK_ID=1"))
+        Assert.Equal("0", arrRes(0))
+    End Sub
 End Class
