@@ -243,6 +243,7 @@ Namespace OM_CustInfo
                 strEmpNo = dsRtn.Tables("TBLCONTROL").Rows(0).Item("EmpNo")
                 strTblName = dsRtn.Tables(0).TableName
                 tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
+                objtxn.FuncBeginTransaction(strUnqID)
 
                 ' The parent key for the unauthorised queue is taken from evScrId, so queue
                 ' entries are grouped by screen ID here.
@@ -304,7 +305,7 @@ Namespace OM_CustInfo
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                         objtxn.FuncCommitTransaction(strUnqID)
                     Else
-                        StrRet(0) = "-1"
+                        StrRet(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)
 
@@ -319,8 +320,15 @@ Namespace OM_CustInfo
                     strXmlAppr = objTDll.FnDSToXML(dsRtn)
 
                     strLclRet = objdal.FnAppIncTax(strUnqID, strEmpNo, strXmlAppr)
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
-                    StrRet(0) = "-1"
+                    If strLclRet(0) = "-1" Then
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                        StrRet(0) = "-1"
+                        objtxn.FuncCommitTransaction(strUnqID)
+                    Else
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E014", "ERROR", objTDll.FNReadResource("E014", strlang, "MSG"), "")
+                        StrRet(0) = "0"
+                        objtxn.FuncRollbackTransaction(strUnqID)
+                    End If
                 End If
                 ' Reached for "MC", "A" and any unrecognised tag. StrRet is a field, so for an
                 ' unrecognised tag StrRet(0) keeps the value left by the previous call on this
@@ -535,7 +543,7 @@ Namespace OM_CustInfo
 
                     End If
 
-                    If strLclRet(0) = "0" Then
+                    If strRtn(0) <> "-1" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                         strLclRet(0) = "1"
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -555,9 +563,9 @@ Namespace OM_CustInfo
                 objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTaskName", "ChkLstBoxLoad")
 
 
+                StrRet(0) = "-1"
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
-                ' StrRet(0) is set here only by the "N" branch. For "G" and "H" it holds whatever
-                ' the field carried from the previous call.
+                ' StrRet(0) is "-1" for the "N", "G" and "H" paths.
                 Return StrRet
             Catch Ex As Exception
                 Throw
@@ -1207,7 +1215,7 @@ Namespace OM_CustInfo
                     If strStartVal = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         strNxtVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                        dsSeq1 = objTDll.FnXMLToDS(strStartVal)
+                        dsSeq1 = objTDll.FnXMLToDS(strNxtVal)
                         Return dsSeq1.Tables(0).Rows(0).Item("Value")
                     Else
                         strNxtVal = .GetNextValue(strUnqID, Purpose, strlocation)
@@ -1430,7 +1438,7 @@ Namespace OM_CustInfo
                     Next
                 Else
                     If ItmVal <> "" Then
-                        DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString()
+                        DSet.Tables(TblNumber).Rows(0).Item(ItmName) = ItmVal.ToString()
                     End If
                 End If
             Catch Ex As Exception

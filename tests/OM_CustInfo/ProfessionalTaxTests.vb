@@ -31,6 +31,14 @@ Public Class ProfessionalTaxTests
     End Sub
 
     <Fact>
+    Public Sub FailedChangeAndApprovalAreRefused()
+        Save()
+        Assert.Equal("0", Save("evOprtnTag=MC", "TBLCONTROL/ProfTaxID=ProfID9")(0))
+        Dim arrRes() As String = Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=3", "TBLCONTROL/ProfTaxID=ProfID9")
+        Assert.Equal("0|E014|1", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub ChangeWaitsUntilApprovalAppliesIt()
         Save()
         Save("evOprtnTag=A", "evUsrId=CHECKER")
