@@ -542,7 +542,11 @@ Namespace OM_CustInfo
                                 StrLclRet(1) = StrErrMsg
                                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                                 StrLclRet(0) = "-1"
+                            Else
+                                intStatus = "0"
                             End If
+                        Else
+                            intStatus = "1"
                         End If
                         If strmode = "GC" Then
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
@@ -554,6 +558,8 @@ Namespace OM_CustInfo
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "-1"
+                        ElseIf intStatus = "1" Then
+                            StrRet(0) = "1"
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
@@ -585,9 +591,10 @@ Namespace OM_CustInfo
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        ' The message is chosen from the closure result alone.
-                        If StrLclRet(0) = "-1" Then
+                        ' The message is chosen from both the closure and the delete results.
+                        If StrLclRet(0) = "-1" And StrOp(0) = "-1" Then
                             strErrCode = "P003"
                         Else
                             strErrCode = "E014"
@@ -651,8 +658,8 @@ Namespace OM_CustInfo
                         ds = objthedll.FnXMLToDS(strscreenxml)
                         XmlRej = objthedll.FnDSToXML(ds)
                         objdal.ScrXmlSchema = _ScrXmlSchema
-                        ' If FnReject does not return "-1", neither commit nor rollback runs here;
-                        ' TxnFlag stays True and the Finally block rolls back.
+                        ' If FnReject does not return "-1", the transaction is rolled back here and
+                        ' a failure status is returned.
                         If StrLclRet(0) = "-1" Then
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                             StrLclRet(1) = StrErrMsg
@@ -665,6 +672,11 @@ Namespace OM_CustInfo
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
                             End If
+                        Else
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                            objDATxn.FuncRollbackTransaction(strunqid)
+                            TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                 End Select
                 ' Element 1 is rebuilt from dsobj with all gathered messages, replacing any XML a
@@ -673,6 +685,7 @@ Namespace OM_CustInfo
                 StrRet(1) = StrLclRet(1)
                 Return StrRet
             Catch ex As Exception
+                Throw
             Finally
                 '--- Process for Rollback, if Transaction Active ---'
                 If TxnFlag = True Then
@@ -724,9 +737,11 @@ Namespace OM_CustInfo
                     End If
                 End If
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                ArrAns(0) = StrLclRet(0)
                 ArrAns(1) = StrLclRet(1)
                 Return ArrAns
             Catch ex As Exception
+                Throw
             Finally
                 '--- Process for Rollback, if Transaction Active ---'
                 If TxnFlag = True Then

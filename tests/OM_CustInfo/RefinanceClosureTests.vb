@@ -48,4 +48,16 @@ Public Class RefinanceClosureTests
         Assert.Equal("P004", MessageIDs(Save("evOprtnTag=R", "evUsrId=CHECKER")(1)))
         Assert.Equal("N|0", Query("SELECT Closed || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tClaim"))
     End Sub
+
+    <Fact>
+    Public Sub AStepThatChangesNothingAnswersFailure()
+        ProcessClaim()
+        Save()
+        Assert.Equal("1", Save("evOprtnTag=MC")(0))
+        Dim arrRes() As String = Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tClaim/ClaimNo=9")
+        Assert.Equal("0|E014", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Save("evOprtnTag=R", "evUsrId=CHECKER")
+        arrRes = Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+    End Sub
 End Class
