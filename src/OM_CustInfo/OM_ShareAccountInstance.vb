@@ -228,6 +228,7 @@ Namespace OM_CustInfo
                             ' The approval check runs before the transaction opens. A "0" reply
                             ' stores the record as already approved by AUTO with no queue entry.
                             ' Anything else stores it awaiting approval and queues it.
+                            strapprove = ""
                             StrLclRet = objuna.FnChkApprv(strUnqID, strmnuid)
 
                             tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.rcReadUnCommitted)
@@ -257,8 +258,6 @@ Namespace OM_CustInfo
 
                                     StrCommitFld = "0"
                                 End If
-
-                                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "PROCESS", objTDll.FNReadResource("P020", strlang, "MSG"), "")
 
                             Else
 
@@ -726,9 +725,11 @@ Namespace OM_CustInfo
                         If StrCommitFld = "-1" Then
                             objtxn.FuncCommitTransaction(strUnqID)
                             strtxnflag = "N"
+                            StrLclRet(0) = "-1"
                         Else
                             objtxn.FuncRollbackTransaction(strUnqID)
                             strtxnflag = "N"
+                            StrLclRet(0) = "0"
                         End If
                 End Select
 
@@ -1802,6 +1803,7 @@ Namespace OM_CustInfo
 
 
             Catch objErr As Exception
+                Throw
             End Try
         End Function
 

@@ -87,6 +87,13 @@ Public Class ShareAccountInstanceTests
     End Sub
 
     <Fact>
+    Public Sub MenuWithoutApprovalStoresTheAccountApprovedWithOneP020()
+        Query("INSERT INTO TT_tMenuApprv (MnuID, ApprvReq) VALUES ('SHR01', 'N')")
+        Assert.Equal("P020", MessageIDs(Run("FnSetToDB", "NC")(1)))
+        Assert.Equal("Y", Query("SELECT Approve FROM CUS_tShrAcctMst WHERE CusID = 'C100'"))
+    End Sub
+
+    <Fact>
     Public Sub ViewOfACustomerWithNoAccountAnswersV017()
         Dim arrRes() As String = Run("FnFetchFrmDB", "V")
         Assert.Equal("0", arrRes(0))
