@@ -206,7 +206,7 @@ Public Class OM_SrcofExpenses
 
                                 dsRtn.Tables("TBLCONTROL").Rows(0)("Address_GrdXml") = objTheDll.FnXMLInAttrFrmt(dssel)
 
-                                objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, "Y", "N", "N")
+                                objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrId, "Y", "N")
                                 If strOPRTN = "M" Then
                                     StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrid, StrCusId)
                                     If StrRetLcl(0) = "-1" Then
@@ -343,6 +343,7 @@ Public Class OM_SrcofExpenses
                     StrLclRet = objbl.FnRecValdtn(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg))
                     ' "H" proceeds only when validation returns "1".
                     If StrLclRet(0) <> "1" Then
+                        StrRet(0) = "0"
                         StrErrMsg = StrLclRet(1)
                     Else
                         Dim strHist() As String
@@ -356,6 +357,7 @@ Public Class OM_SrcofExpenses
                             dsRtn.Tables("TBLCONTROL").Rows(0)("Address_GrdXml") = objTheDll.FnXMLInAttrFrmt(dsgret)
                             StrRet(0) = -1
                         Else
+                            StrRet(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", strLang, "MSG"))
                         End If
                     End If
@@ -671,7 +673,7 @@ Public Class OM_SrcofExpenses
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objTheDll.FNReadResource("P005", strLang, "MSG"))
                         StrRet(0) = "-1"
                     Else
-                        StrRet(1) = "0"
+                        StrRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "validation", objTheDll.FNReadResource("E001", strLang, "MSG"))
                     End If
                     If StrCommitFld = "-1" Then
@@ -713,6 +715,9 @@ Public Class OM_SrcofExpenses
                         Next
                         strXML = objTheDll.FnDSToXML(TmpDs)
                         StrLclRet = objdal.FnUpdMemSrcExp(strMnuID, strUnqID, strXML, strDtTime, strUsrID, blnLdData2, UpdateOrderNum2, strOPRTN, strLang)
+                        If StrLclRet(0) <> "-1" Then
+                            StrCommitFld = "0"
+                        End If
                         StrLclRet = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrId)
                         If StrLclRet(0) <> "-1" Then
                             StrCommitFld = "0"
@@ -966,7 +971,7 @@ Public Class OM_SrcofExpenses
             ' The connection string is read from configuration on every call.
             strConn = objBConfg.GetCnStr
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
