@@ -202,7 +202,7 @@ Namespace OM_CustInfo
                                             dsRtn.Tables("TBLCONTROL").Rows(0).Item("Address_GrdXml") = objTheDll.FnXMLInAttrFrmt(dssel)
                                             StrEdit = dsRtn.Tables("TBLCONTROL").Rows(0).Item(0)
                                             dsRtn.Tables("TBLCONTROL").Rows(0).Item("Address_GrdXml") = StrEdit
-                                            objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, "Y", "N", "N")
+                                            objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrId, "N", "N")
                                             If strOPRTN = "M" Then
                                                 StrRetLcl = objdal.FnFetchRecStatus(strUnqID, StrBrid, StrCusId) '## Rec Status Fetch Function.
                                                 If StrRetLcl(0) = "-1" Then
@@ -342,6 +342,7 @@ Namespace OM_CustInfo
                         StrLclRet = objbl.FnRecValdtn(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg))
                         If Not StrLclRet(0) = "1" Then
                             StrErrMsg = StrLclRet(1)
+                            StrRet(0) = "0"
                         Else
                             Dim history() As String
                             history = objdal.FnGetHist(strUnqID, strPkid)
@@ -353,7 +354,8 @@ Namespace OM_CustInfo
                                 dsRtn.Tables("TBLCONTROL").Rows(0).Item("Address_GrdXml") = objTheDll.FnXMLInAttrFrmt(dshistory)
                                 StrRet(0) = CStr(-1)
                             Else
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(Me.StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", "en-US", "MSG"), "")
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(Me.StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", strLang, "MSG"), "")
+                                StrRet(0) = "0"
                             End If
                         End If
                 End Select
@@ -647,7 +649,7 @@ Namespace OM_CustInfo
                             StrErrMsg = objXMLMsg.FuncAppendMessage(Me.StrErrMsg, "P005", "PROCESS", objTheDll.FNReadResource("P005", strLang, "MSG"), "")
                             StrRet(0) = "-1"
                         Else
-                            StrRet(1) = "0"
+                            StrRet(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "validation", objTheDll.FNReadResource("E001", strLang, "MSG"), "")
                         End If
                         If StrCommitFld = "-1" Then
