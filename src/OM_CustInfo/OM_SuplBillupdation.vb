@@ -541,7 +541,7 @@ Namespace OM_CustInfo
                         End If
                         If strLclRet(0) = "-1" Then
                             strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
-                            If strLclRet(0) <> "-1" Then StrCommitFld = "-1"
+                            If strLclRet(0) <> "-1" Then StrCommitFld = "0"
                             strMsgID = "V040"
                         End If
 
@@ -1071,6 +1071,9 @@ Namespace OM_CustInfo
                 Dim ConstType As String
                 tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
                 If constcode <> ("") And ctrlname = "TXTConstCode" Then
+                    strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, constcode)
+                    dssel = objTDll.FnXMLToDS(strLclRet(1), "")
+                    If dssel.Tables.Count = 0 OrElse dssel.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
                     If strLclRet(0) = "-1" Then
                         dssel = objTDll.FnXMLToDS(strLclRet(1), "")
                         If dssel.Tables(0).Rows(0).Item("ConstType") = "Individual" Then
@@ -1424,7 +1427,7 @@ Namespace OM_CustInfo
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1)
 
                         scid = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                        Return objTDll.FnXMLToDS(scno).Tables(0).Rows(0).Item("Value")
+                        Return objTDll.FnXMLToDS(scid).Tables(0).Rows(0).Item("Value")
                     Else
                         scid = .GetNextValue(strUnqID, Purpose, strlocation)
                         Return objTDll.FnXMLToDS(scid).Tables(0).Rows(0).Item("Value")
