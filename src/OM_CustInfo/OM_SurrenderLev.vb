@@ -219,8 +219,11 @@ Namespace OM_CustInfo
             ' on this instance, so another method must have run on the same instance first.
             Dim dsValidate As New DataSet()
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
-            strLclRet = objdal.FnChkAcctID(strUnqID, StrMnth, StrYr, StrbrID, StrDate)
-            objtxn.FuncCloseConnection(strUnqID)
+            Try
+                strLclRet = objdal.FnChkAcctID(strUnqID, StrMnth, StrYr, StrbrID, StrDate)
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
+            End Try
             Return strLclRet
         End Function
 
@@ -246,6 +249,7 @@ Namespace OM_CustInfo
             Dim StrMod As String = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId")
 
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
+            Try
             strLclRet = objdal.FnPayBillPost(strUnqID, StrBrId, strmonth, stryear, StrAsondt, StrMod)
             ' V328 is reported when the posting returned "-1", and V329 for any other result. The
             ' message is the only signal of failure.
@@ -259,7 +263,9 @@ Namespace OM_CustInfo
                 strLclRet(0) = "-1"
             End If
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
-            objtxn.FuncCloseConnection(strUnqID)
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
+            End Try
             Return strLclRet
         End Function
         ''' <summary>
@@ -580,6 +586,7 @@ Namespace OM_CustInfo
                                     ' columns come from the first address row only (k = 0), so
                                     ' every address row must have the same column layout as the
                                     ' first. Values are copied by position, not by name.
+                                    dsAdd = New DataSet
                                     dsAdd.Tables.Add("ITEMDET")
                                     dradd = dsAdd.Tables("ITEMDET").NewRow()
                                     dsAdd.Tables("ITEMDET").Rows.Add(dradd)
@@ -1095,6 +1102,8 @@ Namespace OM_CustInfo
                 tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
 
                 If strConstCode <> "" And ctrlname = "TXTConstCode" Then
+                    strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strConstCode)
+                    If strLclRet(1) = "" Then strLclRet(0) = "0"
 
                     If strLclRet(0) = "-1" Then
                         dsTemp = objTDll.FnXMLToDS(strLclRet(1), "")
@@ -1483,7 +1492,7 @@ Namespace OM_CustInfo
                     If strInit = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         strSeq = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                        DsInit = objTDll.FnXMLToDS(strInit, "")
+                        DsInit = objTDll.FnXMLToDS(strSeq, "")
                         Return DsInit.Tables(0).Rows(0).Item("Value")
                     Else
                         ' Here strlocation is passed in place of the prefix and suffix, which only
@@ -1712,8 +1721,7 @@ Namespace OM_CustInfo
             Try
                 Dim i As Integer
                 ' A new column is filled on every row. An existing column is written only on the
-                ' row at index inti, the class field that FnCallFrmUIEvent also uses as its loop
-                ' counter. An empty value is never written, so earlier values stay.
+                ' first row. An empty value is never written, so earlier values stay.
                 If Not DSet.Tables(TblNumber).Columns.Contains(ItmName) Then
                     DSet.Tables(TblNumber).Columns.Add(ItmName, System.Type.GetType("System.String"))
                     For i = 0 To DSet.Tables(TblNumber).Rows.Count - 1
@@ -1723,7 +1731,7 @@ Namespace OM_CustInfo
                     Next
                 Else
                     If Not ItmVal = "" Then
-                        DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString
+                        DSet.Tables(TblNumber).Rows(0).Item(ItmName) = ItmVal.ToString
                     End If
                 End If
             Catch ex As Exception

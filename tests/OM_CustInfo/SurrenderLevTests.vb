@@ -70,4 +70,10 @@ Public Class SurrenderLevTests
         Calc()
         Assert.Equal("0", Check()(0))
     End Sub
+
+    <Fact>
+    Public Sub UnknownConstitutionCodeIsNamed()
+        Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("surrenderlev_new.xml", "CUS_tCusMst/ConstCode=XX"), "TXTConstCode", "onchange")
+        Assert.Equal("0 V002", arrRes(0) & " " & MessageIDs(arrRes(1)))
+    End Sub
 End Class
