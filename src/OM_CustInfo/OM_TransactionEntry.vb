@@ -169,7 +169,7 @@ Namespace OM_CustInfo
                         objtxn.FuncCommitTransaction(strUnqID)
                     Else
                         strRtn(0) = "0"
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P006", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
                         objtxn.FuncRollbackTransaction(strUnqID)
                     End If
                     strRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -191,7 +191,7 @@ Namespace OM_CustInfo
                         objtxn.FuncCommitTransaction(strUnqID)
                     Else
                         strRtn(0) = "0"
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P006", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
                         objtxn.FuncRollbackTransaction(strUnqID)
                     End If
                     strRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -203,6 +203,8 @@ Namespace OM_CustInfo
 
             Catch ex As Exception
                 Throw
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
             End Try
         End Function
 
@@ -293,9 +295,10 @@ Namespace OM_CustInfo
                         ds.Tables("TBLCONTROL").Rows(0).Item("InterestAcc") = dstrans.Tables(0).Rows(0).Item("InterestAcc")
                         ds.Tables("TBLCONTROL").Rows(0).Item("Perunit") = dstrans.Tables(0).Rows(0).Item("Perunit")
 
-                        ' strLclRet is a class field, so this test reads the status left by an
-                        ' earlier call on this instance. A "0" turns the fetch into a V017
-                        ' validation stop with status "1".
+                        ' strLclRet is started afresh for this fetch. A "0" turns the fetch into
+                        ' a V017 validation stop with status "1".
+                        strLclRet = New String(2) {}
+                        strLclRet(0) = "-1"
                         If strLclRet(0) = "0" Then
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"))
                             strLclRet(0) = "1"
@@ -324,8 +327,8 @@ Namespace OM_CustInfo
 
                 ElseIf strOPRTN = "U" Then
 
-                    ' strPKID is not set in this method; it holds the key from the last FnSetToDB
-                    ' or FnDeleteFrmDB on this instance.
+                    ' strPKID is read from the control definition row of this request.
+                    strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
                     strLclRet = objuna.FnGETUnAuth(strUnqID, strPKID)
 
                     dss = objTDll.FnXMLToDS(strLclRet(1))
@@ -358,7 +361,7 @@ Namespace OM_CustInfo
                             StrRet(0) = "1"
                             Return StrRet
                         End If
-                        DsSel = objTDll.FnXMLToDS(StrRet(1), "")
+                        DsSel = objTDll.FnXMLToDS(strLclRet(1), "")
                         If DsSel.Tables.Contains("Table") Then
                             ' When the table is present but empty, StrRet(0) keeps its earlier
                             ' value and no message is added.
@@ -690,9 +693,10 @@ Namespace OM_CustInfo
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
 
-                            ' Builds a pipe-separated list appended to the existing ChargeId
-                            ' value. Example: rows C1, C2 and C3 on an empty field give
-                            ' "C1|C2|C3", with no separator after the last.
+                            ' Builds a pipe-separated list that replaces the existing ChargeId
+                            ' value. Example: rows C1, C2 and C3 give "C1|C2|C3", with no
+                            ' separator after the last.
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                     dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") += dsChrgTmp.Tables(0).Rows(inti).Item("ChargeID")
@@ -1023,7 +1027,7 @@ Namespace OM_CustInfo
                     If curVal = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         nextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                        Return objTDll.FnXMLToDS(curVal).Tables(0).Rows(0).Item("Value")
+                        Return objTDll.FnXMLToDS(nextVal).Tables(0).Rows(0).Item("Value")
                     Else
                         ' Here the third argument is strlocation; the prefix and suffix are used
                         ' only on the creation path.
@@ -1259,9 +1263,11 @@ Namespace OM_CustInfo
                         End If
                     Next l
                 Else
-                    If Not ItmVal = "" Then
-                        DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString()
-                    End If
+                    For l = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                        If Not ItmVal = "" Then
+                            DSet.Tables(TblNumber).Rows(l).Item(ItmName) = ItmVal.ToString()
+                        End If
+                    Next l
                 End If
             Catch ex As Exception
                 Throw

@@ -2,7 +2,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The investment transaction screen, OM_TransactionEntry, through the start. Each test has its
-''' own evDateTime: the screen's save leaves its connection open under the request's key.
+''' own evDateTime.
 ''' </summary>
 Public Class TransactionEntryTests
     Private Const Scr As String = "OM_TransactionEntry"
@@ -30,6 +30,14 @@ Public Class TransactionEntryTests
         Run("FnSetToDB", "NC")
         Assert.Equal("2", Field(Run("FnFetchFrmDB", "N", "TBLCONTROL/AcctID=")(1), "TBLCONTROL/AcctID"))
         Assert.Equal("0", Run("FnSetToDB", "NC")(0))
+        Assert.Equal("1", Query("SELECT COUNT(*) FROM INV_tTransaction"))
+    End Sub
+
+    <Fact>
+    Public Sub ASaveClosesItsConnection()
+        Run("FnSetToDB", "NC")
+        FreshDB()
+        Assert.Equal("-1", Run("FnSetToDB", "NC")(0))
         Assert.Equal("1", Query("SELECT COUNT(*) FROM INV_tTransaction"))
     End Sub
 End Class
