@@ -281,27 +281,34 @@ Public Class OM_TransferDetl
 
             ' NC and GC queue the record under the parent menu only when FnFetchFrmUnAuth reports
             ' it absent ("0"). The transfer is then saved through FnEmp_sInstrans, and the work is
-            ' committed only when that save returns "-1".
+            ' committed only when that save and any queue insert return "-1".
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
 
                 strXml = objTDll.FnDSToXML(ds)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
+                strtxnflag = "Y"
 
                 If ParentMnuId <> "" Then
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, ParentMnuId, strScrMnVal, StrOprBrId, Empno, stredit, StrToDt, strXml)
+                        If Ret(0) <> "-1" Then
+                            StrCommitFld = "0"
+                        End If
                     End If
                 End If
                 Dim scrstr As String = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnEmp_sInstrans(strUnqID, Empno, scrstr)
-                If strLclRet(0) = "-1" Then
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
+                    strtxnflag = "N"
                 Else
                     StrRet(0) = "0"
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
+                    strtxnflag = "N"
                 End If
 
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -310,6 +317,8 @@ Public Class OM_TransferDetl
                 Dim StrXmlStr As String
                 Dim Apprvstr As String
                 StrXmlStr = objTDll.FnDSToXML(dsRtn)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
+                strtxnflag = "Y"
 
                 If ParentMnuId <> "" Then
                     ' Existing queue entries for this screen are cleared first. If the parent menu
@@ -347,15 +356,16 @@ Public Class OM_TransferDetl
                 End If
 
                 strLclRet = objdal.FnUpdateTrans(strUnqID, Empno, StrXmlStr)
-                If strLclRet(0) = "-1" Then
+                If strLclRet(0) = "-1" And Apprvstr <> "0" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
+                    strtxnflag = "N"
                 Else
                     StrRet(0) = "0"
-                    StrRet(0) = "-1"
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
+                    strtxnflag = "N"
                 End If
 
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -422,19 +432,19 @@ Public Class OM_TransferDetl
             ElseIf strOPRTN = "A" Then
                 Dim Str_Date As String
                 strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
+                strtxnflag = "Y"
                 objdal.FnDelAuthRec(strUnqID, strPKID)
 
                 Dim Scrxml As String
                 Scrxml = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnAppTrans(strUnqID, Empno)
 
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
-                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
-                strtxnflag = "Y"
                 strAppRet = objuna.FnApprove(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, strCrtdBy, strCrtdDtTime)
-                ' FnApprove codes: "1" runs the full approval below. "2" appends P014 and leaves
-                ' StrCommitFld unchanged. "3" and "5" append P007 and P008 and force a rollback.
-                ' "4" runs only the child check and the queue deletion.
+                ' FnApprove codes: "1" runs the full approval below. "2" appends P003 when
+                ' FnAppTrans approved the transfer, then P014, and leaves StrCommitFld unchanged.
+                ' "3" and "5" append P007 and P008 and force a rollback. "4" runs only the child
+                ' check and the queue deletion.
                 If strAppRet(0) = "1" Then
 
                     Dim dsAppOldViw As New DataSet
@@ -633,6 +643,9 @@ Public Class OM_TransferDetl
                         strMsgID = "E001"
                     End If
                 ElseIf strAppRet(0) = "2" Then
+                    If strLclRet(0) = "-1" Then
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
+                    End If
                     strMsgID = "P014"
                 ElseIf strAppRet(0) = "3" Then
                     strMsgID = "P007"
@@ -657,7 +670,7 @@ Public Class OM_TransferDetl
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                         If strLclRet(0) <> "-1" Then
-                            StrCommitFld = "-1"
+                            StrCommitFld = "0"
                         End If
 
                         strMsgID = "V040"
@@ -693,13 +706,12 @@ Public Class OM_TransferDetl
 
                 StrRejRet = objuna.FnReject(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
 
-                ' A "-1" from FnReject leads to P004 and a commit, provided strLclRet(0) is also
-                ' "-1". Any other result rolls back with E001 and returns the reject code in
-                ' StrRet(0).
+                ' A "-1" from FnReject leads to P004 and a commit. Any other result rolls back
+                ' with E001 and returns the reject code in StrRet(0).
                 If StrRejRet(0) = "-1" Then
                     Dim strval As String = "R"
                     Dim strval3 As String = "N"
-                    If strLclRet(0) <> "-1" Then
+                    If StrRejRet(0) <> "-1" Then
                         StrCommitFld = "0"
                     End If
 
@@ -843,7 +855,7 @@ Public Class OM_TransferDetl
                         .Item("HDU_PK_ID") = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
 
                     End With
-                    If strLclRet(0) = "0" Then
+                    If oStrRetArr(0) = "0" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                         strLclRet(0) = "1"
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -963,6 +975,11 @@ Public Class OM_TransferDetl
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                         Return strLclRet
                     End If
+                ElseIf strLclRet(0) = "0" Then
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
+                    strLclRet(0) = "1"
+                    strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                    Return strLclRet
                 End If
 
                 RetDesc = objdal.FnGetDescFldBr(strUnqID, StrBrId)
@@ -1678,7 +1695,7 @@ Public Class OM_TransferDetl
                 If CurrVal = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1)
                     nxtval = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                    Return objTDll.FnXMLToDS(CurrVal).Tables(0).Rows(0)("Value")
+                    Return objTDll.FnXMLToDS(nxtval).Tables(0).Rows(0)("Value")
                 Else
                     nxtval = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return objTDll.FnXMLToDS(nxtval).Tables(0).Rows(0)("Value")
