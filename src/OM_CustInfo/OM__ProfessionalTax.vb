@@ -177,6 +177,7 @@ Public Class OM__ProfessionalTax
             strTblName = dsRtn.Tables(0).TableName
 
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
+            objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 
             _ParentMnuId = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evScrId")
 
@@ -248,8 +249,15 @@ Public Class OM__ProfessionalTax
                 objdal.FnDelAuthRec(strUnqID, strPKID)
                 strapprove = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnAppIncTax(strUnqID, strEmpNo, strapprove)
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
-                StrRet(0) = "-1"
+                If strLclRet(0) = "-1" Then
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
+                    StrRet(0) = "-1"
+                    objtxn.FuncCommitTransaction(strUnqID)
+                Else
+                    StrRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E014", "ERROR", objTDll.FNReadResource("E014", strlang, "MSG"), "")
+                    objtxn.FuncRollbackTransaction(strUnqID)
+                End If
             End If
             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
             Return StrRet
@@ -421,8 +429,8 @@ Public Class OM__ProfessionalTax
             End If
 
             ' Reached only for "N", "G", "H" and unlisted operations, and tells the screen to
-            ' reload its checklist boxes. For any of these except "N", StrRet(0) keeps its value
-            ' from an earlier call.
+            ' reload its checklist boxes. StrRet(0) is set to "-1" for all of these.
+            StrRet(0) = "-1"
             objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTaskName", "ChkLstBoxLoad")
 
             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
@@ -988,7 +996,7 @@ Public Class OM__ProfessionalTax
                 If CurId = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     NextId = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    FnSeqNoGen = objTDll.FnXMLToDS(CurId, "").Tables(0).Rows(0).Item("Value")
+                    FnSeqNoGen = objTDll.FnXMLToDS(NextId, "").Tables(0).Rows(0).Item("Value")
                 Else
                     NextId = .GetNextValue(strUnqID, Purpose, strlocation)
                     FnSeqNoGen = objTDll.FnXMLToDS(NextId, "").Tables(0).Rows(0).Item("Value")
@@ -1202,9 +1210,11 @@ Public Class OM__ProfessionalTax
                     End If
                 Next
             Else
-                If Not ItmVal = "" Then
-                    DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString()
-                End If
+                For i = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If Not ItmVal = "" Then
+                        DSet.Tables(TblNumber).Rows(i).Item(ItmName) = ItmVal.ToString()
+                    End If
+                Next
             End If
         Catch ex As Exception
             Throw

@@ -79,4 +79,10 @@ Public Class IncomeTaxTests
         arrFetch = [Call]("OM__ProfessionalTax", "FnFetchFrmDB", Request("_professionaltax_new.xml", "evOprtnTag=M", "TBLCONTROL/TaxID=TaxID9"))
         Assert.Equal("1|V017", arrFetch(0) & "|" & MessageIDs(arrFetch(1)))
     End Sub
+
+    <Fact>
+    Public Sub CopyQueuesNothingForAnUnknownEmployee()
+        Dim arrRes() As String = [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml", "TBLCONTROL/EmpNo=R999"), "false")
+        Assert.Equal("0|0", arrRes(0) & "|" & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+    End Sub
 End Class
