@@ -543,6 +543,10 @@ Namespace CUS.OM
 
 
                         Return StrLclRet
+                    Else
+                        StrLclRet(0) = "0"
+                        StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                        Return StrLclRet
                     End If
                 ElseIf mode = "U" Then
                     StrLclRet = objuna.FnGETUnAuth(struniqueid, strPKID)
