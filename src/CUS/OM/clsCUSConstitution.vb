@@ -244,12 +244,13 @@ Namespace CUS.OM
                             End If
                         End If
                     End If
-                    If StrLclRet(0) = "-1" Then
+                    If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "PROCESS", objTDll.FNReadResource("P001", "en-US", "MSG"), "")
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                         StrLclRet(0) = "-1"
                     Else
+                        StrLclRet(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", "en-US", "MSG"), "")
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -324,7 +325,7 @@ Namespace CUS.OM
                     If StrLclRet(0) = "0" Then
                         EFlag = True
                     End If
-                    If StrLclRet(0) = "-1" Then
+                    If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -337,6 +338,7 @@ Namespace CUS.OM
 
                     If EFlag = True Then
                         objtxn.FuncRollbackTransaction(struniqueid)
+                        StrLclRet(0) = "0"
                     Else
                         objtxn.FuncCommitTransaction(struniqueid)
                         StrLclRet(0) = "-1"
@@ -344,6 +346,7 @@ Namespace CUS.OM
                     Return StrLclRet
                 ElseIf mode = "A" Then
                     strtxnflag = "Y" 'Changed on 31Aug2010 For Concurrency Control
+                    strMsgID = "E001"
                     tranmode2 = objtxn.FuncBeginTransaction(struniqueid, DAComCon.UdtTransactionLevel.ReadCommitted)
                     StrLclRet = objuna.FnApprove(struniqueid, strMnuid, strScrMnVal, StrOprBrID, strCrtdBy, strCrtdDt)
                     If Not StrLclRet(0) = "1" And Not StrLclRet(0) = "2" Then
@@ -368,8 +371,10 @@ Namespace CUS.OM
                         If StrLclRet(0) = "0" Then
                             EFlag = True
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                             strMsgID = "P003"
+                        Else
+                            StrLclRet(0) = "0"
                         End If
 
 
@@ -385,7 +390,7 @@ Namespace CUS.OM
                         strMsgID = "P008"
 
                     End If
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, IIf(strMsgID = "E001", "ERROR", "PROCESS"), objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                     If EFlag = True Then
                         objtxn.FuncRollbackTransaction(struniqueid)
                     Else
