@@ -450,8 +450,8 @@ Public Class clsCUSImages
 
                 ''======================================reject 3.0
                 strtxnflag = "Y"
-                ' The reject result only sets EFlag. StrLclRet is then overwritten by the update,
-                ' so the message below reflects only the update.
+                ' The reject result sets EFlag. StrLclRet is then overwritten by the update, so
+                ' the message below and the status reflect both through EFlag.
                 StrLclRet = objuna.FnReject(struniqueid, strmnuid, strScrMnVal, StrOprBrID)
 
                 If StrLclRet(0) = "0" Then
@@ -466,7 +466,7 @@ Public Class clsCUSImages
                     EFlag = True
 
                 End If
-                If StrLclRet(0) = "-1" Then
+                If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                     'errors are appended to the strerrmsg
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")
                     StrLclRet(1) = strerrmsg
@@ -478,9 +478,10 @@ Public Class clsCUSImages
 
                 End If
                 ' Status "-1" is forced only when the transaction commits; after a rollback the
-                ' caller gets the update's status.
+                ' caller gets "0".
                 If EFlag = True Then
                     objtxn.FuncRollbackTransaction(struniqueid)
+                    StrLclRet(0) = "0"
                 Else
 
                     objtxn.FuncCommitTransaction(struniqueid)
@@ -494,6 +495,7 @@ Public Class clsCUSImages
                 ''======================================Approve 2.0
 
                 strtxnflag = "Y"
+                strMsgID = "E001"
 
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, DAComCon.UdtTransactionLevel.ReadCommited)
 
@@ -552,9 +554,9 @@ Public Class clsCUSImages
                     strMsgID = "P008"
 
                 End If
-                ' The message is appended under the same PROCESS type for every code, including
-                ' the failure codes.
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                ' The message is appended under the PROCESS type for every code but E001, a
+                ' failed approval.
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, IIf(strMsgID = "E001", "ERROR", "PROCESS"), objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                 If EFlag = True Then
                     objtxn.FuncRollbackTransaction(struniqueid)
                 Else
