@@ -523,7 +523,7 @@ Public Class clsCUSImages
 
                     Next
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    StrLclRet = objdal.FuncCUS_sUpdImage(struniqueid, strXml, allowoverride)
+                    StrLclRet = objdal.FuncCUS_sUpdImage(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                     If StrLclRet(0) = "0" Then
                         EFlag = True
 
