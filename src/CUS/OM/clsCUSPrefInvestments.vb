@@ -729,8 +729,7 @@ Public Class clsCUSPrefInvestments
                 dsdraft = objTDll.FnXMLToDS(StrLclRet(1), "")
 
 
-                ' When no draft row is found, this branch falls through and the function returns
-                ' Nothing.
+                ' When no draft row is found, the request comes back with status "0".
                 If dsdraft.Tables(0).Rows.Count > 0 Then
 
                     ' The draft row holds the whole screen XML in its first column.
@@ -742,6 +741,10 @@ Public Class clsCUSPrefInvestments
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsdraft, strerrmsg)
 
 
+                    Return (StrLclRet)
+                Else
+                    StrLclRet(0) = "0"
+                    StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     Return (StrLclRet)
                 End If
             ElseIf strNewMode = "U" Then
