@@ -281,15 +281,14 @@ Public Class clsCUSPrefInvestments
 
                     If EFlag = True Then
                         objtxn.FuncRollbackTransaction(struniqueid)
+                        StrLclRet(0) = "0"
                     ElseIf StrLclRet(0) = "-1" Then
                         objtxn.FuncCommitTransaction(struniqueid)
                     Else
                         objtxn.FuncRollbackTransaction(struniqueid)
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                    ' This branch always returns "-1". The result of the DAL write reaches the
-                    ' caller only through the message text.
-                    StrLclRet(0) = "-1"
+                    ' This branch returns "-1" after a commit and "0" after a rollback.
                     Return (StrLclRet)
 
 
