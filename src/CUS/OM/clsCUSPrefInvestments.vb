@@ -511,8 +511,9 @@ Public Class clsCUSPrefInvestments
 
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     StrLclRet = objdal.FuncCUS_sUpdPrefInvest(struniqueid, strXml, allowoverride)
-                    ' The queue entry is deleted whatever the update returned.
-                    objuna.FnDeleteUnAuth(struniqueid, strmnuid, strScrMnVal, StrOprBrID)
+                    ' The queue entry is deleted whatever the update returned; a failed delete
+                    ' fails the approval.
+                    If objuna.FnDeleteUnAuth(struniqueid, strmnuid, strScrMnVal, StrOprBrID)(0) <> "-1" Then StrLclRet(0) = "0"
 
                     If StrLclRet(0) = "-1" Then
                         strMsgID = "P003"
