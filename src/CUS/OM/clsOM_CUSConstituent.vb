@@ -544,9 +544,13 @@ Namespace CUS.OM
                         dsdraft = objTDll.FnXMLToDS(dsdraft.Tables(0).Rows(0).Item(0))
                         ' The draft key is stamped back into the loaded XML, so a later GF or GC
                         ' call from this screen targets the same draft. When no draft row exists,
-                        ' the function returns Nothing.
+                        ' the request comes back with status "0".
                         dsdraft.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strPKID
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsdraft, strerrmsg)
+                        Return StrLclRet
+                    Else
+                        StrLclRet(0) = "0"
+                        StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                         Return StrLclRet
                     End If
                 ElseIf mode = "U" Then
