@@ -253,7 +253,7 @@ Namespace CUS.OM
                             objtxn.FuncCommitTransaction(struniqueid)
                         End If
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                        StrLclRet(0) = "-1"
+                        If EFlag = True Then StrLclRet(0) = "0" Else StrLclRet(0) = "-1"
                         Return StrLclRet
                     End If
                     '-- Modify Mode Operation
@@ -325,15 +325,16 @@ Namespace CUS.OM
                             End If
                         End If
                     End If
-                    ' The message is chosen from the status of the last step only. These messages
-                    ' are always read in en-US, unlike the draft messages, which use the user's
-                    ' language.
-                    If StrLclRet(0) = "-1" Then
+                    ' The message is chosen from the status of the last step and from EFlag. These
+                    ' messages are always read in en-US, unlike the draft messages, which use the
+                    ' user's language.
+                    If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "PROCESS", objTDll.FNReadResource("P001", "en-US", "MSG"), "")
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                         StrLclRet(0) = "-1"
                     Else
+                        StrLclRet(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", "en-US", "MSG"), "")
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -424,7 +425,7 @@ Namespace CUS.OM
                     If StrLclRet(0) = "0" Then
                         EFlag = True
                     End If
-                    If StrLclRet(0) = "-1" Then
+                    If StrLclRet(0) = "-1" AndAlso EFlag = False Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -435,9 +436,9 @@ Namespace CUS.OM
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     End If
                     If EFlag = True Then
-                        ' On commit, status "-1" is returned. On rollback, the status of the
-                        ' update step is returned as it stands.
+                        ' On commit, status "-1" is returned. On rollback, "0".
                         objtxn.FuncRollbackTransaction(struniqueid)
+                        StrLclRet(0) = "0"
                     Else
                         objtxn.FuncCommitTransaction(struniqueid)
                         StrLclRet(0) = "-1"
@@ -447,6 +448,7 @@ Namespace CUS.OM
                 ElseIf mode = "A" Then
 
                     strtxnflag = "Y"
+                    strMsgID = "E001"
 
                     tranmode2 = objtxn.FuncBeginTransaction(struniqueid, 4096)
                     ' Status "1" means the pending change must be applied and "2" means approval
@@ -481,11 +483,12 @@ Namespace CUS.OM
                         If StrLclRet(0) = "0" Then
                             EFlag = True
                         End If
-                        If StrLclRet(0) = "-1" Then
-                            ' P003 is set only when the delete returns "-1". If the delete fails,
-                            ' strMsgID is not set here.
+                        If StrLclRet(0) = "-1" AndAlso EFlag = False Then
+                            ' P003 is set only when the update and the delete return "-1". Else
+                            ' the approval fails with E001.
                             strMsgID = "P003"
-
+                        Else
+                            StrLclRet(0) = "0"
                         End If
 
                     ElseIf StrLclRet(0) = "2" Then
@@ -500,7 +503,7 @@ Namespace CUS.OM
                     ElseIf StrLclRet(0) = "5" Then
                         strMsgID = "P008"
                     End If
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, IIf(strMsgID = "E001", "ERROR", "PROCESS"), objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                     If EFlag = True Then
                         objtxn.FuncRollbackTransaction(struniqueid)
                     Else
