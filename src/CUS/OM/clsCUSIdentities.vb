@@ -472,7 +472,7 @@ Namespace CUS.OM
                             FnAssignToDS(ds, dssupd.Tables(0).Columns(i).ToString, dssupd.Tables(0).Rows(0).Item(i))
                         Next
                         objdal.ScrXmlSchema = _ScrXmlSchema
-                        StrLclRet = objdal.FuncCUS_sUpdIdentities(struniqueid, strXml, allowoverride)
+                        StrLclRet = objdal.FuncCUS_sUpdIdentities(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                         If StrLclRet(0) = "0" Then
                             EFlag = True
                         End If
