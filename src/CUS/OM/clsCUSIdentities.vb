@@ -683,8 +683,7 @@ Namespace CUS.OM
                 ElseIf mode = "G" Then
                     StrLclRet = objdraft.FnGetDraft(struniqueid, strPKID)
                     dsdraft = objTDll.FnXMLToDS(StrLclRet(1))
-                    ' When the draft store has no row, the branch falls through and the method
-                    ' returns Nothing.
+                    ' When the draft store has no row, the request comes back with status "0".
                     If dsdraft.Tables(0).Rows.Count > 0 Then
                         dsdraft = objTDll.FnXMLToDS(dsdraft.Tables(0).Rows(0).Item(0))
                         ' The draft id is written back into the loaded screen so a later GF or GC
@@ -695,6 +694,10 @@ Namespace CUS.OM
 
                         Return StrLclRet
 
+                    Else
+                        StrLclRet(0) = "0"
+                        StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                        Return StrLclRet
                     End If
 
                     '-----if mode =U
