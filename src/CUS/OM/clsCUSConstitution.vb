@@ -91,6 +91,7 @@ Namespace CUS.OM
                 passval = objTDll.FnDSToXML(ds)
                 strconn = objBbkConfig.GetCnStr()
                 tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)
+                EFlag = False
 
                 If mode = "NC" Or mode = "GC" Then
                     objBL.ScrXmlSchema = _ScrXmlSchema
