@@ -164,6 +164,7 @@ Namespace CUS.OM
 
                 ' Only the connection is opened here. Each mode below begins its own transaction.
                 tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)
+                EFlag = False
 
                 '-- New Mode Operation
                 If mode = "NC" Or mode = "GC" Then
