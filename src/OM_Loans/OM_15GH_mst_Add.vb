@@ -581,9 +581,12 @@ Public Class OM_15GH_mst_Add
                             strTxnFlg = "Y"
                         End If 'Checking for failure of deletion
 
-                        ' Only the deletion result decides P003.
-                        If ArrOut1(0) = "-1" Then
+                        ' P003 only when the archival and the deletion both held.
+                        If ArrOut1(0) = "-1" And strTxnFlg <> "Y" Then
                             strRecCrtStatus = "P003"
+                        Else
+                            ArrOut1(0) = "0"
+                            strRecCrtStatus = "E001"
                         End If
                     ElseIf ArrOut1(0) = "2" Then
                         strRecCrtStatus = "P014"
@@ -596,7 +599,7 @@ Public Class OM_15GH_mst_Add
                         strRecCrtStatus = "P008"
                     End If        'Checking if record is fetches from the unauth table or not
                     ' The message text is always read in "en-US", not in strLang.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strRecCrtStatus, "Process", objTdll.FNReadResource(strRecCrtStatus, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strRecCrtStatus, IIf(strRecCrtStatus = "E001", "ERROR", "Process"), objTdll.FNReadResource(strRecCrtStatus, "en-US", "MSG"), "")
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else
