@@ -618,8 +618,11 @@ Public Class OM_DSAgentCreation
                             strTxnFlg = "Y"
                         End If
 
-                        If StrArFetch(0) = "-1" Then
+                        If StrArFetch(0) = "-1" And strTxnFlg <> "Y" Then
                             strMsgCode = "P003"
+                        Else
+                            StrArFetch(0) = "0"
+                            strMsgCode = "E001"
                         End If
                     ElseIf StrArFetch(0) = "2" Then
                         ''****2 specifies record not available for the corresponding key 
@@ -637,7 +640,7 @@ Public Class OM_DSAgentCreation
                         strMsgCode = "P008"
                     End If
                     ' The message text is always read in en-US here, not in strLang.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "Process", objTdll.FNReadResource(strMsgCode, "en-US", "MSG"))
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, IIf(strMsgCode = "E001", "ERROR", "Process"), objTdll.FNReadResource(strMsgCode, "en-US", "MSG"))
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else
