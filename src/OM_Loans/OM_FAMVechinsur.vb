@@ -676,8 +676,11 @@ Public Class OM_FAMVechinsur
                         If arrFormFields(0) = "0" Then
                             strTxnFlg = "Y"
                         End If
-                        If arrFormFields(0) = "-1" Then
+                        If arrFormFields(0) = "-1" And strTxnFlg <> "Y" Then
                             strErrType = "P003"
+                        Else
+                            arrFormFields(0) = "0"
+                            strErrType = "E001"
                         End If
                     Else
                         If arrFormFields(0) = "2" Then 'Already deleted by some other login user
@@ -695,7 +698,7 @@ Public Class OM_FAMVechinsur
                         End If
                     End If
                     ' The message text is always read in "en-US", whatever the user's language.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strErrType, "Process", objTdll.FNReadResource(strErrType, "en-US"))
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strErrType, IIf(strErrType = "E001", "ERROR", "Process"), objTdll.FNReadResource(strErrType, "en-US"))
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else
