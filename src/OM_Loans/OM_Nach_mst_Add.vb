@@ -671,8 +671,11 @@ Public Class OM_Nach_mst_Add
                             strTxnFlg = "Y"
                         End If
 
-                        If ArrRes(0) = "-1" Then
+                        If ArrRes(0) = "-1" And strTxnFlg <> "Y" Then
                             MsgNo = "P003"
+                        Else
+                            ArrRes(0) = "0"
+                            MsgNo = "E001"
                         End If
 
                     ElseIf ArrRes(0) = "2" Then
@@ -692,7 +695,7 @@ Public Class OM_Nach_mst_Add
                     End If
 
                     ' Approval messages are always read in en-US, whatever strLang holds.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, MsgNo, "Process", objTdll.FNReadResource(MsgNo, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, MsgNo, IIf(MsgNo = "E001", "ERROR", "Process"), objTdll.FNReadResource(MsgNo, "en-US", "MSG"), "")
 
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
