@@ -540,8 +540,11 @@ Public Class OM_Servtax_mst_Add
                         If arrRtnChkBrid(0) = "0" Then strTxnFlg = "Y"
                         arrRtnChkBrid = objApprval.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If arrRtnChkBrid(0) = "0" Then strTxnFlg = "Y"
-                        If arrRtnChkBrid(0) = "-1" Then
+                        If arrRtnChkBrid(0) = "-1" And strTxnFlg <> "Y" Then
                             ProcessAppr = "P003"
+                        Else
+                            arrRtnChkBrid(0) = "0"
+                            ProcessAppr = "E001"
                         End If
                     Else
                         If arrRtnChkBrid(0) = "2" Then
@@ -556,7 +559,7 @@ Public Class OM_Servtax_mst_Add
                         End If
                     End If
                     ' The message text is always read in "en-US", whatever strLang holds.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, ProcessAppr, "Process", objTdll.FNReadResource(ProcessAppr, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, ProcessAppr, IIf(ProcessAppr = "E001", "ERROR", "Process"), objTdll.FNReadResource(ProcessAppr, "en-US", "MSG"), "")
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else
