@@ -602,7 +602,7 @@ Namespace OM_Loans
                             ' A result of "-1" from the queue delete sets the success code P003.
                             ReturnVals = objApprval.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                             If ReturnVals(0) = "0" Then strTxnFlg = "Y"
-                            If ReturnVals(0) = "-1" Then StrErrCode = "P003"
+                            If ReturnVals(0) = "-1" And strTxnFlg <> "Y" Then StrErrCode = "P003" Else ReturnVals(0) = "0" : StrErrCode = "E001"
                         ElseIf ReturnVals(0) = "2" Then
                             StrErrCode = "P014"
                             ReturnVals(0) = "-1"
@@ -614,7 +614,7 @@ Namespace OM_Loans
                             StrErrCode = "P008"
                         End If
                         ' The message text is read in "en-US", whatever the user's language is.
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrErrCode, "Process", objTdll.FNReadResource(StrErrCode, "en-US", "MSG"), "")
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrErrCode, IIf(StrErrCode = "E001", "ERROR", "Process"), objTdll.FNReadResource(StrErrCode, "en-US", "MSG"), "")
                         If strTxnFlg = "Y" Then
                             objTxn.FuncRollbackTransaction(strUnqID)
                         Else
