@@ -501,7 +501,7 @@ Public Class OM_UL_ValuerCreation_Add
                         If (arrRetVal(0) = "0") Then
                             strTxnFlg = "Y"
                         End If
-                        If (arrRetVal(0) = "-1") Then strMsgId = "P003"
+                        If (arrRetVal(0) = "-1" And strTxnFlg <> "Y") Then strMsgId = "P003" Else arrRetVal(0) = "0" : strMsgId = "E001"
                     Else
                         If (arrRetVal(0) = "2") Then
                             strMsgId = "P014"
@@ -520,7 +520,7 @@ Public Class OM_UL_ValuerCreation_Add
                             End If
                         End If
                     End If
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgId, "Process", objTdll.FNReadResource(strMsgId, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgId, IIf(strMsgId = "E001", "ERROR", "Process"), objTdll.FNReadResource(strMsgId, "en-US", "MSG"), "")
                     If (strTxnFlg = "Y") Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else
