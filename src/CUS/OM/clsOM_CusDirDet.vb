@@ -886,8 +886,11 @@ Namespace CUS.OM
                             Else
                                 objDATxn.FuncRollbackTransaction(strUnqID)
                             End If
-                            If StrLclRet(0) = "-1" Then
+                            If StrLclRet(0) = "-1" And strDelRet(0) = "-1" Then
                                 StrFlag = "P003"
+                            Else
+                                StrLclRet(0) = "0"
+                                StrFlag = "E001"
                             End If
                         ElseIf strchk(0) = "2" Then
                             StrFlag = "P014"
@@ -899,7 +902,7 @@ Namespace CUS.OM
                         ElseIf strchk(0) = "5" Then
                             StrFlag = "P007"
                         End If
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrFlag, "PROCESS", objTheDll.FNReadResource(StrFlag, "en-US", "MSG"), "")
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrFlag, IIf(StrFlag = "E001", "ERROR", "PROCESS"), objTheDll.FNReadResource(StrFlag, "en-US", "MSG"), "")
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsupd, StrErrMsg)
                     Case "R"    'Reject
                         Dim stracn As String = "R"
