@@ -630,11 +630,12 @@ Public Class OM_15GH_mst_Add
                     End If
                     'If Archival goes on fine( Value = "0")
                     'Then send the Out1 value as "P004" to display the Status message
-                    If ArrOut1(0) = "-1" Then
+                    If ArrOut1(0) = "-1" And strTxnFlg <> "Y" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang, "MSG"), "")
                         ArrOut1(1) = StrErrMsg
                         ArrOut1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
+                        ArrOut1(0) = "0"
                         ' If the value return from Archival process is > 0 i.e an
                         ' error code is returned from the Toolbox level then display
                         ' the correponding error code
