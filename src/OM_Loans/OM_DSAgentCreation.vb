@@ -672,11 +672,12 @@ Public Class OM_DSAgentCreation
                     If StrArFetch(0) = "0" Then
                         strTxnFlg = "Y"
                     End If
-                    If StrArFetch(0) = "-1" Then
+                    If StrArFetch(0) = "-1" And strTxnFlg <> "Y" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang, "MSG"))
                         StrArFetch(1) = StrErrMsg
                         StrArFetch(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
+                        StrArFetch(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"))
                         StrArFetch(1) = StrErrMsg
                         StrArFetch(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
