@@ -725,13 +725,14 @@ Public Class OM_FAMVechinsur
                         strTxnFlg = "Y"
                     End If
 
-                    ' The P004 or E001 message depends only on the result of the record update,
-                    ' not on the reject call.
-                    If arrFormFields(0) = "-1" Then
+                    ' The P004 or E001 message depends on the result of the record update and of
+                    ' the reject call.
+                    If arrFormFields(0) = "-1" And strTxnFlg <> "Y" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang))
                         arrFormFields(1) = StrErrMsg
                         arrFormFields(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
+                        arrFormFields(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang))
                         arrFormFields(1) = StrErrMsg
                         arrFormFields(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
