@@ -720,19 +720,20 @@ Public Class OM_Nach_mst_Add
                         strTxnFlg = "Y"
                     End If
 
-                    ' The message shown depends on this call alone. FnReject's result only decides
-                    ' whether the transaction is rolled back.
+                    ' The message shown depends on this call and on FnReject's result, which also
+                    ' decides whether the transaction is rolled back.
                     ArrRes = objDAL.FnSAM_sApprSerMst(strUnqID, StrMainTag, strOPRTN)
                     If ArrRes(0) = "0" Then
                         strTxnFlg = "Y"
                     End If
 
-                    ' "-1" gives P004. Any other result gives E001.
-                    If ArrRes(0) = "-1" Then
+                    ' "-1" with the reject held gives P004. Anything else gives E001.
+                    If ArrRes(0) = "-1" And strTxnFlg <> "Y" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang, "MSG"), "")
                         ArrRes(1) = StrErrMsg
                         ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
+                        ArrRes(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                         ArrRes(1) = StrErrMsg
                         ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
