@@ -585,11 +585,12 @@ Public Class OM_Servtax_mst_Add
                         arrRtnChkBrid = objDAL.FnSAM_sApprSerMstMOD(strUnqID, strQuery, strOPRTN, strMnuID)
                     End If
                     If arrRtnChkBrid(0) = "0" Then strTxnFlg = "Y"
-                    If arrRtnChkBrid(0) = "-1" Then
+                    If arrRtnChkBrid(0) = "-1" And strTxnFlg <> "Y" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang, "MSG"), "")
                         arrRtnChkBrid(1) = StrErrMsg
                         arrRtnChkBrid(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
+                        arrRtnChkBrid(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                         arrRtnChkBrid(1) = StrErrMsg
                         arrRtnChkBrid(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
