@@ -636,11 +636,12 @@ Namespace OM_Loans
                         If ReturnVals(0) = "0" Then strTxnFlg = "Y"
                         ReturnVals = objDAL.FnSAM_sUPDDSAgentDetls(strUnqID, strQry, strOPRTN)
                         If ReturnVals(0) = "0" Then strTxnFlg = "Y"
-                        If ReturnVals(0) = "-1" Then
+                        If ReturnVals(0) = "-1" And strTxnFlg <> "Y" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang, "MSG"), "")
                             ReturnVals(1) = StrErrMsg
                             ReturnVals(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                         Else
+                            ReturnVals(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                             ReturnVals(1) = StrErrMsg
                             ReturnVals(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
