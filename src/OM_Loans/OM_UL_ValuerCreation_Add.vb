@@ -547,11 +547,12 @@ Public Class OM_UL_ValuerCreation_Add
                     If (arrRetVal(0) = "0") Then
                         strTxnFlg = "Y"
                     End If
-                    If (arrRetVal(0) = "-1") Then
+                    If (arrRetVal(0) = "-1" And strTxnFlg <> "Y") Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang, "MSG"), "")
                         arrRetVal(1) = StrErrMsg
                         arrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
+                        arrRetVal(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                         arrRetVal(1) = StrErrMsg
                         arrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
