@@ -307,6 +307,11 @@ Namespace CUS.OM
                         If strPkid <> "" Then
                             strDraftRet = objDraft.FnGetDraft(strUnqID, strPkid)
                             dsnew = objTheDll.FnXMLToDS(strDraftRet(1), "")
+                            If dsnew.Tables(0).Rows.Count = 0 Then
+                                StrRet(0) = "0"
+                                StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
+                                Return StrRet
+                            End If
                             dstemp = objTheDll.FnXMLToDS(dsnew.Tables(0).Rows(0)(0), "")
                             dstemp.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strPkid
                             fntask(dstemp)
