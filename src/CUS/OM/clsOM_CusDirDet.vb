@@ -1164,6 +1164,7 @@ Namespace CUS.OM
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
                         End If
+                        StrRet(0) = StrLclRet(0)
                 End Select
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
 
