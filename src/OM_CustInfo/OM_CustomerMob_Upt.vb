@@ -543,6 +543,7 @@ Namespace OM_CustInfo
                                 stradd = objTDll.FnXMLInAttrFrmt(ds1)
                             End If
                             dsRtn.Tables("TBLCONTROL").Rows(0)("ADDRESS") = stradd
+                        End If
 
                             index = 0
                             DsGrid1 = New DataSet
@@ -583,7 +584,6 @@ Namespace OM_CustInfo
                             If StrRet(0) <> "-1" Then
                                 StrCommitFld = "0"
                             End If
-                        End If
                     End If
 
                     ' A create started from a draft (GC) deletes that draft inside the same

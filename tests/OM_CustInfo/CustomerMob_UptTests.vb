@@ -13,4 +13,9 @@ Public Class CustomerMob_UptTests
     Public Sub ChangeToADuplicateIsRefused()
         Call New Customers("OM_CustomerMob_Upt", "customermob_upt_new.xml").ChangeToADuplicateIsRefused()
     End Sub
+
+    <Fact>
+    Public Sub CustomerWithoutAddressIsChangedAtOnceOrWaitsForApproval()
+        CustomerMasterTests.CustomerWithoutAddress(New Customers("OM_CustomerMob_Upt", "customermob_upt_new.xml"), "CU11")
+    End Sub
 End Class
