@@ -2202,12 +2202,12 @@ Namespace OM_CustInfo
                             Fntask(dsRtn, , structype)
 
                         End If
-                        ' The product's charge ids are appended to ChargeId as a pipe-separated
-                        ' list with no trailing pipe. Rows C1, C2 and C3 on an empty ChargeId give
-                        ' "C1|C2|C3".
+                        ' The product's charge ids replace ChargeId as a pipe-separated list with
+                        ' no trailing pipe. Rows C1, C2 and C3 give "C1|C2|C3".
                         strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                     dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") += dsChrgTmp.Tables(0).Rows(inti)("ChargeID")
