@@ -2177,10 +2177,11 @@ Namespace OM_CustInfo
                         ' number and a non-numeric string throws InvalidCastException.
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                                 ' Joins the product's charge IDs with "|" and no trailing
-                                ' separator, so C1, C2 and C3 give "C1|C2|C3". The result is
-                                ' appended to the ChargeId already in the request.
+                                ' separator, so C1, C2 and C3 give "C1|C2|C3". The result
+                                ' replaces the ChargeId in the request.
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                     dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") += dsChrgTmp.Tables(0).Rows(inti)("ChargeID")
                                 Else
