@@ -1222,9 +1222,10 @@ Public Class OM_BrMaster
                     If strChargeID(0) = -1 Then
 
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
-                        ' Charge IDs are joined with "|" and appended to the current ChargeId,
-                        ' with no separator after the last row. Rows "C1", "C2" and "C3" on an
-                        ' empty value give "C1|C2|C3".
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
+                        ' Charge IDs are joined with "|" and replace the current ChargeId, with
+                        ' no separator after the last row. Rows "C1", "C2" and "C3" give
+                        ' "C1|C2|C3".
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                             If (dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1) Then
                                 dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") += dsChrgTmp.Tables(0).Rows(inti).Item("ChargeID")
