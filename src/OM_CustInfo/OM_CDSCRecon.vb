@@ -601,6 +601,7 @@ Namespace OM_CustInfo
                                 StrTotalAdd = objTDll.FnXMLInAttrFrmt(dsClone)
                             End If
                             dsRtn.Tables("TBLCONTROL").Rows(0)("ADDRESS") = StrTotalAdd
+                        End If
                             intNewID = 0
                             DSGeneral = New DataSet()
                             Dim StrGeneral As Object
@@ -643,7 +644,6 @@ Namespace OM_CustInfo
                             If StrRet(0) <> "-1" Then
                                 StrCommitFld = "0"
                             End If
-                        End If
                     End If
                     ' Saving from a draft deletes the draft in the same transaction, so the draft
                     ' disappears only if the save commits.
