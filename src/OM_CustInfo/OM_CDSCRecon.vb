@@ -773,9 +773,9 @@ Namespace OM_CustInfo
                             StrCommitFld = "0"
                         End If
                         dsClone = dsRtn.Copy
-                        ' Unlike the create path, there is no empty check here: the address grid
-                        ' XML must be non-empty.
+                        ' As in the create path, an empty address grid XML skips the address save.
                         strAddressXml = dsClone.Tables("TBLCONTROL").Rows(0)(0)
+                        If strAddressXml <> "" Then
                         dsAddRef = objTDll.FnXMLToDS(strAddressXml, "")
                         strAddressXml = objTDll.FnXMLInEltFrmt(dsAddRef)
                         dsAddRef = objTDll.FnXMLToDS(strAddressXml, "")
@@ -818,6 +818,7 @@ Namespace OM_CustInfo
                         If StrAddRet(0) <> "-1" Then
                             'Error while inserting in  Address master
                             StrCommitFld = "0"
+                        End If
                         End If
 
                     Else

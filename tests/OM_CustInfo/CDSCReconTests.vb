@@ -13,4 +13,9 @@ Public Class CDSCReconTests
     Public Sub ChangeToADuplicateIsRefused()
         Call New Customers("OM_CDSCRecon", "cdscrecon_new.xml").ChangeToADuplicateIsRefused()
     End Sub
+
+    <Fact>
+    Public Sub CustomerWithoutAddressIsChangedAtOnceOrWaitsForApproval()
+        CustomerMasterTests.CustomerWithoutAddress(New Customers("OM_CDSCRecon", "cdscrecon_new.xml"), "CU12")
+    End Sub
 End Class
