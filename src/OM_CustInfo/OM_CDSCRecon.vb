@@ -287,6 +287,8 @@ Namespace OM_CustInfo
 
                 strResult = "0"
                 StrCommitFld = "-1"
+                strapprove = ""
+                dsAdd = New DataSet
                 ' The same request is parsed twice. ds keeps it as received, while dsRtn is the
                 ' working copy that receives IDs, audit fields and messages. Later steps that read
                 ' ds see none of those changes.
@@ -546,10 +548,10 @@ Namespace OM_CustInfo
                             dsAddRef = objTDll.FnXMLToDS(strAddressXml, "")
                             strAddressXml = objTDll.FnXMLInEltFrmt(dsAddRef)
                             dsAddRef = objTDll.FnXMLToDS(strAddressXml, "")
-                            ' dsAdd is an instance field, and adding a second table named ITEMDET
-                            ' throws DuplicateNameException. Only one address block can therefore
-                            ' run per instance; the same holds at every other dsAdd.Tables.Add in
-                            ' this class.
+                            ' dsAdd is an instance field, renewed at the start of each save, and
+                            ' adding a second table named ITEMDET throws DuplicateNameException.
+                            ' Only one address block can therefore run per save; the same holds at
+                            ' every other dsAdd.Tables.Add in this class.
                             dsAdd.Tables.Add("ITEMDET")
                             ' One row is reused for every address. Each pass copies one source row
                             ' into row 0, serialises it, and has FnAssignAddsToDS stamp it; the
