@@ -204,6 +204,8 @@ Namespace OM_CustInfo
                 ' only if it is still "-1" at the end, so any new write step must follow the same
                 ' pattern.
                 StrCommitFld = "-1"
+                strapprove = ""
+                dsAdd = New DataSet
                 ' ds keeps the request as parsed and is never stamped. dsRtn is the working copy
                 ' that is changed and returned.
                 FnAssgnEvToStr(strXml, ColnEntVar, ds)
