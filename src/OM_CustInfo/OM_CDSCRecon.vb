@@ -1546,10 +1546,11 @@ Namespace OM_CustInfo
                                         End If
                                         If DsSel.Tables.Contains("CUS_tDependentDetl") Then
                                             ObjtblDepndent = DsSel.Tables("CUS_tDependentDetl").Copy
-                                            ' dsnew is an instance field. Tables(0) is the
-                                            ' dependent table just added only if dsnew was empty
-                                            ' beforehand. The rename to ITEMDET matches the table
-                                            ' name every grid in this class uses.
+                                            ' dsnew is an instance field, renewed here so that
+                                            ' Tables(0) is the dependent table just added. The
+                                            ' rename to ITEMDET matches the table name every grid
+                                            ' in this class uses.
+                                            dsnew = New DataSet
                                             dsnew.Tables.Add(ObjtblDepndent)
                                             dsnew.Tables(0).TableName = "ITEMDET"
                                             dsRtn.Tables("CUS_tGeneral").Rows(0)("Detail_GrdXml") = objTDll.FnXMLInAttrFrmt(dsnew)
@@ -1835,6 +1836,7 @@ Namespace OM_CustInfo
                                 End If
                                 If DsSel.Tables.Contains("CUS_tDependentDetl") Then
                                     ObjtblDepndent = DsSel.Tables("CUS_tDependentDetl").Copy
+                                    dsnew = New DataSet
                                     dsnew.Tables.Add(ObjtblDepndent)
                                     dsnew.Tables(0).TableName = "ITEMDET"
                                     dsRtn.Tables("CUS_tGeneral").Rows(0)("Detail_GrdXml") = objTDll.FnXMLInAttrFrmt(dsnew)
