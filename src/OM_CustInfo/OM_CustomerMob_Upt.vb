@@ -1568,6 +1568,7 @@ Namespace OM_CustInfo
                                         ' save path reads.
                                         If DsSel.Tables.Contains("CUS_tDependentDetl") = True Then
                                             dsfamily = DsSel.Tables("CUS_tDependentDetl").Copy
+                                            dsnew = New DataSet
                                             dsnew.Tables.Add(dsfamily)
                                             dsnew.Tables(0).TableName = "ITEMDET"
                                             dsRtn.Tables("CUS_tGeneral").Rows(0)("Detail_GrdXml") = objTDll.FnXMLInAttrFrmt(dsnew)
@@ -1873,6 +1874,7 @@ Namespace OM_CustInfo
                                 End If
                                 If DsSel.Tables.Contains("CUS_tDependentDetl") = True Then
                                     dsfamily = DsSel.Tables("CUS_tDependentDetl").Copy
+                                    dsnew = New DataSet
                                     dsnew.Tables.Add(dsfamily)
                                     dsnew.Tables(0).TableName = "ITEMDET"
                                     dsRtn.Tables("CUS_tGeneral").Rows(0)("Detail_GrdXml") = objTDll.FnXMLInAttrFrmt(dsnew)
