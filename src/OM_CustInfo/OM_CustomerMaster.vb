@@ -2637,9 +2637,9 @@ Namespace OM_CustInfo
                 With objseq
                     strCurVal = .GetCurrentValue(strUnqID, Purpose, "")
                     If strCurVal = "" Then
-                        .InitializeSeqProperties(strUnqID, Purpose, 1, 1, CShort(""), "", CStr(1), "", "", "", CInt(""), 0)
+                        .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         strNextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                        Return CStr(objTDll.FnXMLToDS(strCurVal, "").Tables(0).Rows(0).Item("Value"))
+                        Return CStr(objTDll.FnXMLToDS(strNextVal, "").Tables(0).Rows(0).Item("Value"))
                     End If
                     strNextVal = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return CStr(objTDll.FnXMLToDS(strNextVal, "").Tables(0).Rows(0).Item("Value"))
