@@ -153,13 +153,14 @@ Namespace OM_CustInfo
                 dsRtn.Tables(0).Rows(0).Item("ConstCode") = DsObj.Tables(0).Rows(0).Item("CONSTCODE")
                 dsRtn.Tables(0).Rows(0).Item("DConstCode") = DsObj.Tables(0).Rows(0).Item("CONSTNAME")
                 dsRtn.Tables("TBLCONTROL").Rows(0).Item("ConstypeHdn") = DsObj.Tables(0).Rows(0).Item("ConstType")
-                objtxn.FuncCloseConnection(strUnqID)
 
                 StrRet(0) = "-1"
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return StrRet
             Catch ex As Exception
                 Throw
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
             End Try
         End Function
 
