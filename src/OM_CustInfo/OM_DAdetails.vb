@@ -683,6 +683,8 @@ Public Class OM_DAdetails
             CtlTem = CType(dsRtn.Tables("CUS_tCusMst").Rows(0)("ConstCode"), Object)
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
             If CtlTem <> "" And ctrlname = "TXTConstCode" Then
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, CtlTem)
+                If strLclRet(1) = "" Then strLclRet(0) = "0"
                 If strLclRet(0) = "-1" Then
                     DsSel = objTDll.FnXMLToDS(strLclRet(1), "")
                     ' ConstType "Individual" maps to "I" and every other value to "O". Fntask
