@@ -775,6 +775,8 @@ Public Class OM_EmpLFC
             CntCode = dsRtn.Tables("CUS_tCusMst").Rows(0).Item("ConstCode")
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
             If (CntCode <> "" And ctrlname = "TXTConstCode") Then
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, CntCode)
+                If strLclRet(1) = "" Then strLclRet(0) = "0"
                 If strLclRet(0) = "-1" Then
                     dsConst = objTDll.FnXMLToDS(strLclRet(1), "")
                     If dsConst.Tables(0).Rows(0).Item("ConstType") = "Individual" Then
