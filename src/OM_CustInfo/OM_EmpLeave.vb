@@ -681,6 +681,8 @@ Public Class OM_EmpLeave
             Dim strConst As String
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
             If constcode <> "" And ctrlname = "TXTConstCode" Then
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, constcode)
+                If strLclRet(1) = "" Then strLclRet(0) = "0"
                 If strLclRet(0) = "-1" Then
                     dss = objTDll.FnXMLToDS(strLclRet(1))
                     If dss.Tables(0).Rows(0)("ConstType") = "Individual" Then
