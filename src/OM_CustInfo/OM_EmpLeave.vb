@@ -185,6 +185,7 @@ Public Class OM_EmpLeave
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strScrMnVal = dsRtn.Tables("SAM_tEmpLeave").Rows(0)("EmpNo") + "|" + dsRtn.Tables("SAM_tEmpLeave").Rows(0)("DEmpNo") + "|" + dsRtn.Tables("SAM_tEmpLeave").Rows(0)("BranchId") + "|" + dsRtn.Tables("SAM_tEmpLeave").Rows(0)("LeaveID")
                 strInsXml = objTDll.FnDSToXML(dsRtn)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 If _ParentMnuId <> "" Then
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, StrEmp, strUsrId, strBusnsDt, strXml)
@@ -206,6 +207,7 @@ Public Class OM_EmpLeave
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
                 strUpdXml = objTDll.FnDSToXML(dsRtn)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strLclRet = objdal.FnUpdateLVMst(strUnqID, StrEmpNo, StrBrId, StrLvID, strUpdXml)
                 If strLclRet(0) = "-1" Then
                     StrRet(0) = "-1"
