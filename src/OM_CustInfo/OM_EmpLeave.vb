@@ -263,9 +263,18 @@ Public Class OM_EmpLeave
                 End If
             ElseIf strOPRTN = "A" Then
                 strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 objdal.FnDelAuthRec(strUnqID, CInt(strPKID))
                 strAppXml = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnAppLeave(strUnqID, StrEmpNo)
+                If strLclRet(0) <> "-1" Then
+                    objtxn.FuncRollbackTransaction(strUnqID)
+                    StrRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
+                    StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
+                    Return StrRet
+                End If
+                objtxn.FuncCommitTransaction(strUnqID)
                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
                 StrRet(0) = "-1"
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

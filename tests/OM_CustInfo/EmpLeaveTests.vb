@@ -70,6 +70,13 @@ Public Class EmpLeaveTests
     End Sub
 
     <Fact>
+    Public Sub RefusedApprovalKeepsTheQueueEntry()
+        Save()
+        Dim arrRes() As String = Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tEmpLeave/EmpNo=R9")
+        Assert.Equal("0 E001 N|1", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tEmpLeave"))
+    End Sub
+
+    <Fact>
     Public Sub ApprovalApprovesTheLeaveOfItsQueueEntryOnly()
         ApprovedGrant()
         Save("SAM_tEmpLeave/LeaveID=LVID2", Taken.Replace("7.5", "3"))
