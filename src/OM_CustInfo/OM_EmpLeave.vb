@@ -494,7 +494,7 @@ Public Class OM_EmpLeave
                     ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
 
                 End If
-                If strLclRet(0) = "0" Then
+                If strRtn(0) <> "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"))
                     strLclRet(0) = "1"
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
