@@ -1018,7 +1018,7 @@ Public Class OM_EmpLeave
                 If strcurrval = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strnextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    Return objTDll.FnXMLToDS(strcurrval).Tables(0).Rows(0)("Value")
+                    Return objTDll.FnXMLToDS(strnextVal).Tables(0).Rows(0)("Value")
                 End If
                 strnextVal = .GetNextValue(strUnqID, Purpose, strlocation)
                 Return objTDll.FnXMLToDS(strnextVal).Tables(0).Rows(0)("Value")
