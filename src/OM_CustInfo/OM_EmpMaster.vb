@@ -538,6 +538,7 @@ Public Class OM_EmpMaster
                             dsAddRef = objTDll.FnXMLToDS(strArryCP)
                             strArryCP = objTDll.FnXMLInEltFrmt(dsAddRef)
                             dsAddRef = objTDll.FnXMLToDS(strArryCP)
+                            dsAdd = New DataSet
                             dsAdd.Tables.Add("ITEMDET")
                             dradd = dsAdd.Tables("ITEMDET").NewRow
                             dsAdd.Tables("ITEMDET").Rows.Add(dradd)
