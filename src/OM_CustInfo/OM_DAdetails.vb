@@ -1300,11 +1300,10 @@ Public Class OM_DAdetails
                     If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(intInd)(ItmName) = ItmVal.ToString
                 Next
             Else
-                ' For an existing column only one row is written: the row at the class field inti.
-                ' That index is whatever the last loop over inti on this instance left. The charge
-                ' loop in FnCallFrmUIEvent, for example, leaves it one past its last row. A new
-                ' column, by contrast, gets the value in every row.
-                If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
+                ' An existing column, like a new one, gets the value in every row.
+                For intInd = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(intInd)(ItmName) = ItmVal.ToString
+                Next
             End If
         Catch ex As Exception
             Throw
