@@ -1203,9 +1203,11 @@ Public Class OM_EmpLeave
                     End If
                 Next
             Else
-                If Not ItmVal = "" Then
-                    DSet.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
-                End If
+                For IntCnt = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If Not ItmVal = "" Then
+                        DSet.Tables(TblNumber).Rows(IntCnt)(ItmName) = ItmVal.ToString
+                    End If
+                Next
             End If
         Catch ex As Exception
             Throw
