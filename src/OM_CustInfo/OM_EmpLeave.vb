@@ -92,15 +92,21 @@ Public Class OM_EmpLeave
         Dim dss As New DataSet
         tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
 
-        strLclRet = objdal.FnCalLvDays(strUnqID, StrEmpno, StrLvtype, StrDate)
-        objtxn.FuncCloseConnection(strUnqID)
+        Try
+            strLclRet = objdal.FnCalLvDays(strUnqID, StrEmpno, StrLvtype, StrDate)
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
+        End Try
         Return strLclRet
     End Function
     Public Function FnLvCheck(ByVal StrEmpno As String, ByVal StrLvtype As String, ByVal StrDate As String) As String()
         Dim dss As New DataSet
         tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
-        strLclRet = objdal.FnChkCLLeave(strUnqID, StrEmpno, StrLvtype, StrDate)
-        objtxn.FuncCloseConnection(strUnqID)
+        Try
+            strLclRet = objdal.FnChkCLLeave(strUnqID, StrEmpno, StrLvtype, StrDate)
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
+        End Try
         Return strLclRet
     End Function
     Public Property ParentScrId() As String 'Added On 230609
