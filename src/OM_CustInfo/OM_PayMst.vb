@@ -1495,6 +1495,8 @@ Public Class OM_PayMst
 
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strConn)
             If strConstypeCode <> "" And ctrlname = "TXTConstCode" Then
+                StrRetLcl(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strConstypeCode)
+                If StrRetLcl(1) = "" Then StrRetLcl(0) = "0"
                 If StrRetLcl(0) = "-1" Then
                     dsConstDet = objTDll.FnXMLToDS(StrRetLcl(1), "")
 

@@ -62,4 +62,10 @@ Public Class PayMstTests
         arrRes = Save("TBLCONTROL/EmpNo=R9")
         Assert.Equal("Record created and sent for approval", Field(arrRes(1), "ERRMSG//MSGVALUE"))
     End Sub
+
+    <Fact>
+    Public Sub UnknownConstitutionIsRefusedOnItsEvent()
+        Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("paymst_new.xml", "CUS_tCusMst/ConstCode=XX"), "TXTConstCode", "onchange")
+        Assert.Equal("0 V002", arrRes(0) & " " & MessageIDs(arrRes(1)))
+    End Sub
 End Class
