@@ -197,12 +197,15 @@ Public Class OM_PayMst
                 ' The unauth queue stores the base-class dataset ds, while FnInsPayMst below
                 ' receives dsRtn.
                 strXml = objTDll.FnDSToXML(ds)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
+                strtxnflag = "Y"
                 If _ParentMnuId <> "" Then
                     ' A queue entry is inserted only when the fetch returns "0", so an existing
                     ' pending entry for the same key is not queued twice.
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, strOprBrID)
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, strOprBrID, strSignSubID, strCrtdBy, strCrtdDtTime, strXml)
+                        If Ret(0) <> "-1" Then StrCommitFld = "0"
                     End If
                 End If
 
@@ -210,21 +213,25 @@ Public Class OM_PayMst
                 strLclRet = objdal.FnInsPayMst(strUnqID, strBrID, strCusID, strXml)
 
 
-                ' "-1" from the DAL means the insert succeeded: message P020 and commit. Otherwise
-                ' P006 and rollback.
-                If strLclRet(0) = "-1" Then
+                ' "-1" from the DAL and the queue means the insert succeeded: message P020 and
+                ' commit. Otherwise E001 and rollback.
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     strRet(0) = "-1"
                     strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P020", "Process", objTDll.FNReadResource("P020", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
+                    strtxnflag = "N"
                 Else
-                    strRet(0) = "-1"
-                    strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
+                    strRet(0) = "0"
+                    strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
+                    strtxnflag = "N"
                 End If
                 strRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strErrMsg)
                 Return strRet
             ElseIf strOPRTN = "MC" Then
                 strXml = objTDll.FnDSToXML(dsRtn)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
+                strtxnflag = "Y"
                 strLclRet = objdal.FnInsPayMst(strUnqID, strBrID, strCusID, strXml)
 
                 ' MC uses the same insert call as NC/GC. Only the message ID differs.
@@ -232,10 +239,12 @@ Public Class OM_PayMst
                     strRet(0) = "-1"
                     strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
+                    strtxnflag = "N"
                 Else
-                    strRet(0) = "-1"
-                    strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
+                    strRet(0) = "0"
+                    strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
+                    strtxnflag = "N"
                 End If
                 strRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strErrMsg)
                 Return strRet

@@ -60,7 +60,7 @@ Public Class PayMstTests
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("paymst_new.xml", "evOprtnTag=M", "TBLCONTROL/BranchId=02"))
         Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
         arrRes = Save("TBLCONTROL/EmpNo=R9")
-        Assert.Equal("Record created and sent for approval", Field(arrRes(1), "ERRMSG//MSGVALUE"))
+        Assert.Equal("0 E001 0", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT COUNT(*) FROM TT_tUnAuth WHERE KeyVal LIKE 'R9|%'"))
     End Sub
 
     <Fact>
