@@ -302,17 +302,13 @@ Public Class OM_PayMst
                 ' The key of the authorised record is taken from the base-class ds here, not from
                 ' dsRtn.
                 strPKID = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
+                strtxnflag = "Y"
                 objdal.FnDelAuthRec(strUnqID, CInt(strPKID))
 
                 strXml = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnAppPayMst(strUnqID, strBrID, strCusID, strXml)
-                ' The P003 text is read for "en-US", not for the user's language.
-                strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
 
-                ' FnDelAuthRec and FnAppPayMst above run before this transaction is begun.
-                ' Everything from FnApprove onward runs inside it.
-                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
-                strtxnflag = "Y"
                 ' FnApprove's status in element 0 selects the branch. "1" means approve and apply,
                 ' "2" the approved entry was rejected, "3" stop with P007, "4" check child
                 ' records, and "5" already approved.
@@ -560,7 +556,11 @@ Public Class OM_PayMst
                     End If
                     'If the return Result is 2 means Approved one is Rejected
                 ElseIf strAppRet(0) = "2" Then
-                    ' No database step runs for this status, so the commit flag stays "-1".
+                    ' No database step runs for this status, so the commit flag stays "-1", and
+                    ' P003 tells that FnAppPayMst approved the pay master.
+                    If strLclRet(0) = "-1" Then
+                        strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
+                    End If
                     strMsgID = "P014"
                     'Checkprinting
                 ElseIf strAppRet(0) = "3" Then
