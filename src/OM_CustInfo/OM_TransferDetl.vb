@@ -590,6 +590,7 @@ Public Class OM_TransferDetl
                             dsAddRef = objTDll.FnXMLToDS(strval1)
                             strval1 = objTDll.FnXMLInEltFrmt(dsAddRef)
                             dsAddRef = objTDll.FnXMLToDS(strval1)
+                            dsAdd = New DataSet
                             dsAdd.Tables.Add("ITEMDET")
                             dradd = dsAdd.Tables("ITEMDET").NewRow
                             dsAdd.Tables("ITEMDET").Rows.Add(dradd)
