@@ -506,6 +506,7 @@ Namespace OM_CustInfo
                                 ' ITEMDET holds exactly one row. Each source row below is copied
                                 ' into that same row in turn, serialised, and wrapped, so one
                                 ' address fragment is produced per source row.
+                                dsAdd = New DataSet
                                 dsAdd.Tables.Add("ITEMDET")
                                 dradd = dsAdd.Tables("ITEMDET").NewRow()
                                 dsAdd.Tables("ITEMDET").Rows.Add(dradd)
