@@ -467,6 +467,7 @@ Namespace OM_CustInfo
                                 dsAddRef = objTDll.FnXMLToDS(Remarks, "")
 
 
+                                dsAdd = New DataSet
                                 dsAdd.Tables.Add("ITEMDET")
                                 dradd = dsAdd.Tables("ITEMDET").NewRow
                                 dsAdd.Tables("ITEMDET").Rows.Add(dradd)
