@@ -1909,10 +1909,9 @@ Public Class OM_TransferDetl
                     If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(intRowIdx)(ItmName) = ItmVal.ToString
                 Next
             Else
-                ' When the column already exists, only the row indexed by the class field inti is
-                ' written, not every row. An empty ItmVal is never written, so passing "" only
-                ' makes sure the column exists.
-                If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
+                ' When the column already exists, only row 0 is written, not every row. An empty
+                ' ItmVal is never written, so passing "" only makes sure the column exists.
+                If Not ItmVal = "" Then DSet.Tables(TblNumber).Rows(0)(ItmName) = ItmVal.ToString
             End If
 
         Catch ex As Exception
