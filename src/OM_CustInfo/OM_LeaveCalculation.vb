@@ -1703,7 +1703,7 @@ RFRSH:
                 Else
 
                     If Not ItmVal = "" Then
-                        DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString
+                        DSet.Tables(TblNumber).Rows(0).Item(ItmName) = ItmVal.ToString
                     End If
 
                 End If
