@@ -1660,12 +1660,10 @@ Namespace OM_CustInfo
                         End If
                     Next
                 Else
-                    ' When the column already exists, only the row at index inti is written. inti
-                    ' is a class-level counter that the charge loop in FnCallFrmUIEvent also uses;
-                    ' at its default of 0 that is the first row. An empty ItmVal never overwrites
-                    ' anything on either path.
+                    ' When the column already exists, only the first row is written. An empty
+                    ' ItmVal never overwrites anything on either path.
                     If Not (ItmVal = "") Then
-                        DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString
+                        DSet.Tables(TblNumber).Rows(0).Item(ItmName) = ItmVal.ToString
                     End If
                 End If
             Catch ex As Exception
