@@ -861,6 +861,7 @@ Namespace OM_CustInfo
                 ' Other operation tags only set the task name ChkLstBoxLoad and return the screen
                 ' XML.
                 objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTaskName", "ChkLstBoxLoad")
+                StrRet(0) = ""
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return StrRet
             Catch
