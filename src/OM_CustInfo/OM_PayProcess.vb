@@ -839,6 +839,7 @@ Namespace OM_CustInfo
                 ' collection carries it.
                 objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTaskName", "ChkLstBoxLoad")
 
+                StrRet(0) = ""
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return StrRet
             Catch
