@@ -841,6 +841,7 @@ Namespace OM_CustInfo
 ' set to ChkLstBoxLoad in the returned envelope.
 RFRSH:
                 objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTaskName", "ChkLstBoxLoad")
+                StrRet(0) = ""
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return StrRet
 
