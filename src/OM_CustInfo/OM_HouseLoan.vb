@@ -238,6 +238,7 @@ Public Class OM_HouseLoan
             StrOprBrId = "1"
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, CType(4096, UdtTransactionLevel))
                 strXml = objTDll.FnDSToXML(ds)
                 If _ParentMnuId <> "" Then
                     ' An unauthorised entry is inserted only when the lookup for the same menu and
