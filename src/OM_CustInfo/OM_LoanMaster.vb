@@ -315,6 +315,8 @@ Public Class OM_LoanMaster
                     strtxnflag = "N"
                 End If
             ElseIf strOPRTN = "A" Then
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.SERIALIZABLE)
+                strtxnflag = "Y"
                 strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                 ' The record under HDU_PK_ID is removed before FnAppLoanMst runs.
                 objdal.FnDelAuthRec(strUnqID, strPKID)
