@@ -413,7 +413,7 @@ Public Class OM__ProfessionalTax
                     drowHDU = Nothing
 
                 End If
-                If strLclRet(0) = "0" Then
+                If strRtn(0) <> "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V017", "VALIDATION", objTDll.FNReadResource("V017", strlang, "MSG"), "")
                     strLclRet(0) = "1"
                     strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
