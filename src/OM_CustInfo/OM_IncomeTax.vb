@@ -1174,8 +1174,8 @@ Public Class OM_IncomeTax
 
     End Function
     ''' <summary>
-    ''' A new column gets the value in every row. For an existing column, only the row at the class
-    ''' field inti is written. An empty value writes nothing, so a new column stays DBNull.
+    ''' The value goes into every row, of a new or an existing column. An empty value writes
+    ''' nothing, so a new column stays DBNull.
     ''' </summary>
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String, Optional ByVal TblNumber As String = "0")
         Dim intcount As Integer
@@ -1188,9 +1188,11 @@ Public Class OM_IncomeTax
                     End If
                 Next
             Else
-                If Not ItmVal = "" Then
-                    DSet.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
-                End If
+                For intcount = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If Not ItmVal = "" Then
+                        DSet.Tables(TblNumber).Rows(intcount)(ItmName) = ItmVal.ToString
+                    End If
+                Next
             End If
         Catch ex As Exception
             Throw
