@@ -1693,12 +1693,12 @@ L:
                     End If
                 Next
             Else
-                ' An existing column is written only at row inti, the class-level field that the
-                ' charge loop in FnCallFrmUIEvent also uses as its counter. It stays 0 until that
-                ' loop runs.
-                If ItmVal <> "" Then
-                    DSet.Tables(TblNumber).Rows(inti)(ItmName) = ItmVal.ToString
-                End If
+                ' An existing column is written in every row too.
+                For i = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If ItmVal <> "" Then
+                        DSet.Tables(TblNumber).Rows(i)(ItmName) = ItmVal.ToString
+                    End If
+                Next
             End If
         Catch ex As Exception
             Throw
