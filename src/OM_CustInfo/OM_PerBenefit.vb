@@ -1340,9 +1340,11 @@ Public Class OM_PerBenefit
                     End If
                 Next
             Else
-                If ItmVal <> "" Then
-                    DSet.Tables(TblNumber).Rows(inti).Item(ItmName) = ItmVal.ToString
-                End If
+                For intCol = 0 To DSet.Tables(TblNumber).Rows.Count - 1
+                    If ItmVal <> "" Then
+                        DSet.Tables(TblNumber).Rows(intCol).Item(ItmName) = ItmVal.ToString
+                    End If
+                Next
             End If
         Catch
             Throw
