@@ -460,6 +460,7 @@ Public Class OM_LoanMaster
                             ' ITEMDET keeps a single row that each address row overwrites. Columns
                             ' are added on the first pass only, so every address row must have the
                             ' same columns as the first.
+                            dsAdd = New DataSet
                             dsAdd.Tables.Add("ITEMDET")
                             dradd = dsAdd.Tables("ITEMDET").NewRow
                             dsAdd.Tables("ITEMDET").Rows.Add(dradd)
