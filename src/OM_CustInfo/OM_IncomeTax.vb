@@ -396,6 +396,7 @@ Public Class OM_IncomeTax
             End If
             ' Only the N, G and H paths and unmatched tags reach here; M, V and U return above.
             objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evTaskName", "ChkLstBoxLoad")
+            StrRet(0) = "-1"
             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
             Return StrRet
         Catch ex As Exception
