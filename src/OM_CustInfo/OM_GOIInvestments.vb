@@ -812,10 +812,10 @@ Public Class OM_GOIInvestments
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
-                            ' The charge ids are appended to the existing ChargeId value, joined
-                            ' by "|" with none after the last. Example: rows C1, C2 and C3 give
-                            ' "C1|C2|C3".
+                            ' The charge ids replace the ChargeId value, joined by "|" with none
+                            ' after the last. Example: rows C1, C2 and C3 give "C1|C2|C3".
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                 dradd = dsRtn.Tables("CUS_tAcctCharges").Rows(0)
                                 dradd("ChargeId") += dsChrgTmp.Tables(0).Rows(inti)("ChargeID")
