@@ -550,13 +550,14 @@ Public Class OM_DivPayLdgr
                                     ' previous pending first. For example, TxnAmt 60 against
                                     ' PrevPendingAmt 100 and CurrPendingAmt 80 leaves 40 and 80.
                                     ' An amount above the previous pending sets that figure to
-                                    ' zero.
+                                    ' zero and the rest goes to the current pending.
                                     CurrAmount = Math.Round(CDbl(DView.Table.DefaultView(introw).Item("TxnAmt")), 2)
                                     ds.Tables("ApprRec").Rows(IntSlNo).Item("OptnAmt") = Math.Round(CDbl(DView.Table.DefaultView(introw).Item("TxnAmt")), 2)
                                     If CurrAmount <= ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt") Then
                                         ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt") = Math.Round(CDbl(ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt")), 2) - CurrAmount
                                         CurrAmount = 0
                                     Else
+                                        CurrAmount = Math.Round(CurrAmount - CDbl(ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt")), 2)
                                         ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt") = 0
                                     End If
                                     If CurrAmount <= ds.Tables("ApprRec").Rows(IntSlNo).Item("CurrPendingAmt") Then
@@ -606,6 +607,7 @@ Public Class OM_DivPayLdgr
                                     ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt") = Math.Round(CDbl(ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt")), 2) - CurrAmount
                                     CurrAmount = 0
                                 Else
+                                    CurrAmount = Math.Round(CurrAmount - CDbl(ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt")), 2)
                                     ds.Tables("ApprRec").Rows(IntSlNo).Item("PrevPendingAmt") = 0
                                 End If
                                 If CurrAmount <= ds.Tables("ApprRec").Rows(IntSlNo).Item("CurrPendingAmt") Then
