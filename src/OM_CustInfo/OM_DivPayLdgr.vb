@@ -1090,9 +1090,8 @@ Public Class OM_DivPayLdgr
                         End If
                     End If
 
-                    ' These lookups run whether or not the appropriation step succeeded, and the
-                    ' status is set to "-1" after them in both cases. A message added above stays
-                    ' in StrErrMsg.
+                    ' These lookups run whether or not the appropriation step succeeded; a status
+                    ' "0" it set stays after them, with its message in StrErrMsg.
                     strres = objDalTxn.Fn_CUS_sGetShrAmt(strUniqueID, dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("BRSPrdId"), strBusnDt)
                     dsMain = objTdll.FnXMLToDS(strres(1))
 
@@ -1110,7 +1109,7 @@ Public Class OM_DivPayLdgr
                     dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("NoOfShr") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("NoOfShr"), "Int32") = "0", 0, dsDiv.Tables(0).Rows(0).Item("NoOfShr"))
                     dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("DistFrom") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("Rate"), "Int32") = "0", 0, dsDiv.Tables(0).Rows(0).Item("Rate"))
                     dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("DistTo") = IIf(FnChkDBNull(dsDiv.Tables(0).Rows(0).Item("DivAmt"), "Int32") = "0", 0, dsDiv.Tables(0).Rows(0).Item("DivAmt"))
-                    StrRtn(0) = "-1"
+                    If StrRtn(0) <> "0" Then StrRtn(0) = "-1"
 
                 Else
                     StrRtn(0) = "0"
