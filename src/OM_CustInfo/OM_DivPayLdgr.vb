@@ -2231,8 +2231,13 @@ Public Class OM_DivPayLdgr
                                 dsCus.Tables("INT_tInstLdgrHdr").Rows(0).Item("CyID") = strCyID
                                 dsCus.Tables("TBLCONTROL").Rows(0).Item("HdrCnt") = IntCont
                                 ' In U mode BOXML is replaced by the grid XML of the stored group.
-                                dsCus.Tables("TBLCONTROL").Rows(0).Item("BOXML") = FnGetTxnDetForEdit()
-                                strRes(0) = "-1"
+                                Dim strRetValTxn As String = FnGetTxnDetForEdit()
+                                If strRetValTxn <> "" And strRetValTxn <> "0" And strRetValTxn <> "2" And strRetValTxn <> "3" Then
+                                    dsCus.Tables("TBLCONTROL").Rows(0).Item("BOXML") = strRetValTxn
+                                    strRes(0) = "-1"
+                                Else
+                                    strRes(0) = "0"
+                                End If
 
                                 Dim strTRSRes() As String
                                 ReDim strTRSRes(2)
