@@ -1058,9 +1058,10 @@ Namespace OM_CustInfo
 
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
-                                ' Joins the product's charge ids with "|" after whatever ChargeId
-                                ' already holds; for example, rows C1, C2 and C3 append
+                                ' Joins the product's charge ids with "|" in place of what
+                                ' ChargeId held; for example, rows C1, C2 and C3 give
                                 ' "C1|C2|C3". The single-row test gives the same result as the
                                 ' last-row test.
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
