@@ -956,8 +956,9 @@ Namespace OM_CustInfo
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
                             ' Charge ids are joined with "|", with no trailing separator, and
-                            ' appended to the existing ChargeId text instead of replacing it. Rows
-                            ' C1, C2 and C3 on a ChargeId of "" give "C1|C2|C3".
+                            ' replace the existing ChargeId text. Rows C1, C2 and C3 give
+                            ' "C1|C2|C3".
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                     dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") + dsChrgTmp.Tables(0).Rows(inti).Item("ChargeID")
