@@ -1286,7 +1286,7 @@ Public Class OM_AMCMaster
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strLcSeqNo = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
 
-                    FnSeqNoGen = objTDll.FnXMLToDS(strXmlFrmDB, "").Tables(0).Rows(0).Item("Value")
+                    FnSeqNoGen = objTDll.FnXMLToDS(strLcSeqNo, "").Tables(0).Rows(0).Item("Value")
                     Exit Function
                 End If
                 ' For an existing sequence, the next value is taken with strlocation as the third
