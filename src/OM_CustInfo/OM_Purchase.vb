@@ -1138,7 +1138,7 @@ Namespace OM_CustInfo
                     If strCurVal = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         strNextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                        Return objTDll.FnXMLToDS(strCurVal, "").Tables(0).Rows(0)("Value")
+                        Return objTDll.FnXMLToDS(strNextVal, "").Tables(0).Rows(0)("Value")
                     End If
                     strNextVal = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return objTDll.FnXMLToDS(strNextVal, "").Tables(0).Rows(0)("Value")
