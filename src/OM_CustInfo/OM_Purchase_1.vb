@@ -957,7 +957,7 @@ Namespace OM_CustInfo
                     If strOutval = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, , , , "", 0)
                         strInput = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                        Return objTDll.FnXMLToDS(strOutval).Tables(0).Rows(0)("Value")
+                        Return objTDll.FnXMLToDS(strInput).Tables(0).Rows(0)("Value")
                     End If
 
                     strInput = .GetNextValue(strUnqID, Purpose, strlocation)
