@@ -958,7 +958,7 @@ Public Class OM_BranchDetl
                 If strCurVal = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     strNextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    Return CStr(objTDll.FnXMLToDS(strCurVal, "").Tables(0).Rows(0)("Value"))
+                    Return CStr(objTDll.FnXMLToDS(strNextVal, "").Tables(0).Rows(0)("Value"))
                 End If
                 ' After setup, the next value is fetched per strlocation, and prefix and suffix
                 ' are not passed.
