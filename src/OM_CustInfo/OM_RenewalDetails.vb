@@ -1256,7 +1256,7 @@ Namespace OM_CustInfo
                     If strChkExist = "" Then
                         .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                         strNewValue = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx)
-                        Return objTDll.FnXMLToDS(strChkExist, "").Tables(0).Rows(0).Item("Value")
+                        Return objTDll.FnXMLToDS(strNewValue, "").Tables(0).Rows(0).Item("Value")
                     End If
                     strNewValue = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return objTDll.FnXMLToDS(strNewValue, "").Tables(0).Rows(0).Item("Value")
