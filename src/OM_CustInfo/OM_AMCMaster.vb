@@ -988,6 +988,8 @@ Public Class OM_AMCMaster
 
         Catch ex As Exception
             Throw
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 #End Region
