@@ -544,6 +544,8 @@ Public Class OM_AMCRENEWAL
             Return StrRtn
         Catch
             Throw
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
     Private Function FnAssignDescrFlds(ByVal ds As DataSet)
