@@ -762,6 +762,8 @@ Public Class OM_Asset
 
         Catch ex As Exception
             Throw
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
         End Try
 
     End Function
