@@ -795,6 +795,8 @@ Namespace OM_CustInfo
             Catch
                 Throw
 
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
             End Try
 
         End Function
