@@ -593,6 +593,8 @@ Namespace OM_CustInfo
             Catch Ex As Exception
                 Throw
 
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
             End Try
         End Function
 #End Region
