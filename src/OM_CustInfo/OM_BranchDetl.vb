@@ -633,6 +633,8 @@ Public Class OM_BranchDetl
             Return strDelRet
         Catch
             Throw
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 
