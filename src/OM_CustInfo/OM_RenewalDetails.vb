@@ -766,6 +766,8 @@ Namespace OM_CustInfo
                 Return StrRet
             Catch
                 Throw
+            Finally
+                objtxn.FuncCloseConnection(strUnqID)
             End Try
         End Function
 #End Region
