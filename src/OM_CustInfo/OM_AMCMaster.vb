@@ -551,6 +551,7 @@ Public Class OM_AMCMaster
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
             Return strLclRet
         Catch ex As Exception
+            StrCommitFld = "0"
             Throw
         Finally
             ' The Finally runs on every exit, including the early returns and the branches that
