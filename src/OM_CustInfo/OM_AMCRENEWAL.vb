@@ -283,6 +283,7 @@ Public Class OM_AMCRENEWAL
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
             Return strLclRet
         Catch ex As Exception
+            StrCommitFld = "0"
             Throw
         Finally
             If StrCommitFld = "-1" Then
