@@ -382,11 +382,12 @@ Public Class OM_Asset
             Return strLclRet
 
         Catch ex As Exception
+            StrCommitFld = "0"
             Throw
         Finally
-            ' StrCommitFld starts at -1 and only the NC/GC branch can set it to 0. For every other
-            ' operation this block calls commit again after the branch's own commit or rollback,
-            ' then always closes the connection.
+            ' StrCommitFld starts at -1 and only the NC/GC branch or an exception sets it to 0. For
+            ' every other operation this block calls commit again after the branch's own commit or
+            ' rollback, then always closes the connection.
             If StrCommitFld = "-1" Then
                 objtxn.FuncCommitTransaction(strUnqID)
             Else
