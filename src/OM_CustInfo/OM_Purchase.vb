@@ -468,6 +468,7 @@ Namespace OM_CustInfo
                 Return strLclRet
 
             Catch ex As Exception
+                StrCommitFld = "0"
                 Throw
 
             Finally
