@@ -312,6 +312,7 @@ Namespace OM_CustInfo
                 strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return strLclRet
             Catch ex As Exception
+                StrCommitFld = "0"
                 Throw
             Finally
                 If StrCommitFld = "-1" Then
