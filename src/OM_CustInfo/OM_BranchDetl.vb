@@ -317,6 +317,7 @@ Public Class OM_BranchDetl
             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
             Return strLclRet
         Catch ex As Exception
+            StrCommitFld = "0"
             Throw
         Finally
             ' Commit or rollback here depends only on StrCommitFld, which is set to "-1" on entry.
