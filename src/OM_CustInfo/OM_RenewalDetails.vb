@@ -441,6 +441,7 @@ Namespace OM_CustInfo
                 Return strLclRet
 
             Catch Exp As Exception
+                StrCommitFld = "0"
                 Throw
             Finally
                 ' This runs on every exit, including the Return in the reject branch and a
