@@ -1094,10 +1094,11 @@ Namespace OM_CustInfo
                         strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
 
-                            ' Charge IDs are joined with "|" and appended to whatever ChargeId
-                            ' already holds. Example: rows C1, C2 and C3 add "C1|C2|C3"; a single
-                            ' row adds "C1".
+                            ' Charge IDs are joined with "|" and replace whatever ChargeId
+                            ' already holds. Example: rows C1, C2 and C3 give "C1|C2|C3"; a single
+                            ' row gives "C1".
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                                 If (dsChrgTmp.Tables(0).Rows.Count - 1 = inti) Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                     dra = dsRtn.Tables("CUS_tAcctCharges").Rows(0)
