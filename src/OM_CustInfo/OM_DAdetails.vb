@@ -764,11 +764,12 @@ Public Class OM_DAdetails
 
                     If (strChargeID(0) = -1) Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
 
                             ' Charge IDs are joined with "|" with no trailing separator and
-                            ' appended to whatever ChargeId already holds. Example: rows C1, C2,
-                            ' C3 add "C1|C2|C3".
+                            ' replace whatever ChargeId already holds. Example: rows C1, C2,
+                            ' C3 give "C1|C2|C3".
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                 dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") += dsChrgTmp.Tables(0).Rows(inti)("ChargeID")
                             Else
