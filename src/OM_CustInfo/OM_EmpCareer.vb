@@ -937,9 +937,10 @@ Public Class OM_EmpCareer
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If CType(strChargeID(0), Double) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
-                        ' Appends the product's charge IDs to the current ChargeId, separated by
-                        ' "|", with none after the last. Rows C1, C2 and C3 add "C1|C2|C3"; with
-                        ' no rows nothing is added.
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
+                        ' Replaces the current ChargeId with the product's charge IDs, separated by
+                        ' "|", with none after the last. Rows C1, C2 and C3 give "C1|C2|C3"; with
+                        ' no rows it is left empty.
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                 dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") += dsChrgTmp.Tables(0).Rows(inti).Item("ChargeID")
