@@ -982,11 +982,12 @@ Namespace OM_CustInfo
                             End If
                             Call Fntask(dsRtn, , strIndiCode)
                         End If
-                        ' Charge IDs are appended to the existing ChargeId value with "|" between
-                        ' them and no trailing "|". For example, rows C1, C2 and C3 append
-                        ' "C1|C2|C3", and a single row appends "C1".
+                        ' Charge IDs replace the existing ChargeId value with "|" between
+                        ' them and no trailing "|". For example, rows C1, C2 and C3 give
+                        ' "C1|C2|C3", and a single row gives "C1".
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
 
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
