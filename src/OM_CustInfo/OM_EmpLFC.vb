@@ -843,7 +843,8 @@ Public Class OM_EmpLFC
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 = True Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
-                        ' Charge ids are appended to the existing ChargeId with "|" between them
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
+                        ' Charge ids replace the existing ChargeId with "|" between them
                         ' and none after the last. C1, C2 and C3 give "C1|C2|C3".
                         For inti = 0 To (dsChrgTmp.Tables(0).Rows.Count - 1)
                             If (dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1) Then
