@@ -757,6 +757,7 @@ Public Class OM_EmpLeave
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                 drChrg = dsRtn.Tables("CUS_tAcctCharges").Rows(0)
