@@ -1305,9 +1305,10 @@ Public Class OM_EmpMaster
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
-                        ' The charge ids are joined with "|" and appended to the value already in
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
+                        ' The charge ids are joined with "|" and replace the value already in
                         ' the cell. Ids C1, C2 and C3 on an empty cell give "C1|C2|C3". An
-                        ' existing value "X" would give "XC1|C2|C3".
+                        ' existing value "X" would also give "C1|C2|C3".
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                 dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") += dsChrgTmp.Tables(0).Rows(inti)("ChargeID")
