@@ -662,8 +662,9 @@ Public Class OM_IncomeTax
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
-                        ' Charge IDs are appended to whatever ChargeId already holds, with "|"
-                        ' after every ID except the last; for example rows "C1", "C2" and "C3" add
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
+                        ' Charge IDs replace whatever ChargeId already holds, with "|"
+                        ' after every ID except the last; for example rows "C1", "C2" and "C3" give
                         ' "C1|C2|C3".
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
