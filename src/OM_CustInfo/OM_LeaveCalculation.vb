@@ -1161,8 +1161,9 @@ RFRSH:
                         ' throws InvalidCastException.
                         If CDbl(strChargeID(0)) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
                             ' Charge ids are joined with "|" and no separator follows the last
-                            ' one, so rows C1, C2 and C3 add "C1|C2|C3". The result is appended to
+                            ' one, so rows C1, C2 and C3 give "C1|C2|C3". The result replaces
                             ' whatever ChargeId already holds.
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
