@@ -1145,12 +1145,13 @@ L:
 
                         Call Fntask(dsRtn, "", ConstType)
                     End If
-                    ' Charge ids for the product are joined by "|" and appended to what ChargeId
-                    ' already held: rows C1, C2 and C3 add "C1|C2|C3", and a single row adds no
+                    ' Charge ids for the product are joined by "|" and replace what ChargeId
+                    ' already held: rows C1, C2 and C3 give "C1|C2|C3", and a single row adds no
                     ' separator.
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                         ' The loop counter is the class field inti, which FnAssignToDS also reads
                         ' as its row index.
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
