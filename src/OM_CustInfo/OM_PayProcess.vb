@@ -1163,10 +1163,11 @@ Namespace OM_CustInfo
                         If CType(strChargeID(0), Double) = -1 Then
 
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
 
-                            ' Charge IDs are joined with "|" and appended to any existing
-                            ' ChargeId. Example: C1, C2 and C3 append "C1|C2|C3", while a single
-                            ' row appends just its ID.
+                            ' Charge IDs are joined with "|" and replace any existing
+                            ' ChargeId. Example: C1, C2 and C3 give "C1|C2|C3", while a single
+                            ' row gives just its ID.
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
 
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
