@@ -842,10 +842,11 @@ Public Class OM_PerBenefit
 
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
 
                         ' Appends each ChargeID to the first CUS_tAcctCharges row with "|" between
                         ' values. For example, IDs "C1", "C2" and "C3" on a cell holding "" give
-                        ' "C1|C2|C3". Because += appends, IDs already in the cell stay in front.
+                        ' "C1|C2|C3". The cell is cleared first, so IDs already in it are replaced.
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                 DRW = dsRtn.Tables("CUS_tAcctCharges").Rows(0)
