@@ -906,8 +906,9 @@ Namespace OM_CustInfo
                         If strChargeID(0) = -1 Then
                             Dim row As DataRow
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                             ' Charge IDs are joined with "|" with no trailing separator, e.g. rows
-                            ' C1, C2, C3 give "C1|C2|C3". The result is appended to whatever the
+                            ' C1, C2, C3 give "C1|C2|C3". The result replaces whatever the
                             ' first CUS_tAcctCharges row already holds.
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
 
