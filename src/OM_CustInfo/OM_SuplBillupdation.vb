@@ -1143,8 +1143,9 @@ Namespace OM_CustInfo
                         If strChargeID(0) = -1 Then
 
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
-                                ' Charge IDs are joined with "|" and appended to whatever ChargeId
+                                ' Charge IDs are joined with "|" and replace whatever ChargeId
                                 ' already holds; the last row gets no separator. For example, rows
                                 ' C1, C2, C3 on an empty value give "C1|C2|C3".
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
