@@ -1181,10 +1181,11 @@ Namespace OM_CustInfo
                         ' Strict Off it is converted to a number. A non-numeric code throws here.
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                            dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") = ""
                             ' Charge IDs are joined with "|" and no trailing separator, then
-                            ' appended to whatever ChargeId already holds. Example: rows "C1",
+                            ' replace whatever ChargeId already holds. Example: rows "C1",
                             ' "C2" and "C3" on an empty field give "C1|C2|C3", and an existing "X"
-                            ' gives "XC1|C2|C3".
+                            ' also gives "C1|C2|C3".
                             For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                                 If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                     dsRtn.Tables("CUS_tAcctCharges").Rows(0).Item("ChargeId") += dsChrgTmp.Tables(0).Rows(inti).Item("ChargeID")
