@@ -1349,11 +1349,12 @@ Public Class OM_TransferDetl
 
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1))
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
 
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
 
                             ' Charge IDs are joined with "|" and no separator after the last one.
-                            ' For example, rows C1, C2, C3 append "C1|C2|C3" to the current
+                            ' For example, rows C1, C2, C3 put "C1|C2|C3" in place of the current
                             ' ChargeId value.
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
                                 dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") += dsChrgTmp.Tables(0).Rows(inti).Item("ChargeID")
