@@ -702,9 +702,10 @@ Public Class OM__ProfessionalTax
                     strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
+                        dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
                         For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
-                            ' Charge IDs are appended to ChargeId with "|" between them and none
-                            ' after the last, e.g. rows "C1", "C2", "C3" add "C1|C2|C3". The Count
+                            ' Charge IDs replace ChargeId with "|" between them and none
+                            ' after the last, e.g. rows "C1", "C2", "C3" give "C1|C2|C3". The Count
                             ' = 1 test adds nothing beyond the last-row test, because a single row
                             ' is also the last.
                             If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then
