@@ -1264,7 +1264,8 @@ Public Class OM_TransferDetl
 
             'Constitution code
             If strVal <> "" And ctrlname = "TXTConstCode" Then
-
+                strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strVal)
+                If strLclRet(1) = "" Then strLclRet(0) = "0"
                 If strLclRet(0) = "-1" Then
                     dsDepEmp = objTDll.FnXMLToDS(strLclRet(1))
 
