@@ -600,8 +600,7 @@ Public Class OM_IncomeTax
             ' and "O" otherwise.
             If Strmc_constcode <> "" And ctrlname = "TXTConstCode" Then
                 strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, Strmc_constcode)
-                dsLocal = objTDll.FnXMLToDS(strLclRet(1), "")
-                If dsLocal.Tables.Count = 0 OrElse dsLocal.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
+                If strLclRet(1) = "" Then strLclRet(0) = "0"
                 If strLclRet(0) = "-1" Then
                     dsLocal = objTDll.FnXMLToDS(strLclRet(1), "")
                     If dsLocal.Tables(0).Rows(0)("ConstType") = "Individual" Then

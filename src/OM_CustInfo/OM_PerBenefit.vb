@@ -777,8 +777,7 @@ Public Class OM_PerBenefit
 
             If strConstCode <> "" And ctrlname = "TXTConstCode" Then
                 strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strConstCode)
-                dscust = objTDll.FnXMLToDS(strLclRet(1), "")
-                If dscust.Tables.Count = 0 OrElse dscust.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
+                If strLclRet(1) = "" Then strLclRet(0) = "0"
                 If strLclRet(0) = "-1" Then
                     dscust = objTDll.FnXMLToDS(strLclRet(1), "")
                     If dscust.Tables(0).Rows(0).Item("ConstType") = "Individual" Then

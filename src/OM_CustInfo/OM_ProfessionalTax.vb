@@ -815,8 +815,7 @@ Namespace OM_CustInfo
 
                     If ctrlname = "TXTConstCode" Then
                         strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, ConstCode)
-                        dsCons = objTDll.FnXMLToDS(strLclRet(1))
-                        If dsCons.Tables.Count = 0 OrElse dsCons.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
+                        If strLclRet(1) = "" Then strLclRet(0) = "0"
 
                         If strLclRet(0) = "-1" Then
                             dsCons = objTDll.FnXMLToDS(strLclRet(1))

@@ -630,8 +630,7 @@ Public Class OM__ProfessionalTax
             ' "Individual" maps to "I" and anything else to "O" before Fntask is called.
             If strConst <> "" And ctrlname = "TXTConstCode" Then
                 strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, strConst)
-                dsConst = objTDll.FnXMLToDS(strLclRet(1), "")
-                If dsConst.Tables.Count = 0 OrElse dsConst.Tables(0).Rows.Count = 0 Then strLclRet(0) = "0"
+                If strLclRet(1) = "" Then strLclRet(0) = "0"
                 '**Calling FntaskMember by passing archive customer information.
                 If strLclRet(0) = "-1" Then
                     dsConst = objTDll.FnXMLToDS(strLclRet(1), "")
