@@ -362,16 +362,13 @@ Public Class OM_15GH_mst_Add
                     ' element (0) as the check returned it.
                     ArrSelAprv = objDAL.FnSAM_sChkBrid(strUnqID, strBRSID)
                     If ArrSelAprv(0) = "-1" Then
+                        objTxn.FuncBeginTransaction(strUnqID)
                         ArrOut = objDAL.FnSAM_sSerTaxMstInsert(strUnqID, strBRSID)
                         If ArrOut(0) = "-1" Then
-                            objTxn.FuncBeginTransaction(strUnqID)
                             If ArrSelAprv(0) = "-1" Then
                                 If dsOM.Tables(0).Rows(0).Item("Acctid") <> AccSLNo Then
                                     strMsgList = objTdll.FnDSToXML(dsOM)
                                 End If
-                                objTxn.FuncCommitTransaction(strUnqID)
-
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"))
                             Else
                                 objTxn.FuncRollbackTransaction(strUnqID)
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang, "MSG"), "")
@@ -407,13 +404,17 @@ Public Class OM_15GH_mst_Add
                                 End If
                             End If
 
-                            If strTxnFlg = "Y" Then
+                            If strTxnFlg = "Y" Or strRecCrtStatus = "0" Then
                                 objTxn.FuncRollbackTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                            Else
+                                objTxn.FuncCommitTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"))
                             End If
                             ArrSelAprv(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                            objTxn.FuncCommitTransaction(strUnqID)
 
                         Else
+                            objTxn.FuncRollbackTransaction(strUnqID)
                             ''xml values store in the dataset
                             nomin = objTdll.FnXMLToDS(ArrOut(1), )
                             ' The "Msg" column of the failed insert result is read here. The user
@@ -450,6 +451,9 @@ Public Class OM_15GH_mst_Add
                         ' A "0" from FnChkApprv sets the rollback flag and skips all queue writes.
                         If ArrSelAprv(0) = "0" Then
                             strTxnFlg = "Y"
+                            objTxn.FuncRollbackTransaction(strUnqID)
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                            ArrSelAprv(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                         Else
                             'Converting the DataSet to XML because it is not easy
                             'to handle in the Toolbox level
@@ -504,10 +508,9 @@ Public Class OM_15GH_mst_Add
 
                             End If
 
-                            'Inserting the unauth record in modify screen itself.
-                            ArrSelAprv = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strFinalVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strMsgList)
-                            ' The P001 or E001 message depends only on the result of the insert at
-                            ' 432.
+                            'The unauth record is inserted or updated in the branch above.
+                            ' The P001 or E001 message depends only on the result of that insert
+                            ' or update.
                             If ArrSelAprv(0) = "-1" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                 ArrSelAprv(1) = StrErrMsg

@@ -46,6 +46,14 @@ Public Class Mandate15GHTests
     End Sub
 
     <Fact>
+    Public Sub ChangeOnAMenuWithoutApprovalIsRefusedWithTheScreen()
+        Save()
+        Query("INSERT INTO TT_tMenuApprv VALUES ('LN02', 'N')")
+        Dim arrRes() As String = Save("evOprtnTag=MC", "Lon_tNachmandate/Debitamt=2200")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+    End Sub
+
+    <Fact>
     Public Sub MandateIsOpenedInTheBranchOfTheRequest()
         Dim strReply As String = OpenedInBranch02(Scr, "15gh_new.xml", "Lon_tNachmandate", "Lon_tNachmandate/Debitamt=999")
         Assert.Equal("999", Field(strReply, "Lon_tNachmandate/Debitamt"))
