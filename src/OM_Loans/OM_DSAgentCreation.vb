@@ -422,12 +422,11 @@ Public Class OM_DSAgentCreation
                                     strMsgParams = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strMsgParams & "|" & strMsgParams, objTdll.FNReadResource("P010", strLang, "MSG"))
                                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", strMsgParams & " : " & strNextNo)
                                 End If
-                                objTxn.FuncCommitTransaction(strUnqID)
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"))
                             Else
                                 objTxn.FuncRollbackTransaction(strUnqID)
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang, "MSG"))
                                 StrArFetch(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                                Return StrArFetch
                             End If
 
                             ' With a parent menu set, the parent's XML is queued first, but only
@@ -443,29 +442,36 @@ Public Class OM_DSAgentCreation
                                         StrArFetch = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strKeyVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strAuditXmlStr)
                                         If StrArFetch(0) <> "-1" Then
                                             StrResult = "0"
+                                            strTxnFlg = "Y"
                                         End If
                                     Else
                                         StrResult = "0"
+                                        strTxnFlg = "Y"
                                     End If
                                 Else
                                     StrArFetch = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strKeyVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strAuditXmlStr)
                                     If StrArFetch(0) <> "-1" Then
                                         StrResult = "0"
+                                        strTxnFlg = "Y"
                                     End If
                                 End If
                             Else
                                 StrArFetch = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strKeyVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strAuditXmlStr)
                                 If StrArFetch(0) <> "-1" Then
                                     StrResult = "0"
+                                    strTxnFlg = "Y"
                                 End If
                             End If
 
 
                             If strTxnFlg = "Y" Then
                                 objTxn.FuncRollbackTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"))
+                            Else
+                                objTxn.FuncCommitTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"))
                             End If
                             StrArFetch(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                            objTxn.FuncCommitTransaction(strUnqID)
 
                         Else
                             dsCat = objTdll.FnXMLToDS(StrArTrans(1))
@@ -553,8 +559,7 @@ Public Class OM_DSAgentCreation
                                 End If
                             End If
 
-                            ' The P001 or E001 message follows the status of this insert.
-                            StrArFetch = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strKeyVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strAuditXmlStr)
+                            ' The P001 or E001 message follows the status of the insert or update above.
                             If StrArFetch(0) = "-1" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"))
                                 StrArFetch(1) = StrErrMsg
