@@ -469,13 +469,11 @@ Public Class OM_FAMVechinsur
                             ' Read-uncommitted isolation is requested for the insert.
                             objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUnCommitted)
                             chkBridStatus = objDAL.FnSAM_sInsDSAgentDetls(strUnqID, strXml1)
-                            If chkBridStatus(0) = "-1" Then
-                                objTxn.FuncCommitTransaction(strUnqID)
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang))
-                            Else
+                            If Not chkBridStatus(0) = "-1" Then
                                 objTxn.FuncRollbackTransaction(strUnqID)
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang))
                                 chkBridStatus(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                                Return chkBridStatus
                             End If
 
                             ' When this screen runs under a parent menu, the parent's pending
@@ -495,15 +493,18 @@ Public Class OM_FAMVechinsur
 
                                         If Not chkBridStatus(0) = "-1" Then
                                             pnremailid = "0"
+                                            strTxnFlg = "Y"
                                         End If
                                     Else
                                         pnremailid = "0"
+                                        strTxnFlg = "Y"
                                     End If
                                 Else
                                     chkBridStatus = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt _
                                                                         , arrParam)
                                     If Not chkBridStatus(0) = "-1" Then
                                         pnremailid = "0"
+                                        strTxnFlg = "Y"
 
                                     End If
                                 End If
@@ -513,17 +514,20 @@ Public Class OM_FAMVechinsur
                                                             , arrParam)
                                 If Not chkBridStatus(0) = "-1" Then
                                     pnremailid = "0"
+                                    strTxnFlg = "Y"
 
                                 End If
                             End If
                             If strTxnFlg = "Y" Then
                                 objTxn.FuncRollbackTransaction(strUnqID)
-
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang))
+                            Else
+                                objTxn.FuncCommitTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang))
                             End If
                             ' The reply is built from dsOM together with every message appended so
                             ' far in this branch.
                             chkBridStatus(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                            objTxn.FuncCommitTransaction(strUnqID)
                         Else
                             ' The Msg column holds the branch text placed into the duplicate
                             ' message.
@@ -556,6 +560,9 @@ Public Class OM_FAMVechinsur
                         arrFormFields = objApprval.FnChkApprv(strUnqID, strMnuID)
                         If arrFormFields(0) = "0" Then
                             strTxnFlg = "Y"
+                            objTxn.FuncRollbackTransaction(strUnqID)
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang))
+                            arrFormFields(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                         Else
                             arrParam = objTdll.FnDSToXML(dsOM)
 
@@ -609,11 +616,9 @@ Public Class OM_FAMVechinsur
                                 End If
                             End If
 
-                            ' The P001 or E001 outcome is decided by this last insert alone: "-1"
+                            ' The P001 or E001 outcome follows the rollback flag: no failure above
                             ' gives P001, anything else gives E001.
-                            arrFormFields = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt _
-                                                                   , arrParam)
-                            If arrFormFields(0) = "-1" Then
+                            If strTxnFlg <> "Y" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang))
                                 arrFormFields(1) = StrErrMsg
                                 arrFormFields(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -660,10 +665,16 @@ Public Class OM_FAMVechinsur
                         ' dsOM is replaced by the stored pending copy, so the reply shows what was
                         ' approved.
                         dsOM = dsOMnw.Copy
+                        strXml1 = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                        strXml1 = strXml1.Replace("&lt;", "<")
+                        strXml1 = strXml1.Replace("&gt;", ">")
+                        strXml1 = strXml1.Replace("&amp;gt;", ">")
+                        strXml1 = strXml1.Replace("&amp;lt;", "<")
+                        strXml1 = "<MAINTAG>" & strXml1 & "</MAINTAG>"
 
 
-                        ' The update is driven by strXml1, which was built from the incoming
-                        ' message. The stored copy loaded above only feeds the reply.
+                        ' The update is driven by strXml1, rebuilt above from the stored pending
+                        ' copy, which also feeds the reply.
                         arrFormFields = objDAL.FnSAM_sUPDDSAgentDetls(strUnqID, strXml1, strOPRTN)
 
                         If arrFormFields(0) = "0" Then
@@ -695,6 +706,8 @@ Public Class OM_FAMVechinsur
                             strErrType = "V040" 'Change will not be effective
                         ElseIf arrFormFields(0) = "5" Then
                             strErrType = "P008" 'Cannot change the same maker
+                        Else
+                            strErrType = "E001"
                         End If
                     End If
                     ' The message text is always read in "en-US", whatever the user's language.

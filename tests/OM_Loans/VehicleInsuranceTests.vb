@@ -23,6 +23,9 @@ Public Class VehicleInsuranceTests
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "SAM_tDSAgentMst/Insurto=2028-12-14")(1)))
         Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/Insurto=2028-12-14")
         Assert.Equal("2028-12-14|Y", Query("SELECT Insurto || '|' || Approve FROM FAM_tVechInsur"))
+        Save("evOprtnTag=MC", "SAM_tDSAgentMst/Insurto=2029-12-14")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("2029-12-14", Query("SELECT Insurto FROM FAM_tVechInsur"))
     End Sub
 
     <Fact>
