@@ -435,21 +435,17 @@ Public Class OM_Nach_mst_Add
                     ' Saving goes ahead only if the branch check passed and no field check set
                     ' "-2".
                     If ArrRes(0) = "-1" Then
-                        ' This insert runs before the transaction below is begun, so it is not
-                        ' inside that transaction.
+                        ' This insert runs inside the transaction begun here, so a later failure
+                        ' undoes it.
+                        objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                         AcctRes = objDAL.FnSAM_sSerTaxMstInsert(strUnqID, StrMainTag)
 
                         If AcctRes(0) = "-1" Then
-
-                            objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 
                             If ArrRes(0) = "-1" Then
                                 If dsOM.Tables(0).Rows(0).Item("Acctid") <> RefID Then
                                     Newxml = objTdll.FnDSToXML(dsOM)
                                 End If
-
-                                objTxn.FuncCommitTransaction(strUnqID)
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
 
                             Else
                                 'Rollback 
@@ -484,12 +480,19 @@ Public Class OM_Nach_mst_Add
                                     Replstr = "0"
                                 End If
                             End If
+                            If Replstr = "0" Then
+                                strTxnFlg = "Y"
+                            End If
                             If strTxnFlg = "Y" Then
                                 objTxn.FuncRollbackTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang, "MSG"), "")
+                            Else
+                                objTxn.FuncCommitTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
                             End If
                             ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                            objTxn.FuncCommitTransaction(strUnqID)
                         Else
+                            objTxn.FuncRollbackTransaction(strUnqID)
                             Dim dtERes As DataSet
                             dtERes = objTdll.FnXMLToDS(AcctRes(1), "")
                             StrRefNum = dtERes.Tables(0).Rows(0).Item("Msg")
@@ -555,6 +558,9 @@ Public Class OM_Nach_mst_Add
                         If ArrRes(0) = "0" Then
                             'Auth Allowed
                             strTxnFlg = "Y"
+                            objTxn.FuncRollbackTransaction(strUnqID)
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang, "MSG"), "")
+                            ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                         Else
                             Newxml = objTdll.FnDSToXML(dsOM)
@@ -562,7 +568,6 @@ Public Class OM_Nach_mst_Add
                             ' The lookup runs before the insert, so Fetcharr reflects the queue as
                             ' it stood before this request.
                             Fetcharr = objApprval.FnFetchFrmUnAuth(strUnqID, strMnuID, KeyID, strOprBrID)
-                            ArrRes = objApprval.FnInsertUnAuth(strUnqID, strMnuID, KeyID, strOprBrID, StrDispFld, strUsrID, strLogDt, Newxml)
 
                             ' A "0" from the modify call marks the whole transaction for rollback.
                             ArrRes = objDAL.FnSAM_sSerTaxMstInsertModify(strUnqID, StrMainTag)
@@ -572,6 +577,10 @@ Public Class OM_Nach_mst_Add
 
                             If Fetcharr(0) = "0" Then
                                 'UnAuth Exists
+                                ArrRes = objApprval.FnInsertUnAuth(strUnqID, strMnuID, KeyID, strOprBrID, StrDispFld, strUsrID, strLogDt, Newxml)
+                                If ArrRes(0) <> "-1" Then
+                                    strTxnFlg = "Y"
+                                End If
                                 If _ParentMnuId <> "" Then
                                     'If the same key is already there?
                                     ArrRes = objApprval.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, KeyID, strOprBrID)
