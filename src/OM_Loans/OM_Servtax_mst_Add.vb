@@ -260,6 +260,7 @@ Public Class OM_Servtax_mst_Add
                         ' grid table uses.
                         dsDSAGrd.DataSetName = "NewDataSet"
                         dsDSAGrd.Tables(0).TableName = "ITEMDET"
+                        dsOM.Merge(dsDSAGrd)
                     End If
                 ' Returns the pending record stored in the unauthorized queue, taken from the
                 ' first column of the first row, instead of dsOM. This path returns early, so the
@@ -380,8 +381,6 @@ Public Class OM_Servtax_mst_Add
                                     str_KeyVal1 = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(str_KeyVal1 & "|" & str_KeyVal1, objTdll.FNReadResource("P010", strLang, "MSG"))
                                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", str_KeyVal1 & " : " & StrNewAgentID, "")
                                 End If
-                                objTxn.FuncCommitTransaction(strUnqID)
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
                             Else
                                 objTxn.FuncRollbackTransaction(strUnqID)
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang, "MSG"), "")
@@ -413,11 +412,14 @@ Public Class OM_Servtax_mst_Add
                                 End If
                             End If
                             'INS ON Auth tables after Successful operation ----ENDS
-                            If strTxnFlg = "Y" Then
+                            If strTxnFlg = "Y" Or strInsFlg = "0" Then
                                 objTxn.FuncRollbackTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                            Else
+                                objTxn.FuncCommitTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
                             End If
                             arrRtnChkBrid(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                            objTxn.FuncCommitTransaction(strUnqID)
                         Else
                             ' The XML in Def(1) must hold a row with a "Msg" column, or this line
                             ' throws. The user sees the fixed "Agent Already Exists in the Branch"
@@ -481,10 +483,9 @@ Public Class OM_Servtax_mst_Add
                                 arrRtnChkBrid = objApprval.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strXMLOM, strUsrID, strLogDt)
                                 If arrRtnChkBrid(0) = "0" Then strTxnFlg = "Y"
                             End If
-                            ' P001 or E001 is chosen only from the result of this last insert;
-                            ' earlier queue results affect only strTxnFlg.
-                            arrRtnChkBrid = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strXMLOM)
-                            If arrRtnChkBrid(0) = "-1" Then
+                            ' P001 or E001 is chosen from strTxnFlg, which each queue step above
+                            ' sets when it fails.
+                            If strTxnFlg <> "Y" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                 arrRtnChkBrid(1) = StrErrMsg
                                 arrRtnChkBrid(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -558,8 +559,8 @@ Public Class OM_Servtax_mst_Add
                             ProcessAppr = "P008"
                         End If
                     End If
-                    ' The message text is always read in "en-US", whatever strLang holds.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, ProcessAppr, IIf(ProcessAppr = "E001", "ERROR", "Process"), objTdll.FNReadResource(ProcessAppr, "en-US", "MSG"), "")
+                    ' The message text is read in the user's language, strLang.
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, ProcessAppr, IIf(ProcessAppr = "E001", "ERROR", "Process"), objTdll.FNReadResource(ProcessAppr, strLang, "MSG"), "")
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else
@@ -575,8 +576,8 @@ Public Class OM_Servtax_mst_Add
                     strQuery = "<MAINTAG>" & strQuery & "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     ' A rejection is removed from the queue and then passed to the same DAL
-                    ' procedure with operation "R". The reply message depends only on that DAL
-                    ' result.
+                    ' procedure with operation "R". The reply message depends on both the queue
+                    ' and the DAL results.
                     arrRtnChkBrid = objApprval.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If arrRtnChkBrid(0) = "0" Then strTxnFlg = "Y"
                     If strMnuID = "Servmst" Then
@@ -621,6 +622,7 @@ Public Class OM_Servtax_mst_Add
         Try
             Dim arRtn(2) As String
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+            arRtn(0) = "-1"
             arRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return arRtn
         Catch ex As Exception

@@ -26,6 +26,7 @@ Public Class ServtaxAgentTests
         Assert.Equal("Y|15000|50", Query("SELECT Approve || '|' || ""LIMIT"" || '|' || STEligiblePercentagetoGov FROM SAM_tSerTaxMst WHERE AgentID = '1'"))
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("servtax_new.xml", "evOprtnTag=M", "SAM_tDSAgentMst/AgentName=", "SAM_tDSAgentMst/LIMIT=", "SAM_tDSAgentMst/ELIGOV="))
         Assert.Equal("Kiran Traders|15000|50", Field(arrRes(1), "AgentName") & "|" & Field(arrRes(1), "LIMIT") & "|" & Field(arrRes(1), "ELIGOV"))
+        Assert.Equal("1|Y", Field(arrRes(1), "ITEMDET/AgentID") & "|" & Field(arrRes(1), "ITEMDET/Approve"))
     End Sub
 
     <Fact>
