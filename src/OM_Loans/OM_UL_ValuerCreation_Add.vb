@@ -335,12 +335,11 @@ Public Class OM_UL_ValuerCreation_Add
                                     strParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strParam & "|" & strParam, objTdll.FNReadResource("P010", strLang, "MSG"))
                                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", strParam & " : " & RtnValue, "")
                                 End If
-                                objTxn.FuncCommitTransaction(strUnqID)
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
                             Else
                                 objTxn.FuncRollbackTransaction(strUnqID)
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang, "MSG"), "")
                                 arrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                                Return arrRetVal
                             End If
                             ' When this screen is opened from a parent, the parent's XML is queued
                             ' under the parent menu with the same key. This happens only if no
@@ -353,22 +352,27 @@ Public Class OM_UL_ValuerCreation_Add
                                     If (arrRetVal(0) = "-1") Then
                                         arrRetVal = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, dsnTxnData)
                                         If Not (arrRetVal(0) = "-1") Then
-                                            strDBResult = "0"
+                                            strTxnFlg = "Y"
                                         End If
                                     Else
-                                        strDBResult = "0"
+                                        strTxnFlg = "Y"
                                     End If
                                 Else
                                     arrRetVal = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, dsnTxnData)
-                                    If Not (arrRetVal(0) = "-1") Then strDBResult = "0"
+                                    If Not (arrRetVal(0) = "-1") Then strTxnFlg = "Y"
                                 End If
                             Else
                                 arrRetVal = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, dsnTxnData)
-                                If Not (arrRetVal(0) = "-1") Then strDBResult = "0"
+                                If Not (arrRetVal(0) = "-1") Then strTxnFlg = "Y"
                             End If
-                            If strTxnFlg = "Y" Then objTxn.FuncRollbackTransaction(strUnqID)
+                            If strTxnFlg = "Y" Then
+                                objTxn.FuncRollbackTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                            Else
+                                objTxn.FuncCommitTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
+                            End If
                             arrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                            objTxn.FuncCommitTransaction(strUnqID)
                         Else
                             dsExists = objTdll.FnXMLToDS(arrUnAuth(1), "")
                             strAgentName = CType(dsExists.Tables(0).Rows(0)("Msg"), String)
@@ -398,6 +402,9 @@ Public Class OM_UL_ValuerCreation_Add
                         arrRetVal = objApprval.FnChkApprv(strUnqID, strMnuID)
                         If (arrRetVal(0) = "0") Then
                             strTxnFlg = "Y"
+                            objTxn.FuncRollbackTransaction(strUnqID)
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                            arrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                         Else
                             dsnTxnData = objTdll.FnDSToXML(dsOM)
                             arrUnAuth = objApprval.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
@@ -437,10 +444,9 @@ Public Class OM_UL_ValuerCreation_Add
                                 End If
                             End If
 
-                            ' The P001 or E001 message shown to the user depends on the result of
-                            ' this insert.
-                            arrRetVal = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, dsnTxnData)
-                            If (arrRetVal(0) = "-1") Then
+                            ' The P001 or E001 message shown to the user depends on whether any
+                            ' queue write above marked the rollback.
+                            If (strTxnFlg <> "Y") Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                 arrRetVal(1) = StrErrMsg
                                 arrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -520,7 +526,7 @@ Public Class OM_UL_ValuerCreation_Add
                             End If
                         End If
                     End If
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgId, IIf(strMsgId = "E001", "ERROR", "Process"), objTdll.FNReadResource(strMsgId, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgId, IIf(strMsgId = "E001", "ERROR", "Process"), objTdll.FNReadResource(strMsgId, strLang, "MSG"), "")
                     If (strTxnFlg = "Y") Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else
