@@ -362,9 +362,9 @@ Public Class OM_Servtax_mst_Add
                     '-----BIZ VALIDATION-----
                     arrRtnChkBrid = objDAL.FnSAM_sChkBrid(strUnqID, strQuery)
                     If arrRtnChkBrid(0) = "-1" Then
+                        objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                         Def = objDAL.FnSAM_sSerTaxMstInsert(strUnqID, strQuery)
                         If Def(0) = "-1" Then
-                            objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                             If arrRtnChkBrid(0) = "-1" Then
                                 ' The ID shown to the user at fetch time was only previewed by
                                 ' GetNextValue. SetNextValue confirms it here, and if the sequence
@@ -421,6 +421,7 @@ Public Class OM_Servtax_mst_Add
                             End If
                             arrRtnChkBrid(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                         Else
+                            objTxn.FuncRollbackTransaction(strUnqID)
                             ' The XML in Def(1) must hold a row with a "Msg" column, or this line
                             ' throws. The user sees the fixed "Agent Already Exists in the Branch"
                             ' text as the V002 parameter.

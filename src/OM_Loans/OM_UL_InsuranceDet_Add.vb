@@ -441,17 +441,11 @@ Namespace OM_Loans
                                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", strcustomerid & " : " & strFileNumber, "")
 
                                     End If
-                                    ' The insert and the renumbering are committed here, before
-                                    ' the approval-queue entries below are written.
-                                    objTxn.FuncCommitTransaction(strUnqID)
-
-
-                                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
                                 Else
-                                    strTxnFlg = "Y"
+                                    objTxn.FuncRollbackTransaction(strUnqID)
                                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "91", "", objTdll.FNReadResource("91", strLang, "MSG"), "")
                                     ReturnVals(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-
+                                    Return ReturnVals
                                 End If
 
                                 ' When this screen was opened from a parent screen, the parent's
@@ -486,12 +480,14 @@ Namespace OM_Loans
 
                                 End If
 
-                                If strTxnFlg = "Y" Then
+                                If strTxnFlg = "Y" Or Create = "0" Then
                                     objTxn.FuncRollbackTransaction(strUnqID)
+                                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                                Else
+                                    objTxn.FuncCommitTransaction(strUnqID)
+                                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"), "")
                                 End If
                                 ReturnVals(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-
-                                objTxn.FuncCommitTransaction(strUnqID)
                             Else
                                 dsTemp2 = objTdll.FnXMLToDS(ReturnValLoan(1), "")
                                 strBrid = dsTemp2.Tables(0).Rows(0).Item("Msg")
