@@ -513,6 +513,9 @@ Public Class OM_DSAgentCreation
                         StrArFetch = objApprval.FnChkApprv(strUnqID, strMnuID)
                         If StrArFetch(0) = "0" Then
                             strTxnFlg = "Y"
+                            objTxn.FuncRollbackTransaction(strUnqID)
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"))
+                            StrArFetch(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                         Else
 
                             strAuditXmlStr = objTdll.FnDSToXML(dsOM)

@@ -452,6 +452,9 @@ Public Class OM_Servtax_mst_Add
                         arrRtnChkBrid = objApprval.FnChkApprv(strUnqID, strMnuID)
                         If arrRtnChkBrid(0) = "0" Then
                             strTxnFlg = "Y"
+                            objTxn.FuncRollbackTransaction(strUnqID)
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                            arrRtnChkBrid(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                         Else
                             strXMLOM = objTdll.FnDSToXML(dsOM)
 

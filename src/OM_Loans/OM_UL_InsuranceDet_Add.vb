@@ -521,6 +521,9 @@ Namespace OM_Loans
                             ReturnVals = objApprval.FnChkApprv(strUnqID, strMnuID)
                             If ReturnVals(0) = "0" Then
                                 strTxnFlg = "Y"
+                                objTxn.FuncRollbackTransaction(strUnqID)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                                ReturnVals(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                             Else
                                 strDSXml = objTdll.FnDSToXML(dsOM)
                                 ReturnVals1 = objApprval.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
