@@ -550,8 +550,7 @@ Namespace OM_Loans
                                     ReturnVals = objApprval.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strDSXml, strUsrID, strLogDt)
                                     If ReturnVals(0) = "0" Then strTxnFlg = "Y"
                                 End If
-                                ReturnVals = objApprval.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, StrDispFld, strUsrID, strLogDt, strDSXml)
-                                If ReturnVals(0) = "-1" Then
+                                If strTxnFlg <> "Y" Then
                                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                     ReturnVals(1) = StrErrMsg
                                     ReturnVals(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
