@@ -614,13 +614,14 @@ Public Class OM_Nach_mst_Add
 
                             End If
 
-                            ' "-1" gives message P001.
-                            If ArrRes(0) = "-1" Then
+                            ' "-1" with nothing marked for rollback gives message P001.
+                            If ArrRes(0) = "-1" And strTxnFlg <> "Y" Then
                                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                                 ArrRes(1) = StrErrMsg
                                 ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                                 ArrRes(0) = "-1"
                             Else
+                                ArrRes(0) = "0"
                                 ArrRes(1) = StrErrMsg
                                 ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                             End If
