@@ -567,9 +567,15 @@ Public Class OM_15GH_mst_Add
                         ' The response shows the approved queued values, not the values the screen
                         ' sent.
                         dsOM = TmpDS_UA.Copy
+                        strBRSID = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                        strBRSID = strBRSID.Replace("&lt;", "<")
+                        strBRSID = strBRSID.Replace("&gt;", ">")
+                        strBRSID = strBRSID.Replace("&amp;gt;", ">")
+                        strBRSID = strBRSID.Replace("&amp;lt;", "<")
+                        strBRSID = "<MAINTAG>" + strBRSID + "</MAINTAG>"
 
-                        ' Archival receives strBRSID, built from the incoming XML, not the queued
-                        ' copy now in dsOM.
+                        ' Archival receives strBRSID, rebuilt above from the queued copy now in
+                        ' dsOM.
                         ArrOut1 = objDAL.FnSAM_sApprSerMst(strUnqID, strBRSID, strOPRTN)
                         ''Checking if the Archival is succesful or not
                         If ArrOut1(0) = "0" Then

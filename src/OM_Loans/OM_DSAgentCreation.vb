@@ -611,9 +611,15 @@ Public Class OM_DSAgentCreation
                         Dim dsXmlField As New DataSet
                         dsTemp = objTdll.FnXMLToDS(StrArFetch(1))
                         ' The queued snapshot replaces dsOM, so the reply shows the approved
-                        ' record. The master update below still uses the screen XML built above.
+                        ' record. The master update below uses the screen XML rebuilt from it.
                         dsXmlField = objTdll.FnXMLToDS(dsTemp.Tables(0).Rows(0)(0))
                         dsOM = dsXmlField.Copy
+                        strXmlMsg = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                        strXmlMsg = strXmlMsg.Replace("&lt;", "<")
+                        strXmlMsg = strXmlMsg.Replace("&gt;", ">")
+                        strXmlMsg = strXmlMsg.Replace("&amp;gt;", ">")
+                        strXmlMsg = strXmlMsg.Replace("&amp;lt;", "<")
+                        strXmlMsg = "<MAINTAG>" & strXmlMsg & "</MAINTAG>"
                         StrArFetch = objDAL.FnSAM_sUPDDSAgentDetls(strUnqID, strXmlMsg, strOPRTN)
                         If StrArFetch(0) = "0" Then
                             strTxnFlg = "Y"

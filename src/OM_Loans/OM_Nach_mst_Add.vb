@@ -664,10 +664,15 @@ Public Class OM_Nach_mst_Add
                         ' dsOM is replaced by the queued copy, so the screen returned after
                         ' approval shows the record as it was queued.
                         dsOM = dsAuth.Copy
+                        StrMainTag = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                        StrMainTag = StrMainTag.Replace("&lt;", "<")
+                        StrMainTag = StrMainTag.Replace("&gt;", ">")
+                        StrMainTag = StrMainTag.Replace("&amp;gt;", ">")
+                        StrMainTag = StrMainTag.Replace("&amp;lt;", "<")
+                        StrMainTag = "<MAINTAG>" + StrMainTag + "</MAINTAG>"
 
-                        ' StrMainTag was built from the request XML before approval, so the
-                        ' mandate table is updated from the submitted screen data, not from the
-                        ' queued copy just loaded into dsOM.
+                        ' StrMainTag is rebuilt above from the queued copy just loaded into dsOM,
+                        ' so the mandate table is updated from the data the maker saved.
                         ArrRes = objDAL.FnSAM_sApprSerMst(strUnqID, StrMainTag, strOPRTN)
                         If ArrRes(0) = "0" Then
                             strTxnFlg = "Y"

@@ -529,10 +529,15 @@ Public Class OM_Servtax_mst_Add
                         dsVal = New DataSet()
                         dsRet = objTdll.FnXMLToDS(arrRtnChkBrid(1), "")
                         ' The approved XML stored in the queue replaces dsOM, so the reply shows
-                        ' the approved record. strQuery is still built from the request XML, not
-                        ' from this copy.
+                        ' the approved record, and strQuery is rebuilt from this copy.
                         dsVal = objTdll.FnXMLToDS(dsRet.Tables(0).Rows(0).Item(0), "")
                         dsOM = dsVal.Copy()
+                        strQuery = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                        strQuery = strQuery.Replace("&lt;", "<")
+                        strQuery = strQuery.Replace("&gt;", ">")
+                        strQuery = strQuery.Replace("&amp;gt;", ">")
+                        strQuery = strQuery.Replace("&amp;lt;", "<")
+                        strQuery = "<MAINTAG>" & strQuery & "</MAINTAG>"
                         ' Menu "Servmst" is applied through FnSAM_sApprSerMst. Every other menu
                         ' goes through the MOD variant, which also receives the menu ID.
                         If strMnuID = "Servmst" Then

@@ -595,6 +595,12 @@ Namespace OM_Loans
                             dsTemp3 = objTdll.FnXMLToDS(ReturnVals(1), "")
                             dsrec = objTdll.FnXMLToDS(dsTemp3.Tables(0).Rows(0).Item(0), "")
                             dsOM = dsrec.Copy()
+                            strQry = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                            strQry = strQry.Replace("&lt;", "<")
+                            strQry = strQry.Replace("&gt;", ">")
+                            strQry = strQry.Replace("&amp;gt;", ">")
+                            strQry = strQry.Replace("&amp;lt;", "<")
+                            strQry = "<MAINTAG>" + strQry + "</MAINTAG>"
                             ReturnVals = objDAL.FnSAM_sUPDDSAgentDetls(strUnqID, strQry, strOPRTN)
                             If ReturnVals(0) = "0" Then strTxnFlg = "Y"
                             ' A result of "-1" from the queue delete sets the success code P003.

@@ -494,9 +494,14 @@ Public Class OM_UL_ValuerCreation_Add
                         dsTemp = objTdll.FnXMLToDS(arrRetVal(1), "")
                         dsVal = objTdll.FnXMLToDS(dsTemp.Tables(0).Rows(0)(0), "")
                         dsOM = dsVal.Copy
+                        strTxnData = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                        strTxnData = strTxnData.Replace("&lt;", "<")
+                        strTxnData = strTxnData.Replace("&gt;", ">")
+                        strTxnData = strTxnData.Replace("&amp;gt;", ">")
+                        strTxnData = strTxnData.Replace("&amp;lt;", "<")
+                        strTxnData = "<MAINTAG>" & strTxnData & "</MAINTAG>"
                         ' The same DAL call serves reject. It receives strOPRTN ("A" here, "R"
-                        ' there) together with strTxnData built from the request, not from the
-                        ' approved dsOM.
+                        ' there) together with strTxnData, here rebuilt from the approved dsOM.
                         arrRetVal = objDAL.FnSAM_sUPDDSAgentDetls(strUnqID, strTxnData, strOPRTN)
                         If (arrRetVal(0) = "0") Then
                             strTxnFlg = "Y"

@@ -60,6 +60,9 @@ Public Class DSAgentTests
         Assert.Equal("9811111111", Query("SELECT Mobile FROM SAM_tDSAgentMst"))
         Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/Mobile=9899999999")
         Assert.Equal("9899999999|Y", Query("SELECT Mobile || '|' || Approve FROM SAM_tDSAgentMst"))
+        Save("evOprtnTag=MC", "SAM_tDSAgentMst/Mobile=9877777777")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("9877777777", Query("SELECT Mobile FROM SAM_tDSAgentMst"))
     End Sub
 
     <Fact>

@@ -43,6 +43,9 @@ Public Class Mandate15GHTests
         Assert.Equal("1800", Query("SELECT Debitamt FROM Lon_tNachmandate"))
         Save("evOprtnTag=A", "evUsrId=CHECKER", "Lon_tNachmandate/Debitamt=2200")
         Assert.Equal("2200|Y", Query("SELECT Debitamt || '|' || Status FROM Lon_tNachmandate"))
+        Save("evOprtnTag=MC", "Lon_tNachmandate/Debitamt=2600")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("2600", Query("SELECT Debitamt FROM Lon_tNachmandate"))
     End Sub
 
     <Fact>

@@ -101,6 +101,9 @@ Public Class NachMandateTests
         Save("evOprtnTag=A", "evUsrId=CHECKER", "Lon_tNachmandate/Debitamt=3000")
         Assert.Equal("3000", Query("SELECT Debitamt FROM Lon_tNachmandate"))
         Assert.Equal("Y", Query("SELECT Approve FROM Lon_tNachmandate"))
+        Save("evOprtnTag=MC", "Lon_tNachmandate/Debitamt=3500")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("3500", Query("SELECT Debitamt FROM Lon_tNachmandate"))
     End Sub
 
     <Fact>

@@ -54,6 +54,9 @@ Public Class ServtaxAgentTests
         Save("evOprtnTag=A", "evMnuId=Servmod", "evUsrId=CHECKER", "SAM_tDSAgentMst/AgentName=Kiran LLP")
         Assert.Equal("Kiran LLP|Y", Query("SELECT AgentName || '|' || Approve FROM SAM_tSerTaxMst"))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+        Save("evOprtnTag=MC", "evMnuId=Servmod", "SAM_tDSAgentMst/AgentName=Kiran Logistics")
+        Save("evOprtnTag=A", "evMnuId=Servmod", "evUsrId=CHECKER")
+        Assert.Equal("Kiran Logistics", Query("SELECT AgentName FROM SAM_tSerTaxMst"))
     End Sub
 
     <Fact>

@@ -50,6 +50,9 @@ Public Class ULInsuranceTests
         Assert.Equal("4200", Query("SELECT Lpremamt FROM Lon_tULInsuranceDet"))
         Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/Lpremamt=4500")
         Assert.Equal("4500", Query("SELECT Lpremamt FROM Lon_tULInsuranceDet"))
+        Save("evOprtnTag=MC", "SAM_tDSAgentMst/Lpremamt=4700")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("4700", Query("SELECT Lpremamt FROM Lon_tULInsuranceDet"))
     End Sub
 
     <Fact>

@@ -23,6 +23,9 @@ Public Class ValuerTests
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "SAM_tDSAgentMst/City=Madurai")(1)))
         Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/City=Madurai")
         Assert.Equal("Madurai|Y", Query("SELECT City || '|' || Approve FROM Lon_tValuerMst"))
+        Save("evOprtnTag=MC", "SAM_tDSAgentMst/City=Salem")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("Salem", Query("SELECT City FROM Lon_tValuerMst"))
     End Sub
 
     <Fact>
