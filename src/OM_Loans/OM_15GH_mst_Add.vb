@@ -607,8 +607,7 @@ Public Class OM_15GH_mst_Add
                     ElseIf ArrOut1(0) = "5" Then
                         strRecCrtStatus = "P008"
                     End If        'Checking if record is fetches from the unauth table or not
-                    ' The message text is always read in "en-US", not in strLang.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strRecCrtStatus, IIf(strRecCrtStatus = "E001", "ERROR", "Process"), objTdll.FNReadResource(strRecCrtStatus, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strRecCrtStatus, IIf(strRecCrtStatus = "E001", "ERROR", "Process"), objTdll.FNReadResource(strRecCrtStatus, strLang, "MSG"), "")
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else

@@ -653,8 +653,7 @@ Public Class OM_DSAgentCreation
                     ElseIf StrArFetch(0) = "5" Then
                         strMsgCode = "P008"
                     End If
-                    ' The message text is always read in en-US here, not in strLang.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, IIf(strMsgCode = "E001", "ERROR", "Process"), objTdll.FNReadResource(strMsgCode, "en-US", "MSG"))
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, IIf(strMsgCode = "E001", "ERROR", "Process"), objTdll.FNReadResource(strMsgCode, strLang, "MSG"))
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else

@@ -710,8 +710,7 @@ Public Class OM_FAMVechinsur
                             strErrType = "E001"
                         End If
                     End If
-                    ' The message text is always read in "en-US", whatever the user's language.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strErrType, IIf(strErrType = "E001", "ERROR", "Process"), objTdll.FNReadResource(strErrType, "en-US"))
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strErrType, IIf(strErrType = "E001", "ERROR", "Process"), objTdll.FNReadResource(strErrType, strLang))
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                     Else

@@ -709,8 +709,7 @@ Public Class OM_Nach_mst_Add
                         MsgNo = "P008"
                     End If
 
-                    ' Approval messages are always read in en-US, whatever strLang holds.
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, MsgNo, IIf(MsgNo = "E001", "ERROR", "Process"), objTdll.FNReadResource(MsgNo, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, MsgNo, IIf(MsgNo = "E001", "ERROR", "Process"), objTdll.FNReadResource(MsgNo, strLang, "MSG"), "")
 
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)

@@ -617,8 +617,7 @@ Namespace OM_Loans
                         ElseIf ReturnVals(0) = "5" Then
                             StrErrCode = "P008"
                         End If
-                        ' The message text is read in "en-US", whatever the user's language is.
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrErrCode, IIf(StrErrCode = "E001", "ERROR", "Process"), objTdll.FNReadResource(StrErrCode, "en-US", "MSG"), "")
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrErrCode, IIf(StrErrCode = "E001", "ERROR", "Process"), objTdll.FNReadResource(StrErrCode, strLang, "MSG"), "")
                         If strTxnFlg = "Y" Then
                             objTxn.FuncRollbackTransaction(strUnqID)
                         Else
