@@ -679,8 +679,7 @@ Public Class OM_15GH_mst_Add
 #End Region
 #Region "Function DeleteFrmDB --- not used"
     ''' <summary>
-    ''' Only serializes the screen XML back. Element (0) is left as Nothing, so a caller testing for
-    ''' "-1" treats the result as a failure.
+    ''' Only serializes the screen XML back, with element (0) "-1".
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal Xmlstr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
@@ -692,6 +691,7 @@ Public Class OM_15GH_mst_Add
             'Write the Common function in DAL, put this inside the select case using the oprtn tag equal D 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
+            arrDelVal(0) = "-1"
             arrDelVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return arrDelVal
         Catch ex As Exception

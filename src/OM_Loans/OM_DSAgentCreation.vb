@@ -723,6 +723,7 @@ Public Class OM_DSAgentCreation
             ' Only re-serializes the screen XML. No database row is removed, and StrArFetch(0) is
             ' left Nothing.
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+            StrArFetch(0) = "-1"
             StrArFetch(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return StrArFetch
         Catch ex As Exception

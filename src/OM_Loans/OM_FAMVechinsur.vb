@@ -767,7 +767,7 @@ Public Class OM_FAMVechinsur
         End Try
     End Function
     ''' <summary>
-    ''' Does no database work and only echoes the message back. Element 0 stays Nothing.
+    ''' Does no database work and only echoes the message back, with element 0 "-1".
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal Xmlstr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
@@ -784,6 +784,7 @@ Public Class OM_FAMVechinsur
             '=============Assigning the XML Message Structure to Dataset=======
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+            strFrstVal(0) = "-1"
             strFrstVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return strFrstVal
         Catch ex As Exception

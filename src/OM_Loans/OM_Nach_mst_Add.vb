@@ -774,12 +774,13 @@ Public Class OM_Nach_mst_Add
     End Function
 
     ''' <summary>
-    ''' Runs no delete. It echoes the parsed screen back and leaves ArrRes(0) as Nothing.
+    ''' Runs no delete. It echoes the parsed screen back with ArrRes(0) "-1".
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal Xmlstr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
             Dim ArrRes(2) As String
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+            ArrRes(0) = "-1"
             ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return ArrRes
         Catch ex As Exception

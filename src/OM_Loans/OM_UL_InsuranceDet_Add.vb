@@ -676,6 +676,7 @@ Namespace OM_Loans
                 Dim ReturnVal() As String
                 ReDim ReturnVal(2)
                 objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+                ReturnVal(0) = "-1"
                 ReturnVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Return ReturnVal
 

@@ -593,6 +593,7 @@ Public Class OM_UL_ValuerCreation_Add
         Try
             Dim arrRet(2) As String
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+            arrRet(0) = "-1"
             arrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return arrRet
         Catch Ex As Exception
