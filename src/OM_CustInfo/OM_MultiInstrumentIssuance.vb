@@ -472,10 +472,7 @@ Public Class OM_MultiInstrumentIssuance
                     strResult = objDal.FnREM_sInsMultiDDDetails(strUnqID, Var)
 
 
-                    If strResult(0) = "-1" Then
-                        objTxn.FuncCommitTransaction(strUnqID)
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"))
-                    Else
+                    If strResult(0) <> "-1" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                         strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
@@ -514,8 +511,12 @@ Public Class OM_MultiInstrumentIssuance
                         End If
                     End If
 
-                    If strTxnFlg = "Y" Then
+                    If strTxnFlg = "Y" Or strLocalRet = "0" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
+                    Else
+                        objTxn.FuncCommitTransaction(strUnqID)
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang, "MSG"))
                     End If
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                     Return strResult
