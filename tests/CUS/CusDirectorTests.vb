@@ -41,6 +41,9 @@ Public Class CusDirectorTests
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("cusdirdet_new.xml", "evOprtnTag=M", "TBLCONTROL/GrdDirDetl_GrdXml="))
         Assert.Contains("DirectorID=""D1""", Field(arrRes(1), "TBLCONTROL/GrdDirDetl_GrdXml"))
         Assert.Contains("12 Hill Road", Field(arrRes(1), "TBLCONTROL/GrdDirDetl_GrdXml"))
+        Save("evOprtnTag=MC", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("D2 Street|Y", Query("SELECT ADD1 || '|' || APPROVE FROM SAM_tAddDetl WHERE PURPOSE = 'CUS' AND ID = 'D2'"))
     End Sub
 
     <Fact>

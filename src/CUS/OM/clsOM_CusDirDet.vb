@@ -871,7 +871,7 @@ Namespace CUS.OM
                             If StrLclRet(0) = "-1" Then
                                 StrLclRet = objdal.FnUpdDirLnk(strScrID, strUnqID, strXML, strLogDt, strUsrID, tempdelvar, intRecFound)
                             End If
-                            dsupd = objTheDll.FnXMLToDS(dsobj.Tables("TBLCONTROL").Rows(0)(0), "")
+                            dsupd = objTheDll.FnXMLToDS(DsMst.Tables("TBLCONTROL").Rows(0)("GrdDirDetl_GrdXml"), "")
                             Dim m As Integer = dsupd.Tables(0).Rows.Count
                             If dsupd.Tables(0).Rows.Count > 0 Then
 
