@@ -894,7 +894,7 @@ Namespace CUS.OM
                             If StrLclRet(0) = "-1" And strDelRet(0) = "-1" Then
                                 StrFlag = "P003"
                             Else
-                                StrLclRet(0) = "0"
+                                StrRet(0) = "0"
                                 StrFlag = "E001"
                             End If
                         ElseIf strchk(0) = "2" Then
@@ -946,6 +946,10 @@ Namespace CUS.OM
                                 objDATxn.FuncRollbackTransaction(strUnqID)
 
                             End If
+                        Else
+                            objDATxn.FuncRollbackTransaction(strUnqID)
+                            StrRet(0) = "0"
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", "en-US", "MSG"), "")
                         End If
 
                 End Select
