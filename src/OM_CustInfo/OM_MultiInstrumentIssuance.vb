@@ -690,12 +690,12 @@ Public Class OM_MultiInstrumentIssuance
                     If strResult(0) = "0" Then   'Checking the whether the transaction has to treated as Unauth or not
                         strTxnFlg = "Y"
                     End If
-                    If strResult(0) = "-1" Then
+                    If strResult(0) = "-1" AndAlso strTxnFlg <> "Y" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang, "MSG"), "")
                         strResult(1) = StrErrMsg : strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                     Else
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
-                        strResult(1) = StrErrMsg : strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
+                        strResult(1) = StrErrMsg : strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg) : strResult(0) = "0"
                     End If
 
                     If strTxnFlg = "Y" Then

@@ -35,6 +35,8 @@ Public Class MultiInstrumentIssuanceTests
         Save()
         Assert.Equal("2", Field(Fetch("evOprtnTag=N")(1), "SAM_tMultiTransactions/InsgrpID"))
         Save("SAM_tMultiTransactions/InsgrpID=2")
+        Dim arrRes() As String = Save("evOprtnTag=R", "evUsrId=CHECKER", "evMnuId=HM19", "SAM_tMultiTransactions/InsgrpID=2")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("P004", MessageIDs(Save("evOprtnTag=R", "evUsrId=CHECKER", "SAM_tMultiTransactions/InsgrpID=2")(1)))
         Save("evOprtnTag=A", "evUsrId=CHECKER")
         Assert.Equal("1 Y|2 R", Query("SELECT group_concat(DISTINCT InsgrpID || ' ' || Approve) FROM SAM_tMultiTransactions").Replace(",", "|"))
