@@ -662,7 +662,7 @@ Public Class OM_MultiInstrumentIssuance
                     Else
                         strMsgID = "E001"
                     End If
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgID, "Process", objTdll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgID, "Process", objTdll.FNReadResource(strMsgID, strLang, "MSG"), "")
 
                     If strTxnFlg = "Y" Then
                         objTxn.FuncRollbackTransaction(strUnqID)
