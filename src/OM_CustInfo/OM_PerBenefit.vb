@@ -181,6 +181,8 @@ Public Class OM_PerBenefit
             'REJECT, Approve, Modify Check
             'The Operations for New and General Are Here
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+                strtxnflag = "Y"
 
                 strXml = objTDll.FnDSToXML(ds) ' First part of XML from UI
                 ' With a parent screen id, the XML is queued under that id only when
@@ -189,25 +191,28 @@ Public Class OM_PerBenefit
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, strAcnt, strUsrID, strbusnsdate, strXml)
+                        If Ret(0) <> "-1" Then
+                            StrCommitFld = "0"
+                        End If
                     End If
                 End If
                 strScrMnVal = dsRtn.Tables("SAM_tPreBenefitMst").Rows(0)("BranchID") + "|" + dsRtn.Tables("SAM_tPreBenefitMst").Rows(0)("EmpNo")
                 strMstXml = objTDll.FnDSToXML(dsRtn)
-                ' The master row is written from the whole dsRtn XML. The result decides between
-                ' commit and rollback on the same connection key.
+                ' The master row is written from the whole dsRtn XML, in the transaction of the
+                ' queue entry above. Both results decide between commit and rollback.
                 strLclRet = objdal.FnInsPerBenefitMst(strUnqID, strcusid, StrBrId, strBasicId, strMstXml)
-                If strLclRet(0) = "-1" Then
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     'This is an success message while updating the record
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P020", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
                 Else
                     StrRet(0) = "0"
-                    StrRet(0) = "-1"
                     'This is an failure message while updating the record
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
+                strtxnflag = "N"
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 ' A Return inside Try still runs the Finally block, which closes the connection
                 ' opened above.

@@ -33,6 +33,8 @@ Public Class PerBenefitTests
         Assert.Equal("Y|0|Credit appraisal", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) || '|' || (SELECT TrainingName FROM SAM_tPreBenefitTraining) FROM SAM_tPreBenefitMst"))
         Assert.Contains("reconciliation arrears", Field([Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=V"))(1), "TBLCONTROL/NotableContriGrd_GrdXml"))
         Assert.Equal("PFID2", Field([Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=N"))(1), "SAM_tPreBenefitMst/PerBenefitId"))
+        Assert.Equal("0", Save()(0))
+        Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
     End Sub
 
     <Fact>
