@@ -329,7 +329,7 @@ Public Class OM_PerBenefit
                 strLclRet = objuna.FnDelUnAuthRecs(strUnqID, StrMnuId, strScrMnVal, strlang) ' For Unauthorized Delete
                 strApprXml = objTDll.FnDSToXML(dsRtn) ' For Second Part Of Screen XML tag
                 strLclRet = objdal.FnPerformMst(strUnqID, StrBrId, strcusid)
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
                 StrRet(0) = "-1"
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return StrRet
