@@ -517,6 +517,12 @@ Public Class OM_Cus_TaxDeduction
                         dsApprovDt = objTdll.FnXMLToDS(FnArray(1), "")
                         dsApprovDet = objTdll.FnXMLToDS(dsApprovDt.Tables(0).Rows(0).Item(0), "")
                         dsDep = dsApprovDet.Copy
+                        strdsVal = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
+                        strdsVal = strdsVal.Replace("&lt;", "<")
+                        strdsVal = strdsVal.Replace("&gt;", ">")
+                        strdsVal = strdsVal.Replace("&amp;gt;", ">")
+                        strdsVal = strdsVal.Replace("&amp;lt;", "<")
+                        strdsVal = "<MAINTAG>" + strdsVal + "</MAINTAG>"
 
                         FnArray = objDal.FnCUS_sINSTaxDeductionDetls(strUnqID, strdsVal, strOperation)
                         If FnArray(0) = "0" Then

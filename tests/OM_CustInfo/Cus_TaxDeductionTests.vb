@@ -42,6 +42,9 @@ Public Class Cus_TaxDeductionTests
         Save("evOprtnTag=MC", "CUS_tCusMst/TDSRate=20")
         Save("evOprtnTag=A", "evUsrId=CHECKER", "CUS_tCusMst/TDSRate=20")
         Assert.Equal("Y N 20", Stored())
+        Save("evOprtnTag=MC", "CUS_tCusMst/TDSRate=30")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("Y N 30", Stored())
     End Sub
 
     <Fact>
