@@ -480,7 +480,7 @@ Public Class OM_Cus_TaxDeduction
                             If FnArray(0) = "0" Then strTxnFlg = "Y"
                         End If
                     End If
-                        If FnArray(0) = "-1" Then
+                        If FnArray(0) = "-1" And strTxnFlg <> "Y" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTdll.FNReadResource("P001", strLang, "MSG"), "")
                             FnArray(1) = StrErrMsg
                             FnArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
@@ -489,6 +489,7 @@ Public Class OM_Cus_TaxDeduction
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                             FnArray(1) = StrErrMsg
                             FnArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
+                            FnArray(0) = "0"
                         End If
                         If strTxnFlg = "Y" Then
                             Call objTxn.FuncRollbackTransaction(strUnqID)
@@ -533,7 +534,7 @@ Public Class OM_Cus_TaxDeduction
                         If FnArray(0) = "0" Then
                             strTxnFlg = "Y"
                         End If
-                        If FnArray(0) = "-1" Then
+                        If FnArray(0) = "-1" And strTxnFlg <> "Y" Then
                             strMsgID = "P003"
                             Dim strScrID As Object
                             strScrID = objBnkSysGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -542,6 +543,8 @@ Public Class OM_Cus_TaxDeduction
                                 objApprval.FnDeleteUnAuth(strUnqID, _ParentMnuId, strCurVal, strOprBrID)
                             End If
 
+                        Else
+                            FnArray(0) = "0"
                         End If
                     ElseIf FnArray(0) = "2" Then
                         strMsgID = "P014"
@@ -576,7 +579,7 @@ Public Class OM_Cus_TaxDeduction
                     If FnArray(0) = "0" Then
                         strTxnFlg = "Y"
                     End If
-                    If FnArray(0) = "-1" Then
+                    If FnArray(0) = "-1" And strTxnFlg <> "Y" Then
 
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTdll.FNReadResource("P004", strLang, "MSG"), "")
                         FnArray(1) = StrErrMsg
@@ -585,6 +588,7 @@ Public Class OM_Cus_TaxDeduction
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTdll.FNReadResource("E001", strLang, "MSG"), "")
                         FnArray(1) = StrErrMsg
                         FnArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
+                        FnArray(0) = "0"
                     End If
                     If strTxnFlg = "Y" Then
                         Call objTxn.FuncRollbackTransaction(strUnqID)

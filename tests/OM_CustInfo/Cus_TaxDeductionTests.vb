@@ -26,6 +26,8 @@ Public Class Cus_TaxDeductionTests
         Assert.Equal("P008", MessageIDs(Save("evOprtnTag=A")(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y N 10|0", Stored() & "|" & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+        arrRes = Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Dim strView As String = [Call](Scr, "FnFetchFrmDB", Request("cus_taxdeduction_new.xml", "evOprtnTag=V", "CUS_tCusMst/TDSRate="), "false")(1)
         Assert.Equal("10 A", Field(strView, "TDSRate") & " " & Field(strView, "EVRECSTATUS"))
     End Sub
