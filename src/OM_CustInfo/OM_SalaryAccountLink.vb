@@ -310,6 +310,8 @@ Public Class OM_SalaryAccountLink
             stracctType = ds.Tables("TBLCONTROL").Rows(0).Item("AccountType")
             StrLclRet = objuna.FnApprove(struniqueid, strMnuid, lclstrxml, strbrid, strCrtdBy, strCrtdDt)
             If StrLclRet(0) = "1" Then
+                dss = objTDll.FnXMLToDS(StrLclRet(1), "")
+                ds = objTDll.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
                 DFFlag = "y"
                 NDFFlag = "y"
                 StrLclRet = objdal.FnUpdate(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), DFFlag, NDFFlag) 'update existing record

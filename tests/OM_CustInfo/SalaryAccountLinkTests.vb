@@ -57,6 +57,9 @@ Public Class SalaryAccountLinkTests
         arrRes = objScr.FnSetToDB(Request(File, "evOprtnTag=R", "evUsrId=CHECKER"), "false")
         Assert.Equal("-1|P004", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("01SB000123|0", Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
+        Save("evOprtnTag=MC", "TBLCONTROL/AccountNo=01SB000999")
+        Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Assert.Equal("01SB000999|0", Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
     End Sub
 
     <Fact>
