@@ -286,7 +286,7 @@ Public Class OM_SalaryAccountLink
             strMsgID = "E001"
         End If
 
-        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, strlang, "MSG"), "")
 
 
     End Function
@@ -333,7 +333,7 @@ Public Class OM_SalaryAccountLink
             ElseIf StrLclRet(0) = "5" Then
                 strMsgID = "P007"
             End If
-            strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+            strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, strlang, "MSG"), "")
 
         Catch ex As Exception
             Throw
