@@ -319,6 +319,11 @@ Namespace OM_CustInfo
                     End If
                     If StrCommitFld = "-1" Then
                         rsltAddres = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strXml)
+                        If rsltAddres(0) <> "-1" Then
+                            StrCommitFld = "0"
+                            strLclRet(0) = "0"
+                            strerrmsg = objXMLMsg.FuncAppendMessage("", "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
+                        End If
                     End If
                     strScrChangXML = objTDll.FnDSToXML(dsRtn)
                     ' The screen snapshot in the pending store is updated whatever the DAL call
