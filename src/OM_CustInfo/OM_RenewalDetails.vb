@@ -402,7 +402,7 @@ Namespace OM_CustInfo
 
                     strLclRet = objdal.FuncFAM_sRenevalAPP(strUnqID, strXml, StrBrId, strPrdId, StrNewAcctID, strNoOfMonths, strInstNum, strLstSchedDate, strMatDate, strRenewalPrd, strRenwlQty, strPriceForQty, strTotPrice, strRenwlFromDate, strRenwlToDate, strAppValueDt, strAppTransferAmt, strdepnat, strDepMat, strtranAmt, strIntrDt, AllowOverride, strEtries, straccflag, strOPRTN, "")
                     '***********************************************************************
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTheDll.FNReadResource("P003", "en-US", "MSG"), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTheDll.FNReadResource("P003", strlang, "MSG"), "")
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                     End If
