@@ -428,7 +428,7 @@ Namespace OM_CustInfo
                     xmlstr = objTDll.FnDSToXML(dsRtn)
                     strLclRet = objdal.FnRejectRenewal(strUnqID, StrBrId, strPrdId, StrNewAcctID, xmlstr)
                     If strLclRet(0) = "-1" Then
-                        StrRet(0) = "-1"
+                        StrRet(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)
                     Else

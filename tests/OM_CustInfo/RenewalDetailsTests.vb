@@ -43,6 +43,8 @@ Public Class RenewalDetailsTests
         Run("FnSetToDB", "NC")
         Assert.Equal("P020", MessageIDs(Run("FnFetchFrmDB", "V")(1)))
         Assert.Equal("P004", MessageIDs(Run("FnSetToDB", "R", "evUsrId=CHECKER")(1)))
+        Dim arrRes() As String = Run("FnSetToDB", "R", "evUsrId=CHECKER")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM FAM_tRenewal"))
         Run("FnSetToDB", "NC")
         Run("FnSetToDB", "A", "evUsrId=CHECKER")
