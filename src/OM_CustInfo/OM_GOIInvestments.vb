@@ -221,6 +221,7 @@ Public Class OM_GOIInvestments
 
 
             tranmode1 = objtxn.FuncCreateConnection(strUnqID, strconn)
+            tranmode2 = objtxn.FuncBeginTransaction(strUnqID)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strdsxml = objTDll.FnDSToXML(dsRtn)
                 ''UnAuth New
@@ -237,7 +238,7 @@ Public Class OM_GOIInvestments
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P006", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
                     objtxn.FuncCommitTransaction(strUnqID)
                 Else
-                    strRetValue(0) = "-1"
+                    strRetValue(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P020", strlang, "MSG"))
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If

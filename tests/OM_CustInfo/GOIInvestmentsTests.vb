@@ -24,7 +24,9 @@ Public Class GOIInvestmentsTests
         Assert.StartsWith("P003", MessageIDs(Run("FnSetToDB", "A", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y", Query("SELECT Approve FROM INV_tGOIInvestments WHERE AcctID = '1'"))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
-        Dim arrRes() As String = Run("FnFetchFrmDB", "M", "TBLCONTROL/BookValue=")
+        Dim arrRes() As String = Run("FnSetToDB", "NC")
+        Assert.Equal("0|P020|0", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT COUNT(*) FROM TT_tUnAuth"))
+        arrRes = Run("FnFetchFrmDB", "M", "TBLCONTROL/BookValue=")
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("10125000", Field(arrRes(1), "TBLCONTROL/BookValue"))
     End Sub
