@@ -255,7 +255,7 @@ Public Class OM_GOIInvestments
                 If StrRetDet(0) = "1" Then
                     strLclRet = objdal.FnApproveGOIInvest(strUnqID, StrAcctID, strLclMnuId)
                     If strLclRet(0) = "-1" Then
-                        strRetValue(0) = "-1"
+                        strRetValue(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
                         objtxn.FuncRollbackTransaction(strUnqID)
                     Else
@@ -316,7 +316,7 @@ Public Class OM_GOIInvestments
 
                 strLclRet = objdal.FunCUS_sUPDGOInvest(strUnqID, strXmlUpdFlds, StrAcctID)
                 If strLclRet(0) = "-1" Then
-                    strRetValue(0) = "-1"
+                    strRetValue(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
                     objtxn.FuncRollbackTransaction(strUnqID)
                 Else
@@ -333,7 +333,7 @@ Public Class OM_GOIInvestments
                 strLclRet = objdal.FnRejectGOIInvest(strUnqID, StrAcctID, strLclMnuId)
 
                 If strLclRet(0) = "-1" Then
-                    strRetValue(0) = "-1"
+                    strRetValue(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
                     objtxn.FuncRollbackTransaction(strUnqID)
                 Else
