@@ -253,9 +253,10 @@ Namespace OM_CustInfo
 
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                 Dim newArr(2) As String
+                newArr(0) = "-1"
                 newArr(1) = StrLclRet(1)
-                ' Only element 1 is filled. Elements 0 and 2 of the three-element array stay
-                ' Nothing.
+                ' Element 0 is "-1" and element 1 the screen XML. Element 2 of the three-element
+                ' array stays Nothing.
                 Return newArr
             Catch ex As Exception
                 Throw
