@@ -50,6 +50,9 @@ Public Class IncomeTaxTests
         Assert.Equal("1|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROL/MonDed=3000")
         Assert.Equal("Y 3000", Query("SELECT group_concat(Approve || ' ' || MonDed, '|') FROM SAM_tEmpIncomeTax"))
+        Save("evOprtnTag=MC", "TBLCONTROL/MonDed=3500")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("Y 3500", Query("SELECT group_concat(Approve || ' ' || MonDed, '|') FROM SAM_tEmpIncomeTax"))
     End Sub
 
     <Fact>
@@ -76,6 +79,9 @@ Public Class IncomeTaxTests
         Assert.Equal("R2|TaxID2|Y", Query("SELECT EmpNo || '|' || TaxID || '|' || Approve FROM SAM_tEmpIncomeTax"))
         Dim arrFetch() As String = [Call]("OM__ProfessionalTax", "FnFetchFrmDB", Request("_professionaltax_new.xml", "evOprtnTag=V", "TBLCONTROL/MonDed=1", "TBLCONTROL/Balance=1", "TBLCONTROL/CurrnInst=1", "TBLCONTROL/TotInst=1"))
         Assert.Equal("-1|2500|30000|0|12", String.Join("|", arrFetch(0), Field(arrFetch(1), "TBLCONTROL/MonDed"), Field(arrFetch(1), "TBLCONTROL/Balance"), Field(arrFetch(1), "TBLCONTROL/CurrnInst"), Field(arrFetch(1), "TBLCONTROL/TotInst")))
+        [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml", "evOprtnTag=MC", "TBLCONTROL/MonDed=3000"), "false")
+        [Call]("OM__ProfessionalTax", "FnSetToDB", Request("_professionaltax_new.xml", "evOprtnTag=A", "evUsrId=CHECKER"), "false")
+        Assert.Equal("Y 3000", Query("SELECT group_concat(Approve || ' ' || MonDed, '|') FROM SAM_tEmpIncomeTax"))
         arrFetch = [Call]("OM__ProfessionalTax", "FnFetchFrmDB", Request("_professionaltax_new.xml", "evOprtnTag=M", "TBLCONTROL/TaxID=TaxID9"))
         Assert.Equal("1|V017", arrFetch(0) & "|" & MessageIDs(arrFetch(1)))
     End Sub

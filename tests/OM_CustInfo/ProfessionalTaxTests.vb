@@ -46,5 +46,8 @@ Public Class ProfessionalTaxTests
         Assert.Equal("1|V017", String.Join("|", Fetch("evOprtnTag=V")(0), MessageIDs(Fetch("evOprtnTag=V")(1))))
         Save("evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROL/InstalAmount=250")
         Assert.Equal("Y 250", Query("SELECT group_concat(Approve || ' ' || InstalAmount, '|') FROM SAM_tEmpProfTax"))
+        Save("evOprtnTag=MC", "TBLCONTROL/InstalAmount=300")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("Y 300", Query("SELECT group_concat(Approve || ' ' || InstalAmount, '|') FROM SAM_tEmpProfTax"))
     End Sub
 End Class

@@ -110,11 +110,11 @@ Public MustInherit Class clsDAL_EmpDeduction
     End Function
 
     ''' <summary>
-    ''' The tax screens' approval: the waiting record of the screen's number takes the screen's
-    ''' values and becomes the approved one; "0" when none waits.
+    ''' The tax screens' approval: the waiting record of the screen's number, as the maker saved it,
+    ''' becomes the approved one; "0" when none waits.
     ''' </summary>
     Public Function FnAppIncTax(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strXML As String) As String()
-        Return FnApproveWaiting(strUnqID, strEmpNo, FnRow(strXML)(NumCol), strXML)
+        Return FnApproveWaiting(strUnqID, strEmpNo, FnRow(strXML)(NumCol))
     End Function
 
     ''' <summary>
