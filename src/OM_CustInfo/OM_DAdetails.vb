@@ -301,8 +301,7 @@ Public Class OM_DAdetails
                     Return StrRet
                 End If
                 objtxn.FuncCommitTransaction(strUnqID)
-                ' The approval message is always read in "en-US", not in strlang.
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
             End If
             ' An approved operation A, and any operation other than NC, GC and MC, ends here with "-1".
             StrRet(0) = "-1"

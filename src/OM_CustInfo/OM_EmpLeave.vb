@@ -281,7 +281,7 @@ Public Class OM_EmpLeave
                     Return StrRet
                 End If
                 objtxn.FuncCommitTransaction(strUnqID)
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
                 StrRet(0) = "-1"
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                 Return StrRet

@@ -386,7 +386,7 @@ Public Class OM_EmpMaster
                 strLclRet = objdal.FnAppEmpMst(strUnqID, StrBrId, strCustCode)
                 ' Appended before the outcome is known. A second message chosen through strMsgID
                 ' is appended after the branch on the approval result.
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"))
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"))
                 tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.tran_atomicandserializable)
                 strtxnflag = "Y"
                 ' Result codes of FnApprove: "1" runs the full approval, "2" reports P014, "3"

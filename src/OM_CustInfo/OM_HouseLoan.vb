@@ -338,7 +338,7 @@ Public Class OM_HouseLoan
 
                 strAppRet = objdal.FnAppHBLMst(strUnqID, StrBrId, strEmp, strloandetail)
 
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
 
                 If strAppRet(0) = "1" Then
                     dsupd = New DataSet

@@ -221,7 +221,7 @@ Public Class OM_IncomeTax
                 stryz = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnAppIncTax(strUnqID, Strempno, stryz)
                 If strLclRet(0) = "-1" Then
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
                     StrRet(0) = "-1"
                     objtxn.FuncCommitTransaction(strUnqID)
                 Else

@@ -323,7 +323,7 @@ Public Class OM_LoanMaster
                 f1 = objTDll.FnDSToXML(dsRtn)
                 m1 = dsRtn.Tables("TBLCONTROL").Rows(0)("LoanID")
                 strAppRet = objdal.FnAppLoanMst(strUnqID, StrBrId, EmpNoHd, m1)
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
                 If strAppRet(0) = "1" Then
                     Dim RetDs As New DataSet
                     Dim ss As String

@@ -312,8 +312,7 @@ Namespace OM_CustInfo
                     End If
                 ElseIf strOPRTN = "A" Then
                     ' The pending queue entry named by HDU_PK_ID is deleted before the approval
-                    ' call, on the same strUnqID connection. The P003 text is read in "en-US", not
-                    ' in strlang.
+                    ' call, on the same strUnqID connection.
                     strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
                     objdal.FnDelAuthRec(strUnqID, strPKID)
                     Dim strXmlAppr As String
@@ -321,7 +320,7 @@ Namespace OM_CustInfo
 
                     strLclRet = objdal.FnAppIncTax(strUnqID, strEmpNo, strXmlAppr)
                     If strLclRet(0) = "-1" Then
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", "en-US", "MSG"), "")
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
                         StrRet(0) = "-1"
                         objtxn.FuncCommitTransaction(strUnqID)
                     Else
