@@ -279,6 +279,7 @@ Public Class OM_EmpMaster
                 ' The queue stores the dataset parsed by FnAssgnEvToStr (ds), not dsRtn, which is
                 ' sent to the DAL and echoed back.
                 strXml = objTDll.FnDSToXML(ds)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.tran_atomicandserializable)
                 If _ParentMnuId <> "" Then
                     ' A queue entry is inserted only when the fetch returns "0". With any other
                     ' result the queue is left unchanged. The whole step is skipped when evScrId
@@ -305,6 +306,7 @@ Public Class OM_EmpMaster
                 Return StrRet
             ElseIf strOPRTN = "MC" Then
                 strXml = objTDll.FnDSToXML(ds)
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.tran_atomicandserializable)
                 If _ParentMnuId <> "" Then
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then

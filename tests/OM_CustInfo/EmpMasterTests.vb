@@ -46,6 +46,7 @@ Public Class EmpMasterTests
         Save()
         Assert.Equal("0", Save("evDateTime=20261215100000", "SAM_tEmpMaster/EmpName=Other Name")(0))
         Assert.Equal("1", Query("SELECT COUNT(*) FROM SAM_tEmpMaster"))
+        Assert.Equal("1", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
         Dim arrRes() As String = Fetch("evOprtnTag=V", "SAM_tEmpMaster/EmpNo=R9")
         Assert.Equal("1|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Contains("Invalid Employee No", Fetch("evOprtnTag=V", "SAM_tEmpMaster/EmpNo=")(1))
