@@ -243,14 +243,15 @@ Public Class OM_DAdetails
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, strdisplayFlds, strUID, strLogDt, strXml)
+                        If Ret(0) <> "-1" Then StrCommitFld = "0"
                     End If
                 End If
 
                 strXml = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnGetDA(strUnqID, strCurDAId, strXml)
-                ' A "-1" from the DAL commits and returns "-1"; any other value rolls back and
-                ' returns "0". Both outcomes append the same P006 message.
-                If strLclRet(0) = "-1" Then
+                ' A "-1" from the DAL and the queue commits and returns "-1"; anything else rolls
+                ' back and returns "0". Both outcomes append the same P006 message.
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)

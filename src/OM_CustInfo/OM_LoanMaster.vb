@@ -228,13 +228,14 @@ Public Class OM_LoanMaster
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, Oprtnhd, tmpps1, strBusnsDt, strXml)
+                        If Ret(0) <> "-1" Then StrCommitFld = "0"
                     End If
                 End If
                 t1 = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnInsLoanMst(strUnqID, EmpNoHd, LoanId, t1)
                 ' Both outcomes append the same P006 message; only the returned status and the
-                ' commit or rollback differ.
-                If strLclRet(0) = "-1" Then
+                ' commit or rollback (on the DAL's and the queue's results) differ.
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)

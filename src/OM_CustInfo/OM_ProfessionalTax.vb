@@ -273,6 +273,7 @@ Namespace OM_CustInfo
                         Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                         If Ret(0) = "0" Then
                             Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, strPrdId, strUsrId, strBusinessDt, strXml)
+                            If Ret(0) <> "-1" Then StrCommitFld = "0"
                         End If
                     End If
 
@@ -280,10 +281,10 @@ Namespace OM_CustInfo
                     strScrXml = objTDll.FnDSToXML(dsRtn)
 
                     ' The same P006 message is appended whether the insert commits or rolls back.
-                    ' Only StrRet(0) ("-1" committed, "0" rolled back) tells the caller which
-                    ' happened.
+                    ' Only StrRet(0) ("-1" committed, "0" rolled back, also when the queue insert
+                    ' failed) tells the caller which happened.
                     strLclRet = objdal.FnInsProfTax(strUnqID, strEmpNo, strScrXml)
-                    If strLclRet(0) = "-1" Then
+                    If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                         StrRet(0) = "-1"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                         objtxn.FuncCommitTransaction(strUnqID)

@@ -200,16 +200,17 @@ Public Class OM__ProfessionalTax
                     ' Any other result skips the insert, and the save still goes ahead.
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, strEmpID, strApprv, strBusnsDt, strXml)
+                        If Ret(0) <> "-1" Then strCommitFld = "0"
                     End If
                 End If
                 ' The whole screen dataset goes to FngetIncomeTax as one XML string.
                 strdata = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FngetIncomeTax(strUnqID, strEmpNo, strdata)
 
-                ' In this class a data call returning "-1" means success: the work is committed
-                ' and "-1" goes back to the screen. Anything else rolls back and returns "0". Both
-                ' outcomes append message P006.
-                If strLclRet(0) = "-1" Then
+                ' In this class a data call returning "-1" means success: when the queue insert
+                ' did not fail either, the work is committed and "-1" goes back to the screen.
+                ' Anything else rolls back and returns "0". Both outcomes append message P006.
+                If strLclRet(0) = "-1" And strCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
