@@ -195,15 +195,20 @@ Public Class OM_EmpLeave
                 If _ParentMnuId <> "" Then
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, StrEmp, strUsrId, strBusnsDt, strXml)
+                    If Ret(0) <> "-1" Then StrCommitFld = "0"
                 End If
                 strLclRet = objdal.FnInsLeaveMst(strUnqID, StrEmpNo, StrBrId, StrLvID, strInsXml)
-                If strLclRet(0) = "-1" Or strLclRet(0) = "1" Then
+                If (strLclRet(0) = "-1" Or strLclRet(0) = "1") And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
                 ElseIf strLclRet(0) = "0" Then
                     StrRet(0) = "0"
                     strerrmsg = "<ERRMSG><Process><ID>P020</ID><CTRLID /><MSGVALUE>AlReady Exists</MSGVALUE></Process></ERRMSG>"
+                    objtxn.FuncRollbackTransaction(strUnqID)
+                Else
+                    StrRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

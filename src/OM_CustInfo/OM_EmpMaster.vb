@@ -287,13 +287,14 @@ Public Class OM_EmpMaster
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, strAcctNo, strCrtdPlay, strBusnsDt, strXml)
+                        If Ret(0) <> "-1" Then StrCommitFld = "0"
                     End If
                 End If
                 strScrMnVal = (dsRtn.Tables("SAM_tEmpMaster").Rows(0).Item("BranchId")) + "|" + dsRtn.Tables("SAM_tEmpMaster").Rows(0).Item("EmpNo")
                 StrtblCus = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FuncCus_sInsCusMst_EMP(strUnqID, StrtblCus)
 
-                If strLclRet(0) = "-1" Then
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"))
                     objtxn.FuncCommitTransaction(strUnqID)
@@ -311,11 +312,12 @@ Public Class OM_EmpMaster
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, strAcctNo, strCrtdPlay, strBusnsDt, strXml)
+                        If Ret(0) <> "-1" Then StrCommitFld = "0"
                     End If
                 End If
                 StrtblCus = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FuncCus_sUpdateEmpMst(strUnqID, StrtblCus, strCustCode)
-                If strLclRet(0) = "-1" Then
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"))
                     objtxn.FuncCommitTransaction(strUnqID)

@@ -247,11 +247,12 @@ Public Class OM_HouseLoan
 
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, strlNo, strUsrId, strBrCode, strXml)
+                        If Ret(0) <> "-1" Then StrCommitFld = "0"
                     End If
                 End If
                 StrWXml = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FnInsLoanMst(strUnqID, strEmp, strloandetail, StrWXml)
-                If strLclRet(0) = "-1" Then
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)

@@ -180,14 +180,15 @@ Public Class OM_IncomeTax
                     Ret = objuna.FnFetchFrmUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId)
                     If Ret(0) = "0" Then
                         Ret = objuna.FnInsertUnAuth(strUnqID, _ParentMnuId, strScrMnVal, StrOprBrId, strEmpCusId, strAccessBy, strAccessDt, strXml)
+                        If Ret(0) <> "-1" Then StrCommitFld = "0"
                     End If
                 End If
                 Dim sXml As String
                 sXml = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FngetIncomeTax(strUnqID, Strempno, sXml)
                 ' In this module a status of "-1" marks success. The work is committed only on
-                ' "-1" and rolled back on any other value.
-                If strLclRet(0) = "-1" Then
+                ' "-1" of the insert and the queue, and rolled back on any other value.
+                If strLclRet(0) = "-1" And StrCommitFld = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P020", "Process", objTDll.FNReadResource("P006", strlang, "MSG"), "")
                     objtxn.FuncCommitTransaction(strUnqID)
