@@ -314,6 +314,9 @@ Public Class OM_Asset
 
                 ' The record is transferred only when FnApprove approves it ("1").
                 If strAppvRet(0) = "1" Then
+                    ds1 = objTDll.FnXMLToDS(objTDll.FnXMLToDS(strAppvRet(1), "").Tables(0).Rows(0)(0), "")
+                    dsRtn = ds1.Copy()
+                    strXml = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                     strLclRet = objdal.FuncFAM_sPurchaseAPP_transfer(strUnqID, strXml, StrtVirtAccID, StrBrId, StrAcctId, strPrdId, DsNewAccountId,
                                                                      strSellerCode, strassettype, strInvoiceNo, strDateOfPurchase, strDateOfInstall, strQty, strPriceForQty, strTotalPrice,
                                                                      strGuranteePeriod, strGuranteeExpDate, strServiceProviderValue, strprovforDepree, strClookuponClose, strClosuredate,

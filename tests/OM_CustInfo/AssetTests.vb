@@ -49,8 +49,8 @@ Public Class AssetTests
         Save("TBLCONTROL/AccountID=1", "evOprtnTag=A", "evUsrId=CHECKER")
         Save("TBLCONTROL/TransferBrID=03")
         Assert.Equal("P003", MessageIDs(Save("TBLCONTROL/TransferBrID=03", "evOprtnTag=A", "evUsrId=CHECKER")(1)))
-        Save("TBLCONTROL/TransferBrID=03", "evOprtnTag=MC")
-        Save("TBLCONTROL/TransferBrID=03", "evOprtnTag=A", "evUsrId=CHECKER", "TBLCONTROL/SplRmk2=Moved")
+        Save("TBLCONTROL/TransferBrID=03", "evOprtnTag=MC", "TBLCONTROL/SplRmk2=Moved")
+        Save("TBLCONTROL/TransferBrID=03", "evOprtnTag=A", "evUsrId=CHECKER")
         Assert.Equal("01 1 T |01 2 T |02 1 A |03 1 A Moved", Query("SELECT group_concat(BrID || ' ' || AccountID || ' ' || AcctStat || ' ' || SplRmk2, '|') FROM (SELECT * FROM FAM_tMasterCreation ORDER BY BrID, AccountID)"))
     End Sub
 
