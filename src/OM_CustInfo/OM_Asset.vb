@@ -238,13 +238,20 @@ Public Class OM_Asset
                     strerrmsg = strLclRet(1)
                 End If
                 ' The record is queued for a second user only when the save succeeded.
-                ' FnUpdateUnAuth below runs either way, with the same key and screen XML.
+                ' FnUpdateUnAuth below runs either way, with the same key and screen XML; a queue
+                ' write that fails rolls the save back and answers "0" with E001.
                 If StrCommitFld = "-1" Then
                     strScrChangXML = objTTDepr.FnDSToXML(dsRtn)
                     StrRetSln = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strScrChangXML)
+                    If StrRetSln(0) <> "-1" Then StrCommitFld = "0"
                 End If
                 strScrChangXML = objTDll.FnDSToXML(dsRtn)
                 StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
+                If StrRet(0) <> "-1" Then StrCommitFld = "0"
+                If StrCommitFld = "0" And strLclRet(0) = "-1" Then
+                    strLclRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage("", "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
+                End If
 
             ElseIf strOPRTN = "MC" Then
 
