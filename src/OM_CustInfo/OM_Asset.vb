@@ -372,7 +372,7 @@ Public Class OM_Asset
                 ' For the reject call, -1 leads to E001 and rollback. Any other result removes the
                 ' queued rows for the key, adds P004 and commits.
                 If strLclRet(0) = "-1" Then
-                    StrRet(0) = "-1"
+                    StrRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
                 Else
