@@ -429,6 +429,9 @@ Namespace OM_CustInfo
                     Dim strkey As String
                     strApprRet = objUnAuth.FnApprove(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, strCrtdBy, strCrtdDtTime)
                     If strApprRet(0) = "1" Then
+                        DsUnAuth = objTDll.FnXMLToDS(objTDll.FnXMLToDS(strApprRet(1), "").Tables(0).Rows(0)(0), "")
+                        dsRtn = DsUnAuth.Copy()
+                        strXml = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                         strLclRet = objdal.FuncFAM_sPurchaseAPP(strUnqID, strXml, StrOprBrId, strPrdId, StrAccountId, StrSellerCode, StrAssetType,
                                                 StrInvoiceNo,
                                                 StrDateOfPurchase, StrDateOfInstall, StrQty,

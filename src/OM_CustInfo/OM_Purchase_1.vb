@@ -285,6 +285,9 @@ Namespace OM_CustInfo
 
                     If StrRetAth(0) = "1" Then '' If the Record is approved, it will update the data in Master Table.
 
+                        dsAths = objTDll.FnXMLToDS(objTDll.FnXMLToDS(StrRetAth(1), "").Tables(0).Rows(0)(0), "")
+                        dsRtn = dsAths.Copy()
+                        strXml = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)
                         strLclRet = objdal.FuncFAM_sPurchaseAPP(strUnqID, strXml, StrOprBrId, strPrdId, StrAccountId, SellerCode, AssetType, InvoiceNo, DateOfPurchase, DateOfInstall, Qty, PriceForQty, TotalPrice, GuranteePeriod, GuranteeExpDate, ServiceProvider, ProvForDepre, ClosureMode, ClosureDate, SplRmk1, SplRmk2, AllowOverride, StrApprvdBy, StrApprvdDt, strOPRTN, "")
                         If strLclRet(0) = "-1" Then
                             strLclRet = objUnAuth.FnDelUnAuthRecs(strUnqID, StrMnuId, strScrMnVal, strlang)

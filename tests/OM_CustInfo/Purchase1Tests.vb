@@ -20,6 +20,9 @@ Public Class Purchase1Tests
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("purchase1_new.xml", "evOprtnTag=N", "TBLCONTROL/PriceForQty=", "TBLCONTROL/DateOfPurchase="))(1)
         Assert.Equal("3|60000|2026-01-01", Field(strReply, "TBLCONTROL/AccountID") & "|" & Field(strReply, "TBLCONTROL/PriceForQty") & "|" & Field(strReply, "TBLCONTROL/DateOfPurchase"))
+        Save("evOprtnTag=MC", "TBLCONTROL/SplRmk2=Moved")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("Y|Moved", Query("SELECT Approve || '|' || SplRmk2 FROM FAM_tMasterCreation"))
     End Sub
 
     <Fact>

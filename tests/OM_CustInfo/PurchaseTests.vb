@@ -51,6 +51,9 @@ Public Class PurchaseTests
         Save("evOprtnTag=MC", "TBLCONTROL/SplRmk2=Again")
         Assert.Equal("P004", MessageIDs(Save("evOprtnTag=R", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y|Moved|0", Query("SELECT Approve || '|' || SplRmk2 || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM FAM_tMasterCreation"))
+        Save("evOprtnTag=MC", "TBLCONTROL/SplRmk2=Later")
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Assert.Equal("Y|Later", Query("SELECT Approve || '|' || SplRmk2 FROM FAM_tMasterCreation"))
     End Sub
 
     <Fact>
