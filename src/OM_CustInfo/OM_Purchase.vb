@@ -314,12 +314,14 @@ Namespace OM_CustInfo
                     If StrCommitFld = "-1" Then
                         strScrChangXML = objTTDepr.FnDSToXML(dsRtn)
                         lclRetString = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strScrChangXML)
+                        If lclRetString(0) <> "-1" Then StrCommitFld = "0"
                     End If
 
                     strScrChangXML = objTDll.FnDSToXML(dsRtn)
 
 
                     StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
+                    If StrRet(0) <> "-1" Then StrCommitFld = "0"
 
                     If strOPRTN = "GC" Then
 
@@ -329,6 +331,10 @@ Namespace OM_CustInfo
                             StrCommitFld = "0"
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P027", "validation", objTheDll.FNReadResource("P027", strlang, "MSG"), "")
                         End If
+                    End If
+                    If StrCommitFld = "0" And strLclRet(0) = "-1" Then
+                        strLclRet(0) = "0"
+                        strerrmsg = objXMLMsg.FuncAppendMessage("", "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     End If
                 ElseIf strOPRTN = "MC" Then
                     strModXML = objTDll.FnDSToXML(dsRtn)
