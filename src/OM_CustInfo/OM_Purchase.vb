@@ -407,7 +407,7 @@ Namespace OM_CustInfo
 
                     If strLclRet(0) = "0" Then
                         'error
-                        StrRet(0) = "-1"
+                        StrRet(0) = "0"
 
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)

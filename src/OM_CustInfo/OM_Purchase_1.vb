@@ -266,7 +266,7 @@ Namespace OM_CustInfo
                     strXmlAppApp = objTDll.FnDSToXML(dsRtn)
                     strLclRet = objdal.FuncFAM_sPurchaseAPP1(strUnqID, strXml, StrBrId, strPrdId, StrAccountId, SellerCode, AssetType, InvoiceNo, DateOfPurchase, DateOfInstall, Qty, PriceForQty, TotalPrice, GuranteePeriod, GuranteeExpDate, ServiceProvider, ProvForDepre, ClosureMode, ClosureDate, SplRmk1, SplRmk2, AllowOverride, StrApprvdBy, StrApprvdDt, strOPRTN, "")
                     If strLclRet(0) = "0" Then
-                        StrRet(0) = "-1"
+                        StrRet(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)
                     Else
