@@ -243,9 +243,11 @@ Public Class OM_BranchDetl
                 If StrCommitFld = "-1" Then
                     strScrChangXML = objTTDepr.FnDSToXML(dsRtn)
                     StrUnAuthRet = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strScrChangXML)
+                    If StrUnAuthRet(0) <> "-1" Then StrCommitFld = "0"
                 End If
                 strScrChangXML = objTDll.FnDSToXML(dsRtn)
                 StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
+                If StrRet(0) <> "-1" Then StrCommitFld = "0"
                 If strOPRTN = "GC" Then
                     strLclRet = objdraft.FnDeleteDraft(strUnqID, strPKID)
                     ' For "GC" the draft the entry was loaded from is deleted in the same
@@ -255,6 +257,10 @@ Public Class OM_BranchDetl
                         StrCommitFld = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P027", "validation", objTheDll.FNReadResource("P027", strlang, "MSG"), "")
                     End If
+                End If
+                If StrCommitFld = "0" And strLclRet(0) = "-1" Then
+                    strLclRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage("", "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                 End If
             Else
                 ' "R" returns early after removing the pending entry. The Finally block below
