@@ -268,7 +268,7 @@ Public Class OM_BranchDetl
                 If strOPRTN = "R" Then
                     strRejXml = objTDll.FnDSToXML(dsRtn)
                     If strLclRet(0) = "0" Then
-                        StrRet(0) = "-1"
+                        StrRet(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)
                     Else
