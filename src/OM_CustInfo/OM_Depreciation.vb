@@ -295,6 +295,11 @@ Public Class OM_Depreciation
                     ' the pending record. Its result array is what the method returns at the end, with
                     ' element 1 replaced by the screen XML.
                     strLclRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
+                    If strAuth(0) <> "-1" Or strLclRet(0) <> "-1" Then
+                        StrCommitFld = "0"
+                        strLclRet(0) = "0"
+                        strerrmsg = objXMLMsg.FuncAppendMessage("", "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
+                    End If
                 End If
 
             ElseIf strOPRTN = "MC" Then
