@@ -333,7 +333,7 @@ Public Class OM_Depreciation
                 ' Here "0" means the call failed, giving E001 and a rollback. Any other value
                 ' updates the pending record through FuncFAM_sUnauthUpd and reports P004.
                 If strLclRet(0) = "0" Then
-                    StrRet(0) = "-1"
+                    StrRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
                 Else
@@ -368,7 +368,7 @@ Public Class OM_Depreciation
                     ' strScrMnVal are deleted, P003 is reported and the transaction is committed.
                     strLclRet = ObjAutoRen.FnFAMPostingDEP(strUnqID, straudtby, straudtdt, StrBrId, strXml, AllowOverride, Nothing)
                     If strLclRet(0) = "0" Then
-                        StrRet(0) = "-1"
+                        StrRet(0) = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         objtxn.FuncRollbackTransaction(strUnqID)
                     Else

@@ -43,6 +43,8 @@ Public Class DepreciationTests
         Assert.Equal("0", Save()(0))
         Assert.Equal("0", Save("TBLCONTROL/FromDt=2026-03-01")(0))
         Assert.Equal("0", Save("evOprtnTag=A", "evUsrId=CHECKER")(0))
+        Dim arrRes() As String = Save("evOprtnTag=R", "evUsrId=CHECKER")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("1|0|2", Query("SELECT COUNT(*) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) || '|' || (SELECT COUNT(*) FROM FAS_tJournal) FROM FAM_tDepreciation"))
     End Sub
 
