@@ -246,6 +246,7 @@ Public Class OM_AMCService
             ' NC and GC create the record and put it in the unauthorised queue. GC also deletes
             ' the draft identified by strPKID.
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID)
                 Dim strTime As String
                 strTime = "Y"
 
@@ -264,6 +265,7 @@ Public Class OM_AMCService
 
                 If StrCommitFld = "-1" Then
                     strUAS = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strXml)
+                    If strUAS(0) <> "-1" Then StrCommitFld = "0"
                 End If
                 strScrChangXML = objTDll.FnDSToXML(dsRtn)
                 ' The queue entry is refreshed with the parsed screen XML even when the insert
@@ -280,6 +282,10 @@ Public Class OM_AMCService
                         StrCommitFld = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P027", "validation", objTheDll.FNReadResource("P027", strlang, "MSG"))
                     End If
+                End If
+                If StrCommitFld = "0" And strLclRet(0) = "-1" Then
+                    strLclRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage("", "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"))
                 End If
 
             ElseIf strOPRTN = "MC" Then

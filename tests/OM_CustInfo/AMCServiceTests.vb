@@ -27,6 +27,8 @@ Public Class AMCServiceTests
         Dim strNew As String = Fetch("evOprtnTag=N", "TBLCONTROL/warrantyDt=", "TBLCONTROL/Value=")
         Assert.Equal("2028-01-31|120000", Field(strNew, "TBLCONTROL/warrantyDt") & "|" & Field(strNew, "TBLCONTROL/Value"))
         Assert.Equal("P006", MessageIDs(Save()(1)))
+        Assert.Equal("0", Save("TBLCONTROL/CostIncurred=9999")(0))
+        Assert.DoesNotContain("9999", Query("SELECT XMLData FROM TT_tUnAuth"))
         Assert.Equal("P008", MessageIDs(Save("evOprtnTag=A")(1)))
         Assert.Equal("0|Account Already Exists", Refusal(Scr, "amcservice_new.xml", "evOprtnTag=N"))
         Assert.Equal("0|UnApproved Records Cannot Be Viewed", Refusal(Scr, "amcservice_new.xml", "evOprtnTag=V"))
