@@ -377,6 +377,7 @@ Public Class OM_AMCMaster
 
                     StrUnauthAcDel = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId,
                     StrDispFld, strCrtdBy, strCrtdDtTime, strXml)
+                    If StrUnauthAcDel(0) <> "-1" Then StrCommitFld = "0"
 
                 End If
 
@@ -402,6 +403,11 @@ Public Class OM_AMCMaster
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P027",
                                                                 "validation", objTheDll.FNReadResource("P027", strlang, "MSG"), "")
                     End If
+                End If
+                If StrCommitFld = "0" And strLclRet(0) = "-1" Then
+                    strLclRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage("", "E001",
+                                                 "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                 End If
 
             ElseIf strOPRTN = "MC" Then

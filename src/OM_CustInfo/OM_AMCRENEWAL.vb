@@ -186,6 +186,7 @@ Public Class OM_AMCRENEWAL
                 End If
                 If StrCommitFld = "-1" Then
                     StrArray = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strXml)
+                    If StrArray(0) <> "-1" Then StrCommitFld = "0"
                 End If
                 strScrChangXML = objTDll.FnDSToXML(dsRtn)
                 StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
@@ -198,6 +199,10 @@ Public Class OM_AMCRENEWAL
                         StrCommitFld = "0"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P027", "validation", objTheDll.FNReadResource("P027", strlang, "MSG"))
                     End If
+                End If
+                If StrCommitFld = "0" And strLclRet(0) = "-1" Then
+                    strLclRet(0) = "0"
+                    strerrmsg = objXMLMsg.FuncAppendMessage("", "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"))
                 End If
             ElseIf strOPRTN = "MC" Then
                 objBL.ScrXmlSchema = _ScrXmlSchema
