@@ -475,7 +475,7 @@ Public Class OM_AMCMaster
                 ' On this path "0" from the data layer is the failure case. Success removes the
                 ' queue entry under the BrId|PrdID|AcctID key and commits before returning.
                 If strLclRet(0) = "0" Then
-                    StrRet(0) = "-1"
+                    StrRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001",
                                                 "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
 

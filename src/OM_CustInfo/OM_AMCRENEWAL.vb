@@ -239,7 +239,7 @@ Public Class OM_AMCRENEWAL
                 strXmltoDb = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FuncFAM_sPurchaseAPP1(strUnqID, strXml, StrBrId, strPrdId, StrAcctID, AllowOverride, strAcctYN, strNew, strOPRTN, "")
                 If strLclRet(0) = "0" Then
-                    StrRet(0) = "-1"
+                    StrRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
                     objtxn.FuncRollbackTransaction(strUnqID)
                 Else

@@ -310,11 +310,10 @@ Public Class OM_AMCService
                 Dim srtformFlds As String
                 srtformFlds = objTDll.FnDSToXML(dsRtn)
                 strLclRet = objdal.FuncFAM_sPurchaseAPP1(strUnqID, strXml, StrBrId, strPrdId, strAcctIdLcl, AllowOverride, strPurchErrMsg, strPurchScrMnVal, strOPRTN)
-                ' For R, a "0" from the DAL call is failure. Anything else clears the record's
-                ' queue entries and commits. StrRet(0) is "-1" either way, so the message ID (E001
-                ' or P004) carries the outcome.
+                ' For R, a "0" from the DAL call is failure: it answers "0" with E001. Anything
+                ' else clears the record's queue entries and commits, answering "-1" with P004.
                 If strLclRet(0) = "0" Then
-                    StrRet(0) = "-1"
+                    StrRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
                     objtxn.FuncRollbackTransaction(strUnqID)
                 Else
