@@ -501,11 +501,6 @@ Public Class OM_Cus_TaxDeduction
                 Case "A"
                     Dim dsApprovDt As DataSet, dsApprovDet As DataSet
                     Dim strRes() As String
-                    strdsVal = strXml.Replace("&lt;", "<")
-                    strdsVal = strdsVal.Replace("&gt;", ">")
-                    strdsVal = strdsVal.Replace("&amp;gt;", ">")
-                    strdsVal = strdsVal.Replace("&amp;lt;", "<")
-                    strdsVal = "<MAINTAG>" + strdsVal + "</MAINTAG>"
                     Call objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                     strMsgID = "E001"
                     FnArray = objApprval.FnApprove(strUnqID, strMnuId, strCurVal, strOprBrID, strCrtdBy, strCrtdDtTime)

@@ -539,11 +539,6 @@ Public Class OM_15GH_mst_Add
                 Case "A"
                     'Approving the record
 
-                    strBRSID = strXml.Replace("&lt;", "<")
-                    strBRSID = strBRSID.Replace("&gt;", ">")
-                    strBRSID = strBRSID.Replace("&amp;gt;", ">")
-                    strBRSID = strBRSID.Replace("&amp;lt;", "<")
-                    strBRSID = "<MAINTAG>" + strBRSID + "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID)
 
                     ' FnApprove codes: "1" means approved and the queued record is returned; "2"

@@ -590,11 +590,6 @@ Public Class OM_DSAgentCreation
                 Case Is = "A"
 
                     '' For Replacing the xml value (& lt;) as < ( & includes)
-                    strXmlMsg = strXml.Replace("&lt;", "<")
-                    strXmlMsg = strXmlMsg.Replace("&gt;", ">")
-                    strXmlMsg = strXmlMsg.Replace("&amp;gt;", ">")
-                    strXmlMsg = strXmlMsg.Replace("&amp;lt;", "<")
-                    strXmlMsg = "<MAINTAG>" & strXmlMsg & "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     ' Status codes: "1" approved, with the queued XML in StrArFetch(1); "2" no
                     ' pending record (P014); "3" a further authorization level is pending (P007);

@@ -642,11 +642,6 @@ Public Class OM_FAMVechinsur
                     End If
                     Return arrFormFields
                 Case "A"
-                    strXml1 = strXml.Replace("&lt;", "<")
-                    strXml1 = strXml1.Replace("&gt;", ">")
-                    strXml1 = strXml1.Replace("&amp;gt;", ">")
-                    strXml1 = strXml1.Replace("&amp;lt;", "<")
-                    strXml1 = "<MAINTAG>" & strXml1 & "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUnCommitted)
                     arrFormFields = objApprval.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDt)
                     ' Approval result codes: "1" means approved, and the stored pending message

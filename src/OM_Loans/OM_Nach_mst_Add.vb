@@ -640,11 +640,6 @@ Public Class OM_Nach_mst_Add
                     Return ArrRes
 
                 Case "A"
-                    StrMainTag = strXml.Replace("&lt;", "<")
-                    StrMainTag = StrMainTag.Replace("&gt;", ">")
-                    StrMainTag = StrMainTag.Replace("&amp;gt;", ">")
-                    StrMainTag = StrMainTag.Replace("&amp;lt;", "<")
-                    StrMainTag = "<MAINTAG>" + StrMainTag + "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 
                     ArrRes = objApprval.FnApprove(strUnqID, strMnuID, KeyID, strOprBrID, strUsrID, strLogDt)

@@ -511,11 +511,6 @@ Public Class OM_Servtax_mst_Add
                     End If
                     Return arrRtnChkBrid
                 Case "A"
-                    strQuery = strXml.Replace("&lt;", "<")
-                    strQuery = strQuery.Replace("&gt;", ">")
-                    strQuery = strQuery.Replace("&amp;gt;", ">")
-                    strQuery = strQuery.Replace("&amp;lt;", "<")
-                    strQuery = "<MAINTAG>" & strQuery & "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     ' FnApprove codes: "1" means approve and apply; "2" gives P014 and is reported
                     ' as success without rollback; "3", "4" and "5" give P007, V040 and P008 and

@@ -576,11 +576,6 @@ Namespace OM_Loans
                         Return ReturnVals
 
                     Case "A"
-                        strQry = strXml.Replace("&lt;", "<")
-                        strQry = strQry.Replace("&gt;", ">")
-                        strQry = strQry.Replace("&amp;gt;", ">")
-                        strQry = strQry.Replace("&amp;lt;", "<")
-                        strQry = "<MAINTAG>" + strQry + "</MAINTAG>"
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                         ReturnVals = objApprval.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDt)
                         ' Any approval result other than "1" or "2" rolls the transaction back.

@@ -471,11 +471,6 @@ Public Class OM_UL_ValuerCreation_Add
                     Return arrRetVal
 
                 Case "A"
-                    strTxnData = strXml.Replace("&lt;", "<")
-                    strTxnData = strTxnData.Replace("&gt;", ">")
-                    strTxnData = strTxnData.Replace("&amp;gt;", ">")
-                    strTxnData = strTxnData.Replace("&amp;lt;", "<")
-                    strTxnData = "<MAINTAG>" & strTxnData & "</MAINTAG>"
 
 
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.tduDatabaseUpdate)
