@@ -98,12 +98,11 @@ Public MustInherit Class clsDAL_EmpDeduction
     End Function
 
     ''' <summary>
-    ''' Makes the row of record strNum that waits the approved one, with the screen's values of
-    ''' strXML when it is given. "0" when nothing of the record waits.
+    ''' Makes the row of record strNum that waits the approved one. "0" when nothing of the record
+    ''' waits.
     ''' </summary>
-    Protected Function FnApproveWaiting(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String, Optional ByVal strXML As String = Nothing) As String()
+    Protected Function FnApproveWaiting(ByVal strUnqID As String, ByVal strEmpNo As String, ByVal strNum As String) As String()
         If FnCount(strUnqID, strEmpNo, strNum, "NM") = 0 Then Return DAComCon.FuncResult("0")
-        If strXML IsNot Nothing Then FnChange(strUnqID, strEmpNo, strNum, strXML)
         objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & TableName & KeyWhere & " AND Approve = 'Y'", "@Emp", strEmpNo, "@Num", strNum)
         objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & TableName & " SET Approve = 'Y'" & KeyWhere, "@Emp", strEmpNo, "@Num", strNum)
         Return DAComCon.FuncResult("-1")
