@@ -1214,13 +1214,11 @@ Public Class OM_DivPayLdgr
     ''' starts only after both validations. GC also deletes its draft.
     ''' </summary>
     Private Function FnInsertTransDet(ByVal strXML As String, ByVal AllowOverride As Boolean) As String()
-        Dim dsReslt As DataSet
-        Dim strPrdID, strAcctID, strMsg, strErrFlg As String
+        Dim strPrdID, strAcctID, strErrFlg As String
         Dim strResult(2), strResult1(2), StrRes(4) As String
         Dim blnContinue As Boolean
 
         Try
-            dsReslt = New DataSet
             strErrFlg = "N"
             blnContinue = True
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsCus, StrErrMsg, XMLSchema)
@@ -1302,12 +1300,7 @@ Public Class OM_DivPayLdgr
                         End If
                     End If
                 Else
-                    dsReslt = objTdll.FnXMLToDS(strResult1(1))
-                    For inti = 0 To dsReslt.Tables(0).Rows.Count - 1
-                        strMsg = objXMLMsg.FnGetMsg(dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), strLang, dsReslt.Tables(0).Rows(inti).Item("CTRL"), "INT_tInstLdgrHdr", ScrXmlCaption)
-                        strMsg += " " & dsReslt.Tables(0).Rows(inti).Item("VALUE")
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), "VALIDATION", strMsg, "")
-                    Next
+                    FnAppendValidationMsgs(strResult1(1))
                     strResult(0) = "0"
                     strErrFlg = "Y"
                 End If
@@ -1325,12 +1318,7 @@ Public Class OM_DivPayLdgr
                 End If
             Else
 
-                dsReslt = objTdll.FnXMLToDS(strResult1(1))
-                For inti = 0 To dsReslt.Tables(0).Rows.Count - 1
-                    strMsg = objXMLMsg.FnGetMsg(dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), strLang, dsReslt.Tables(0).Rows(inti).Item("CTRL"), "INT_tInstLdgrHdr", ScrXmlCaption)
-                    strMsg += " " & dsReslt.Tables(0).Rows(inti).Item("VALUE")
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), "VALIDATION", strMsg, "")
-                Next
+                FnAppendValidationMsgs(strResult1(1))
                 strResult(0) = "0"
                 strResult(1) = StrErrMsg
                 strErrFlg = "Y"
@@ -1373,18 +1361,30 @@ Public Class OM_DivPayLdgr
     End Function
 
     ''' <summary>
+    ''' Appends to StrErrMsg a VALIDATION message for each row (ERRORNO, CTRL, VALUE) of the
+    ''' business validation result strResultXML.
+    ''' </summary>
+    Private Sub FnAppendValidationMsgs(ByVal strResultXML As String)
+        Dim dsReslt As DataSet = objTdll.FnXMLToDS(strResultXML)
+        Dim strMsg As String
+        For inti = 0 To dsReslt.Tables(0).Rows.Count - 1
+            strMsg = objXMLMsg.FnGetMsg(dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), strLang, dsReslt.Tables(0).Rows(inti).Item("CTRL"), "INT_tInstLdgrHdr", ScrXmlCaption)
+            strMsg += " " & dsReslt.Tables(0).Rows(inti).Item("VALUE")
+            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), "VALIDATION", strMsg, "")
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Saves a modified entry (MC). Unlike the insert path, the transaction starts before business
     ''' validation. With CHKForIDH "Y" the entry is inserted rather than updated and then queued as
     ''' unauthorised.
     ''' </summary>
     Private Function FnUpdateTransDet(ByVal strXML As String, ByVal AllowOverride As Boolean) As String()
-        Dim dsReslt As DataSet
-        Dim strMsg, strErrFlg As String
+        Dim strErrFlg As String
         Dim strResult(2), strResult1(2), StrRes(4), strResult3(2) As String
         Try
             dsHdrUnqDet = New DataSet
             dsHdrDet = New DataSet
-            dsReslt = New DataSet
             strErrFlg = "N"
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsCus, StrErrMsg, XMLSchema)
             If strBsnsXML <> "" Then
@@ -1446,12 +1446,7 @@ Public Class OM_DivPayLdgr
                     End If
 
                 Else
-                    dsReslt = objTdll.FnXMLToDS(strResult1(1))
-                    For inti = 0 To dsReslt.Tables(0).Rows.Count - 1
-                        strMsg = objXMLMsg.FnGetMsg(dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), strLang, dsReslt.Tables(0).Rows(inti).Item("CTRL"), "INT_tInstLdgrHdr", ScrXmlCaption)
-                        strMsg += " " & dsReslt.Tables(0).Rows(inti).Item("VALUE")
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, dsReslt.Tables(0).Rows(inti).Item("ERRORNO"), "VALIDATION", strMsg, "")
-                    Next
+                    FnAppendValidationMsgs(strResult1(1))
                     strResult3(0) = "0"
                     strResult3(1) = StrErrMsg
                     strErrFlg = "Y"
