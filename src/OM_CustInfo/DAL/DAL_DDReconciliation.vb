@@ -10,8 +10,8 @@ Namespace DAL_CustInfo
 Public Class DAL_DDReconciliation
     Private ReadOnly objTxn As New DAComCon
     Private ReadOnly objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-    Private Const DraftCols As String = "SELECT BrID, BusnDt, InsgrpID, SlNo, InstNo, InstDate, Favouring, PayableAt, Amount, COALESCE(RecnStatus, 'N') AS RecnStatus, COALESCE(RecnDt, '') AS RecnDt" &
-                                       " FROM SAM_tMultiTransactions WHERE Approve = 'Y' AND BrID = @Br AND (@Bank = '' OR PayableAt = @Bank)"
+    Private Const DraftSelect As String = "SELECT BrID, BusnDt, InsgrpID, SlNo, InstNo, InstDate, Favouring, PayableAt, Amount, COALESCE(RecnStatus, 'N') AS RecnStatus, COALESCE(RecnDt, '') AS RecnDt" &
+                                         " FROM SAM_tMultiTransactions WHERE Approve = 'Y' AND BrID = @Br AND (@Bank = '' OR PayableAt = @Bank)"
 
     Public Property ScrXmlSchema As String
 
@@ -24,7 +24,7 @@ Public Class DAL_DDReconciliation
     ''' when blank); the clearing and block types are passed by the screen and not kept with a draft.
     ''' </summary>
     Public Function FnBRS_sSelInstDetails(ByVal strUnqID As String, ByVal strBrID As String, ByVal strLodgeDt As String, ByVal strClrType As String, ByVal strBlckType As String, ByVal strBnkID As String) As String()
-        Return FnDrafts(strUnqID, DraftCols & " AND InstDate = @Dt AND COALESCE(RecnStatus, 'N') <> 'Y'", "@Br", strBrID, "@Bank", If(strBnkID, ""), "@Dt", clsInstLdgrPosting.FnDate(strLodgeDt))
+        Return FnDrafts(strUnqID, DraftSelect & " AND InstDate = @Dt AND COALESCE(RecnStatus, 'N') <> 'Y'", "@Br", strBrID, "@Bank", If(strBnkID, ""), "@Dt", clsInstLdgrPosting.FnDate(strLodgeDt))
     End Function
 
     ''' <summary>
@@ -32,7 +32,7 @@ Public Class DAL_DDReconciliation
     ''' strInstNum (any when blank).
     ''' </summary>
     Public Function FnFetchInstDet(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFromDt As String, ByVal strToDt As String, ByVal strBankCode As String, ByVal strInstNum As String) As String()
-        Return FnDrafts(strUnqID, DraftCols & " AND InstDate BETWEEN @From AND @To AND (@No = '' OR InstNo = @No)", "@Br", strBrID, "@Bank", If(strBankCode, ""),
+        Return FnDrafts(strUnqID, DraftSelect & " AND InstDate BETWEEN @From AND @To AND (@No = '' OR InstNo = @No)", "@Br", strBrID, "@Bank", If(strBankCode, ""),
                         "@From", clsInstLdgrPosting.FnDate(strFromDt), "@To", clsInstLdgrPosting.FnDate(strToDt), "@No", If(strInstNum, ""))
     End Function
 
