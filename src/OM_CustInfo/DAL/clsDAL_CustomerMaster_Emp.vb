@@ -9,7 +9,6 @@ Namespace DAL_CustInfo
 ''' XML given is the screen's DataSet (SAM_tEmpMaster, TBLCONTROL with the grids as ITEMDET XML text).
 ''' </summary>
 Partial Public Class clsDAL_CustomerMaster
-    Private ReadOnly objEmpSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
     Private Const EmpTable As String = "SAM_tEmpMaster"
 
     ''' <summary>
@@ -75,7 +74,7 @@ Partial Public Class clsDAL_CustomerMaster
     Protected Sub FnTakeNumber(ByVal strUnqID As String, ByVal strID As String, ByVal strPrefix As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "")
         Dim lngNum As Long
         If strID.StartsWith(strPrefix, StringComparison.OrdinalIgnoreCase) AndAlso Long.TryParse(strID.Substring(strPrefix.Length), lngNum) Then
-            objEmpSeq.SetNextValue(strUnqID, lngNum.ToString(), strPurpose, "", strBrID)
+            objSeq.SetNextValue(strUnqID, lngNum.ToString(), strPurpose, "", strBrID)
         End If
     End Sub
 
