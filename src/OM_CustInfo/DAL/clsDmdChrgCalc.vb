@@ -17,9 +17,8 @@ Public Class clsDmdChrgCalc
     Public Function FnChrgRoutine(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strPrdChrgID As String, ByVal strAmt As String,
                                   ByVal strYrs As String, ByVal strMnths As String, ByVal strDays As String, ByVal strCalcDays As String) As DataSet
         Dim dblAmt As Double = clsInstLdgrPosting.FnAmt(strAmt)
-        Dim dsOut As DataSet = objTxn.FuncGetDataSet(strUnqID, "SELECT ROUND(COALESCE(MAX(CASE WHEN @Amt BETWEEN SlabFrom AND SlabTo THEN FixedAmt + @Amt * ChrgPct / 100.0 END), 0), 2) AS ChrgAmt," &
-                                                     " MAX(OptnTypeID) AS OptnTypeID FROM SAM_tPrdChrg WHERE PrdID = @Prd AND ChargeID = @Chrg",
-                                                     "@Amt", dblAmt, "@Prd", strPrdID, "@Chrg", strPrdChrgID)
-        Return dsOut
+        Return objTxn.FuncGetDataSet(strUnqID, "SELECT ROUND(COALESCE(MAX(CASE WHEN @Amt BETWEEN SlabFrom AND SlabTo THEN FixedAmt + @Amt * ChrgPct / 100.0 END), 0), 2) AS ChrgAmt," &
+                                     " MAX(OptnTypeID) AS OptnTypeID FROM SAM_tPrdChrg WHERE PrdID = @Prd AND ChargeID = @Chrg",
+                                     "@Amt", dblAmt, "@Prd", strPrdID, "@Chrg", strPrdChrgID)
     End Function
 End Class
