@@ -4,8 +4,7 @@ Namespace DAL_CustInfo
 ''' <summary>
 ''' What the DAL classes of the investment, renewal and share account screens share besides the
 ''' customer-master look-ups they inherit (with the screen's row out of its XML and the answers of a
-''' select): the answer of a one-row select, the stamps of a save and the taking of a number from a
-''' sequence.
+''' select): the answer of a one-row select and the stamps of a save.
 ''' </summary>
 Public MustInherit Class clsDAL_InvestBase
     Inherits clsDAL_CustomerMaster

@@ -6,7 +6,7 @@ Namespace DAL_CustInfo
 ''' What the allowance, benefit and leave DAL classes share (OM_DAdetails, OM_PerBenefit, OM_EmpLeave,
 ''' OM_EmpLFC, OM_SurrenderLev), over the customer-master members their screens were copied with: the
 ''' answer of a write, the grids of the screen XML a save passes (its values come from the customer
-''' master's FnXMLRow), the numbers a save takes, and the stored pay figures a computation
+''' master's FnXMLRow), and the stored pay figures a computation
 ''' reads: the employee's approved basic pay (PAY_tPayMst) and the DA rate in force (PAY_tDAMst).
 ''' Dates are yyyy-MM-dd.
 ''' </summary>
