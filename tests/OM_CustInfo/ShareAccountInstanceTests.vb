@@ -50,8 +50,7 @@ Public Class ShareAccountInstanceTests
         Assert.Equal("Yes", Field(Run("FnFetchFrmDB", "M")(1), "CUS_tShrAcctMst/WhetherRepatriate"))
         Run("FnSetToDB", "A", "evUsrId=CHECKER")
         Assert.Equal("Yes|N", Query("SELECT WhetherRepatriate || '|' || SendToEdit FROM CUS_tShrAcctMst"))
-        Dim strHist As String = Query("SELECT HistID FROM CUS_tShrAcctMst_H")
-        Assert.Equal("No", Field(Run("FnFetchFrmDB", "H", "TBLCONTROLDEF/HDU_PK_ID=" & strHist)(1), "CUS_tShrAcctMst/WhetherRepatriate"))
+        Assert.Equal("No", Field(Run("FnFetchFrmDB", "H", "TBLCONTROLDEF/HDU_PK_ID=" & Query("SELECT HistID FROM CUS_tShrAcctMst_H"))(1), "CUS_tShrAcctMst/WhetherRepatriate"))
     End Sub
 
     <Fact>
