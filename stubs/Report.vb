@@ -10,7 +10,7 @@ Public Class Report
     ''' The address of report strRptCode with the parameters arrParam ("Name=value" each), for user
     ''' strUsrID; the last two arguments are passed by the screens and not read.
     ''' </summary>
-    Public Function ViewReport(ByVal strUnqID As String, ByVal strRptCode As String, ByVal strUsrID As String, ByVal arrParam() As String, ByVal objArg5 As Object, ByVal objArg6 As Object) As String
+    Public Function ViewReport(ByVal strUnqID As String, ByVal strRptCode As String, ByVal strUsrID As String, ByVal arrParam() As String, ByVal objUnused1 As Object, ByVal objUnused2 As Object) As String
         Dim strBase As String = If(Environment.GetEnvironmentVariable("WELNONO_REPORT_URL"), "http://localhost:8080/reports")
         Dim lstQuery As New List(Of String) From {"User=" & Uri.EscapeDataString(If(strUsrID, ""))}
         For Each strParam As String In If(arrParam, New String() {})
