@@ -21,7 +21,7 @@ Public Class ClsBRValidation
     ''' </summary>
     Public Function FnBrValidation(ByVal strMnuId As String, ByVal strXml As String, ByVal strOprtn As String, ByVal strUnqID As String, ByVal strLang As String,
                                    Optional ByVal AllowOverride As Boolean = False, Optional ByVal ScrXmlCaption As String = "", Optional ByVal strLogDt As String = "",
-                                   Optional ByVal strUsrId As String = "", Optional ByVal strArg10 As String = "", Optional ByVal strArg11 As String = "") As String()
+                                   Optional ByVal strUsrId As String = "", Optional ByVal strUnused1 As String = "", Optional ByVal strUnused2 As String = "") As String()
         Dim strErr As String = ""
         For Each drRule As DataRow In objTxn.FuncGetDataSet(strUnqID, "SELECT RuleID FROM TT_tBRRule WHERE MnuID = @Mnu AND OprtnTag = @Tag ORDER BY RuleID",
                                                             "@Mnu", strMnuId, "@Tag", strOprtn).Tables(0).Rows
