@@ -32,8 +32,8 @@ Public Class DAComCon_SeqCreator
     ''' Creates the sequence so that its first number is intStartVal, counting by intIncrBy.
     ''' </summary>
     Public Function InitializeSeqProperties(ByVal strUnqID As String, ByVal strPurpose As String, Optional ByVal intStartVal As Long = 1, Optional ByVal intIncrBy As Long = 1,
-                                            Optional ByVal objMinLen As Object = Nothing, Optional ByVal strBrID As String = "", Optional ByVal objP7 As Object = Nothing, Optional ByVal objP8 As Object = Nothing,
-                                            Optional ByVal objP9 As Object = Nothing, Optional ByVal objP10 As Object = Nothing, Optional ByVal objP11 As Object = Nothing, Optional ByVal objP12 As Object = Nothing) As String
+                                            Optional ByVal objMinLen As Object = Nothing, Optional ByVal strBrID As String = "", Optional ByVal objUnused1 As Object = Nothing, Optional ByVal objUnused2 As Object = Nothing,
+                                            Optional ByVal objUnused3 As Object = Nothing, Optional ByVal objUnused4 As Object = Nothing, Optional ByVal objUnused5 As Object = Nothing, Optional ByVal objUnused6 As Object = Nothing) As String
         objTxn.FuncExecNonQuery(strUnqID, "INSERT OR IGNORE INTO TT_tSequence (Purpose, BrID, CurVal, IncrBy) VALUES (@Pur, @Br, @Cur, @Inc)",
                                 "@Pur", strPurpose, "@Br", If(strBrID, ""), "@Cur", intStartVal - intIncrBy, "@Inc", intIncrBy)
         Return FnValueXML(intStartVal)
