@@ -1,5 +1,3 @@
-Imports TTDataAccess.FRW.TTDataAccess
-
 Namespace Loans_DAL
 ''' <summary>
 ''' Mandates entered with whole start and end dates, kept in Lon_tNachmandate (the table of the NACH
