@@ -55,13 +55,12 @@ Public Class clsDAL_CusDirDet
     End Function
 
     ''' <summary>
-    ''' "-1" with the rows of a select as DataSet XML (strFound in place of "-1" when given), "0"
-    ''' when it found none.
+    ''' "-1" with the rows of a select as DataSet XML, "0" when it found none.
     ''' </summary>
-    Private Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strBrID As String, ByVal strCusID As String, Optional ByVal strFound As String = "-1") As String()
+    Private Function FnFetch(ByVal strUnqID As String, ByVal strSQL As String, ByVal strBrID As String, ByVal strCusID As String) As String()
         Dim dsSel As DataSet = objTxn.FuncGetDataSet(strUnqID, strSQL, "@Br", strBrID, "@Cus", strCusID)
         If dsSel.Tables(0).Rows.Count = 0 Then Return DAComCon.FuncResult("0")
-        Return DAComCon.FuncResult(strFound, objTdll.FnDSToXML(dsSel))
+        Return DAComCon.FuncResult("-1", objTdll.FnDSToXML(dsSel))
     End Function
 
     ''' <summary>
