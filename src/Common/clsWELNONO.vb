@@ -78,11 +78,7 @@ Public Class clsWELNONO
             If blnOwn Then objTxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
-End Class
-End Namespace
 
-Namespace DAL_WELNONO
-Partial Public Class clsWELNONO
     ''' <summary>
     ''' The charges due on account strAcctID (branch strBrID, product strPrdID) for operation strOprID
     ''' on strBusnDt: those of the account's charges (CUS_tAcctCharges) that the product raises for
