@@ -201,9 +201,9 @@ Public Class OM_IncomeTax
                 Return StrRet
 
             ElseIf strOPRTN = "MC" Then
-                Dim strXyz As String
-                strXyz = objTDll.FnDSToXML(dsRtn)
-                strLclRet = objdal.FuncUpdIncomeTax(strUnqID, Strempno, strTaxid, strXyz)
+                Dim strModXml As String
+                strModXml = objTDll.FnDSToXML(dsRtn)
+                strLclRet = objdal.FuncUpdIncomeTax(strUnqID, Strempno, strTaxid, strModXml)
                 If strLclRet(0) = "-1" Then
                     StrRet(0) = "-1"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
@@ -218,9 +218,9 @@ Public Class OM_IncomeTax
                 ' approved data, using the same unique ID as the rest of the request.
                 strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                 objdal.FnDelAuthRec(strUnqID, strPKID)
-                Dim stryz As String
-                stryz = objTDll.FnDSToXML(dsRtn)
-                strLclRet = objdal.FnAppIncTax(strUnqID, Strempno, stryz)
+                Dim strAppXml As String
+                strAppXml = objTDll.FnDSToXML(dsRtn)
+                strLclRet = objdal.FnAppIncTax(strUnqID, Strempno, strAppXml)
                 If strLclRet(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTDll.FNReadResource("P003", strlang, "MSG"), "")
                     StrRet(0) = "-1"
