@@ -975,7 +975,7 @@ Public Class OM_Asset
             Dim Flag As Boolean
             Dim dc As DataColumnCollection
             Dim dr As DataRow
-            Dim strdefg As String
+            Dim strMemDet As String
             Flag = False
             ' Remove throws if TBLOMTASK is absent, so the caller's dataset must already hold that
             ' table. The table is rebuilt with one blank row. Every call below passes
@@ -994,17 +994,17 @@ Public Class OM_Asset
                 .Add("CLEARCTL", System.Type.GetType("System.String"))
                 .Add("FOCUSTOCTRL", System.Type.GetType("System.String"))
             End With
-            strdefg = ""
+            strMemDet = ""
             ' Any customer type other than Mem or NonMem adds no control rows.
             If strCusType = "Mem" Then
-                strdefg = "ShowMemDet"
+                strMemDet = "ShowMemDet"
 
             ElseIf strCusType = "NonMem" Then
-                strdefg = "HideMemDet"
+                strMemDet = "HideMemDet"
 
 
             Else
-                strdefg = ""
+                strMemDet = ""
             End If
             ' U and H both mean read-only here.
             If strmode = "U" Then
@@ -1014,7 +1014,7 @@ Public Class OM_Asset
                 strmode = "ReadOnly"
 
             End If
-            If strdefg = "ShowMemDet" Then
+            If strMemDet = "ShowMemDet" Then
                 If strmode = "ReadOnly" Then
                     FnTaskGroup(ds, "TXTAltID", "n", "y", "n", "n", "n", Nothing, True)
                     FnTaskGroup(ds, "TXTPrdID", "n", "y", "n", "n", "n", Nothing, True)
@@ -1066,7 +1066,7 @@ Public Class OM_Asset
                         FnTaskGroup(ds, "TTFTXTConstituent", "y", "n", "n", "y", "n", Nothing, True)
                     End If
                 End If
-            ElseIf strdefg = "HideMemDet" Then
+            ElseIf strMemDet = "HideMemDet" Then
 
                 ' NonMem hides the member fields the same way whatever the mode.
                 FnTaskGroup(ds, "TXTAltID", "y", "n", "n", "y", "n", Nothing, True)

@@ -921,21 +921,21 @@ Public Class OM_Depreciation
                 .Add("FOCUSTOCTRL", System.Type.GetType("System.String"))
             End With
             'Task Logic Starts
-            Dim strOssCit As String
-            strOssCit = ""
+            Dim strMemDet As String
+            strMemDet = ""
             ' Any value other than Mem or NonMem adds no task rows.
             If strCusType = "Mem" Then
-                strOssCit = "ShowMemDet"
+                strMemDet = "ShowMemDet"
             ElseIf strCusType = "NonMem" Then
-                strOssCit = "HideMemDet"
+                strMemDet = "HideMemDet"
             Else
-                strOssCit = ""
+                strMemDet = ""
 
             End If
             If strmode = "U" Then strmode = "ReadOnly"
             If strmode = "H" Then strmode = "ReadOnly"
 
-            If strOssCit = "ShowMemDet" Then
+            If strMemDet = "ShowMemDet" Then
 
 
 
@@ -988,7 +988,7 @@ Public Class OM_Depreciation
                     End If
 
                 End If
-            ElseIf strOssCit = "HideMemDet" Then
+            ElseIf strMemDet = "HideMemDet" Then
                 FnTaskGroup(ds, "TXTAltID", "y", "n", "n", "y", "n", , True)
                 FnTaskGroup(ds, "TXTPrdID", "y", "n", "n", "y", "n", , True)
                 FnTaskGroup(ds, "LBLAcctID", "y", "n", "y", "y", "n", , True)
