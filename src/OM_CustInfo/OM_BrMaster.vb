@@ -492,8 +492,8 @@ Public Class OM_BrMaster
                     ' when a charge was selected.
                     SelectedItems = dsnew.Tables("CUS_tAcctCharges").Rows(0)("ChargeID")
                     If SelectedItems <> "" Then
-                        FnAssignToDSApp(dsnew, "LSTAPPRVDDT", CStr(strCrtdDtTime), "CUS_tAcctCharges")
-                        FnAssignToDSApp(dsnew, "LSTAPPRVDBY", CStr(strCrtdBy), "CUS_tAcctCharges")
+                        FnAssignToDSApp(dsnew, "LSTAPPRVDDT", strCrtdDtTime, "CUS_tAcctCharges")
+                        FnAssignToDSApp(dsnew, "LSTAPPRVDBY", strCrtdBy, "CUS_tAcctCharges")
                     End If
 
                     strLclRet = objdal.FuncCUS_sUPDCusMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsnew, strerrmsg), AllowOverride, strConType, strmod, strOPRTN, _ScrXmlCaption)

@@ -361,7 +361,7 @@ Public Class OM_DAdetails
                     ' The row's VALUE is substituted into the resource text for its error number
                     ' before being appended.
                     strDRval = clsXMLMessage.FnAssgnMsgParam(CType(ErrDs.Tables(0).Rows(inti)("VALUE"), String), strerrmsg1)
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, CType(ErrDs.Tables(0).Rows(inti)("ERRORNO"), String), "ERROR", CType(strDRval, String), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, CType(ErrDs.Tables(0).Rows(inti)("ERRORNO"), String), "ERROR", strDRval, "")
                     strLclRet(1) = strerrmsg
                 Next
             End If
@@ -527,7 +527,7 @@ Public Class OM_DAdetails
                     For IntVald = 0 To dsErr.Tables(0).Rows.Count - 1
                         strMsg = objTDll.FNReadResource(dsErr.Tables(0).Rows(IntVald)("ERRORNO"), strlang, "MSG")
                         strDRval = clsXMLMessage.FnAssgnMsgParam(CType(dsErr.Tables(0).Rows(IntVald)("VALUE"), String), strMsg)
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, CType(dsErr.Tables(0).Rows(IntVald)("ERRORNO"), String), "VALIDATION", CType(strDRval, String), "")
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, CType(dsErr.Tables(0).Rows(IntVald)("ERRORNO"), String), "VALIDATION", strDRval, "")
                         strRetArr(0) = "0"
                         strRetArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     Next
@@ -714,7 +714,7 @@ Public Class OM_DAdetails
                     StrMsgParam = clsXMLMessage.FnReadCaption(_ScrXmlCaption, StrtblNm, StrFldNm)
 
                     strerrmsg1 = objTDll.FNReadResource("V002", strlang, "MSG")
-                    strmSGname = clsXMLMessage.FnAssgnMsgParam(CType(StrMsgParam, String), strerrmsg1)
+                    strmSGname = clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V002", "VALIDATION", strmSGname, "")
                     strLclRet(1) = strerrmsg
                     strLclRet(0) = "0"
@@ -787,7 +787,7 @@ Public Class OM_DAdetails
                     StrMsgParam = clsXMLMessage.FnReadCaption(_ScrXmlCaption, StrtblNm, StrFldNm)
 
                     strerrmsg1 = objTDll.FNReadResource("V002", strlang, "MSG")
-                    strmSGname = clsXMLMessage.FnAssgnMsgParam(CType(StrMsgParam, String), strerrmsg1)
+                    strmSGname = clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V002", "VALIDATION", strmSGname, "")
                     strLclRet(1) = strerrmsg
                     strLclRet(0) = "0"

@@ -318,7 +318,7 @@ Public Class OM_OthBnkAcct
                         Dim UnAuth As String()
                         UnAuth = objuna.FnGETUnAuth(strUnqID, strPkid)
                         If UnAuth(0) = "-1" Then
-                            dsun = objTheDll.FnXMLToDS(CType(UnAuth(1), String), "")
+                            dsun = objTheDll.FnXMLToDS(UnAuth(1), "")
                             Me.dsRtn = objTheDll.FnXMLToDS(CType(dsun.Tables(0).Rows(0)(0), String), "")
 
                             objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrId, "N", "N")

@@ -163,7 +163,7 @@ Public Class OM_SalaryAccountLink
 
             tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)   'create a connection
 
-            If CStr(mode) = "NC" Or CStr(mode) = "GC" Then
+            If mode = "NC" Or mode = "GC" Then
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
@@ -195,7 +195,7 @@ Public Class OM_SalaryAccountLink
                         Return StrLclRet
                     End If
                 End If
-            ElseIf CStr(mode) = "MC" Or CStr(mode) = "GC" Then
+            ElseIf mode = "MC" Or mode = "GC" Then
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
@@ -241,9 +241,9 @@ Public Class OM_SalaryAccountLink
                 Return StrLclRet
             End If
 
-            If CStr(mode) = "R" Then   'Reject
+            If mode = "R" Then   'Reject
                 Call FnReject()
-            ElseIf CStr(mode) = "A" Then   'Authorized
+            ElseIf mode = "A" Then   'Authorized
                 Call FnApprove()
                 StrLclRet(0) = "-1"
             End If
@@ -379,7 +379,7 @@ Public Class OM_SalaryAccountLink
 
             objuna.FuncInitComp()
 
-            If CStr(strOptag) = "M" Then                            '************************ To modify Account Details 
+            If strOptag = "M" Then                            '************************ To modify Account Details 
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
@@ -410,7 +410,7 @@ Public Class OM_SalaryAccountLink
                 End If
 
 
-            ElseIf CStr(strOptag) = "N" Then              '************************ To display New record
+            ElseIf strOptag = "N" Then              '************************ To display New record
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
@@ -433,7 +433,7 @@ Public Class OM_SalaryAccountLink
                     Return StrLclRet
                 End If
 
-            ElseIf CStr(strOptag) = "G" Then                              '******************* Draft Mode
+            ElseIf strOptag = "G" Then                              '******************* Draft Mode
                 ds.Tables("TBLCONTROL").Rows(0).Item("OprBrID") = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBrId")
                 StrLclRet = objdraft.FnGetDraft(struniqueid, strPKID)
                 dsdraft = objTDll.FnXMLToDS(StrLclRet(1), "")
@@ -459,7 +459,7 @@ Public Class OM_SalaryAccountLink
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dssnew, strerrmsg)
                 Return StrLclRet
 
-            ElseIf CStr(strOptag) = "H" Then
+            ElseIf strOptag = "H" Then
                 objBL.ScrXmlSchema = _ScrXmlSchema
 
                 '************************* History
@@ -871,7 +871,7 @@ Public Class OM_SalaryAccountLink
             dsOrg1 = objTDll.FnXMLToDS(strAddsXml, "")
 
 
-            If CStr(Oprtn) = "NC" Or CStr(Oprtn) = "GC" Then
+            If Oprtn = "NC" Or Oprtn = "GC" Then
                 StrLclRet = objuna.FnChkApprv(struniqueid, strMnuid)
                 If StrLclRet(0) = "0" Then
                     FnAssignToDS(dsOrg1, "LSTAPPRVDBY", "Auto")
@@ -890,10 +890,10 @@ Public Class OM_SalaryAccountLink
                 FnAssignToDS(dsOrg1, "PURPOSE", Purp)
                 FnAssignToDS(dsOrg1, "ID", KeyFldID)
                 FnAssignToDS(dsOrg1, "SUBID", SubID)
-            ElseIf CStr(Oprtn) = "MC" Then
+            ElseIf Oprtn = "MC" Then
                 FnAssignToDS(dsOrg1, "LSTMODBY", AccessdBy)
                 FnAssignToDS(dsOrg1, "LSTMODDT", AccessdDt)
-            ElseIf CStr(Oprtn) = "A" Then
+            ElseIf Oprtn = "A" Then
                 StrLclRet = objuna.FnChkApprv(struniqueid, strMnuid)
                 If StrLclRet(0) = "0" Then
                     FnAssignToDS(dsOrg1, "LSTAPPRVDBY", "Auto")

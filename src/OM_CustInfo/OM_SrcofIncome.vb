@@ -197,7 +197,7 @@ Namespace OM_CustInfo
                                         Dim arrData() As String
                                         arrData = objdal.Fngetdata(strUnqID, StrBrid, StrCusId)
                                         If arrData(0) = "-1" Then
-                                            dssel = objTheDll.FnXMLToDS(CStr(arrData(1)), "")
+                                            dssel = objTheDll.FnXMLToDS(arrData(1), "")
                                             dssel.Tables(0).TableName = "ITEMDET"
                                             dsRtn.Tables("TBLCONTROL").Rows(0).Item("Address_GrdXml") = objTheDll.FnXMLInAttrFrmt(dssel)
                                             StrEdit = dsRtn.Tables("TBLCONTROL").Rows(0).Item(0)
@@ -313,7 +313,7 @@ Namespace OM_CustInfo
                             Dim Ret() As String
                             Ret = objdal.Fngetdata(strUnqID, StrBrid, StrCusId)
                             If Ret(0) = "-1" Then
-                                dsAgt = objTheDll.FnXMLToDS(CStr(Ret(1)), "")
+                                dsAgt = objTheDll.FnXMLToDS(Ret(1), "")
                                 dsAgt.Tables(0).TableName = "ITEMDET"
                                 dsRtn.Tables("TBLCONTROL").Rows(0).Item("Address_GrdXml") = objTheDll.FnXMLInAttrFrmt(dsAgt)
                                 objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrId, "Y", "N")
