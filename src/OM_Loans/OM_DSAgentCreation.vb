@@ -716,7 +716,7 @@ Public Class OM_DSAgentCreation
         Try
             Dim StrArFetch(2) As String
             ' Only re-serializes the screen XML. No database row is removed, and StrArFetch(0) is
-            ' left Nothing.
+            ' "-1".
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             StrArFetch(0) = "-1"
             StrArFetch(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
