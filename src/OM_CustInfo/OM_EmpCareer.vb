@@ -515,9 +515,6 @@ Public Class OM_EmpCareer
                 If strRtn(0) = "-1" Then
                     Dim strAdt As String = "R"
                     Dim strPrcFlag As String = "N"
-                    If strRtn(0) <> "-1" Then
-                        StrCommitFld = "0"
-                    End If
                     If StrCommitFld = "-1" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "Process", objTDll.FNReadResource("P004", strlang, "MSG"))
                         strRet(0) = "-1"

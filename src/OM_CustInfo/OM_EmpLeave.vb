@@ -297,7 +297,6 @@ Public Class OM_EmpLeave
                 If strRejRet(0) = "-1" Then
                     strAppFlg = "R"
                     strEditFlg = "N"
-                    If strRejRet(0) <> "-1" Then StrCommitFld = "0"
                     If StrCommitFld = "-1" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "Process", objTDll.FNReadResource("P004", strlang, "MSG"), "")
                         StrRet(0) = "-1"

@@ -712,9 +712,6 @@ Public Class OM_TransferDetl
                 If StrRejRet(0) = "-1" Then
                     Dim strval As String = "R"
                     Dim strval3 As String = "N"
-                    If StrRejRet(0) <> "-1" Then
-                        StrCommitFld = "0"
-                    End If
 
                     If StrCommitFld = "-1" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "Process", objTDll.FNReadResource("P004", strlang, "MSG"), "") 'Message Descrition is assigned to message tag
