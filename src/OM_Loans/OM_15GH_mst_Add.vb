@@ -348,15 +348,9 @@ Public Class OM_15GH_mst_Add
                 Case "NC"
                     StrDispFld = strUsrID
                     strMsgList = objTdll.FnDSToXML(dsOM)
-                    ' Turns entity-escaped markup back into tags and wraps the result in MAINTAG,
-                    ' so the DAL gets one root element. The single-escaped forms are replaced
-                    ' first; "&amp;lt;" contains no "&lt;", so it survives that pass and becomes
-                    ' "<" afterwards. Example: "&amp;lt;Acctid&amp;gt;" becomes "<Acctid>". MC, A
-                    ' and R repeat these same steps and must stay in line.
-                    strBRSID = strXml.Replace("&lt;", "<")
-                    strBRSID = strBRSID.Replace("&gt;", ">")
-                    strBRSID = strBRSID.Replace("&amp;gt;", ">")
-                    strBRSID = strBRSID.Replace("&amp;lt;", "<")
+                    ' Wraps the screen XML, its values still escaped, in MAINTAG, so the DAL gets
+                    ' one root element. MC, A and R repeat this step and must stay in line.
+                    strBRSID = strXml
                     strBRSID = "<MAINTAG>" + strBRSID + "</MAINTAG>"
                     ' "-1" lets the save go ahead. Any other code sends back V012 and leaves
                     ' element (0) as the check returned it.
@@ -435,10 +429,7 @@ Public Class OM_15GH_mst_Add
                 Case "MC"
                     StrDispFld = strUsrID
 
-                    strBRSID = strXml.Replace("&lt;", "<")
-                    strBRSID = strBRSID.Replace("&gt;", ">")
-                    strBRSID = strBRSID.Replace("&amp;gt;", ">")
-                    strBRSID = strBRSID.Replace("&amp;lt;", "<")
+                    strBRSID = strXml
                     strBRSID = "<MAINTAG>" + strBRSID + "</MAINTAG>"
                     ArrSelAprv = objDAL.FnSAM_sChkBrid(strUnqID, strBRSID)
                     If ArrSelAprv(0) = "-1" Then
@@ -563,10 +554,6 @@ Public Class OM_15GH_mst_Add
                         ' sent.
                         dsOM = TmpDS_UA.Copy
                         strBRSID = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                        strBRSID = strBRSID.Replace("&lt;", "<")
-                        strBRSID = strBRSID.Replace("&gt;", ">")
-                        strBRSID = strBRSID.Replace("&amp;gt;", ">")
-                        strBRSID = strBRSID.Replace("&amp;lt;", "<")
                         strBRSID = "<MAINTAG>" + strBRSID + "</MAINTAG>"
 
                         ' Archival receives strBRSID, rebuilt above from the queued copy now in
@@ -613,10 +600,7 @@ Public Class OM_15GH_mst_Add
 
 
                 Case "R"
-                    strBRSID = strXml.Replace("&lt;", "<")
-                    strBRSID = strBRSID.Replace("&gt;", ">")
-                    strBRSID = strBRSID.Replace("&amp;gt;", ">")
-                    strBRSID = strBRSID.Replace("&amp;lt;", "<")
+                    strBRSID = strXml
                     strBRSID = "<MAINTAG>" + strBRSID + "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID)
                     'Calling the toolbox level Reject function for updating the Unauth table

@@ -382,14 +382,9 @@ Public Class OM_DSAgentCreation
                     ' Snapshot stored in the authorization queue for the checker. It is rebuilt
                     ' only if the agent ID changes.
                     strAuditXmlStr = objTdll.FnDSToXML(dsOM)
-                    ' Turns escaped markup back into tags. The double-escaped forms survive the
-                    ' first two replacements, since "&amp;lt;" does not contain "&lt;", and the
-                    ' last two decode them. So "&amp;lt;B&amp;gt;" and "&lt;B&gt;" both become
-                    ' "<B>". MAINTAG gives the fragment a single root element.
-                    strXmlMsg = strXml.Replace("&lt;", "<")
-                    strXmlMsg = strXmlMsg.Replace("&gt;", ">")
-                    strXmlMsg = strXmlMsg.Replace("&amp;gt;", ">")
-                    strXmlMsg = strXmlMsg.Replace("&amp;lt;", "<")
+                    ' The screen XML keeps its values escaped. MAINTAG gives the fragment a single
+                    ' root element.
+                    strXmlMsg = strXml
                     strXmlMsg = "<MAINTAG>" & strXmlMsg & "</MAINTAG>"
 
                     ' "-1" means the branch check passed. Any other status is reported as V012.
@@ -495,10 +490,7 @@ Public Class OM_DSAgentCreation
                     StrDispFld = strUsrID
 
                     '' For Replacing the xml value (& lt;) as < ( & includes)
-                    strXmlMsg = strXml.Replace("&lt;", "<")
-                    strXmlMsg = strXmlMsg.Replace("&gt;", ">")
-                    strXmlMsg = strXmlMsg.Replace("&amp;gt;", ">")
-                    strXmlMsg = strXmlMsg.Replace("&amp;lt;", "<")
+                    strXmlMsg = strXml
                     strXmlMsg = "<MAINTAG>" & strXmlMsg & "</MAINTAG>"
 
                     StrArFetch = objDAL.FnSAM_sChkBrid(strUnqID, strXmlMsg)
@@ -610,10 +602,6 @@ Public Class OM_DSAgentCreation
                         dsXmlField = objTdll.FnXMLToDS(dsTemp.Tables(0).Rows(0)(0))
                         dsOM = dsXmlField.Copy
                         strXmlMsg = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                        strXmlMsg = strXmlMsg.Replace("&lt;", "<")
-                        strXmlMsg = strXmlMsg.Replace("&gt;", ">")
-                        strXmlMsg = strXmlMsg.Replace("&amp;gt;", ">")
-                        strXmlMsg = strXmlMsg.Replace("&amp;lt;", "<")
                         strXmlMsg = "<MAINTAG>" & strXmlMsg & "</MAINTAG>"
                         StrArFetch = objDAL.FnSAM_sUPDDSAgentDetls(strUnqID, strXmlMsg, strOPRTN)
                         If StrArFetch(0) = "0" Then
@@ -660,10 +648,7 @@ Public Class OM_DSAgentCreation
                 Case Is = "R"
 
                     '' For Replacing the xml value (& lt;) as < ( & includes)
-                    strXmlMsg = strXml.Replace("&lt;", "<")
-                    strXmlMsg = strXmlMsg.Replace("&gt;", ">")
-                    strXmlMsg = strXmlMsg.Replace("&amp;gt;", ">")
-                    strXmlMsg = strXmlMsg.Replace("&amp;lt;", "<")
+                    strXmlMsg = strXml
                     strXmlMsg = "<MAINTAG>" & strXmlMsg & "</MAINTAG>"
 
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)

@@ -439,14 +439,9 @@ Public Class OM_FAMVechinsur
                 Case "NC"
                     StrDispFld = strUsrID
                     arrParam = objTdll.FnDSToXML(dsOM)
-                    ' Turns escaped markup in the serialised message back into real tags,
-                    ' including double-escaped forms. For example, "&amp;lt;Row&amp;gt;" becomes
-                    ' "<Row>". The result is then wrapped in a single MAINTAG root for the
-                    ' database calls.
-                    strXml1 = strXml.Replace("&lt;", "<")
-                    strXml1 = strXml1.Replace("&gt;", ">")
-                    strXml1 = strXml1.Replace("&amp;gt;", ">")
-                    strXml1 = strXml1.Replace("&amp;lt;", "<")
+                    ' The screen XML, its values still escaped, is wrapped in a single MAINTAG
+                    ' root for the database calls.
+                    strXml1 = strXml
                     strXml1 = "<MAINTAG>" & strXml1 & "</MAINTAG>"
                     chkBridStatus = objDAL.FnSAM_sChkBrid(strUnqID, strXml1)
                     ' This reads Tables(0), not the named table, so it relies on SAM_tDSAgentMst
@@ -547,10 +542,7 @@ Public Class OM_FAMVechinsur
                 Case "MC"
 
                     StrDispFld = strUsrID
-                    strXml1 = strXml.Replace("&lt;", "<")
-                    strXml1 = strXml1.Replace("&gt;", ">")
-                    strXml1 = strXml1.Replace("&amp;gt;", ">")
-                    strXml1 = strXml1.Replace("&amp;lt;", "<")
+                    strXml1 = strXml
                     strXml1 = "<MAINTAG>" & strXml1 & "</MAINTAG>"
                     arrFormFields = objDAL.FnSAM_sChkBrid(strUnqID, strXml1)
                     If arrFormFields(0) = "-1" Then
@@ -661,10 +653,6 @@ Public Class OM_FAMVechinsur
                         ' approved.
                         dsOM = dsOMnw.Copy
                         strXml1 = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                        strXml1 = strXml1.Replace("&lt;", "<")
-                        strXml1 = strXml1.Replace("&gt;", ">")
-                        strXml1 = strXml1.Replace("&amp;gt;", ">")
-                        strXml1 = strXml1.Replace("&amp;lt;", "<")
                         strXml1 = "<MAINTAG>" & strXml1 & "</MAINTAG>"
 
 
@@ -715,10 +703,7 @@ Public Class OM_FAMVechinsur
                     arrFormFields(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Return arrFormFields
                 Case "R"
-                    strXml1 = strXml.Replace("&lt;", "<")
-                    strXml1 = strXml1.Replace("&gt;", ">")
-                    strXml1 = strXml1.Replace("&amp;gt;", ">")
-                    strXml1 = strXml1.Replace("&amp;lt;", "<")
+                    strXml1 = strXml
                     strXml1 = "<MAINTAG>" & strXml1 & "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUnCommitted)
                     ' A "0" from the reject call is remembered only through the rollback flag. The

@@ -328,12 +328,8 @@ Public Class OM_Nach_mst_Add
                 Case "NC"
                     StrDispFld = strUsrID
                     Newxml = objTdll.FnDSToXML(dsOM)
-                    ' Turns escaped angle brackets back into markup, including the double-escaped
-                    ' "&amp;lt;" and "&amp;gt;" forms. "&amp;" on its own is left as it is.
-                    StrMainTag = strXml.Replace("&lt;", "<")
-                    StrMainTag = StrMainTag.Replace("&gt;", ">")
-                    StrMainTag = StrMainTag.Replace("&amp;gt;", ">")
-                    StrMainTag = StrMainTag.Replace("&amp;lt;", "<")
+                    ' The screen XML keeps its values escaped.
+                    StrMainTag = strXml
                     ' The wrapper gives the DAL one root element around the screen XML.
                     StrMainTag = "<MAINTAG>" + StrMainTag + "</MAINTAG>"
 
@@ -510,10 +506,7 @@ Public Class OM_Nach_mst_Add
 
                 Case "MC"
                     StrDispFld = strUsrID
-                    StrMainTag = strXml.Replace("&lt;", "<")
-                    StrMainTag = StrMainTag.Replace("&gt;", ">")
-                    StrMainTag = StrMainTag.Replace("&amp;gt;", ">")
-                    StrMainTag = StrMainTag.Replace("&amp;lt;", "<")
+                    StrMainTag = strXml
 
                     StrMainTag = "<MAINTAG>" + StrMainTag + "</MAINTAG>"
 
@@ -660,10 +653,6 @@ Public Class OM_Nach_mst_Add
                         ' approval shows the record as it was queued.
                         dsOM = dsAuth.Copy
                         StrMainTag = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                        StrMainTag = StrMainTag.Replace("&lt;", "<")
-                        StrMainTag = StrMainTag.Replace("&gt;", ">")
-                        StrMainTag = StrMainTag.Replace("&amp;gt;", ">")
-                        StrMainTag = StrMainTag.Replace("&amp;lt;", "<")
                         StrMainTag = "<MAINTAG>" + StrMainTag + "</MAINTAG>"
 
                         ' StrMainTag is rebuilt above from the queued copy just loaded into dsOM,
@@ -717,10 +706,7 @@ Public Class OM_Nach_mst_Add
 
                 Case "R"
 
-                    StrMainTag = strXml.Replace("&lt;", "<")
-                    StrMainTag = StrMainTag.Replace("&gt;", ">")
-                    StrMainTag = StrMainTag.Replace("&amp;gt;", ">")
-                    StrMainTag = StrMainTag.Replace("&amp;lt;", "<")
+                    StrMainTag = strXml
                     StrMainTag = "<MAINTAG>" + StrMainTag + "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 

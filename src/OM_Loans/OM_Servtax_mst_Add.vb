@@ -351,13 +351,9 @@ Public Class OM_Servtax_mst_Add
                 Case "NC"
                     StrDispFld = strUsrID
                     strXMLOM = objTdll.FnDSToXML(dsOM)
-                    ' The entity replacements turn the escaped request back into markup for the
-                    ' stored procedure. The wrapper gives it a single root element. Plain "&amp;"
-                    ' is left as it is.
-                    strQuery = strXml.Replace("&lt;", "<")
-                    strQuery = strQuery.Replace("&gt;", ">")
-                    strQuery = strQuery.Replace("&amp;gt;", ">")
-                    strQuery = strQuery.Replace("&amp;lt;", "<")
+                    ' The request goes to the stored procedure with its values still escaped. The
+                    ' wrapper gives it a single root element.
+                    strQuery = strXml
                     strQuery = "<MAINTAG>" & strQuery & "</MAINTAG>"
                     '-----BIZ VALIDATION-----
                     arrRtnChkBrid = objDAL.FnSAM_sChkBrid(strUnqID, strQuery)
@@ -439,10 +435,7 @@ Public Class OM_Servtax_mst_Add
                     Return arrRtnChkBrid
                 Case "MC"
                     StrDispFld = strUsrID
-                    strQuery = strXml.Replace("&lt;", "<")
-                    strQuery = strQuery.Replace("&gt;", ">")
-                    strQuery = strQuery.Replace("&amp;gt;", ">")
-                    strQuery = strQuery.Replace("&amp;lt;", "<")
+                    strQuery = strXml
                     strQuery = "<MAINTAG>" & strQuery & "</MAINTAG>"
                     arrRtnChkBrid = objDAL.FnSAM_sChkBrid(strUnqID, strQuery)
                     If arrRtnChkBrid(0) = "-1" Then
@@ -528,10 +521,6 @@ Public Class OM_Servtax_mst_Add
                         dsVal = objTdll.FnXMLToDS(dsRet.Tables(0).Rows(0).Item(0), "")
                         dsOM = dsVal.Copy()
                         strQuery = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                        strQuery = strQuery.Replace("&lt;", "<")
-                        strQuery = strQuery.Replace("&gt;", ">")
-                        strQuery = strQuery.Replace("&amp;gt;", ">")
-                        strQuery = strQuery.Replace("&amp;lt;", "<")
                         strQuery = "<MAINTAG>" & strQuery & "</MAINTAG>"
                         ' Menu "Servmst" is applied through FnSAM_sApprSerMst. Every other menu
                         ' goes through the MOD variant, which also receives the menu ID.
@@ -573,10 +562,7 @@ Public Class OM_Servtax_mst_Add
                     arrRtnChkBrid(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Return arrRtnChkBrid
                 Case "R"
-                    strQuery = strXml.Replace("&lt;", "<")
-                    strQuery = strQuery.Replace("&gt;", ">")
-                    strQuery = strQuery.Replace("&amp;gt;", ">")
-                    strQuery = strQuery.Replace("&amp;lt;", "<")
+                    strQuery = strXml
                     strQuery = "<MAINTAG>" & strQuery & "</MAINTAG>"
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     ' A rejection is removed from the queue and then passed to the same DAL

@@ -402,16 +402,10 @@ Namespace OM_Loans
                     Case "NC"
                         StrDispFld = strUsrID
                         strDSXml = objTdll.FnDSToXML(dsOM)
-                        ' Entities are decoded one layer so nested XML in the screen values
-                        ' becomes markup the procedure can read. "&lt;" and "&gt;" go first, then
-                        ' the double-escaped forms. For example "&amp;lt;x&amp;gt;" still becomes
-                        ' "<x>", because "&amp;lt;" has no "&lt;" inside it for the first Replace
-                        ' to match. Other "&amp;" sequences are left as they are.
-                        strQry = strXml.Replace("&lt;", "<")
-                        strQry = strQry.Replace("&gt;", ">")
-                        strQry = strQry.Replace("&amp;gt;", ">")
-                        strQry = strQry.Replace("&amp;lt;", "<")
-                        ' MAINTAG gives the decoded fragments a single root element before they
+                        ' The screen values stay escaped; the procedure reads nested XML in a
+                        ' value from its text.
+                        strQry = strXml
+                        ' MAINTAG gives the fragments a single root element before they
                         ' are passed to the data layer. The same wrapping is repeated for MC, A
                         ' and R, and the data layer receives the same shape each time.
                         strQry = "<MAINTAG>" + strQry + "</MAINTAG>"
@@ -505,10 +499,7 @@ Namespace OM_Loans
 
                     Case "MC"
                         StrDispFld = strUsrID
-                        strQry = strXml.Replace("&lt;", "<")
-                        strQry = strQry.Replace("&gt;", ">")
-                        strQry = strQry.Replace("&amp;gt;", ">")
-                        strQry = strQry.Replace("&amp;lt;", "<")
+                        strQry = strXml
                         strQry = "<MAINTAG>" + strQry + "</MAINTAG>"
                         ' The branch check must return "-1" before anything is queued. Otherwise
                         ' only V012 is returned and no transaction is started.
@@ -591,10 +582,6 @@ Namespace OM_Loans
                             dsrec = objTdll.FnXMLToDS(dsTemp3.Tables(0).Rows(0).Item(0), "")
                             dsOM = dsrec.Copy()
                             strQry = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                            strQry = strQry.Replace("&lt;", "<")
-                            strQry = strQry.Replace("&gt;", ">")
-                            strQry = strQry.Replace("&amp;gt;", ">")
-                            strQry = strQry.Replace("&amp;lt;", "<")
                             strQry = "<MAINTAG>" + strQry + "</MAINTAG>"
                             ReturnVals = objDAL.FnSAM_sUPDDSAgentDetls(strUnqID, strQry, strOPRTN)
                             If ReturnVals(0) = "0" Then strTxnFlg = "Y"
@@ -622,10 +609,7 @@ Namespace OM_Loans
                         Return ReturnVals
 
                     Case "R"
-                        strQry = strXml.Replace("&lt;", "<")
-                        strQry = strQry.Replace("&gt;", ">")
-                        strQry = strQry.Replace("&amp;gt;", ">")
-                        strQry = strQry.Replace("&amp;lt;", "<")
+                        strQry = strXml
                         strQry = "<MAINTAG>" + strQry + "</MAINTAG>"
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                         ' The reject and the table update with tag "R" share one transaction. A

@@ -299,14 +299,9 @@ Public Class OM_UL_ValuerCreation_Add
                 Case "NC"
                     StrDispFld = strUsrID
                     dsnTxnData = objTdll.FnDSToXML(dsOM)
-                    ' The four replacements turn escaped markup in the screen XML back into tags,
-                    ' for both single and double escaping. For example, "&lt;Row&gt;" and
-                    ' "&amp;lt;Row&amp;gt;" both become "<Row>". Wrapping the result in MAINTAG
-                    ' gives the DAL a single root element.
-                    strTxnData = strXml.Replace("&lt;", "<")
-                    strTxnData = strTxnData.Replace("&gt;", ">")
-                    strTxnData = strTxnData.Replace("&amp;gt;", ">")
-                    strTxnData = strTxnData.Replace("&amp;lt;", "<")
+                    ' The screen XML keeps its values escaped. Wrapping it in MAINTAG gives the DAL
+                    ' a single root element.
+                    strTxnData = strXml
                     strTxnData = "<MAINTAG>" & strTxnData & "</MAINTAG>"
                     ' The branch check must return "-1". Otherwise only message V012 is returned
                     ' and nothing is written.
@@ -388,10 +383,7 @@ Public Class OM_UL_ValuerCreation_Add
                     Return arrRetVal
                 Case "MC"
                     StrDispFld = strUsrID
-                    strTxnData = strXml.Replace("&lt;", "<")
-                    strTxnData = strTxnData.Replace("&gt;", ">")
-                    strTxnData = strTxnData.Replace("&amp;gt;", ">")
-                    strTxnData = strTxnData.Replace("&amp;lt;", "<")
+                    strTxnData = strXml
                     strTxnData = "<MAINTAG>" & strTxnData & "</MAINTAG>"
                     arrRetVal = objDAL.FnSAM_sChkBrid(strUnqID, strTxnData)
                     If (arrRetVal(0) = "-1") Then
@@ -490,10 +482,6 @@ Public Class OM_UL_ValuerCreation_Add
                         dsVal = objTdll.FnXMLToDS(dsTemp.Tables(0).Rows(0)(0), "")
                         dsOM = dsVal.Copy
                         strTxnData = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                        strTxnData = strTxnData.Replace("&lt;", "<")
-                        strTxnData = strTxnData.Replace("&gt;", ">")
-                        strTxnData = strTxnData.Replace("&amp;gt;", ">")
-                        strTxnData = strTxnData.Replace("&amp;lt;", "<")
                         strTxnData = "<MAINTAG>" & strTxnData & "</MAINTAG>"
                         ' The same DAL call serves reject. It receives strOPRTN ("A" here, "R"
                         ' there) together with strTxnData, here rebuilt from the approved dsOM.
@@ -536,10 +524,7 @@ Public Class OM_UL_ValuerCreation_Add
                     Return arrRetVal
 
                 Case "R"
-                    strTxnData = strXml.Replace("&lt;", "<")
-                    strTxnData = strTxnData.Replace("&gt;", ">")
-                    strTxnData = strTxnData.Replace("&amp;gt;", ">")
-                    strTxnData = strTxnData.Replace("&amp;lt;", "<")
+                    strTxnData = strXml
                     strTxnData = "<MAINTAG>" & strTxnData & "</MAINTAG>"
 
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.tduDatabaseUpdate)

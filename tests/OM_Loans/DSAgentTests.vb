@@ -21,8 +21,8 @@ Public Class DSAgentTests
     <Fact>
     Public Sub NewAgentIsStoredOnApproval()
         Assert.Equal("1", NextNumber())
-        Assert.Equal("P006", MessageIDs(Save()(1)))
-        Assert.Equal("N", Query("SELECT Approve FROM SAM_tDSAgentMst WHERE BrID = '01' AND AgentID = '1'"))
+        Assert.Equal("P006", MessageIDs(Save("SAM_tDSAgentMst/Addr3=Gate < 5")(1)))
+        Assert.Equal("N|Gate < 5", Query("SELECT Approve || '|' || Addr3 FROM SAM_tDSAgentMst WHERE BrID = '01' AND AgentID = '1'"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("dsagent_new.xml", "evOprtnTag=M", "SAM_tDSAgentMst/AgentName=", "SAM_tDSAgentMst/JoinDate="))(1)
         Assert.Equal("Ravi Kumar|2026-12-15", Field(strReply, "SAM_tDSAgentMst/AgentName") & "|" & Field(strReply, "SAM_tDSAgentMst/JoinDate"))

@@ -16,8 +16,8 @@ Public Class Mandate15GHTests
 
     <Fact>
     Public Sub NewMandateSavedApprovedAndFetched()
-        Assert.Equal("P006", MessageIDs(Save()(1)))
-        Assert.Equal("N", Query("SELECT Status FROM Lon_tNachmandate WHERE Acctid = '54321'"))
+        Assert.Equal("P006", MessageIDs(Save("Lon_tNachmandate/Cusinfo=EMI < 5000")(1)))
+        Assert.Equal("N|EMI < 5000", Query("SELECT Status || '|' || Cusinfo FROM Lon_tNachmandate WHERE Acctid = '54321'"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("15gh_new.xml", "evOprtnTag=M", "Lon_tNachmandate/Startdate=", "Lon_tNachmandate/Status="))
         Assert.Equal("2027-01-05", Field(arrRes(1), "Lon_tNachmandate/Startdate"))

@@ -31,11 +31,11 @@ Public Class NachMandateTests
 
     <Fact>
     Public Sub NewMandateWaitsForApproval()
-        Dim arrRes() As String = Save()
+        Dim arrRes() As String = Save("Lon_tNachmandate/Cusinfo=EMI < 5000")
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("P006", MessageIDs(arrRes(1)))
         Assert.Equal("01|12345", Query("SELECT KeyVal FROM TT_tUnAuth WHERE MnuID = 'LN01'"))
-        Assert.Equal("N", Query("SELECT Approve FROM Lon_tNachmandate"))
+        Assert.Equal("N|EMI < 5000", Query("SELECT Approve || '|' || Cusinfo FROM Lon_tNachmandate"))
     End Sub
 
     <Fact>

@@ -21,9 +21,9 @@ Public Class ServtaxAgentTests
 
     <Fact>
     Public Sub NewAgentSavedApprovedAndFetched()
-        Assert.Equal("P006", MessageIDs(Save()(1)))
+        Assert.Equal("P006", MessageIDs(Save("SAM_tDSAgentMst/Addr3=Gate < 5")(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
-        Assert.Equal("Y|15000|50", Query("SELECT Approve || '|' || ""LIMIT"" || '|' || STEligiblePercentagetoGov FROM SAM_tSerTaxMst WHERE AgentID = '1'"))
+        Assert.Equal("Y|15000|50|Gate < 5", Query("SELECT Approve || '|' || ""LIMIT"" || '|' || STEligiblePercentagetoGov || '|' || Addr3 FROM SAM_tSerTaxMst WHERE AgentID = '1'"))
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("servtax_new.xml", "evOprtnTag=M", "SAM_tDSAgentMst/AgentName=", "SAM_tDSAgentMst/LIMIT=", "SAM_tDSAgentMst/ELIGOV="))
         Assert.Equal("Kiran Traders|15000|50", Field(arrRes(1), "AgentName") & "|" & Field(arrRes(1), "LIMIT") & "|" & Field(arrRes(1), "ELIGOV"))
         Assert.Equal("1|Y", Field(arrRes(1), "ITEMDET/AgentID") & "|" & Field(arrRes(1), "ITEMDET/Approve"))

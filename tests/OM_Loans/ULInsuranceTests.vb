@@ -16,11 +16,11 @@ Public Class ULInsuranceTests
 
     <Fact>
     Public Sub NewInsuranceShownWhileWaitingAndStoredOnApproval()
-        Assert.Equal("P006", MessageIDs(Save("SAM_tDSAgentMst/Lpremamt=4300")(1)))
+        Assert.Equal("P006", MessageIDs(Save("SAM_tDSAgentMst/Lpremamt=4300", "SAM_tDSAgentMst/LOthDet=Cover < 5 lakh")(1)))
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("ulinsurance_new.xml", "evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=1", "SAM_tDSAgentMst/Lpremamt="))
         Assert.Equal("4300|U", Field(arrRes(1), "Lpremamt") & "|" & Field(arrRes(1), "ENTITY/EVRECSTATUS"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER", "SAM_tDSAgentMst/Lpremamt=4300")(1)))
-        Assert.Equal("4300|Y", Query("SELECT Lpremamt || '|' || Approve FROM Lon_tULInsuranceDet WHERE BrID = '01' AND FileNumber = '1'"))
+        Assert.Equal("4300|Y|Cover < 5 lakh", Query("SELECT Lpremamt || '|' || Approve || '|' || LOthDet FROM Lon_tULInsuranceDet WHERE BrID = '01' AND FileNumber = '1'"))
     End Sub
 
     <Fact>

@@ -16,7 +16,8 @@ Public Class ValuerTests
 
     <Fact>
     Public Sub NewValuerIsStoredOnApproval()
-        Assert.Equal("P006", MessageIDs(Save()(1)))
+        Assert.Equal("P006", MessageIDs(Save("SAM_tDSAgentMst/Addr2=Gate < 5")(1)))
+        Assert.Equal("Gate < 5", Query("SELECT Addr2 FROM Lon_tValuerMst"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("valuer_new.xml", "evOprtnTag=M", "SAM_tDSAgentMst/AgentName=", "SAM_tDSAgentMst/ExpiryDate="))(1)
         Assert.Equal("Meena Iyer|2029-12-14", Field(strReply, "SAM_tDSAgentMst/AgentName") & "|" & Field(strReply, "SAM_tDSAgentMst/ExpiryDate"))

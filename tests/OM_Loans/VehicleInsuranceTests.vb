@@ -16,7 +16,8 @@ Public Class VehicleInsuranceTests
 
     <Fact>
     Public Sub NewRecordIsStoredOnApproval()
-        Assert.Equal("P006", MessageIDs(Save()(1)))
+        Assert.Equal("P006", MessageIDs(Save("SAM_tDSAgentMst/AssetName=Jeep < 5 yrs")(1)))
+        Assert.Equal("Jeep < 5 yrs", Query("SELECT Assetname FROM FAM_tVechInsur"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Dim strReply As String = [Call](Scr, "FnFetchFrmDB", Request("vehinsur_new.xml", "evOprtnTag=N", "SAM_tDSAgentMst/Typeofvec=", "SAM_tDSAgentMst/Insurto="))(1)
         Assert.Equal("JEEP|2027-12-14", Field(strReply, "SAM_tDSAgentMst/Typeofvec") & "|" & Field(strReply, "SAM_tDSAgentMst/Insurto"))
