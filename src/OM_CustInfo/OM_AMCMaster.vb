@@ -326,13 +326,8 @@ Public Class OM_AMCMaster
                 '--- BRANCH VALIDATION STARTS HERE --
                 Dim strInputXML As String
 
-                ' Encoded markup is turned back into tags so the branch validator sees nested XML
-                ' as elements. The double-encoded forms need their own pass because replacing
-                ' "&lt;" does not touch "&amp;lt;".
-                strInputXML = strXml.Replace("&lt;", "<")
-                strInputXML = strInputXML.Replace("&gt;", ">")
-                strInputXML = strInputXML.Replace("&amp;gt;", ">")
-                strInputXML = strInputXML.Replace("&amp;lt;", "<")
+                ' The validator gets the screen XML as it is, the values still escaped.
+                strInputXML = strXml
 
                 ' A single root element wraps the screen XML so the validator receives one
                 ' document.
@@ -417,10 +412,7 @@ Public Class OM_AMCMaster
 
                 Dim strInputXML As String
 
-                strInputXML = strXml.Replace("&lt;", "<")
-                strInputXML = strInputXML.Replace("&gt;", ">")
-                strInputXML = strInputXML.Replace("&amp;gt;", ">")
-                strInputXML = strInputXML.Replace("&amp;lt;", "<")
+                strInputXML = strXml
 
                 strInputXML = "<MAINTAG>" + strInputXML + "</MAINTAG>"
 

@@ -161,10 +161,7 @@ Public Class OM_AMCRENEWAL
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                 Dim STRXML1 As String
-                STRXML1 = strXml.Replace("&lt;", "<")
-                STRXML1 = STRXML1.Replace("&gt;", ">")
-                STRXML1 = STRXML1.Replace("&amp;gt;", ">")
-                STRXML1 = STRXML1.Replace("&amp;lt;", "<")
+                STRXML1 = strXml
                 STRXML1 = "<MAINTAG>" + STRXML1 + "</MAINTAG>"
                 strLclRet = objBRVld.FnBrValidation(StrMnuId, STRXML1, strOPRTN, strUnqID, strlang, AllowOverride, ScrXmlCaption, strCrtdDtTime, strCrtdBy)
                 If strLclRet(0) = "0" Then
@@ -208,10 +205,7 @@ Public Class OM_AMCRENEWAL
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
                 Dim STRXML1 As String
-                STRXML1 = strXml.Replace("&lt;", "<")
-                STRXML1 = STRXML1.Replace("&gt;", ">")
-                STRXML1 = STRXML1.Replace("&amp;gt;", ">")
-                STRXML1 = STRXML1.Replace("&amp;lt;", "<")
+                STRXML1 = strXml
                 STRXML1 = "<MAINTAG>" + STRXML1 + "</MAINTAG>"
                 strLclRet = objBRVld.FnBrValidation(StrMnuId, STRXML1, strOPRTN, strUnqID, strlang, AllowOverride, ScrXmlCaption, strCrtdDtTime, strCrtdBy)
                 If strLclRet(0) = "0" Then

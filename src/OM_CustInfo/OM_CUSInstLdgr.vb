@@ -113,8 +113,7 @@ Namespace OM_CustInfo
                     End If
                     strParamValue(0) = "-1"
                     ScrXmlCaption = ScrXmlCaption
-                    Dim strValidn As String = strXML.Replace("&lt;", "<") : strValidn = strValidn.Replace("&gt;", ">")
-                    strValidn = strValidn.Replace("&amp;gt;", ">") : strValidn = strValidn.Replace("&amp;lt;", "<")
+                    Dim strValidn As String = strXML
                     strValidn = "<MAINTAG>" & strValidn & "</MAINTAG>"
                     strResult = ObjBRVal.FnBrValidation(strMnuId, strValidn, strOperation, strUniqueID, strLang, AllowOverride, ScrXmlCaption, strLogDt, strUserID, "", "")
                     If strResult(0) = "-1" Then
@@ -650,8 +649,7 @@ Namespace OM_CustInfo
                             dsUnauth.Tables("TBLCONTROL").Rows(0)("MnuID") = strParentMnuId
                             dsUnauth.Tables("TBLCONTROL").Rows(0)("ScrMVal") = strPrntScrMVal
                             strUnAuthXML = dsUnauth.GetXml
-                            strUnAuthXML = strUnAuthXML.Replace("&lt;", "<") : strUnAuthXML = strUnAuthXML.Replace("&gt;", ">")
-                            strUnAuthXML = strUnAuthXML.Replace("&amp;gt;", ">") : ParentXML = strUnAuthXML.Replace("&amp;lt;", "<")
+                            ParentXML = strUnAuthXML
                             strRetVal = ObjBRVal.FnBrValidation(strParentMnuId, ParentXML, strOperation, strUniqueID, strLang, False, "", "", "", "", "")
                         End If
                     End If
@@ -841,8 +839,7 @@ Namespace OM_CustInfo
                 Dim strNoofShares As String
                 objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsCus, StrErrMsg, XMLSchema)
                 If strBsnsXML <> "" Then
-                    strValidn = strXML.Replace("&lt;", "<") : strValidn = strValidn.Replace("&gt;", ">")
-                    strValidn = strValidn.Replace("&amp;gt;", ">") : strValidn = strValidn.Replace("&amp;lt;", "<")
+                    strValidn = strXML
                     strValidn = "<MAINTAG>" & strValidn & "</MAINTAG>"
                     strConn = objBConfg.GetCnStr
                     objTxn.FuncCreateConnection(strUniqueID, strConn)
@@ -984,8 +981,7 @@ Namespace OM_CustInfo
                 objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsCus, StrErrMsg, XMLSchema)
 
                 If strBsnsXML <> "" Then
-                    strValidn = strXML.Replace("&lt;", "<") : strValidn = strValidn.Replace("&gt;", ">")
-                    strValidn = strValidn.Replace("&amp;gt;", ">") : strValidn = strValidn.Replace("&amp;lt;", "<")
+                    strValidn = strXML
                     strValidn = "<MAINTAG>" & strValidn & "</MAINTAG>"
 
                     strConn = objBConfg.GetCnStr

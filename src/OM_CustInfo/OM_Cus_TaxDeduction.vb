@@ -391,10 +391,7 @@ Public Class OM_Cus_TaxDeduction
 
                     strCurValParent = objTdll.FnDSToXML(dsDep)
 
-                    strdsVal = strXml.Replace("&lt;", "<")
-                    strdsVal = strdsVal.Replace("&gt;", ">")
-                    strdsVal = strdsVal.Replace("&amp;gt;", ">")
-                    strdsVal = strdsVal.Replace("&amp;lt;", "<")
+                    strdsVal = strXml
                     strdsVal = "<MAINTAG>" + strdsVal + "</MAINTAG>"
 
                     Call objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
@@ -440,10 +437,7 @@ Public Class OM_Cus_TaxDeduction
                     Return FnArray
                 Case "MC"
                     StrDispFld = strCrtdBy
-                    strdsVal = strXml.Replace("&lt;", "<")
-                    strdsVal = strdsVal.Replace("&gt;", ">")
-                    strdsVal = strdsVal.Replace("&amp;gt;", ">")
-                    strdsVal = strdsVal.Replace("&amp;lt;", "<")
+                    strdsVal = strXml
                     strdsVal = "<MAINTAG>" + strdsVal + "</MAINTAG>"
                     Call objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                     FnArray = objApprval.FnChkApprv(strUnqID, strMnuId)
@@ -514,10 +508,6 @@ Public Class OM_Cus_TaxDeduction
                         dsApprovDet = objTdll.FnXMLToDS(dsApprovDt.Tables(0).Rows(0).Item(0), "")
                         dsDep = dsApprovDet.Copy
                         strdsVal = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
-                        strdsVal = strdsVal.Replace("&lt;", "<")
-                        strdsVal = strdsVal.Replace("&gt;", ">")
-                        strdsVal = strdsVal.Replace("&amp;gt;", ">")
-                        strdsVal = strdsVal.Replace("&amp;lt;", "<")
                         strdsVal = "<MAINTAG>" + strdsVal + "</MAINTAG>"
 
                         FnArray = objDal.FnCUS_sINSTaxDeductionDetls(strUnqID, strdsVal, strOperation)
@@ -560,10 +550,7 @@ Public Class OM_Cus_TaxDeduction
                     FnArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                     Return FnArray
                 Case "R"
-                    strdsVal = strXml.Replace("&lt;", "<")
-                    strdsVal = strdsVal.Replace("&gt;", ">")
-                    strdsVal = strdsVal.Replace("&amp;gt;", ">")
-                    strdsVal = strdsVal.Replace("&amp;lt;", "<")
+                    strdsVal = strXml
                     strdsVal = "<MAINTAG>" + strdsVal + "</MAINTAG>"
                     Call objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                     FnArray = objApprval.FnReject(strUnqID, strMnuId, strCurVal, strOprBrID)
@@ -616,10 +603,7 @@ Public Class OM_Cus_TaxDeduction
             ReDim FnArray_Aprv(2)
             ReDim FnValue(2)
             Call FnAsgnXMLToStrVar(strXml, ColnEntVar, dsDep)
-            strdsVal = strXml.Replace("&lt;", "<")
-            strdsVal = strdsVal.Replace("&gt;", ">")
-            strdsVal = strdsVal.Replace("&amp;gt;", ">")
-            strdsVal = strdsVal.Replace("&amp;lt;", "<")
+            strdsVal = strXml
             strdsVal = "<MAINTAG>" + strdsVal + "</MAINTAG>"
             strCurVal = dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("BusnDt") + "|" + dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("InsgrpID")
             strConn = objBConfg.GetCnStr

@@ -153,13 +153,9 @@ Namespace OM_CustInfo
                         ' tables while ds keeps every table. Tables.Remove throws if TBLOMTASK is
                         ' absent.
                         dsnew.Tables.Remove("TBLOMTASK")
+                        ' FnDSToXML escapes angle brackets inside string values; the update reads
+                        ' the grid's XML from the text of DataGrid1.
                         strxmlTemp = objthedll.FnDSToXML(dsnew)
-
-                        ' FnDSToXML escapes angle brackets inside string values. Turning them back
-                        ' lets markup held in a field reach the update as elements. Only &gt; and
-                        ' &lt; are restored; other entities stay escaped.
-                        strxmlTemp = Replace(strxmlTemp, "&gt;", ">")
-                        strxmlTemp = Replace(strxmlTemp, "&lt;", "<")
 
                         objDATxn.FuncCreateConnection(strunqid, strconn)
                         objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.Wait)
@@ -565,8 +561,8 @@ Namespace OM_CustInfo
         End Function
 
         ''' <summary>
-        ''' The caller supplies dsupd. Its XML, with &amp;gt; and &amp;lt; turned back into
-        ''' brackets, is what gets sent to the update, not the screen tables in ds.
+        ''' The caller supplies dsupd. Its XML is what gets sent to the update, not the screen
+        ''' tables in ds.
         ''' </summary>
         Public Function FnUpdateInstDet(ByVal xmlstr As String, ByVal dsupd As DataSet) As String()
 
@@ -579,9 +575,6 @@ Namespace OM_CustInfo
                 dsnew = ds.Copy()
                 dsnew.Tables.Remove("TBLOMTASK")
                 strxmlTempnew = objthedll.FnDSToXML(dsupd)
-                strxmlTempnew = Replace(strxmlTempnew, "&gt;", ">")
-
-                strxmlTempnew = Replace(strxmlTempnew, "&lt;", "<")
 
                 objDATxn.FuncCreateConnection(strunqid, strconn)
                 objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.Wait)

@@ -188,14 +188,9 @@ Public Class OM_DivPayLdgr
 
                 ScrXmlCaption = ScrXmlCaption
                 Dim StrExtdBRXML As String
-                ' Escaped (&lt;) and doubly escaped (&amp;lt;) brackets are both turned back into
-                ' real brackets. The result is wrapped in a MAINTAG root so FnBrValidation gets a
-                ' single root element. "&amp;lt;" never contains "&lt;" as a substring, so the
-                ' order of these replacements does not change the result.
-                StrExtdBRXML = strXML.Replace("&lt;", "<")
-                StrExtdBRXML = StrExtdBRXML.Replace("&gt;", ">")
-                StrExtdBRXML = StrExtdBRXML.Replace("&amp;gt;", ">")
-                StrExtdBRXML = StrExtdBRXML.Replace("&amp;lt;", "<")
+                ' The screen XML, its values still escaped, is wrapped in a MAINTAG root so
+                ' FnBrValidation gets a single root element.
+                StrExtdBRXML = strXML
                 StrExtdBRXML = "<MAINTAG>" + StrExtdBRXML + "</MAINTAG>"
                 StrRtn = ObjBRVal.FnBrValidation(strMnuId, StrExtdBRXML, strOperation, strUniqueID, strLang, AllowOverride, ScrXmlCaption, strLogDt, strUserID)
                 If StrRtn(0) = "-1" Then
@@ -991,10 +986,7 @@ Public Class OM_DivPayLdgr
                         dsParentUnAuth.Tables("TBLCONTROL").Rows(0).Item("MnuID") = strParentMnuId
                         dsParentUnAuth.Tables("TBLCONTROL").Rows(0).Item("ScrMVal") = strPrntScrMVal
                         ReturnXMLString = dsParentUnAuth.GetXml
-                        ReturnXMLString = ReturnXMLString.Replace("&lt;", "<")
-                        ReturnXMLString = ReturnXMLString.Replace("&gt;", ">")
-                        ReturnXMLString = ReturnXMLString.Replace("&amp;gt;", ">")
-                        ParentXML = ReturnXMLString.Replace("&amp;lt;", "<")
+                        ParentXML = ReturnXMLString
 
                         strResult = ObjBRVal.FnBrValidation(strParentMnuId, ParentXML, strOperation, strUniqueID, strLang)
                     End If
@@ -1225,10 +1217,7 @@ Public Class OM_DivPayLdgr
 
             If strBsnsXML <> "" Then
                 Dim StrExtndBRXML As String
-                StrExtndBRXML = strXML.Replace("&lt;", "<")
-                StrExtndBRXML = StrExtndBRXML.Replace("&gt;", ">")
-                StrExtndBRXML = StrExtndBRXML.Replace("&amp;gt;", ">")
-                StrExtndBRXML = StrExtndBRXML.Replace("&amp;lt;", "<")
+                StrExtndBRXML = strXML
                 StrExtndBRXML = "<MAINTAG>" + StrExtndBRXML + "</MAINTAG>"
                 strConn = objBConfg.GetCnStr
                 objTxn.FuncCreateConnection(strUniqueID, strConn)
@@ -1392,10 +1381,7 @@ Public Class OM_DivPayLdgr
                 objTxn.FuncCreateConnection(strUniqueID, strConn)
 
                 Dim StrExtndBRXML As String
-                StrExtndBRXML = strXML.Replace("&lt;", "<")
-                StrExtndBRXML = StrExtndBRXML.Replace("&gt;", ">")
-                StrExtndBRXML = StrExtndBRXML.Replace("&amp;gt;", ">")
-                StrExtndBRXML = StrExtndBRXML.Replace("&amp;lt;", "<")
+                StrExtndBRXML = strXML
                 StrExtndBRXML = "<MAINTAG>" + StrExtndBRXML + "</MAINTAG>"
 
                 strConn = objBConfg.GetCnStr

@@ -460,10 +460,7 @@ Public Class OM_MultiInstrumentIssuance
                 Case "NC"
                     StrDispFld = strCrtdBy
                     strXml1 = objTdll.FnDSToXML(dsDep)
-                    Var = strXml.Replace("&lt;", "<")
-                    Var = Var.Replace("&gt;", ">")
-                    Var = Var.Replace("&amp;gt;", ">")
-                    Var = Var.Replace("&amp;lt;", "<")
+                    Var = strXml
                     Var = "<MAINTAG>" & Var & "</MAINTAG>"
 
 
@@ -524,10 +521,7 @@ Public Class OM_MultiInstrumentIssuance
                 Case "MC"
 
                     StrDispFld = strCrtdBy
-                    Var = strXml.Replace("&lt;", "<")
-                    Var = Var.Replace("&gt;", ">")
-                    Var = Var.Replace("&amp;gt;", ">")
-                    Var = Var.Replace("&amp;lt;", "<")
+                    Var = strXml
                     Var = "<MAINTAG>" & Var & "</MAINTAG>"
 
                     objTxn.FuncBeginTransaction(strUnqID)
@@ -608,10 +602,7 @@ Public Class OM_MultiInstrumentIssuance
                     strBusnDt = dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("BusnDt")
                     strInsGrp = dsDep.Tables("SAM_tMultiTransactions").Rows(0).Item("InsgrpID")
 
-                    Var = strXml.Replace("&lt;", "<")
-                    Var = Var.Replace("&gt;", ">")
-                    Var = Var.Replace("&amp;gt;", ">")
-                    Var = Var.Replace("&amp;lt;", "<")
+                    Var = strXml
                     Var = "<MAINTAG>" & Var & "</MAINTAG>"
 
                     objTxn.FuncBeginTransaction(strUnqID)
@@ -672,10 +663,7 @@ Public Class OM_MultiInstrumentIssuance
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                     Return strResult
                 Case "R"
-                    Var = strXml.Replace("&lt;", "<")
-                    Var = Var.Replace("&gt;", ">")
-                    Var = Var.Replace("&amp;gt;", ">")
-                    Var = Var.Replace("&amp;lt;", "<")
+                    Var = strXml
                     Var = "<MAINTAG>" & Var & "</MAINTAG>"
 
                     objTxn.FuncBeginTransaction(strUnqID)
@@ -720,10 +708,7 @@ Public Class OM_MultiInstrumentIssuance
             Dim strLocalRet(2) As String
             Dim strXml1, StrVar, data As String
             FnAsgnXMLToStrVar(strXml, ColnEntVar, dsDep)
-            StrVar = strXml.Replace("&lt;", "<")
-            StrVar = StrVar.Replace("&gt;", ">")
-            StrVar = StrVar.Replace("&amp;gt;", ">")
-            StrVar = StrVar.Replace("&amp;lt;", "<")
+            StrVar = strXml
             StrVar = "<MAINTAG>" & StrVar & "</MAINTAG>"
 
             '"|" -> Triggering delimiter

@@ -521,13 +521,9 @@ Namespace OM_CustInfo
                         objbl.ScrXmlCaption = _ScrXmlCaption
 
                         StrOp = objbl.FnRecValdtn(strunqid, strOutput(1))
-                        ' strscreenxml is rebuilt from the parsed ds with brackets unescaped, and
-                        ' FnInsertUnAuth stores this rebuilt string.
+                        ' strscreenxml is rebuilt from the parsed ds, and FnInsertUnAuth stores
+                        ' this rebuilt string.
                         strscreenxml = objthedll.FnDSToXML(ds)
-                        strscreenxml = strscreenxml.Replace("&lt;", "<")
-                        strscreenxml = strscreenxml.Replace("&gt;", ">")
-                        strscreenxml = strscreenxml.Replace("&amp;gt;", ">")
-                        strscreenxml = strscreenxml.Replace("&amp;lt;", "<")
 
                         'Validating field charestics from BL 
                         StrLclRet = objbl.FnRecValdtn(strunqid, XMLStr)

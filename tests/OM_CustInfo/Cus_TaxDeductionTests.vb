@@ -20,7 +20,7 @@ Public Class Cus_TaxDeductionTests
 
     <Fact>
     Public Sub DetailsAreStoredOnApproval()
-        Dim arrRes() As String = Save()
+        Dim arrRes() As String = Save("CUS_tCusMst/Form15GHDt=< 2026")
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("N N 10", Stored())
         Assert.Equal("P008", MessageIDs(Save("evOprtnTag=A")(1)))

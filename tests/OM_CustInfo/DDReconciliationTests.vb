@@ -23,7 +23,7 @@ Public Class DDReconciliationTests
     <Fact>
     Public Sub PaidDraftsAreReconciled()
         Assert.Equal("1 2", Unpaid())
-        Assert.Equal("P001", MessageIDs([Call](Scr, "FnSetToDB", Request("ddreconciliation_new.xml"))(1)))
+        Assert.Equal("P001", MessageIDs([Call](Scr, "FnSetToDB", Request("ddreconciliation_new.xml", "TBLCONTROL/SpcrBnkNme=Bank < 5"))(1)))
         Assert.Equal("Y 2027-01-10|", Query("SELECT group_concat(COALESCE(RecnStatus || ' ' || RecnDt, ''), '|') FROM SAM_tMultiTransactions"))
         Assert.Equal("2", Unpaid())
     End Sub

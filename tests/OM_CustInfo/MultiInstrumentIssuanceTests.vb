@@ -20,9 +20,9 @@ Public Class MultiInstrumentIssuanceTests
 
     <Fact>
     Public Sub DraftsArePostedOnApproval()
-        Dim arrRes() As String = Save()
+        Dim arrRes() As String = Save("TBLCONTROL/DataGrid_GrdXml=" & Field(Request("multiinstrument_new.xml"), "DataGrid_GrdXml").Replace("City Water", "Water &lt; 5"))
         Assert.Equal("-1|P006", arrRes(0) & "|" & MessageIDs(arrRes(1)))
-        Assert.Equal("2 N|0", Query("SELECT COUNT(*) || ' ' || MAX(Approve) || '|' || (SELECT COUNT(*) FROM FAS_tJournal) FROM SAM_tMultiTransactions WHERE InsgrpID = '1'"))
+        Assert.Equal("2 N|0|Water < 5 Board", Query("SELECT COUNT(*) || ' ' || MAX(Approve) || '|' || (SELECT COUNT(*) FROM FAS_tJournal) || '|' || MAX(Favouring) FROM SAM_tMultiTransactions WHERE InsgrpID = '1'"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("D 1 2500 DRAFT|D 1 1200 DRAFT|C 1 2500 DDPAYABLE|C 2 1200 DDPAYABLE",
                      Query("SELECT group_concat(DrCr || ' ' || AcctID || ' ' || printf('%g', Amount) || ' ' || Purpose, '|') FROM FAS_tJournal"))
