@@ -355,8 +355,8 @@ Public Class OM_Asset
                         msg_str = "V040"
                     ElseIf strAppvRet(0) = "5" Then
                         msg_str = "P008"
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, msg_str, "Process", objDraft1.FNReadResource(msg_str, strlang, "MSG"), "")
                     End If
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, msg_str, "Process", objDraft1.FNReadResource(msg_str, strlang, "MSG"), "")
                 End If
             End If
             ' This is a separate If, not part of the chain above, so it is tested after NC/GC and

@@ -21,6 +21,7 @@ Public Class AssetTests
         Assert.Equal("1|Desktop computer", Field(strReply, "TBLCONTROL/NewAccountID") & "|" & Field(strReply, "TBLCONTROL/AssetDesc"))
         Assert.Equal("P006", MessageIDs(Save()(1)))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
+        Assert.Equal("P014", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("01 2 T|02 1 A 01 2", Query("SELECT group_concat(BrID || ' ' || AccountID || ' ' || AcctStat || IFNULL(' ' || TrfFromBrID || ' ' || TrfFromAcctID, ''), '|') FROM FAM_tMasterCreation"))
         strReply = [Call](Scr, "FnFetchFrmDB", Request("asset_new.xml", "evOprtnTag=M", "TBLCONTROL/NewAccountID=1", "TBLCONTROL/AssetDesc="))(1)
         Assert.Equal("Laptop computer", Field(strReply, "TBLCONTROL/AssetDesc"))
