@@ -1117,7 +1117,7 @@ Public Class OM_Asset
                 If StrRet = "" Then
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     StRet = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    FnSeqNoGen = objTDll.FnXMLToDS(StrRet, "").Tables(0).Rows(0)("Value")
+                    FnSeqNoGen = objTDll.FnXMLToDS(StRet, "").Tables(0).Rows(0)("Value")
                 Else
 
                     StRet = .GetNextValue(strUnqID, Purpose, strlocation)
