@@ -1091,7 +1091,7 @@ Public Class OM_DAdetails
                 StrGetVal = .GetCurrentValue(strUnqID, Purpose, "")
                 'First time genrn case
                 If StrGetVal = "" Then
-                    .InitializeSeqProperties(strUnqID, Purpose, CShort(1), CShort(1), CShort(""), "", CStr(1), "", "", "", CInt(""), 0)
+                    .InitializeSeqProperties(strUnqID, Purpose, CShort(1), CShort(1), "", "", CStr(1), "", "", "", "", 0)
                     StrNextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
                     Return objTDll.FnXMLToDS(StrNextVal, "").Tables(0).Rows(0).Item("Value")
                 End If
