@@ -628,6 +628,7 @@ Namespace CUS.OM
                             Else
                                 objDATxn.FuncRollbackTransaction(strUnqID)
                                 StrRet(0) = "0"
+                                StrLclRet(0) = "0"
 
                             End If
                         ElseIf StrLclRet(0) = "1" Then
@@ -804,6 +805,7 @@ Namespace CUS.OM
 
                             Else
                                 objDATxn.FuncRollbackTransaction(strUnqID)
+                                StrLclRet(0) = "0"
 
                             End If
 
