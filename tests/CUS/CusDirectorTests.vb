@@ -98,6 +98,15 @@ Public Class CusDirectorTests
     End Sub
 
     <Fact>
+    Public Sub DraftSentWhileTheRecordWaitsAsNewIsRefusedAndKept()
+        Save()
+        Save("evOprtnTag=NF", "evDateTime=20261215094000")
+        Dim arrRes() As String = Save("evOprtnTag=GC", "evDateTime=20261215095000", "TBLCONTROLDEF/HDU_PK_ID=1")
+        Assert.Equal("0|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        Assert.Equal("1", Query("SELECT COUNT(*) FROM TT_tDraft"))
+    End Sub
+
+    <Fact>
     Public Sub HistoryShowsTheAddressesOfTheVersionAskedFor()
         SaveApproved()
         Save("evOprtnTag=MC", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))

@@ -813,9 +813,9 @@ Namespace CUS.OM
                         Else
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", "en-US", "MSG"), "")
                         End If
-                        If strOPRTN = "GC" Then
+                        If strOPRTN = "GC" And StrLclRet(0) = "-1" Then
 
-                            StrLclRet = objDraft.FnDeleteDraft(strUnqID, strPkid)
+                            objDraft.FnDeleteDraft(strUnqID, strPkid)
                         End If
 
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
