@@ -43,6 +43,16 @@ Public Class PrefInvestmentTests
     End Sub
 
     <Fact>
+    Public Sub QueueEntryOrVersionThatIsNotThereAnswersZero()
+        Save()
+        Save("evOprtnTag=A", "evUsrId=CHECKER")
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("prefinv_new.xml", "evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=1"))
+        Assert.Equal("0", arrRes(0))
+        arrRes = [Call](Scr, "FnFetchFrmDB", Request("prefinv_new.xml", "evOprtnTag=H", "TBLCONTROLDEF/HDU_PK_ID=1"))
+        Assert.Equal("0", arrRes(0))
+    End Sub
+
+    <Fact>
     Public Sub UnknownShortDescriptionIsNotChanged()
         Dim arrRes() As String = Save("evOprtnTag=MC")
         Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))

@@ -751,6 +751,11 @@ Public Class clsCUSPrefInvestments
 
 
                 StrLclRet = objuna.FnGETUnAuth(struniqueid, strPKID)
+                If StrLclRet(0) <> "-1" Then
+                    StrLclRet(0) = "0"
+                    StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                    Return (StrLclRet)
+                End If
                 dss = objTDll.FnXMLToDS(StrLclRet(1), "")
                 dssnew = objTDll.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
                 ' The short description comes from the queued record, not from the request, so the
@@ -817,6 +822,9 @@ Public Class clsCUSPrefInvestments
                     StrLclRet(0) = "-1"
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dss, strerrmsg)
 
+                Else
+                    StrLclRet(0) = "0"
+                    StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                 End If
                 Return (StrLclRet)
 
