@@ -107,6 +107,17 @@ Public Class CusDirectorTests
     End Sub
 
     <Fact>
+    Public Sub ViewOfWhatIsNotThereAnswersZero()
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("cusdirdet_new.xml", "evOprtnTag=V"))
+        Assert.Equal("0|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        arrRes = [Call](Scr, "FnFetchFrmDB", Request("cusdirdet_new.xml", "evOprtnTag=H", "TBLCONTROLDEF/HDU_PK_ID=1"))
+        Assert.Equal("0|V002", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        SaveApproved()
+        arrRes = [Call](Scr, "FnFetchFrmDB", Request("cusdirdet_new.xml", "evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=1"))
+        Assert.Equal("0", arrRes(0))
+    End Sub
+
+    <Fact>
     Public Sub HistoryShowsTheAddressesOfTheVersionAskedFor()
         SaveApproved()
         Save("evOprtnTag=MC", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))

@@ -336,6 +336,11 @@ Namespace CUS.OM
                             Dim StrPkval As String
                             strPkid = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                             strUnAuthRet = objuna.FnGETUnAuth(strUnqID, strPkid)
+                            If strUnAuthRet(0) <> "-1" Then
+                                StrRet(0) = "0"
+                                StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
+                                Return StrRet
+                            End If
                             dsobj = objTheDll.FnXMLToDS(strUnAuthRet(1), "")
                             Dim dsnew As New DataSet
                             dsnew = objTheDll.FnXMLToDS(dsobj.Tables(0).Rows(0)(0), "")
@@ -370,6 +375,7 @@ Namespace CUS.OM
                         ElseIf StrLclRet(0) = "-1" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", "en-US", "MSG"), "")
                             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
+                            StrLclRet(0) = "0"
                             Return StrLclRet
                         End If
                         strGetRet = objdal.Fngetdata(strUnqID, Strbrid, strcustid)
@@ -438,6 +444,7 @@ Namespace CUS.OM
                         If StrLclRet(0) <> "1" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", objTheDll.FNReadResource("V002", "en-US", "MSG"), "")
                             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
+                            StrLclRet(0) = "0"
                             Return StrLclRet
                         End If
                         strHistRet = objdal.FnGetHist(strUnqID, strPkid)
