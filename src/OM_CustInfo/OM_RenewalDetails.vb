@@ -384,14 +384,15 @@ Namespace OM_CustInfo
                 ElseIf strOPRTN = "A" Then
                     ' *******************************************************************
                     strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
-                    ' Approval opens its own ReadCommitted transaction. FnApprove runs first, then
-                    ' FuncFAM_sRenevalAPP. The pending copy is deleted only when that call returns
-                    ' "-1".
+                    ' Approval opens its own ReadCommitted transaction. FnApprove runs first, then,
+                    ' only when it approves ("1"), FuncFAM_sRenevalAPP. The pending copy is deleted
+                    ' only when that call returns "-1".
                     tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     strtxnflag = "Y"
 
                     strAppRet = objuna.FnApprove(strUnqID, StrMnuId, _
                     strScrMnVal, StrOprBrId, strCrtdBy, strCrtdDtTime)
+                    If strAppRet(0) = "1" Then
 
 
                     objdal.ScrXmlSchema = _ScrXmlSchema
@@ -421,7 +422,9 @@ Namespace OM_CustInfo
                         strMsgID = "V040"
                     ElseIf strAppRet(0) = "5" Then
                         strMsgID = "P008"
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTheDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                     End If
+                End If
                 End If
                 If strOPRTN = "R" Then
                     Dim xmlstr As String

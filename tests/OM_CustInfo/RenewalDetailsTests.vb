@@ -17,6 +17,8 @@ Public Class RenewalDetailsTests
     <Fact>
     Public Sub RenewalSavedApprovedAndFetched()
         Assert.Equal("P006", MessageIDs(Run("FnSetToDB", "NC")(1)))
+        Assert.Equal("P008", MessageIDs(Run("FnSetToDB", "A")(1)))
+        Assert.Equal("N|0", Query("SELECT Approve || '|' || (SELECT COUNT(*) FROM INT_tAcctMst) FROM FAM_tRenewal"))
         Assert.Equal("P003", MessageIDs(Run("FnSetToDB", "A", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y", Query("SELECT Approve FROM FAM_tRenewal WHERE AccountID = '100'"))
         Dim arrRes() As String = Run("FnFetchFrmDB", "V", "FAM_tRenewal/TransferAmt=")
