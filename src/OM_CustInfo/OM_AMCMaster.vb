@@ -288,8 +288,8 @@ Public Class OM_AMCMaster
             Dim strScrMnVal1 As String
             Dim StrSearch As String
 
-            ' StrCommitFld starts at "-1". Any path that never changes it (MC, R, NF, A) is
-            ' committed by the Finally block.
+            ' StrCommitFld starts at "-1". Any path that never changes it (a successful MC, R,
+            ' NF, A) is committed by the Finally block.
             StrCommitFld = "-1"
 
             FnAssgnEvToStr(strXml, ColnEntVar, ds)
@@ -442,8 +442,7 @@ Public Class OM_AMCMaster
                 StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId,
                      StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
 
-                ' Both outcomes return status "-1". Only the appended message (P001 or E001) tells
-                ' the caller whether the modification succeeded.
+                ' A failed modification answers "0" with E001.
                 If strLclRet(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001",
                                                "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
@@ -452,7 +451,8 @@ Public Class OM_AMCMaster
                 Else
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001",
                                                  "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
-                    strLclRet(0) = "-1"
+                    StrCommitFld = "0"
+                    strLclRet(0) = "0"
                 End If
 
             ElseIf strOPRTN = "R" Then

@@ -226,7 +226,8 @@ Public Class OM_AMCRENEWAL
                     strLclRet(0) = "-1"
                 Else
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"))
-                    strLclRet(0) = "-1"
+                    StrCommitFld = "0"
+                    strLclRet(0) = "0"
                 End If
             ElseIf strOPRTN = "R" Then
                 Dim strXmltoDb, strAcctYN, strNew, intI As String

@@ -102,7 +102,8 @@ Public Class AMCMasterTests
         Save("evOprtnTag=A", "evUsrId=CHECKER")
         Assert.Equal("0|Approved Records Cannot be Modified", Refusal(Scr, "amcmaster_new.xml", "evOprtnTag=M"))
 
-        Assert.Equal("E001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/AMCAmount=1")(1)))
+        Dim arrMod() As String = Save("evOprtnTag=MC", "TBLCONTROL/AMCAmount=1")
+        Assert.Equal("0|E001", arrMod(0) & "|" & MessageIDs(arrMod(1)))
         Dim arrDel() As String = [Call](Scr, "FnDeleteFrmDB", Request("amcmaster_new.xml", "evOprtnTag=D"))
         Assert.Contains("Approved records Cannot Be Deleted", arrDel(1))
         Assert.Equal("9000|Y", Query("SELECT AMCAmount || '|' || Approve FROM FAM_tAMCMaster"))

@@ -26,6 +26,8 @@ Public Class AMCRenewalTests
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("2028-02-01|2029-01-31|9500|CHECKER", Query("SELECT AMCStartDt || '|' || AMCEndDt || '|' || AMCAmount || '|' || LstModBy FROM FAM_tAMCMaster"))
         Assert.Equal("0|Approved Records Cannot be Modified", Refusal(Scr, "amcrenewal_new.xml", "evOprtnTag=M"))
+        arrRes = Save("evOprtnTag=MC", "TBLCONTROL/AMCAmount=1")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
 
         Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/AMCStartDt=2029-02-01")(1)))
         Assert.Equal("Y N", Query("SELECT group_concat(Approve, ' ') FROM (SELECT Approve FROM FAM_tAMCRenewal ORDER BY SeqNo)"))
