@@ -330,6 +330,7 @@ Namespace OM_CustInfo
                     ' returned.
                     StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
                 ElseIf strOPRTN = "MC" Then
+                    tranmode2 = objtxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     objBL.ScrXmlSchema = _ScrXmlSchema
                     objBL.ScrXmlCaption = _ScrXmlCaption
 
@@ -370,7 +371,7 @@ Namespace OM_CustInfo
 
                     ' The modification goes to the DAL after the pending copy is stored. Its
                     ' status decides the message: "-1" appends P001, and any other value sets
-                    ' E001.
+                    ' E001 and rolls the pending copy back.
                     strLclRet = objdal.FuncFAM_sRenewalDetailsMODUPD(strUnqID, StrBrId, strPrdId, StrAccountId, StrNewAcctID, strRenwlQty, strPriceForQty, strTotPrice, strTransferQty, strTransferAmt, StrValueDt, strXml, AllowOverride)
                     strScrChangXML = objTDll.FnDSToXML(dsRtn)
                     StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
@@ -379,6 +380,7 @@ Namespace OM_CustInfo
 
                     Else
                         strMsgID = "E001"
+                        StrCommitFld = "0"
                     End If
 
                 ElseIf strOPRTN = "A" Then

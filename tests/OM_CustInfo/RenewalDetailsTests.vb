@@ -50,6 +50,8 @@ Public Class RenewalDetailsTests
         Assert.Equal("0", Query("SELECT COUNT(*) FROM FAM_tRenewal"))
         Run("FnSetToDB", "NC")
         Run("FnSetToDB", "A", "evUsrId=CHECKER")
+        Assert.Equal("0", Run("FnSetToDB", "MC", "FAM_tRenewal/TransferAmt=1")(0))
+        Assert.Equal("10000|0", Query("SELECT RenevalAmt || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM FAM_tRenewal"))
         Assert.Equal("0|Approved records Cannot Be Modified", Refusal(Scr, "renewal_new.xml", "evOprtnTag=M"))
         Assert.Equal("0|Select NewAccount ID", Refusal(Scr, "renewal_new.xml", "evOprtnTag=M", "FAM_tRenewal/NewAcctId="))
 
