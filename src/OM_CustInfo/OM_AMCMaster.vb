@@ -965,11 +965,11 @@ Public Class OM_AMCMaster
 
             strLclRet = objdal.FnDeleteVendor(strUnqID, StrBrId, _
             strPrdId, StrAcctID)
-            ' Here a "-1" from FnDeleteVendor is treated as failure and rolled back. Any other
-            ' value removes the queue entry and commits. Both outcomes return "-1", and the
-            ' message code (E001 or P002) carries the result.
+            ' Here a "-1" from FnDeleteVendor is treated as failure, rolled back and answered "0"
+            ' with E001. Any other value removes the queue entry, commits and answers "-1" with
+            ' P002.
             If strLclRet(0) = "-1" Then
-                strDelRet(0) = "-1"
+                strDelRet(0) = "0"
                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001",
                                             "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                 objtxn.FuncRollbackTransaction(strUnqID)

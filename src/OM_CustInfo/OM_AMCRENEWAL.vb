@@ -532,7 +532,7 @@ Public Class OM_AMCRENEWAL
             End If
             strLclRet = objdal.FnDeleteVendor(strUnqID, StrBrId, strPrdId, StrAcctID)
             If strLclRet(0) = "-1" Then
-                StrRtn(0) = "-1"
+                StrRtn(0) = "0"
                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
                 objtxn.FuncRollbackTransaction(strUnqID)
             Else

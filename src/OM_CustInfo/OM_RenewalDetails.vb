@@ -762,7 +762,7 @@ Namespace OM_CustInfo
                 strLclRet = objdal.FnDeleteRenewal(strUnqID, StrBrId, strPrdId, StrAccountId)
 
                 If strLclRet(0) = "-1" Then
-                    StrRet(0) = "-1"
+                    StrRet(0) = "0"
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
 

@@ -43,7 +43,9 @@ Public Class AMCRenewalTests
     <Fact>
     Public Sub RenewalNeedsAnApprovedContractAndStartsAfterTheGuarantee()
         Assert.Equal("0|Account Not Available", Refusal(Scr, "amcrenewal_new.xml", "evOprtnTag=M"))
-        Dim arrRes() As String = Save()
+        Dim arrRes() As String = [Call](Scr, "FnDeleteFrmDB", Request("amcrenewal_new.xml", "evOprtnTag=D"))
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        arrRes = Save()
 
         Assert.Equal("0|", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         ApprovedContract()

@@ -48,6 +48,8 @@ Public Class RenewalDetailsTests
         Dim arrRes() As String = Run("FnSetToDB", "R", "evUsrId=CHECKER")
         Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM FAM_tRenewal"))
+        arrRes = Run("FnDeleteFrmDB", "D")
+        Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Run("FnSetToDB", "NC")
         Run("FnSetToDB", "A", "evUsrId=CHECKER")
         Assert.Equal("0", Run("FnSetToDB", "MC", "FAM_tRenewal/TransferAmt=1")(0))
