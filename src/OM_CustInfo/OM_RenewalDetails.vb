@@ -380,6 +380,7 @@ Namespace OM_CustInfo
 
                     Else
                         strMsgID = "E001"
+                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Error", objTDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                         StrCommitFld = "0"
                     End If
 
@@ -424,8 +425,8 @@ Namespace OM_CustInfo
                         strMsgID = "V040"
                     ElseIf strAppRet(0) = "5" Then
                         strMsgID = "P008"
-                        strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTheDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                     End If
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTheDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                 End If
                 End If
                 If strOPRTN = "R" Then
