@@ -532,6 +532,7 @@ Public Class OM_EmpLFC
                     dss.Tables(0).TableName = "ITEMDET"
                     dsRtn.Tables("CUS_tMemTypes").Rows(0).Item("Description_GrdXml") = objTDll.FnXMLInAttrFrmt(dss)
                     Dim dsLclAdd As New DataSet
+                    strAdds = objadd.FuncFetchAddDetail(strUnqID, dsRtn.Tables("CUS_tCusMst").Rows(0).Item("CusID"), "CUS", "")
                     If strAdds(0) = "-1" Then
                         dsLclAdd = New DataSet
                         dsLclAdd = objTDll.FnXMLToDS(strAdds(1), "")
@@ -546,6 +547,7 @@ Public Class OM_EmpLFC
                         End If
                     End If
                     Dim dsrtnMst As New DataSet
+                    strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, dsRtn.Tables("CUS_tCusMst").Rows(0).Item("ConstCode"))
                     dsrtnMst = objTDll.FnXMLToDS(strLclRet(1), "")
                     If dsrtnMst.Tables(0).Rows(0).Item("ConstType") = "Individual" Then
                         strIndiv = "I"

@@ -38,4 +38,26 @@ Public Class EmpLFCTests
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("emplfc_new.xml", "evOprtnTag=M", "EMPLFC/BenefitID=LFC9"))
         Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
     End Sub
+
+    ''' <summary>
+    ''' Request strFile asking for history 1 (H) with the customer tables the history view fills, on a
+    ''' fresh database where customer 1 of the customer master was approved, changed (MemFatHusLName
+    ''' Ravi Rao) and approved again, so its first version (Mohan Rao) is history 1.
+    ''' </summary>
+    Friend Shared Function HistoryRequest(ByVal strFile As String) As String
+        Dim objCus As New Customers("OM_CustomerMaster", "customermaster_new.xml")
+        objCus.Save("false")
+        objCus.Approve("1")
+        objCus.Save("false", "evOprtnTag=MC", "CUS_tCusMst/CusID=1", "TBLCONTROL/AutoNum=1", "CUS_tCusMst/CheckSum=Asao12051980F", "CUS_tCusMst/MemFatHusLName=Ravi Rao")
+        objCus.Approve("1")
+        Return Request(strFile, "evOprtnTag=H", "TBLCONTROLDEF/HDU_PK_ID=1").Replace("<ConstypeHdn />", "<ADDRESS /><ConstypeHdn />") _
+            .Replace("<TBLOMTASK>", "<CUS_tGeneral><Detail_GrdXml /></CUS_tGeneral><CUS_tMemTypes><Description_GrdXml /></CUS_tMemTypes><TBLOMTASK>")
+    End Function
+
+    <Fact>
+    Public Sub HistoryShowsTheReplacedCustomerWithItsAddress()
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", HistoryRequest("emplfc_new.xml"))
+        Assert.Equal("-1|Mohan Rao", arrRes(0) & "|" & Field(arrRes(1), "CUS_tCusMst/MemFatHusLName"))
+        Assert.Contains("12 Hill Road", Field(arrRes(1), "TBLCONTROL/ADDRESS"))
+    End Sub
 End Class
