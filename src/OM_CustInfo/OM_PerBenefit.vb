@@ -613,6 +613,7 @@ Public Class OM_PerBenefit
                     dsRtn.Tables("CUS_tMemTypes").Rows(0)("Description_GrdXml") = objTDll.FnXMLInAttrFrmt(dss)
 
                     Dim dsGuar As New DataSet
+                    zStrRetLcl = objadd.FuncFetchAddDetail(strUnqID, dsRtn.Tables("CUS_tCusMst").Rows(0)("CusID"), "CUS", "")
                     If zStrRetLcl(0) = "-1" Then
                         dsGuar = New DataSet
                         dsGuar = objTDll.FnXMLToDS(zStrRetLcl(1), "")
@@ -627,6 +628,7 @@ Public Class OM_PerBenefit
                         End If
                     End If
                     Dim dsCust As New DataSet
+                    strLclRet(1) = objdal.FuncCUS_sSelConstitution(strUnqID, dsRtn.Tables("CUS_tCusMst").Rows(0)("ConstCode"))
                     dsCust = objTDll.FnXMLToDS(strLclRet(1), "")
                     If dsCust.Tables(0).Rows(0).Item("ConstType") = "Individual" Then
                         strConstType = "I"

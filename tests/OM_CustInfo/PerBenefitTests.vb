@@ -55,4 +55,11 @@ Public Class PerBenefitTests
         Assert.Equal("-1 P004", arrRes(0) & " " & MessageIDs(arrRes(1)))
         Assert.Equal("0|0|0", Query("SELECT COUNT(*) || '|' || (SELECT COUNT(*) FROM SAM_tPreBenefitTraining) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tPreBenefitMst"))
     End Sub
+
+    <Fact>
+    Public Sub HistoryShowsTheReplacedCustomerWithItsAddress()
+        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", EmpLFCTests.HistoryRequest("perbenefit_new.xml"))
+        Assert.Equal("-1|Mohan Rao", arrRes(0) & "|" & Field(arrRes(1), "CUS_tCusMst/MemFatHusLName"))
+        Assert.Contains("12 Hill Road", Field(arrRes(1), "TBLCONTROL/ADDRESS"))
+    End Sub
 End Class
