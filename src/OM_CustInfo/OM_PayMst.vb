@@ -589,7 +589,7 @@ Public Class OM_PayMst
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMnVal, strOprBrID)
                         If strLclRet(0) <> "-1" Then
-                            StrCommitFld = "-1"
+                            StrCommitFld = "0"
                         End If
                         ' V040 replaces the message whenever the child check returned "-1".
                         strMsgID = "V040"
