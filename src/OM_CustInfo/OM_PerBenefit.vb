@@ -707,7 +707,7 @@ Public Class OM_PerBenefit
             objtxn.FuncCreateConnection(strUnqID, strconn)
             strLclRet = objdal.FnPerformMst_Del(strUnqID, StrBrId, strcusid)
             If strLclRet(0) = "-1" Then
-                StrRet(0) = "-1"
+                StrRet(0) = "0"
                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                 objtxn.FuncRollbackTransaction(strUnqID)
             Else

@@ -43,8 +43,9 @@ Public Class PerBenefitTests
         Save()
         Assert.Equal("P002", MessageIDs([Call](Scr, "FnDeleteFrmDB", Request("perbenefit_new.xml", "evOprtnTag=D"))(1)))
         Assert.Equal("0|0|0", Query("SELECT COUNT(*) || '|' || (SELECT COUNT(*) FROM SAM_tPreBenefitContri) || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tPreBenefitMst"))
-        Assert.Equal("E001", MessageIDs([Call](Scr, "FnDeleteFrmDB", Request("perbenefit_new.xml", "evOprtnTag=D"))(1)))
-        Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=M"))
+        Dim arrRes() As String = [Call](Scr, "FnDeleteFrmDB", Request("perbenefit_new.xml", "evOprtnTag=D"))
+        Assert.Equal("0 E001", arrRes(0) & " " & MessageIDs(arrRes(1)))
+        arrRes = [Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=M"))
         Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
     End Sub
 
