@@ -248,7 +248,7 @@ Public Class OM_SalaryAccountLink
                 StrLclRet(0) = "-1"
             End If
 
-            If CDbl(StrLclRet(0)) = 0 Then
+            If StrLclRet(0) = "-1" Then
                 objtxn.FuncCommitTransaction(struniqueid)
             Else
                 objtxn.FuncRollbackTransaction(struniqueid)
