@@ -436,6 +436,7 @@ Namespace OM_CustInfo
                 ' before the transaction starts.
                 strPKID = ds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
                 strTblName = ds.Tables(0).TableName
+                strScrMnVal = ds.Tables("TBLCONTROL").Rows(0).Item("AcctID")
                 ds.Tables("TBLCONTROL").Rows(0).Item("ScrMVal") = strScrMnVal
                 ds.Tables("TBLCONTROL").Rows(0).Item("MnuID") = StrMnuId
                 StrDispFld = ds.Tables("CUS_tCusMst").Rows(0).Item("MemLName")

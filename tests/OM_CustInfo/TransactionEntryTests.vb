@@ -34,6 +34,14 @@ Public Class TransactionEntryTests
     End Sub
 
     <Fact>
+    Public Sub DeleteRemovesTheAccountsQueueEntries()
+        Run("FnSetToDB", "NC")
+        Query("INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID) VALUES ('INV02', '1', '1'), ('INV02', '2', '1')")
+        Assert.Equal("P002", MessageIDs(Run("FnDeleteFrmDB", "D")(1)))
+        Assert.Equal("2", Query("SELECT group_concat(KeyVal) FROM TT_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub ASaveClosesItsConnection()
         Run("FnSetToDB", "NC")
         FreshDB()
