@@ -489,7 +489,6 @@ Public Class OM_DSAgentCreation
 
                     StrDispFld = strUsrID
 
-                    '' For Replacing the xml value (& lt;) as < ( & includes)
                     strXmlMsg = strXml
                     strXmlMsg = "<MAINTAG>" & strXmlMsg & "</MAINTAG>"
 
@@ -581,7 +580,6 @@ Public Class OM_DSAgentCreation
                     Return StrArFetch
                 Case Is = "A"
 
-                    '' For Replacing the xml value (& lt;) as < ( & includes)
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     ' Status codes: "1" approved, with the queued XML in StrArFetch(1); "2" no
                     ' pending record (P014); "3" a further authorization level is pending (P007);
@@ -647,7 +645,6 @@ Public Class OM_DSAgentCreation
 
                 Case Is = "R"
 
-                    '' For Replacing the xml value (& lt;) as < ( & includes)
                     strXmlMsg = strXml
                     strXmlMsg = "<MAINTAG>" & strXmlMsg & "</MAINTAG>"
 
