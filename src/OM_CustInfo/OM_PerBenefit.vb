@@ -218,6 +218,7 @@ Public Class OM_PerBenefit
                 ' opened above.
                 Return StrRet
             ElseIf strOPRTN = "MC" Then
+                tranmode2 = objtxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
@@ -263,9 +264,8 @@ Public Class OM_PerBenefit
                     objtxn.FuncCommitTransaction(strUnqID)
                 Else
                     StrRet(0) = "0"
-                    StrRet(0) = "-1"
                     'This is an failure message while updating the record
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     objtxn.FuncRollbackTransaction(strUnqID)
                 End If
                 StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, strerrmsg)

@@ -34,6 +34,8 @@ Public Class PerBenefitTests
         Assert.Contains("reconciliation arrears", Field([Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=V"))(1), "TBLCONTROL/NotableContriGrd_GrdXml"))
         Assert.Equal("PFID2", Field([Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=N"))(1), "SAM_tPreBenefitMst/PerBenefitId"))
         Assert.Equal("0", Save()(0))
+        Dim arrRes() As String = Save("evOprtnTag=MC")
+        Assert.Equal("0 E001", arrRes(0) & " " & MessageIDs(arrRes(1)))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM TT_tUnAuth"))
     End Sub
 
