@@ -258,6 +258,7 @@ Namespace OM_CustInfo
                             Return StrLclRet
                         End If
                         '--To fetch from the main tables for verify mode--'
+                        strAcctID = dsobj.Tables("SAM_tClaim").Rows(0).Item("RefiAc")
                         strOp = objdal.Fngetdata(strunqid, strBrID, strPrdID, strAcctID) 'Sending the primary key values fields to DAL
                         If strOp(0) <> "1" Then
                             dssel = objthedll.FnXMLToDS(strOp(1)) 'Retreiving the Values from DB

@@ -31,6 +31,8 @@ Public Class RefinanceClosureTests
         Dim strSaved As String = Save()(1)
         Assert.Equal("P020 Record created", MessageIDs(strSaved) & " " & Field(strSaved, "ERRMSG//MSGVALUE"))
         Assert.Equal("U", Field(Fetch("evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=1")(1), "EVRECSTATUS"))
+        Dim arrV() As String = Fetch("evOprtnTag=V")
+        Assert.Equal("-1 250000", arrV(0) & " " & Field(arrV(1), "TTNTotAmt"))
         Assert.Equal("N", Query("SELECT Closed FROM SAM_tClaim"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("Y|0", Query("SELECT Closed || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tClaim"))
