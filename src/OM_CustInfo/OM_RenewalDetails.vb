@@ -406,7 +406,6 @@ Namespace OM_CustInfo
 
                     strLclRet = objdal.FuncFAM_sRenevalAPP(strUnqID, strXml, StrBrId, strPrdId, StrNewAcctID, strNoOfMonths, strInstNum, strLstSchedDate, strMatDate, strRenewalPrd, strRenwlQty, strPriceForQty, strTotPrice, strRenwlFromDate, strRenwlToDate, strAppValueDt, strAppTransferAmt, strdepnat, strDepMat, strtranAmt, strIntrDt, AllowOverride, strEtries, straccflag, strOPRTN, "")
                     '***********************************************************************
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P003", "PROCESS", objTheDll.FNReadResource("P003", strlang, "MSG"), "")
                     If strLclRet(0) = "-1" Then
                         strLclRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                     End If
@@ -414,7 +413,9 @@ Namespace OM_CustInfo
                         strMsgID = "P003"
                     Else
                         strMsgID = "E014"
+                        StrCommitFld = "0"
                     End If
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTheDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                 Else
                     If strAppRet(0) = "2" Then
                         strMsgID = "P014"
