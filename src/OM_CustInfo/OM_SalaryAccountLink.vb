@@ -584,7 +584,7 @@ Public Class OM_SalaryAccountLink
 
             passval = objTDll.FnDSToXML(ds)
             strconn = objBbkConfig.GetCnStr         'get the connection string
-            StrRet(0) = "-1"
+            StrLclRet(0) = "-1"
 
             tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)       'create a connection
             tranmode2 = objtxn.FuncBeginTransaction(struniqueid, DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -630,7 +630,7 @@ Public Class OM_SalaryAccountLink
                 End If
             End If
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-            StrRet(1) = StrLclRet(1)
+            StrRet = StrLclRet
 
 
             Return StrRet

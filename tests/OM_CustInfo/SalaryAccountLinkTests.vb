@@ -60,6 +60,9 @@ Public Class SalaryAccountLinkTests
         Save("evOprtnTag=MC", "TBLCONTROL/AccountNo=01SB000999")
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("01SB000999|0", Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
+        Save("evOprtnTag=MC", "TBLCONTROL/AccountNo=01SB000555")
+        arrRes = [Call](Scr, "FnDeleteFrmDB", Request(File, "evOprtnTag=D"))
+        Assert.Equal("-1|P002|01SB000999|0", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
     End Sub
 
     <Fact>
