@@ -61,6 +61,8 @@ Public Class CusDirectorTests
         SaveApproved()
         Assert.Equal("P001", MessageIDs(Save("evOprtnTag=MC", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))(1)))
         Assert.Equal("D2|M", Query("SELECT DirectorID || '|' || Approve FROM SAM_tCustDirectorAcctLink"))
+        Dim arrRes() As String = Save("evOprtnTag=R", "evUsrId=CHECKER", "evBrId=02", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))
+        Assert.Equal("0 E001 D2|M", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT DirectorID || '|' || Approve FROM SAM_tCustDirectorAcctLink"))
         Assert.Equal("P004", MessageIDs(Save("evOprtnTag=R", "evUsrId=CHECKER", "TBLCONTROL/GrdDirDetl_GrdXml=" & Grid("D2"))(1)))
         Assert.Equal("D1|Y", Query("SELECT DirectorID || '|' || Approve FROM SAM_tCustDirectorAcctLink"))
         Assert.Equal("0", Query("SELECT COUNT(*) FROM SAM_tDirectorDetl WHERE DirectorID = 'D2'"))

@@ -654,7 +654,7 @@ Namespace CUS.OM
 
                                 strchk1 = objdal.FnInsertDirDet(strUnqID, strScrID, StringXml, strLogDt, strUsrID, tempdelvar, DelFlg, _
                                                                 AllowOverride)
-                                If StrLclRet(0) <> "-1" Then
+                                If StrLclRet(0) <> "-1" Or strchk1(0) <> "-1" Then
                                     strKeyID = "0"
 
 
@@ -684,7 +684,7 @@ Namespace CUS.OM
 
                                     strchk1 = objdal.FnInsertDirDet(strUnqID, strScrID, StringXml, strLogDt, strUsrID, tempdelvar, DelFlg, _
                                                                     AllowOverride)
-                                    If StrLclRet(0) <> "-1" Then
+                                    If StrLclRet(0) <> "-1" Or strchk1(0) <> "-1" Then
                                         strKeyID = "0"
 
 
@@ -757,7 +757,7 @@ Namespace CUS.OM
 
                                     strchk1 = objdal.FnInsertDirDet(strUnqID, strScrID, StringXml, strLogDt, strUsrID, tempdelvar, DelFlg, _
                                                                     AllowOverride)
-                                    If StrLclRet(0) <> "-1" Then
+                                    If StrLclRet(0) <> "-1" Or strchk1(0) <> "-1" Then
                                         strKeyID = "0"
 
 
@@ -926,7 +926,7 @@ Namespace CUS.OM
                         objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUncommitted)
                         TxnFlag = True
                         StringXml = objTheDll.FnDSToXML(dsobj)
-                        StrLclRet = objuna.FnReject(strUnqID, strMnuID, strScrMVal, StrOprBrID)
+                        strchk = objuna.FnReject(strUnqID, strMnuID, strScrMVal, StrOprBrID)(0)
                         StrLclRet = objdal.FnUpdDirDetl(strScrID, strUnqID, StringXml, strLogDt, strUsrID, stracn, intRecFound)
                         StrLclRet = objdal.FnUpdDirLnk(strScrID, strUnqID, StringXml, strLogDt, strUsrID, stracn, intRecFound)
 
@@ -943,7 +943,7 @@ Namespace CUS.OM
                             Next
                         End If
 
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And strchk = "-1" Then
 
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objTheDll.FNReadResource("P004", "en-US", "MSG"), "")
                             StrLclRet(1) = StrErrMsg
