@@ -212,9 +212,11 @@ Namespace OM_CustInfo
                 StrCommitFld = "-1"
                 FnAssgnEvToStr(strXml, ColnEntVar, ds)
                 objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, dsRtn, strerrmsg, _ScrXmlSchema)
-                ' TBLCONTROLDEF must carry HDU_PK_ID, and TBLCONTROL must carry Year and month,
-                ' for every operation. Both are read before the tag is examined.
+                ' TBLCONTROLDEF must carry HDU_PK_ID, and TBLCONTROL must carry EmpNo (the screen
+                ' main value), Year and month, for every operation. All are read before the tag
+                ' is examined.
                 strPKID = dsRtn.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
+                strScrMnVal = dsRtn.Tables("TBLCONTROL").Rows(0).Item("EmpNo")
 
                 strTblName = dsRtn.Tables(0).TableName
 

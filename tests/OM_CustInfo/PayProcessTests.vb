@@ -73,6 +73,12 @@ Public Class PayProcessTests
     End Sub
 
     <Fact>
+    Public Sub DraftIsKeptUnderTheEmployee()
+        Dim arrRes() As String = [Call](Scr, "FnSetToDB", Request("payprocess_new.xml", "evOprtnTag=NF"), "false")
+        Assert.Equal("-1 P005 R1", arrRes(0) & " " & MessageIDs(arrRes(1)) & " " & Query("SELECT KeyVal FROM TT_tDraft"))
+    End Sub
+
+    <Fact>
     Public Sub UnknownConstitutionIsRefusedOnItsEvent()
         Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("payprocess_new.xml", "CUS_tCusMst/ConstCode=XX"), "TXTConstCode", "onchange")
         Assert.Equal("0 V002", arrRes(0) & " " & MessageIDs(arrRes(1)))
