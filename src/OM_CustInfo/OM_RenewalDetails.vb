@@ -415,7 +415,6 @@ Namespace OM_CustInfo
                         strMsgID = "E014"
                         StrCommitFld = "0"
                     End If
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTheDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                 Else
                     If strAppRet(0) = "2" Then
                         strMsgID = "P014"
@@ -427,8 +426,8 @@ Namespace OM_CustInfo
                     ElseIf strAppRet(0) = "5" Then
                         strMsgID = "P008"
                     End If
-                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTheDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                 End If
+                    strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "PROCESS", objTheDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                 End If
                 If strOPRTN = "R" Then
                     Dim xmlstr As String
