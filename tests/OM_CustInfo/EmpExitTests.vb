@@ -37,4 +37,10 @@ Public Class EmpExitTests
         arrRes = [Call](Scr, "FnFetchFrmDB", Request("empexit_new.xml", "evOprtnTag=V", "SAM_tEmpExit/EmpNo=R9"))
         Assert.Equal("1|V017", arrRes(0) & "|" & MessageIDs(arrRes(1)))
     End Sub
+
+    <Fact>
+    Public Sub ProductEventShowsTheProductsCharges()
+        Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("empexit_new.xml"), "TXTPrdID", "onchange")
+        Assert.Equal("-1|ADMFEE|SHRFEE", arrRes(0) & "|" & Field(arrRes(1), "CUS_tAcctCharges/ChargeID"))
+    End Sub
 End Class
