@@ -721,6 +721,8 @@ Public Class OM_PerBenefit
 
         Catch
             Throw
+        Finally
+            objtxn.FuncCloseConnection(strUnqID)
         End Try
 
     End Function
@@ -846,6 +848,7 @@ Public Class OM_PerBenefit
                         Fntask(dsRtn, , strConstType) 'after Ctrl_load 
                     End If
 
+                    strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                     If strChargeID(0) = -1 Then
                         dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
                         dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""
@@ -1151,7 +1154,7 @@ Public Class OM_PerBenefit
                     .InitializeSeqProperties(strUnqID, Purpose, 1, 1, "", "", 1, "", "", "", "", 0)
                     tempstr = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
 
-                    Return objTDll.FnXMLToDS(CurrentSeqValnew, "").Tables(0).Rows(0).Item("Value")
+                    Return objTDll.FnXMLToDS(tempstr, "").Tables(0).Rows(0).Item("Value")
                 Else
                     tempstr = .GetNextValue(strUnqID, Purpose, strlocation)
                     Return objTDll.FnXMLToDS(tempstr, "").Tables(0).Rows(0).Item("Value")

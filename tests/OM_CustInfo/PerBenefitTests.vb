@@ -52,6 +52,12 @@ Public Class PerBenefitTests
     End Sub
 
     <Fact>
+    Public Sub ProductEventShowsTheProductsCharges()
+        Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request("perbenefit_new.xml", "CUS_tShrAcctMst/PrdID=SH01"), "TXTPrdID", "onchange")
+        Assert.Equal("-1|ADMFEE|SHRFEE", arrRes(0) & "|" & Field(arrRes(1), "CUS_tAcctCharges/ChargeId"))
+    End Sub
+
+    <Fact>
     Public Sub RejectWithdrawsTheWaitingBenefitWithItsQueueEntry()
         Save()
         Dim arrRes() As String = Save("evOprtnTag=R", "evUsrId=CHECKER")
