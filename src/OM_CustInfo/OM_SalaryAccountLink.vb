@@ -749,6 +749,8 @@ Public Class OM_SalaryAccountLink
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(struniqueid)
         End Try
     End Function
 

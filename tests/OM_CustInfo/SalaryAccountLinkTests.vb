@@ -69,14 +69,11 @@ Public Class SalaryAccountLinkTests
     Public Sub InsuranceCompanyFillsTheProposalsInsurance()
         Query("INSERT INTO TT_tScrGroup VALUES ('SALLNK', 'INS')")
         Query("INSERT INTO INS_tCompanyEnt VALUES ('01', 'E100', 'SB', 'INS', 'LIC', '10', '1.5', '1200')")
-        Try
-            Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request(File), "TXTInsuranceCompany", "onchange")
-            Assert.Equal("-1|10|1200", arrRes(0) & "|" & Field(arrRes(1), "Table/InsurancePeriod") & "|" & Field(arrRes(1), "Table/Premium"))
-            arrRes = [Call](Scr, "FnCallFrmUIEvent", Request(File, "Table/ProposalNo=SB2"), "TXTInsuranceCompany", "onchange")
-            Assert.Equal("0|V002", arrRes(0) & "|" & MessageIDs(arrRes(1)))
-        Finally
-            ' The event opens its connection under the user alone and leaves it open.
-            Call New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKER")
-        End Try
+        Dim arrRes() As String = [Call](Scr, "FnCallFrmUIEvent", Request(File), "TXTInsuranceCompany", "onchange")
+        Assert.Equal("-1|10|1200", arrRes(0) & "|" & Field(arrRes(1), "Table/InsurancePeriod") & "|" & Field(arrRes(1), "Table/Premium"))
+        arrRes = [Call](Scr, "FnCallFrmUIEvent", Request(File, "Table/ProposalNo=SB2"), "TXTInsuranceCompany", "onchange")
+        Assert.Equal("0|V002", arrRes(0) & "|" & MessageIDs(arrRes(1)))
+        ' The event's connection and transaction are gone: the save can write.
+        Assert.Equal("P006", MessageIDs(Save()(1)))
     End Sub
 End Class
