@@ -37,7 +37,7 @@ Public Class CusDirectorTests
         Assert.Equal("N", Query("SELECT Approve FROM SAM_tCustDirectorAcctLink"))
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("D1|Y|Y", Query("SELECT l.DirectorID || '|' || l.Approve || '|' || d.Approve FROM SAM_tCustDirectorAcctLink l JOIN SAM_tDirectorDetl d ON d.DirectorID = l.DirectorID"))
-        Assert.Equal("12 Hill Road|Y", Query("SELECT ADD1 || '|' || APPROVE FROM SAM_tAddDetl WHERE PURPOSE = 'CUS' AND ID = 'D1'"))
+        Assert.Equal("12 Hill Road|Y|CHECKER", Query("SELECT ADD1 || '|' || APPROVE || '|' || LSTAPPRVDBY FROM SAM_tAddDetl WHERE PURPOSE = 'CUS' AND ID = 'D1'"))
         Dim arrRes() As String = [Call](Scr, "FnFetchFrmDB", Request("cusdirdet_new.xml", "evOprtnTag=M", "TBLCONTROL/GrdDirDetl_GrdXml="))
         Assert.Contains("DirectorID=""D1""", Field(arrRes(1), "TBLCONTROL/GrdDirDetl_GrdXml"))
         Assert.Contains("12 Hill Road", Field(arrRes(1), "TBLCONTROL/GrdDirDetl_GrdXml"))

@@ -1392,7 +1392,7 @@ Namespace CUS.OM
                                 FnAssignToDS(dsAdd, "REJECT", "N")
                                 FnAssignToDS(dsAdd, "SENDTOEDIT", "N")
                             Else
-                                FnAssignToDS(dsAdd, "LSTAPPRVDBY", "SSS")
+                                FnAssignToDS(dsAdd, "LSTAPPRVDBY", AccessdBy)
                                 CreatDt = Format(Date.ParseExact(AccessdDt, "dd-MM-yyyy", Nothing), "MM-dd-yyyy")
                                 FnAssignToDS(dsAdd, "LSTAPPRVDDT", CreatDt)
                                 FnAssignToDS(dsAdd, "APPROVE", "Y")
