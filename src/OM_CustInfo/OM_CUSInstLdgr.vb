@@ -743,9 +743,13 @@ Namespace OM_CustInfo
                     strMnuId = objBnkSysGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
                     Noofshares = dsCus.Tables("CUS_tShrInstLdgrHdr").Rows(0)("NoOfShr")
                     dsState = FnGetDistinctValues(Noofshares, strMnuId)
-                    dsCus.Tables("CUS_tShrInstLdgrHdr").Rows(0)("DistFrom") = dsState.Tables(0).Rows(0)("DistinctFrom")
-                    dsCus.Tables("CUS_tShrInstLdgrHdr").Rows(0)("DistTo") = dsState.Tables(0).Rows(0)("DistinctTo")
-                    strRetVal(0) = "-1"
+                    If dsState Is Nothing Then
+                        strRetVal(0) = "0"
+                    Else
+                        dsCus.Tables("CUS_tShrInstLdgrHdr").Rows(0)("DistFrom") = dsState.Tables(0).Rows(0)("DistinctFrom")
+                        dsCus.Tables("CUS_tShrInstLdgrHdr").Rows(0)("DistTo") = dsState.Tables(0).Rows(0)("DistinctTo")
+                        strRetVal(0) = "-1"
+                    End If
 
                 Else
                     FnTaskGroup(dsCus, "TXTAcctID", , , , , , "TXTAcctID")
