@@ -763,7 +763,7 @@ Public Class OM_PayMst
         Try
             'Getting the values from the xml into the dataset
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strErrMsg, XMLSchema)
-            ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strKeyID
+            strKeyID = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
 
             strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
             strScrMVal = ds.Tables("LON_tInstEnt").Rows(0)("BrID") + "|"
@@ -814,6 +814,8 @@ Public Class OM_PayMst
                         ' in element format.
                         ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strKeyID
                         dsUnAuthDetl.Tables(0).Rows(0)(0) = objTDll.FnXMLInEltFrmt(ds)
+                        strPayDetl(0) = "-1"
+                        strPayDetl(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                     End If
 
                 ElseIf strOPRTN = "H" Then
