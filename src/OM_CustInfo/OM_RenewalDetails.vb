@@ -370,18 +370,19 @@ Namespace OM_CustInfo
                     End If
 
                     ' The modification goes to the DAL after the pending copy is stored. Its
-                    ' status decides the message: "-1" appends P001, and any other value sets
-                    ' E001 and rolls the pending copy back.
+                    ' status and that of the pending copy (strAddMsgID "0" when it failed) decide
+                    ' the message: both done appends P001, else E001 and the change is rolled back.
                     strLclRet = objdal.FuncFAM_sRenewalDetailsMODUPD(strUnqID, StrBrId, strPrdId, StrAccountId, StrNewAcctID, strRenwlQty, strPriceForQty, strTotPrice, strTransferQty, strTransferAmt, StrValueDt, strXml, AllowOverride)
                     strScrChangXML = objTDll.FnDSToXML(dsRtn)
                     StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
-                    If strLclRet(0) = "-1" Then
+                    If strLclRet(0) = "-1" And strAddMsgID <> "0" Then
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", strlang, "MSG"), "")
 
                     Else
                         strMsgID = "E001"
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Error", objTDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                         StrCommitFld = "0"
+                        strLclRet(0) = "0"
                     End If
 
                 ElseIf strOPRTN = "A" Then
