@@ -982,10 +982,10 @@ Namespace OM_CustInfo
                             End If
                             Call Fntask(dsRtn, , strIndiCode)
                         End If
+                        strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                         ' Charge IDs replace the existing ChargeId value with "|" between
                         ' them and no trailing "|". For example, rows C1, C2 and C3 give
                         ' "C1|C2|C3", and a single row gives "C1".
-                        strChargeID = objdal.FnFetchChrgeID(strUnqID, strPrdId)
                         If strChargeID(0) = -1 Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeID(1), "")
                             dsRtn.Tables("CUS_tAcctCharges").Rows(0)("ChargeId") = ""

@@ -773,7 +773,6 @@ Public Class OM_PayMst
             strAcctID = ds.Tables("LON_tInstEnt").Rows(0)("AcctID")
             strPrdID = ds.Tables("LON_tInstEnt").Rows(0)("PrdID")
 
-            strKeyID = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             'if the sanctionamount is Nothing means ,then assign zero 
             If ds.Tables("LON_tInstEnt").Rows(0).IsNull("SanctionAmt") Then
                 ' A null sanction amount is stored as "0" so later reads of the field see a value
