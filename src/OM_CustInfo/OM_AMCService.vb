@@ -293,9 +293,8 @@ Public Class OM_AMCService
                 objBL.ScrXmlCaption = _ScrXmlCaption
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
-                ' MC returns "-1" whether or not the modification worked. The caller tells the
-                ' outcomes apart only by the message ID: P001 when the DAL call returned "-1",
-                ' E001 otherwise. StrCommitFld is left at "-1", so Finally commits in both cases.
+                ' MC answers "-1" with P001 when the DAL call returned "-1"; otherwise "0" with
+                ' E001, and StrCommitFld "0" makes Finally roll back.
                 strLclRet = objdal.FuncHO_sMasterModification(strUnqID, strCrtdBy, strDtTime, dsRtn.GetXml(), strerrmsg, _ScrXmlSchema)
                 strScrChangXML = objTDll.FnDSToXML(dsRtn)
                 StrRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
@@ -304,7 +303,8 @@ Public Class OM_AMCService
                     strLclRet(0) = "-1"
                 Else
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"))
-                    strLclRet(0) = "-1"
+                    strLclRet(0) = "0"
+                    StrCommitFld = "0"
                 End If
             ElseIf strOPRTN = "R" Then
                 Dim srtformFlds As String

@@ -36,6 +36,8 @@ Public Class AMCServiceTests
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("1500|Power supply", Field(Fetch("evOprtnTag=V", "TBLCONTROL/CostIncurred="), "TBLCONTROL/CostIncurred") & "|" & Query("SELECT PartsReplaced FROM FAM_tAMCService WHERE Approve = 'Y'"))
         Assert.Equal("0|Approved Records Cannot be Modified", Refusal(Scr, "amcservice_new.xml", "evOprtnTag=M"))
+        Dim arrRes() As String = Save("evOprtnTag=MC", "TBLCONTROL/CostIncurred=1800")
+        Assert.Equal("0 E001", arrRes(0) & " " & MessageIDs(arrRes(1)))
 
         Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/VisitDt=2027-05-10")(1)))
         Assert.Equal("2", Query("SELECT COUNT(*) FROM FAM_tAMCService"))
