@@ -257,7 +257,7 @@ Public Class OM_PerBenefit
                     End If
                 End If
                 strLclRet = objdal.FnUpdatePRBFMst(strUnqID, strcusid, StrBrId, strPfid, strModXml)
-                If strLclRet(0) = "-1" Then
+                If strLclRet(0) = "-1" And StrInsFlg <> "0" Then
                     StrRet(0) = "-1"
                     'This is an success message while updating the record
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
@@ -577,7 +577,6 @@ Public Class OM_PerBenefit
                     StrRet(0) = "0"
                 End If
 
-                StrRet(0) = "-1"
             ElseIf strOPRTN = "H" Then
                 'retriving data from database from Table
                 DsSel = objdal.FuncSAM_sSelCust_H(strUnqID, strPKID)

@@ -49,6 +49,8 @@ Public Class PerBenefitTests
         Assert.Equal("0 E001", arrRes(0) & " " & MessageIDs(arrRes(1)))
         arrRes = [Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=M"))
         Assert.Equal("1 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
+        arrRes = [Call](Scr, "FnFetchFrmDB", Request("perbenefit_new.xml", "evOprtnTag=U", "TBLCONTROLDEF/HDU_PK_ID=99"))
+        Assert.Equal("0 V017", arrRes(0) & " " & MessageIDs(arrRes(1)))
     End Sub
 
     <Fact>
