@@ -1868,10 +1868,10 @@ Public Class OM_PayMst
             With objseq
                 strval = .GetCurrentValue(strUnqID, Purpose, "")
                 If strval = "" Then
-                    .InitializeSeqProperties(strUnqID, Purpose, CType(1, Int16), CType(1, Int16), CType("", Int16), "", CType(1, String), "", "", "", CType("", Int32), 0)
+                    .InitializeSeqProperties(strUnqID, Purpose, CType(1, Int16), CType(1, Int16), "", "", CType(1, String), "", "", "", "", 0)
                     'Creating a sequence number for the Operating Bank type
                     sNextVal = .GetNextValue(strUnqID, Purpose, strPrefx, strSuffx, "")
-                    Return objTDll.FnXMLToDS(strval, "").Tables(0).Rows(0)("Value")
+                    Return objTDll.FnXMLToDS(sNextVal, "").Tables(0).Rows(0)("Value")
                 Else
                     'Creating a sequence number for the Operating Bank type
                     sNextVal = .GetNextValue(strUnqID, Purpose, strlocation)
