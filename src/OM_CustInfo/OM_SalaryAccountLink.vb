@@ -272,7 +272,7 @@ Public Class OM_SalaryAccountLink
         Dim strLclAcctID As String
 
         Dim lclstrxmlPRef As String
-        lclstrxml = (ds.Tables("Table").Rows(0).Item("BrID") + "|" + ds.Tables("Table").Rows(0).Item("PrdID") + "|" + ds.Tables("Table").Rows(0).Item("ProposalNo"))
+        lclstrxml = ds.Tables("TBLCONTROL").Rows(0).Item("BranchID") & "|" & ds.Tables("TBLCONTROL").Rows(0).Item("EmployeeID") & "|" & ds.Tables("TBLCONTROL").Rows(0).Item("AccountType")
 
 
         strHistOn = FnIsHistory(struniqueid, strScreen, strMnuid)
@@ -580,7 +580,7 @@ Public Class OM_SalaryAccountLink
             strprdid = ds.Tables("BRS_tInstEnt").Rows(0).Item("PrdID")
             stracctid = ds.Tables("BRS_tInstEnt").Rows(0).Item("AcctID")
 
-            strScrMnVal = ds.Tables("BRS_tInstEnt").Rows(0).Item("BrID") & "|" & ds.Tables("BRS_tInstEnt").Rows(0).Item("PrdID") & "|" & ds.Tables("BRS_tInstEnt").Rows(0).Item("AcctID")
+            strScrMnVal = ds.Tables("TBLCONTROL").Rows(0).Item("BranchID") & "|" & ds.Tables("TBLCONTROL").Rows(0).Item("EmployeeID") & "|" & ds.Tables("TBLCONTROL").Rows(0).Item("AccountType")
 
             passval = objTDll.FnDSToXML(ds)
             strconn = objBbkConfig.GetCnStr         'get the connection string

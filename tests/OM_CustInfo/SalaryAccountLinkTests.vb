@@ -54,14 +54,14 @@ Public Class SalaryAccountLinkTests
         Assert.Equal("0|E001", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Dim objScr As New WELNONO.OM_CustInfo.OM_SalaryAccountLink
         objScr.FnFetchFrmDB(Request(File, "evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF/HDU_PK_ID=2"))
-        arrRes = objScr.FnSetToDB(Request(File, "evOprtnTag=R", "evUsrId=CHECKER"), "false")
+        arrRes = objScr.FnSetToDB(Request(File, "evOprtnTag=R", "evUsrId=CHECKER", "Table/PrdID=LIFE", "Table/ProposalNo=PR7"), "false")
         Assert.Equal("-1|P004", arrRes(0) & "|" & MessageIDs(arrRes(1)))
         Assert.Equal("01SB000123|0", Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
         Save("evOprtnTag=MC", "TBLCONTROL/AccountNo=01SB000999")
         Assert.Equal("P003", MessageIDs(Save("evOprtnTag=A", "evUsrId=CHECKER")(1)))
         Assert.Equal("01SB000999|0", Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
         Save("evOprtnTag=MC", "TBLCONTROL/AccountNo=01SB000555")
-        arrRes = [Call](Scr, "FnDeleteFrmDB", Request(File, "evOprtnTag=D"))
+        arrRes = [Call](Scr, "FnDeleteFrmDB", Request(File, "evOprtnTag=D", "BRS_tInstEnt/PrdID=HL", "BRS_tInstEnt/AcctID=77"))
         Assert.Equal("-1|P002|01SB000999|0", arrRes(0) & "|" & MessageIDs(arrRes(1)) & "|" & Query("SELECT AcctId || '|' || (SELECT COUNT(*) FROM TT_tUnAuth) FROM SAM_tSalaryAcctLink"))
     End Sub
 
