@@ -682,11 +682,11 @@ Public Class OM_AMCService
                 Return StrRet
             End If
             strLclRet = objdal.FnDeleteVendor(strUnqID, StrBrId, strPrdId, StrAcctID)
-            ' Here a "-1" from FnDeleteVendor is handled as failure and rolls back, and any other
-            ' value removes the record's queue entries and commits. StrRet(0) is "-1" in both
-            ' cases, so only the message ID (E001 or P002) tells them apart.
+            ' Here a "-1" from FnDeleteVendor is handled as failure, rolled back and answered "0"
+            ' with E001; any other value removes the record's queue entries, commits and answers
+            ' "-1" with P002.
             If strLclRet(0) = "-1" Then
-                StrRet(0) = "-1"
+                StrRet(0) = "0"
                 strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "Error", objTDll.FNReadResource("E001", strlang, "MSG"))
                 objtxn.FuncRollbackTransaction(strUnqID)
             Else

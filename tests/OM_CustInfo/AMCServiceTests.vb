@@ -40,6 +40,8 @@ Public Class AMCServiceTests
         Assert.Equal("0 E001", arrRes(0) & " " & MessageIDs(arrRes(1)))
 
         Assert.Equal("P006", MessageIDs(Save("TBLCONTROL/VisitDt=2027-05-10")(1)))
+        arrRes = [Call](Scr, "FnDeleteFrmDB", Request("amcservice_new.xml", "evOprtnTag=D", "TBLCONTROL/AcctID=2"))
+        Assert.Equal("0 E001", arrRes(0) & " " & MessageIDs(arrRes(1)))
         Assert.Equal("2", Query("SELECT COUNT(*) FROM FAM_tAMCService"))
     End Sub
 
