@@ -272,7 +272,7 @@ Public Class OM_SalaryAccountLink
         Dim strLclAcctID As String
 
         Dim lclstrxmlPRef As String
-        lclstrxml = ds.Tables("TBLCONTROL").Rows(0).Item("BranchID") & "|" & ds.Tables("TBLCONTROL").Rows(0).Item("EmployeeID") & "|" & ds.Tables("TBLCONTROL").Rows(0).Item("AccountType")
+        lclstrxml = strScrMnVal
 
 
         strHistOn = FnIsHistory(struniqueid, strScreen, strMnuid)
